@@ -1,0 +1,10 @@
+namespace Evrolor.Common.Core
+{
+    /// <summary>
+    /// The single value is 10 rather than 0, so default(BerichtLang) is not a defined member.
+    /// </summary>
+    public enum BerichtLang
+    {
+        TxtNurAnwesendAbwesendSichtbar = 10
+    }
+}

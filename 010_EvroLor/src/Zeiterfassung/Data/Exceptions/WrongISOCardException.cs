@@ -1,0 +1,31 @@
+using System;
+using System.Runtime.Serialization;
+
+namespace Evrolor.Zeiterfassung.Data.Exceptions
+{
+	/// <summary>
+	/// Derives from LoginException, so a handler for this type must come before one for
+	/// LoginException.
+	/// </summary>
+	[Serializable]
+	public class WrongISOCardException : LoginException
+	{
+		public WrongISOCardException()
+		{
+		}
+
+		public WrongISOCardException(string message) : base(message)
+		{
+		}
+
+		public WrongISOCardException(string message, Exception inner) : base(message, inner)
+		{
+		}
+
+		// A constructor is needed for serialization when an
+		// exception propagates from a remoting server to the client. 
+		protected WrongISOCardException(SerializationInfo info, StreamingContext context) : base(info, context)
+		{
+		}
+	}
+}

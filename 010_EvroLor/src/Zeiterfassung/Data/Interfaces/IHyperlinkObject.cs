@@ -1,0 +1,20 @@
+using System;
+
+namespace Evrolor.Zeiterfassung.Data.Interfaces
+{
+    /// <summary>
+    /// Duplicates the HyperlinkAction in Zeiterfassung.Core; keep numbers aligned if both are used
+    /// for one link.
+    /// </summary>
+    public enum HyperlinkAction
+    {
+        show = 0,
+        accept = 11,
+        reject = 12
+    }
+
+    public interface IHyperlinkObject
+    {
+        Uri GetBaseUri();
+    }
+}

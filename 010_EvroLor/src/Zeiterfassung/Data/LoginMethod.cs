@@ -1,0 +1,17 @@
+using EvroLor.Utils;
+
+namespace Evrolor.Zeiterfassung.Data
+{
+    /// <summary>
+    /// Values are implicit from 0 in declaration order; Admin is 0 and the default.
+    /// </summary>
+    public enum LoginMethod
+    {
+        Admin,
+        NamePasswort,
+        ActiveDirectory,
+        ISOCard
+    }
+
+
+}

@@ -1,0 +1,93 @@
+using EvroLor.Utils;
+using Evrolor.Zeiterfassung.Data.ServiceErrors;
+using Evrolor.Zeiterfassung.Data.Interfaces;
+
+namespace Evrolor.Zeiterfassung.Data
+{
+    /// <summary>
+    /// Values are implicit, so the order of these two entries defines their numbers.
+    /// </summary>
+    public enum MessageError
+    {
+        smtpMail_IsEmpty,
+        smtpName_IsEmpty
+    }
+
+    /// <summary>
+    /// Leading digit groups the kind: 1xx information, 2xx actions, 3xx issues; keep new values
+    /// inside their band.
+    /// </summary>
+    public enum MessageType
+    {
+        None = 0,
+
+        Test = 1,
+
+        Information = 111,
+        ActionDirect = 211,
+        ActionRequest = 212,
+        ActionApproval = 213,
+        ActionRejection = 214,
+
+        IssueEntry = 311,
+        IssueDay = 312,
+    }
+
+    /// <summary>
+    /// Bands: 1x information, 2x warnings, 11x requests, 21x critical; the last digit grades
+    /// urgency within a band.
+    /// </summary>
+    public enum MessageUrgencyLevel
+    {
+        None = 0,
+
+        TestLowPriority = 1,
+        TestHighPriority = 2,
+
+        SilentInformation = 11,
+        DeferredInformation = 12,
+        ImmediateInformation = 13,
+
+        SilentWarning = 21,
+        DeferredWarning = 22,
+        ImmediateWarning = 23,
+
+        StandardRequest = 112,
+        PriorityRequest = 113,
+
+        Critical = 211,
+        SystemCritical = 212
+    }
+
+    /// <summary>
+    /// Gaps separate single targets (1x), org units (2x) and leader lookups (11x).
+    /// </summary>
+    public enum MessagePartyType
+    {
+        System = 1,
+        Admins = 2,
+        User = 11,
+        OrgUnit = 21,
+        AllLeadersForUser = 111,
+        FirstLeaderForUser = 112
+    }
+
+    /// <summary>
+    /// Hundreds group the linked object: 1xx stamp or day records, 2xx month records.
+    /// </summary>
+    public enum MessageLinkedObjectType
+    {
+        None = 0,
+
+        User = 11,
+
+        StampAction = 111,
+        StampIssue = 121,
+        DayIssue = 122,
+
+        MonthEndEntry = 211,
+        MonthReport = 221
+
+
+    }
+}

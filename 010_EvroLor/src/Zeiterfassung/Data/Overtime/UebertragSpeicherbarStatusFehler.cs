@@ -1,0 +1,18 @@
+namespace Evrolor.Zeiterfassung.Data.Overtime
+{
+   
+
+    /// <summary>
+    /// Keine is 0 and means the carry-over can be saved; SonstigeFehler is the catch-all.
+    /// </summary>
+    public enum UebertragSpeicherbarStatusFehler
+    {
+        Keine = 0,
+        ZeiterfassungNichtAktiv = 1,
+        EintrittsdatumNachZeiterfassungAktivierung = 2,
+        EsBestehenBereitsAbschluesse = 3,
+        Berechtigungsproblem = 4,
+        SonstigeFehler = 5
+    }
+
+}

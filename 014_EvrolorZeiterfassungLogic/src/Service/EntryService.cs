@@ -1,0 +1,12 @@
+namespace Evrolor.Zeiterfassung.Logic.Service
+{
+    /// <summary>
+    /// Has no members yet.
+    /// </summary>
+    public class EntryService
+    {
+        public EntryService()
+        {
+        }
+    }
+}

@@ -1,0 +1,25 @@
+using System;
+using System.Collections.Generic;
+using Evrolor.Zeiterfassung.Data;
+using Evrolor.Zeiterfassung.Database;
+
+namespace Evrolor.Zeiterfassung.Logic.Service
+{
+    public class KundenService
+    {
+        /// <summary>
+        /// With nurAktive set to true, only active customers are returned.
+        /// </summary>
+        public static List<Kunde> GetAlleKunden(bool nurAktive)
+        {
+            var retVal = KundenDB.GetAlleKunden(nurAktive);
+            return retVal;
+        }
+
+        public static Kunde ErmittleKunde(UInt64 kundeId)
+        {
+            var retVal = KundenDB.GetKunde(kundeId);
+            return retVal;
+        }
+    }
+}
