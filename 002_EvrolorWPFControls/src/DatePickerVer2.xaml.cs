@@ -2,7 +2,7 @@ using System;
 using System.ComponentModel;
 using System.Windows;
 using System.Windows.Controls;
-using Evrolor.WPF.Controls.Converters;
+using Evrolor.Common.Converters;
 
 namespace Evrolor.WPF.Controls
 {
