@@ -1,5 +1,4 @@
 using System.Web.Mvc;
-using UMWebModul.Models;
 
 namespace UMWebModul.Controllers
 {
