@@ -8,11 +8,30 @@ Namespace EvroLor.UserManagement
         female = 2
     End Enum
 
+    ''' <summary>
+    ''' Kind of a user's membership in a unit; the stored kinds are NORMAL, CONTROL, ALIAS and
+    ''' ONLY_PRIORITY. The other names are the spellings callers use for these same kinds and share
+    ''' their values: a leader's own membership is Normal (LEADER, MainUnit), a membership held
+    ''' over another unit is Control (DEPUTY_LEADER, Substitute, SubUnit). Only
+    ''' NEGATIVE_ASSIGNMENT and Unknown (a stored kind not recognised) are values of their own.
+    ''' </summary>
     Public Enum UnitUserType As Integer
+        Unknown = -1
         Normal = 0
         Control = 1
         UAlias = 2
         OnlyPriorityInfo = 3
+        NEGATIVE_ASSIGNMENT = 4
+
+        [Alias] = UAlias
+        Alias1 = UAlias
+        ONLY_PRIORITY = OnlyPriorityInfo
+        Priority = OnlyPriorityInfo
+        LEADER = Normal
+        MainUnit = Normal
+        DEPUTY_LEADER = Control
+        Substitute = Control
+        SubUnit = Control
     End Enum
 
     ''' <summary>
