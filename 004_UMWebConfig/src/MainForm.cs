@@ -42,18 +42,17 @@ namespace UMWebConfig
 
         private void MainForm_Load(object sender, EventArgs e)
         {
-            string virtualDir = "/UM4";
             // The web application root is one folder above the wizard's own folder, so the wizard
             // must sit in a subfolder of the site.
             string physicalDir = System.IO.Directory.GetParent(Application.StartupPath).FullName;
 
             try
             {
-                System.Web.Configuration.WebConfigurationFileMap vDirMap = new System.Web.Configuration.WebConfigurationFileMap();
-                // The true flag marks the folder as an application root, so the web.config in
-                // physicalDir is the file opened for virtualDir.
-                vDirMap.VirtualDirectories.Add(virtualDir, new System.Web.Configuration.VirtualDirectoryMapping(physicalDir, true));
-                this.rootWebConfig = System.Web.Configuration.WebConfigurationManager.OpenMappedWebConfiguration(vDirMap, virtualDir);
+                // The web.config in physicalDir is opened as a plain configuration file: Mono
+                // cannot open it through a virtual directory mapping ("Invalid virtual directory").
+                ExeConfigurationFileMap fileMap = new ExeConfigurationFileMap();
+                fileMap.ExeConfigFilename = System.IO.Path.Combine(physicalDir, "web.config");
+                this.rootWebConfig = ConfigurationManager.OpenMappedExeConfiguration(fileMap, ConfigurationUserLevel.None);
             }
             catch (Exception)
             {
