@@ -197,6 +197,7 @@ namespace SqlServerStandIn
                 "engineedition" => 4L,
                 "machinename" or "servername" => "localhost",
                 "collation" => "SQL_Latin1_General_CP1_CI_AS",
+                "instancedefaultbackuppath" => s.Engine.DataDir,
                 "isfulltextinstalled" or "isclustered" or "isintegratedsecurityonly" => 0L,
                 _ => null
             });

@@ -240,6 +240,8 @@ namespace SqlServerStandIn
             if (device.DeviceType != DeviceType.Disk && device.DeviceType != DeviceType.None) throw Translator.NotSupported("BACKUP to tape or URL");
             string path = device.PhysicalDevice != null ? Conv.ToText(Eval(device.PhysicalDevice)) : device.LogicalDevice?.Identifier?.Value;
             if (string.IsNullOrEmpty(path)) throw Translator.NotSupported("BACKUP to a logical device");
+            // As SQL Server does, a bare file name goes into the default backup folder (here the data folder).
+            path = System.IO.Path.Combine(Engine.DataDir, path);
             try
             {
                 string dir = System.IO.Path.GetDirectoryName(System.IO.Path.GetFullPath(path));
