@@ -17,7 +17,6 @@ using User = Evrolor.Zeiterfassung.Data.User;
 using TimeSetting = EvroLor.Utils.Data.BO.TimeSetting;
 using TimeSettingManagerStatic = EvroLor.Utils.Data.BL.TimeSettingManagerStatic;
 using System.Data;
-using Stimulsoft.Base.Json;
 using System.Text.RegularExpressions;
 using EvroLor.Utils.Data.Reports;
 using static Evrolor.Zeiterfassung.Logic.Service.UeberstundenService;

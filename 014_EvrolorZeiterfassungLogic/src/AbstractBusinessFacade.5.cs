@@ -3,7 +3,6 @@ using Evrolor.Zeiterfassung.Data;
 using Evrolor.Zeiterfassung.Data.Interfaces;
 using Evrolor.Zeiterfassung.Database;
 using Evrolor.Zeiterfassung.Logic.Service;
-using Stimulsoft.Report.Chart;
 using System;
 using System.Collections.Generic;
 using System.Linq;

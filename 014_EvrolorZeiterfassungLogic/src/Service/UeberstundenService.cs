@@ -18,7 +18,6 @@ using Evrolor.Zeiterfassung.Data.Prognose;
 using Evrolor.Zeiterfassung.Database;
 using EvroLor.AbsenceManagement;
 using EvroLor.UserManagement;
-using Stimulsoft.Base.Json.Linq;
 using System;
 using System.Collections.Generic;
 
