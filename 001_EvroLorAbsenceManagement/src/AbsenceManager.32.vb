@@ -16,7 +16,6 @@ Imports System.Net.Security
 Imports System.Security.Permissions
 
 Partial Public Class AbsenceManager
-    Public Property LoggedUser As AbsenceUser
 
     ''' <summary>
     ''' Liefert true, wenn der User an diesem Tag nicht verfügbar bist
@@ -349,26 +348,6 @@ Partial Public Class AbsenceManager
     End Function
 
 
-
-    ''' <summary>
-    ''' TimeperiodOfEachUsers stays Nothing unless a dictionary is passed in. An ID missing from it
-    ''' makes TotalTimeOfAbsent throw.
-    ''' </summary>
-    Public Structure UserEntriesTimespans
-        Public TotalTimespan As TimeSpan
-        Public TimeperiodOfEachUsers As Dictionary(Of ULong, List(Of Tuple(Of Date, Date)))
-        Public ReadOnly Property TotalTimeOfAbsent(u As ULong) As TimeSpan
-            Get
-                ' Only the time-of-day difference of each pair is summed, and the dates are
-                ' ignored. A pair from 08:00 to 12:00 adds four hours, whatever days it spans.
-                Return New TimeSpan(Me.TimeperiodOfEachUsers(u).Sum(Function(tu) tu.Item2.TimeOfDay.Ticks - tu.Item1.TimeOfDay.Ticks))
-            End Get
-        End Property
-        Public Sub New(Dates As IEnumerable(Of Date), Optional UserEntryTimespans As Dictionary(Of ULong, List(Of Tuple(Of Date, Date))) = Nothing)
-            Me.TotalTimespan = New TimeSpan(Dates.Count)
-            If Not UserEntryTimespans Is Nothing Then TimeperiodOfEachUsers = UserEntryTimespans
-        End Sub
-    End Structure
 
 
     ''' <summary>
