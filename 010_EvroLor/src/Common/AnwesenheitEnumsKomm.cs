@@ -22,8 +22,18 @@ namespace Evrolor.Common
         NotArbeit,                  //Nicht Gearbeitet.
         ArbeitNormal,               //Normal Gearbeitet.
         ArbeitMehrZeit_Offnen,      //Mehr Zeit gearbeitet und noch nicht genehmigt.
-        ArbeitMehrZeit_Genehmigt    //Mehr Zeit gearbeitet und genehmigt.
-    };
+        ArbeitMehrZeit_Genehmigt,   //Mehr Zeit gearbeitet und genehmigt.
+        // Names the callers use; one named here after an existing member is another name for its value.
+        keine,
+        Green,
+        Red,
+        Blue,
+        BlueMemo,
+        DayHasNoArbeitszeit,
+        DayInMaxArbeitzeit,
+        KommenIstNichtZulässig,
+        GehenIstNichtZulässig,
+};
 
     public enum AbschlissenTyp
     {

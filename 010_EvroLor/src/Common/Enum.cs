@@ -54,6 +54,10 @@ namespace EvroLor.Common
     public enum NodeType
     {
         OrgUnit,
-        User
+        User,
+        /// <summary>
+        /// Another name for OrgUnit.
+        /// </summary>
+        Unit = OrgUnit
     }
 }

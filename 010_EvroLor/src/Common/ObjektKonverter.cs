@@ -2,7 +2,6 @@ using System;
 using Evrolor.Zeiterfassung.Data;
 using EvroLor.Utils;
 using EvroLor.Common.Core;
-using AbsenceManagement;
 
 namespace EvroLor.Common
 {

@@ -10,7 +10,6 @@ using System.Windows.Media;
 using Evrolor.Zeiterfassung.Data;
 using EvroLor.UserManagement;
 using EvroLor.Utils;
-using AbsenceManagement;
 using EvroLor.Common.Core;
 using System.Windows.Media.Animation;
 using System.Windows.Controls;

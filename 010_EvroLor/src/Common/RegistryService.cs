@@ -4,7 +4,6 @@ using Microsoft.Win32;
 using System.Globalization;
 using System.Threading;
 
-using EvroLor.UserManagement.Data.BL;
 
 namespace Evrolor.Common
 {

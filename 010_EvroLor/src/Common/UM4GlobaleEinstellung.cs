@@ -398,7 +398,13 @@ namespace Evrolor.Common
         /// comma put here.
         /// </summary>
         [Description("INFOBOARD_IST_AKTIV")]
-        INFOBOARD_IST_AKTIV
-    }
+        INFOBOARD_IST_AKTIV,
+        // Names the callers use; one named here after an existing member is another name for its value.
+        Berichtspfad,
+        DT_STARTWERT_BUCHUNGSTYP,
+        GUELTIGKEITSBEREICH_EL_ABTEILUNGSLEITER,
+        GUELTIGKEITSBEREICH_EL_SACHGEBIETSLEITER,
+        GUELTIGKEITSBEREICH_KHM,
+}
     
 }

@@ -4,8 +4,6 @@ using System.Windows;
 using EvroLor.Utils;
 using System.Windows.Controls;
 using EvroLor.UserManagement;
-using EvroLor.UserManagement.Data.BL;
-using FilterPredicates = EvroLor.UserManagement.FilterPredicates;
 
 namespace Evrolor.Common
 {

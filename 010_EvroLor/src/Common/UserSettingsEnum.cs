@@ -145,8 +145,11 @@ namespace Evrolor.Common
         /// Three keys are declared on one line. They still take consecutive implicit values in the
         /// order written.
         /// </summary>
-        ZE_ExcelReportOnlySumRow,QuickNewGroupEntryDialogOpening,UserBild
-    }
+        ZE_ExcelReportOnlySumRow,QuickNewGroupEntryDialogOpening,UserBild,
+        // Names the callers use; one named here after an existing member is another name for its value.
+        LastSchattenArbeitszeitsaldoUpdate,
+        MaxArbeitsZeit_Checked,
+}
     /// <summary>
     /// This list's order is independent of the UM4_SortBy... preference keys above.
     /// </summary>

@@ -4,7 +4,6 @@ using EvroLor.UserManagement.Data.BL;
 using System.Windows;
 using System.Windows.Controls;
 using EvroLor.AbsenceManagement.Views;
-using FilterPredicates = EvroLor.UserManagement.FilterPredicates;
 using EvroLor.AbsenceManagement;
 
 namespace Evrolor.Common

@@ -609,8 +609,7 @@ namespace Zeiterfassung.SyncServiceConfig
             {
                 Console.WriteLine("ERROR: saving ImportDir" );
             }
-			// The target folder is not created here, so saving fails with an exception if the
-			// application data folder for the service does not exist yet.
+			System.IO.Directory.CreateDirectory(System.IO.Path.GetDirectoryName(settingsFile));
 			doc.Save(settingsFile);
 		}
 

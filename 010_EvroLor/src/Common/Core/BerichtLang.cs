@@ -5,6 +5,8 @@ namespace Evrolor.Common.Core
     /// </summary>
     public enum BerichtLang
     {
-        TxtNurAnwesendAbwesendSichtbar = 10
-    }
+        TxtNurAnwesendAbwesendSichtbar = 10,
+        // Names the callers use; one named here after an existing member is another name for its value.
+        HESITANTSECURITYREASONS,
+}
 }

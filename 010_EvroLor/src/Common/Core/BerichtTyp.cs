@@ -65,6 +65,11 @@ namespace Evrolor.Common.Core
         [System.ComponentModel.Description("BerichtTyp.ZEZuschlage")]
         ZEZuschlage = 204,
         [System.ComponentModel.Description("BerichtTyp.ZEZuschlageOnlyAZ")]
-        ZEZuschlageOnlyAZ = 205
-    }
+        ZEZuschlageOnlyAZ = 205,
+        // Names the callers use; one named here after an existing member is another name for its value.
+        MONATLICH_ANWESENHEIT_ABWESENHEIT = MonatlichAnwesenheitAbwesenheit,
+        MonatsberichtAnwesenheitenAbwesenheiten = MonatlichAnwesenheitAbwesenheit,
+        WOECHENTLICH_KLEINSTARBEITNEHMER = WochentlichKleinstarbeitnehmer,
+        WochenberichtKleinstarbeitnehmer = WochentlichKleinstarbeitnehmer,
+}
 }

@@ -1,4 +1,3 @@
-using AbsenceManagement;
 using System;
 
 namespace Evrolor.Common.Core

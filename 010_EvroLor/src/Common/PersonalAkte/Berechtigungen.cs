@@ -9,6 +9,11 @@ namespace Evrolor.Common.PersonalAkte
     /// </summary>
     public enum Berechtigungen
     {
+        /// <summary>
+        /// Stands for all rights at once; the lowest value, so that it comes last when the rights
+        /// are walked in descending order.
+        /// </summary>
+        Ohne = -1,
         [Description("BerechtigungenVollzugriff")]
         Vollzugriff = 0,
         [Description("BerechtigungenHinzufugen")]

@@ -19,8 +19,11 @@ namespace Evrolor.Zeiterfassung.Data
         /// <summary>
         /// Vollständig
         /// </summary>
-        Vollstaendig = 2
-    }
+        Vollstaendig = 2,
+        // Names the callers use; one named here after an existing member is another name for its value.
+        AlleStunden = 3,
+        AlleStundenOhneAZ = 4,
+}
 
 
 }

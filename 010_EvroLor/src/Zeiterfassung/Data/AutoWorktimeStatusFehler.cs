@@ -8,6 +8,15 @@ namespace Evrolor.Zeiterfassung.Data
         Keine = 0,
         BuchungBereitsExistiert = 1,
         KeineDefinitionFuerTag = 2,
-        SonstigeFehler = 3
-    }
+        SonstigeFehler = 3,
+        // Names the callers use; one named here after an existing member is another name for its value.
+        Alles_supi = Keine,
+        KEIN_FEHLER = Keine,
+        BereitsZeitenAufDemTag = BuchungBereitsExistiert,
+        VORHANDENE_EINTRAEGE = BuchungBereitsExistiert,
+        KeineDayprofiltemplateGefunden = KeineDefinitionFuerTag,
+        KEIN_TAGESPLAN = KeineDefinitionFuerTag,
+        SONSTIGE_VERARBEITUNGSFEHLER = SonstigeFehler,
+        ZeitbeginnKonnteNichtGesetztWerden = 4,
+}
 }

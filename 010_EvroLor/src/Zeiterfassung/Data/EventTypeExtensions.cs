@@ -11,8 +11,16 @@ namespace Evrolor.Zeiterfassung.Data
         AllDay = 20,
         MorningEntry = 21,
         AfternoonEntry = 22,
-        LengthInTimeUnits = 31
-    }
+        LengthInTimeUnits = 31,
+        // Names the callers use; one named here after an existing member is another name for its value.
+        TIME = StartEnd,
+        FULL_DAY = AllDay,
+        EVENT_TIME_WHOLE_DAY = AllDay,
+        MORNING = MorningEntry,
+        EVENT_TIME_MORNING = MorningEntry,
+        AFTERNOON = AfternoonEntry,
+        EVENT_TIME_AFTERNOON = AfternoonEntry,
+}
 
     /// <summary>
     /// Hundreds group absence, modifier, overtime, time-entry and absence-with-target-time classes.
@@ -27,7 +35,15 @@ namespace Evrolor.Zeiterfassung.Data
         Overtime = 312,
         ZeDays = 411,
         ZeTimeFromTo = 421,
-        AbsenceMitSollZeit = 511         
-    }
+        AbsenceMitSollZeit = 511,
+        // Names the callers use; one named here after an existing member is another name for its value.
+        OTHER = Other,
+        HOLIDAY_ABSENCE = BookedLeave,
+        SICK_ABSENCE = Sickness,
+        HOLIDYMOD_PRESENCE = Modifier,
+        ZE_MOD_ABSENCE_DAYS = ZeDays,
+        ZE_MOD_ABSENCE_TIME = ZeTimeFromTo,
+        SOLLZEIT_MOD_ABSENCE_TIME = AbsenceMitSollZeit,
+}
 
 }

@@ -25,6 +25,8 @@ namespace Evrolor.Zeiterfassung.Data
         SystemError = 5,
 
         // All other cases
-        Other = 6
-    }
+        Other = 6,
+        // Names the callers use; one named here after an existing member is another name for its value.
+        Error = BusinessError,
+}
 }

@@ -1,5 +1,4 @@
 using EvroLor.Utils;
-using Evrolor.UserManagement;
 using Evrolor.Zeiterfassung.Data;
 using System;
 using System.Net;

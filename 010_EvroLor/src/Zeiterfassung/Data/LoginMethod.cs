@@ -10,8 +10,12 @@ namespace Evrolor.Zeiterfassung.Data
         Admin,
         NamePasswort,
         ActiveDirectory,
-        ISOCard
-    }
+        ISOCard,
+        // Names the callers use; one named here after an existing member is another name for its value.
+        Manual = NamePasswort,
+        UserAdmin = Admin,
+        WindowsUser = ActiveDirectory,
+}
 
 
 }

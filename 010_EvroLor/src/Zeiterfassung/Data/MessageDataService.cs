@@ -31,7 +31,21 @@ namespace Evrolor.Zeiterfassung.Data
 
         IssueEntry = 311,
         IssueDay = 312,
-    }
+        // Names the callers use; one named here after an existing member is another name for its value.
+        Undefined = None,
+        StampActionInformation = ActionDirect,
+        ZE_MSG_CORRECTION_INFO = ActionDirect,
+        StampActionRequest = ActionRequest,
+        ZE_MSG_CORRECTION_REQUEST = ActionRequest,
+        StampActionApproval = ActionApproval,
+        ZE_MSG_CORRECTION_ACCEPTED = ActionApproval,
+        StampActionRejection = ActionRejection,
+        ZE_MSG_CORRECTION_REJECTED = ActionRejection,
+        BOOKING_ISSUE_FOUND = IssueEntry,
+        ZE_MSG_ISSUE_REPORTED = IssueEntry,
+        ZE_MSG_DAY_ISSUE_REPORTED = IssueDay,
+        MessageToUsersShortterm = 411,
+}
 
     /// <summary>
     /// Bands: 1x information, 2x warnings, 11x requests, 21x critical; the last digit grades
@@ -56,8 +70,19 @@ namespace Evrolor.Zeiterfassung.Data
         PriorityRequest = 113,
 
         Critical = 211,
-        SystemCritical = 212
-    }
+        SystemCritical = 212,
+        // Names the callers use; one named here after an existing member is another name for its value.
+        ZE_MSG_URGENCY_LOW = SilentInformation,
+        ZE_MSG_URGENCY_MEDIUM = DeferredInformation,
+        NORMAL = DeferredInformation,
+        ZE_MSG_URGENCY_HIGH = ImmediateInformation,
+        HIGH = ImmediateInformation,
+        ZE_MSG_URGENCY_ISSUE = DeferredWarning,
+        ZE_MSG_URGENCY_IMMEDIATE = ImmediateWarning,
+        ZE_MSG_URGENCY_CONFIRM = StandardRequest,
+        ZE_MSG_URGENCY_WORKFLOW = PriorityRequest,
+        ZE_MSG_URGENCY_WORKFLOW2 = 114,
+}
 
     /// <summary>
     /// Gaps separate single targets (1x), org units (2x) and leader lookups (11x).
@@ -69,8 +94,12 @@ namespace Evrolor.Zeiterfassung.Data
         User = 11,
         OrgUnit = 21,
         AllLeadersForUser = 111,
-        FirstLeaderForUser = 112
-    }
+        FirstLeaderForUser = 112,
+        // Names the callers use; one named here after an existing member is another name for its value.
+        LONGTERM_ALL_LEADERS = AllLeadersForUser,
+        LONGTERM_ALL_FIRST_LEADERS = FirstLeaderForUser,
+        LONGTERM_SELECTED_USERS = User,
+}
 
     /// <summary>
     /// Hundreds group the linked object: 1xx stamp or day records, 2xx month records.
@@ -86,8 +115,11 @@ namespace Evrolor.Zeiterfassung.Data
         DayIssue = 122,
 
         MonthEndEntry = 211,
-        MonthReport = 221
-
-
-    }
+        MonthReport = 221,
+        // Names the callers use; one named here after an existing member is another name for its value.
+        TimeTableAction = StampAction,
+        MessageFromStampAction = StampAction,
+        MessageFromDayIssue = DayIssue,
+        TimeStamp = 101,
+}
 }

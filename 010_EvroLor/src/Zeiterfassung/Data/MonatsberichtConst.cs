@@ -62,8 +62,30 @@ namespace Evrolor.Zeiterfassung.Data
         /// <summary>
         /// ZuschlagWerte was appended after the labels at 51; add new entries after it.
         /// </summary>
-        ZuschlagWerte = 51
-
-
-    }
+        ZuschlagWerte = 51,
+        // Names the callers use; one named here after an existing member is another name for its value.
+        TAGE = Tage,
+        ANZAHL_FEIERTAGE = AnzahlFeiertage,
+        SOLLTAGESARBEITSZEIT = 101,
+        TAGESARBEITSZEIT = 102,
+        DIFFTAGESARBEITSZEIT = 103,
+        ANZAHL_AUTOM_PAUSEN = 104,
+        HEADER = 105,
+        HEADER_TABLE_FIRST_CELL = 106,
+        FOOTER = 107,
+        FOOTER_BIS = 108,
+        FOOTER_SUMMENZEILE = 109,
+        TITLE_VON = 110,
+        TITLE_BIS = 111,
+        TITLE_DRUCKDATUM = 112,
+        TITLE_ERSTELLER = 113,
+        BerechneteGearbeiteteZeit = 114,
+        EinstellungMaxUeberstundenStunden = 115,
+        EinstellungMonatKappungStunden = 116,
+        EinstellungMonatVerfallStunden = 117,
+        MonatAbschliessbar = 118,
+        MonatssaldoTimespan = 119,
+        StandardkontoVorjahr = 120,
+        ZuschlagSummen = 121,
+}
 }

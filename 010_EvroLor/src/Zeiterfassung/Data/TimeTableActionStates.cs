@@ -15,6 +15,19 @@ namespace Evrolor.Zeiterfassung.Data
         Pending = 11,
 
         ApprovedAL = 21,
-        ApprovedHR = 22
-    }
+        ApprovedHR = 22,
+        // Names the callers use; one named here after an existing member is another name for its value.
+        PENDING = Pending,
+        PendingApproval = Pending,
+        AwaitingApproval = Pending,
+        Approved = ApprovedAL,
+        ClosedExecuted = Executed,
+        CanceledByInitiatingUser = CancelledByRequester,
+        Created = 3,
+        NEW = Created,
+        Open = 4,
+        PendingIn = 12,
+        RECIVED = 5,
+        ZE_ACTION_STATE_MGTREQ = 13,
+}
 }

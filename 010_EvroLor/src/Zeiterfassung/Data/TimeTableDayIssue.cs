@@ -28,6 +28,26 @@ namespace Evrolor.Zeiterfassung.Data
         MissingCheckOut = 411,
 
         OutsideCoreTime = 451,
-        IsPanding = 501
-    }
+        IsPanding = 501,
+        // Names the callers use; one named here after an existing member is another name for its value.
+        WorkdayMultipleTimes = MultipleChecksOnDay,
+        ErrorOverMaximumWorkTimeWithEnd = MaximumWorkTimeExceeded,
+        Max_Arbeitszeit_ueberschritten = MaximumWorkTimeExceeded,
+        WarningMinimumWorkdayDistanceNotSatisfied = MinimumWorkdayDistanceNotSatisfied,
+        ErrorPlannedWorkTimeNotReached = PlannedWorkTimeNotReached,
+        WarningInsufficientPauseTime = InsufficientPauseTime,
+        WarningCoreTimeNotSatisfied = CoreTimeNotSatisfied,
+        ErrorNoEntriesOnWorkDay = NoEntriesOnWorkDay,
+        ErrorEntriesOnWorkFreeDay = EntriesOnWorkFreeDay,
+        ErrorMissingEnd = MissingCheckOut,
+        OpenJustifications = IsPanding,
+        MissingCheckIn = 412,
+        ZuViel = 212,
+        ZuWenig = 232,
+        FutureTime = 601,
+        IllegalCheckIn = 602,
+        AnzahlTage = 611,
+        EinProjBewWeniger24Std = 621,
+        MehrAnzahlProjBew = 622,
+}
 }

@@ -31,6 +31,21 @@ namespace Evrolor.Zeiterfassung.Data
         /// types.
         /// </summary>
         OutsideOfWorkDay = 441,
-        OutsideCoreTime = 451
-    }
+        OutsideCoreTime = 451,
+        // Names the callers use; one named here after an existing member is another name for its value.
+        ErrorMissingStart = MissingStart,
+        HasNoMatchingStartStamp = MissingStart,
+        ErrorMissingEnd = MissingEnd,
+        HasNoMatchingEndStamp = MissingEnd,
+        ErrorInvalidStart = InvalidStart,
+        ErrorInvalidEnd = InvalidEnd,
+        StartAndEndHaveDifferentProjects = MismatchingProjectAssignments,
+        StartAndEndHaveDifferentCustomers = MismatchingCustomerAssignments,
+        ErrorOutsideOfWorkDay = OutsideOfWorkDay,
+        IsNotInWorkTime = OutsideOfWorkDay,
+        WarningOutsideCoreTime = OutsideCoreTime,
+        KernArbeitsZeit = OutsideCoreTime,
+        ErrorInvalidProject = 433,
+        ErrorInvalidCustomer = 434,
+}
 }

@@ -10,5 +10,14 @@ namespace Evrolor.Zeiterfassung.Data
         public bool Ausserhalb { get; set; }
         public string Bezeichnung { get; set; }
         public ulong WawiId { get; set; }
+
+        /// <summary>
+        /// The reserved time type IDs: 0 is work (check-in/check-out), 1 a manual pause.
+        /// </summary>
+        public enum ZEITTYP
+        {
+            Arbeiten = 0,
+            Pause = 1
+        }
     }
 }

@@ -1,6 +1,4 @@
-using EvroLor.Security.ClientContracts.Utils;
 using EvroLor.Utils;
-using EvroLor.Zeiterfassung;
 using System;
 using System.Collections.Generic;
 

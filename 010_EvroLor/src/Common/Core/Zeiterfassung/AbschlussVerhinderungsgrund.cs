@@ -35,5 +35,20 @@ namespace Evrolor.Common.Core.Zeiterfassung
         KeinMonatDesEintrittsDesMitarbeiters = 9,
         [Description("AbschlussVerhinderungsgrund.NichtGenehmigtenEintraegen")]
         NichtGenehmigtenEintraegen = 10,
-    }
+        // Names the callers use; one named here after an existing member is another name for its value.
+        KritischeFehler = KritischerFehler,
+        KeineBerechtigung = AktuellerBenutzerNichtBerechtigt,
+        MonatIstAbgeschlossen = MonatBereitsAbgeschlossen,
+        Monat_bereits_abgeschlossen = MonatBereitsAbgeschlossen,
+        Vormonat_nicht_abgeschlossen = VormonatNichtAbgeschlossen,
+        Vormonat_offen = VormonatNichtAbgeschlossen,
+        Monat_vor_Zeiterfassungseintritt = AbzuschliessenderMonatLiegtVorAktivierungDerZeiterfassung,
+        ZeiterfassungWurdeSpaeterAktiviert = ZeitpunktDerAktivierungFalsch,
+        ErsteNichtAbgeschlossenenMonat = 101,
+        Mitarbeiter_im_Urlaub = 102,
+        MehrEreignisseAm1_Tag = 103,
+        FalscheAnzahlProjekt = 104,
+        SonderkontoMax_ueberschritten = 105,
+        SonderkontoMin_ueberschritten = 106,
+}
 }

@@ -1,7 +1,5 @@
 using System;
 using Evrolor.Zeiterfassung.Data.Overtime;
-using Evrolor.Zeiterfassung.Logic;
-using Evrolor.Zeiterfassung.IO;
 using Evrolor.Zeiterfassung.Data;
 using System.Windows;
 using Evrolor.Common.Core.Zeiterfassung.Interfaces;

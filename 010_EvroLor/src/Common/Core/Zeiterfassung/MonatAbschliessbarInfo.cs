@@ -1,7 +1,5 @@
 using EvroLor.Utils;
 using Evrolor.Zeiterfassung.Data;
-using Evrolor.Zeiterfassung.IO;
-using Evrolor.Zeiterfassung.Logic;
 using System;
 using System.Collections.Generic;
 

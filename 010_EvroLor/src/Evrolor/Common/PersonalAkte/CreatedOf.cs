@@ -1,4 +1,3 @@
-using UserManagement.BO; 
 
 namespace Evrolor.Common.PersonalAkte
 { 

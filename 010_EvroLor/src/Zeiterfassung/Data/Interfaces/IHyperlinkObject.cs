@@ -10,8 +10,12 @@ namespace Evrolor.Zeiterfassung.Data.Interfaces
     {
         show = 0,
         accept = 11,
-        reject = 12
-    }
+        reject = 12,
+        // Names the callers use; one named here after an existing member is another name for its value.
+        View = show,
+        Thumb_Down = reject,
+        App = 1,
+}
 
     public interface IHyperlinkObject
     {

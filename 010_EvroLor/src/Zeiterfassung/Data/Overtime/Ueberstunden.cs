@@ -25,8 +25,20 @@ namespace Evrolor.Zeiterfassung.Data.Overtime
         [Description("UberstundenEintragArt.ZuschlageTaxConvert")]
         ZuschlageTaxConvert = 7,
         [Description("UberstundenEintragArt.ZuschlageTaxFreeConvert")]
-        ZuschlageTaxFreeConvert =8
-    }
+        ZuschlageTaxFreeConvert =8,
+        // Names the callers use; one named here after an existing member is another name for its value.
+        Abgefeiert = Abfeiern,
+        Entnahme = Abfeiern,
+        Gezahlt = Auszahlen,
+        Gutschrift = GutSchrift,
+        Verfall = 9,
+        Zuschlag = 10,
+        ZuschlagGutschrift = 11,
+        ZuschlagReduzierung = 12,
+        Zuschlagverfall = 13,
+        HOLIDAY_BONUS = 14,
+        HOLIDAY_BONUS_FREE = 15,
+}
 
     /// <summary>
     /// Sonstiges has no explicit value and therefore is 0.

@@ -12,7 +12,11 @@ namespace Evrolor.Zeiterfassung.Data.Overtime
         EintrittsdatumNachZeiterfassungAktivierung = 2,
         EsBestehenBereitsAbschluesse = 3,
         Berechtigungsproblem = 4,
-        SonstigeFehler = 5
-    }
+        SonstigeFehler = 5,
+        // Names the callers use; one named here after an existing member is another name for its value.
+        ZEGlobalDeaktiv = ZeiterfassungNichtAktiv,
+        MitarbeiterBeginntErstNachZRGestartet = EintrittsdatumNachZeiterfassungAktivierung,
+        AngemeldeterMitarbeiterDarfNichtUberstundenSpeichern = Berechtigungsproblem,
+}
 
 }

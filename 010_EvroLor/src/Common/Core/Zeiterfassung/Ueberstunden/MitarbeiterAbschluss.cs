@@ -1,7 +1,6 @@
 using System;
 using System.ComponentModel;
 using EvroLor.Utils;
-using EvroLor.Zeiterfassung.ZeiterfassungMain;
 
 namespace Evrolor.Common.Core.Zeiterfassung.Ueberstunden
 {

@@ -22,6 +22,10 @@ namespace Evrolor.Zeiterfassung.Data.Overtime
         /// </summary>
         Standard,
         Arbeitszeit = 2,
-        Urlaub = 3
-    }
+        Urlaub = 3,
+        // Names the callers use; one named here after an existing member is another name for its value.
+        Standardkonto = Standard,
+        UeberstundenkontoTyp_Standard = Standard,
+        FR_GELEISTETE_UEBERSTUNDEN = Standard,
+}
 }
