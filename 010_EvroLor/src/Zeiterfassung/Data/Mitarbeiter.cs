@@ -57,6 +57,8 @@ namespace Evrolor.Zeiterfassung.Data
             IsActive = absenceUser.IsActive;
             IsHidden = !absenceUser.AppVisible;
             IsDeleted = !absenceUser.Visible;
+            IstHistorischeArbeitszeitAktiv = absenceUser.IstHistorischeArbeitszeitAktiv;
+            IstMaxArbeitsZeitAktiv = absenceUser.IstMaxArbeitsZeitAktiv;
             KtxId = ID;
         }
 
