@@ -76,6 +76,7 @@ namespace Evrolor.Zeiterfassung.Data
         public List<Abteilung> Abteilungen { get; set; }
         public bool IstHistorischeArbeitszeitAktiv { get; set; }
         public bool IstMaxArbeitsZeitAktiv { get; set; }
+        public List<EvroLor.Utils.Property.Property> ListProperty { get; set; }
         public bool IsAlias { get; set; }
 
         public string OrgUnitName
