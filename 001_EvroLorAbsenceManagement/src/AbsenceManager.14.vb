@@ -245,6 +245,44 @@ Partial Public Class AbsenceManager
     End Function
 
     ''' <summary>
+    ''' The planned working time of the user in minutes for every day from startDate to endDate
+    ''' (by date, both included). The day's working time comes from the same sources as WorkTime
+    ''' (shift, historical definition, week schedule); holidays and approved calendar entries
+    ''' covering the start of the day then scale it as ArbeitszeitUtil.MultiplikationsfaktorFeiertage
+    ''' does (a shift decides by its VorrangFeiertage whether holidays count).
+    ''' </summary>
+    Public Function ZE_GetPlannedWorkTimeInDayRangeForUser(userID As ULong, startDate As Date, endDate As Date) As Dictionary(Of Date, Decimal)
+        Dim result As New Dictionary(Of Date, Decimal)
+        Dim absenceUsr As AbsenceUser = GetUser(userID, False, False, True, False, False, 1)
+        Dim employee As New Mitarbeiter(absenceUsr)
+        Dim holidays As List(Of CalendarDate) = GetHolidayListOfUser(absenceUsr)
+        Dim approvedEntries As List(Of CalendarEntry) = GetCalendarEntriesOfUsers(New List(Of AbsenceUser) From {absenceUsr}, startDate.Date, endDate.Date.AddDays(1).AddSeconds(-1), True, True, True, False, False).Where(Function(ce) ce.IsCompleted).ToList()
+
+        Dim day As Date = startDate.Date
+        While day <= endDate.Date
+            Dim dayStart As Date = day
+            Dim minutes As Decimal
+            Dim info As WorktimeInfo = ArbeitszeitUtil.GetWorktime(day, employee, IsSchichtenModulAktiv(), Connection.ConnectionString)
+            If info.Worktime.HasValue Then
+                minutes = info.Worktime.Value
+            ElseIf employee.IstHistorischeArbeitszeitAktiv Then
+                minutes = ArbeitszeitUtil.ErmittleArbeitszeitDefinitionMitGueltigkeitAmTag(employee.ID, day, Connection.ConnectionString).Minuten()
+            Else
+                minutes = absenceUsr.WorkTimeOnDay(day.DayOfWeek)
+            End If
+
+            Dim entriesOfDay As List(Of CalendarEntry) = approvedEntries.FindAll(Function(ce) ce.EntryStart <= dayStart AndAlso ce.EntryEnd >= dayStart)
+            Dim holidaysCount As Boolean = info.Schichten.Count = 0 OrElse info.Schichten(0).VorrangFeiertage
+            result(day) = CDec(ArbeitszeitUtil.MultiplikationsfaktorFeiertage(holidaysCount, holidays, minutes, day,
+                                                                              entriesOfDay.Where(Function(ce) Not ce.Type.IsAbsence),
+                                                                              entriesOfDay.Where(Function(ce) ce.Type.IsAbsence)).TotalMinutes)
+            day = day.AddDays(1)
+        End While
+
+        Return result
+    End Function
+
+    ''' <summary>
     ''' Entries starting in a year before FirstUnLockedYear return their stored values instead
     ''' of being recalculated.
     ''' </summary>
@@ -555,7 +593,7 @@ Partial Public Class AbsenceManager
     ''' <summary>
     ''' Ermittelt welche Stellvertreter Gruppe der User als Stellvertreter vertritt
     ''' </summary>
-    Public Function GetStellvertreterGruppe(ByVal usr As User) As Int64
+    Public Function GetStellvertreterGruppe(ByVal usr As UserManagement.User) As Int64
         Dim userId As ULong = usr.ID
         Dim Gruppe As Int64 = 0
         Dim commandText As String = String.Empty

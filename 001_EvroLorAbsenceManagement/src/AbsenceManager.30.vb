@@ -156,7 +156,7 @@ Partial Public Class AbsenceManager
         Dim deptUid As ULong = 0UL
         Dim sql As String = String.Empty
         Dim dtr As DataTableReader = Nothing
-        Dim cr As New Utils.Cryptor
+        Dim cr As New Cryptor
         ' The password is trimmed. An empty result is passed on as an empty string, and
         ' anything else is encrypted first. A Nothing password throws before the Try.
         Dim pw As String = password.Trim
@@ -307,7 +307,7 @@ Partial Public Class AbsenceManager
             dtr = _connection.ThreadSafeQueryCommand(sql, True).CreateDataReader
             ' If several priority rows match, the last one read is compared.
             While dtr.Read
-                alteprioritaet = DataManagement.SafeReaders.GetValueAsIntegerOrDefault(dtr, "priority", 0)
+                alteprioritaet = SafeReaders.GetValueAsIntegerOrDefault(dtr, "priority", 0)
                 gefunden = True
             End While
             If gefunden Then
@@ -411,7 +411,7 @@ Partial Public Class AbsenceManager
             ' row comes back, id stays 0, which is also what a logged failure returns.
             dtr = _connection.ThreadSafeQueryCommand(sql, True).CreateDataReader
             While dtr.Read
-                id = DataManagement.SafeReaders.GetValueAsIntegerOrError(dtr, "organisationalUnitID")
+                id = SafeReaders.GetValueAsIntegerOrError(dtr, "organisationalUnitID")
             End While
             dtr.Close()
         Catch ex As Exception

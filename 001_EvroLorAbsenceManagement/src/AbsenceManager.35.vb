@@ -463,7 +463,7 @@ Partial Public Class AbsenceManager
     Public Function SetAdminPassword(ByVal pwd As String) As Boolean
         Dim cmd As String = String.Empty
 
-        Dim uc As New Utils.Cryptor
+        Dim uc As New Cryptor
 
         Select Case _connection.Engine
             Case DbEngine.Oracle

@@ -3,6 +3,7 @@ Imports Evrolor.Common
 Imports Evrolor.Zeiterfassung.Data
 Imports EvroLor.DataManagement
 Imports EvroLor.UserManagement
+Imports OrganisationalUnit = EvroLor.UserManagement.OrganisationalUnit
 Imports EvroLor.Utils
 Imports EvroLor.Utils.Data.BL
 
@@ -214,7 +215,7 @@ Partial Public Class AbsenceManager
         Dim resultList As New List(Of Common.ArbeitszeitDefinition)
         Dim arbeitszeitdefiniotions As New List(Of Common.ArbeitszeitDefinition)
         Try
-            For Each value As WorkWeekDay In System.Enum.GetValues(GetType(WorkWeekDay))
+            For Each value As WorkWeekDay In System.Enum.GetValues(GetType(WorkWeekDay)).Cast(Of WorkWeekDay)().Distinct()
                 resultList = ArbeitszeitUtil.ErmittleArbeitszeitDefinitionFuerTagUndMitarbeiter(userId, value, Connection.ConnectionString, False)
                 If (resultList.Count = 1) Then
                     arbeitszeitdefiniotions.Add(resultList(0))

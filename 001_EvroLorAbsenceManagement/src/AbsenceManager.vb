@@ -122,7 +122,7 @@ Partial Public Class AbsenceManager
 
         ' A separate SqlConnection is opened on the same connection string only to read the
         ' server version, and it is closed before parsing.
-        Dim con1 As New Data.SqlClient.SqlConnection(_connection.ConnectionString)
+        Dim con1 As New System.Data.SqlClient.SqlConnection(_connection.ConnectionString)
         con1.Open()
 
         Dim version1 = con1.ServerVersion
@@ -220,8 +220,9 @@ Partial Public Class AbsenceManager
 
         ' Each instance gets its own session GUID. Until this line the field holds Guid.Empty.
         _sessionGuid = Guid.NewGuid()
-        ' Keeps only the two-letter language part, for example "de-DE" becomes "de".
-        _language = CultureInfo.CurrentCulture.ToString().Substring(0, 2)
+        ' Keeps only the two-letter language part, for example "de-DE" becomes "de"; the
+        ' invariant culture (a machine without a language set) gives "iv".
+        _language = CultureInfo.CurrentCulture.TwoLetterISOLanguageName
         Contect.Language = _language
 
         SetDatabaseConnection(db_engine, connStr)

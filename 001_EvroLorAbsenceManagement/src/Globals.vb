@@ -19,4 +19,9 @@ Public Module Globals
 
 #End Region
 
+    ''' <summary>
+    ''' Date format of the days listed in absence messages (weekday and date).
+    ''' </summary>
+    Public Const HOLDATE_DATE_FORMAT As String = "ddd, dd.MM.yyyy"
+
 End Module

@@ -91,7 +91,9 @@ Public Class Version1300
     Public Shared ReadOnly Property Update1682 As Boolean = True
     Public Shared ReadOnly Property Update1683 As Boolean = True
     Public Shared ReadOnly Property Update1684 As Boolean = True
-    Public Shared ReadOnly Property Update1685 As Boolean = True
+    Public Shared Function Update1685(startVersion As Integer) As Boolean
+        Return True
+    End Function
     Public Shared ReadOnly Property Update1687 As Boolean = True
     Public Shared ReadOnly Property Update1688 As Boolean = True
     Public Shared ReadOnly Property Update1689 As Boolean = True

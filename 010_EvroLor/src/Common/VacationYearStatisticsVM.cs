@@ -1,9 +1,7 @@
 using System;
 using EvroLor.UserManagement;
-using EvroLor.UserManagement.Data.BL;
 using System.Windows;
 using System.Windows.Controls;
-using EvroLor.AbsenceManagement.Views;
 using EvroLor.AbsenceManagement;
 
 namespace Evrolor.Common
