@@ -1,6 +1,7 @@
 using System;
 using System.Windows.Media;
 using EvroLor.Utils.Data;
+using DAL = EvroLor.Utils.Data.DAL;
 using EvroLor.Utils.Data.BL;
 using System.Data.SqlClient;
 using System.Collections.Generic;

@@ -320,8 +320,11 @@ namespace EvroLor.Utils
         }
 
         /// <summary>
-        /// The periods overlap. The same entry (same ID above 0) never collides with itself;
-        /// with ignoreDeleted a disapproved or cancelled entry does not collide.
+        /// The periods overlap. A date without time stands for its whole day (the last day
+        /// included), or for its half when the entry starts in the afternoon or ends in the
+        /// morning; times of day (overtime) count as they are. The same entry (same ID above 0)
+        /// never collides with itself; with ignoreDeleted a disapproved or cancelled entry does
+        /// not collide.
         /// </summary>
         public bool collidesWith(CalendarEntry other, bool ignoreDeleted)
         {
@@ -331,7 +334,17 @@ namespace EvroLor.Utils
                 return false;
             if (ignoreDeleted && (IsDeleted || other.IsDeleted))
                 return false;
-            return EntryStart < other.EntryEnd && other.EntryStart < EntryEnd;
+            return PeriodStart() < other.PeriodEnd() && other.PeriodStart() < PeriodEnd();
+        }
+
+        private DateTime PeriodStart()
+        {
+            return EntryStart.TimeOfDay == TimeSpan.Zero && IsFirstDayAfternoon ? EntryStart.AddHours(12) : EntryStart;
+        }
+
+        private DateTime PeriodEnd()
+        {
+            return EntryEnd.TimeOfDay != TimeSpan.Zero ? EntryEnd : EntryEnd.AddHours(IsLastDayMorning() ? 12 : 24);
         }
 
         /// <summary>The user gave a partial approval of this entry (one of several needed).</summary>
