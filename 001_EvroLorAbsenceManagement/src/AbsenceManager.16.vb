@@ -216,12 +216,11 @@ Partial Public Class AbsenceManager
     Private Function GetExclusionUser(ByVal usrId As ULong) As ULong
         Dim exclUser As ULong = 0
         Dim selectStr As String = String.Empty
-        ' Only the PostgreSql engine has a query. Every other engine throws
-        ' NotImplementedException.
+        ' Only SQL Server has a query. Every other engine throws NotImplementedException.
         Select Case _connection.Engine
-            Case DbEngine.MsSql
-                Throw New NotImplementedException
             Case DbEngine.PostgreSql
+                Throw New NotImplementedException
+            Case DbEngine.MsSql
                 selectStr = String.Format("SELECT * FROM [User] WHERE userID = {0}", usrId)
             Case Else
                 Throw New NotImplementedException
@@ -261,9 +260,9 @@ Partial Public Class AbsenceManager
         Dim retValue As New List(Of ULong)
         Dim SQLstr As String = String.Empty
         Select Case _connection.Engine
-            Case DbEngine.MsSql
-                Throw New NotImplementedException
             Case DbEngine.PostgreSql
+                Throw New NotImplementedException
+            Case DbEngine.MsSql
                 ' Soft-deleted rows (geloescht = 1) are left out, so removed exclusions are not
                 ' returned.
                 SQLstr = String.Format("SELECT * FROM Abwesenheitsausschluss WHERE userID = {0} AND geloescht = 0", usrID)
@@ -308,9 +307,9 @@ Partial Public Class AbsenceManager
         SQLstr = String.Empty
         For Each i As String In InNewUndNotInOld
             Select Case _connection.Engine
-                Case DbEngine.MsSql
-                    Throw New NotImplementedException
                 Case DbEngine.PostgreSql
+                    Throw New NotImplementedException
+                Case DbEngine.MsSql
                     SQLstr = String.Format("INSERT INTO Abwesenheitsausschluss (userID, exclusionID, geloescht, erstelltUserID, erstelltAm, geaendertUserID, geaendertAm) " &
                                         "VALUES ( {0}, {1}, 0, {2}, GetDate(), {3}, GetDate())", usrID, i, LoggedUser.ID, LoggedUser.ID)
                 Case Else
@@ -322,9 +321,9 @@ Partial Public Class AbsenceManager
         ' Kept entries only get their change user and date refreshed.
         For Each i As String In InNewUndOld
             Select Case _connection.Engine
-                Case DbEngine.MsSql
-                    Throw New NotImplementedException
                 Case DbEngine.PostgreSql
+                    Throw New NotImplementedException
+                Case DbEngine.MsSql
                     SQLstr = String.Format("UPDATE Abwesenheitsausschluss SET geaendertUserID = {0}, geaendertAm = GetDate() WHERE userID = {1} AND exclusionID = {2} AND geloescht = 0", LoggedUser.ID, usrID, i)
                 Case Else
                     Throw New NotImplementedException
@@ -336,9 +335,9 @@ Partial Public Class AbsenceManager
         ' returns them.
         For Each i As String In InOldUndnotInNew
             Select Case _connection.Engine
-                Case DbEngine.MsSql
-                    Throw New NotImplementedException
                 Case DbEngine.PostgreSql
+                    Throw New NotImplementedException
+                Case DbEngine.MsSql
                     SQLstr = String.Format("UPDATE Abwesenheitsausschluss SET geloescht = 1, geaendertUserID = {0}, geaendertAm = GetDate() WHERE userID = {1} AND exclusionID = {2} AND geloescht = 0", LoggedUser.ID, usrID, i)
                 Case Else
                     Throw New NotImplementedException

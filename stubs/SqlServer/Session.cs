@@ -179,7 +179,9 @@ namespace SqlServerStandIn
             try
             {
                 string plain = PlainName(name);
-                var all = ps.Select(p => new ProcArg { Name = string.IsNullOrEmpty(p.Name) ? null : p.Name, Value = Conv.Normalize(p.Value), Output = p.Output }).ToList();
+                // A parameter sent as "default" counts as not supplied: the procedure's default applies, and
+                // without one the call fails with error 201, as on SQL Server.
+                var all = ps.Select(p => new ProcArg { Name = string.IsNullOrEmpty(p.Name) ? null : p.Name, Value = p.Default && !p.Output ? DefaultMarker : Conv.Normalize(p.Value), Output = p.Output }).ToList();
                 switch (plain.ToLowerInvariant())
                 {
                     case "sp_executesql":

@@ -738,6 +738,14 @@ namespace SqlServerStandIn
                     var type = SqlType.From(p.DataType);
                     var arg = rest.FirstOrDefault(a => string.Equals(a.Name, p.VariableName.Value, StringComparison.OrdinalIgnoreCase)) ??
                               (i < rest.Count && rest[i].Name == null ? rest[i] : null);
+                    if (arg != null && arg.Value == DefaultMarker)
+                    {
+                        // Sent as "default" (a parameter whose Value is null): not supplied.
+                        if (p.Value == null)
+                            throw new TsqlError(8178, "The parameterized query '(" + Conv.ToText(args[1].Value) + ")" + Conv.ToText(args[0].Value) +
+                                "' expects the parameter '" + p.VariableName.Value + "', which was not supplied.");
+                        arg = null;
+                    }
                     f.Vars[p.VariableName.Value] = new Variable { Type = type, Value = arg != null ? Conv.ToStore(arg.Value, type) : p.Value != null ? Eval(p.Value, type) : null };
                     if (arg != null && arg.Output) outputs.Add((arg, p.VariableName.Value));
                 }

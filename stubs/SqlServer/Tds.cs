@@ -36,6 +36,8 @@ namespace SqlServerStandIn
     {
         public string Name;
         public bool Output;
+        /// <summary>Sent with the default-value flag (SqlClient does so for a parameter whose Value is null): not supplied.</summary>
+        public bool Default;
         public SqlType Type;
         public object Value;
     }
@@ -664,7 +666,9 @@ namespace SqlServerStandIn
         {
             var p = new RpcParam();
             p.Name = Chars(Byte());
-            p.Output = (Byte() & 0x01) != 0;
+            byte flags = Byte();
+            p.Output = (flags & 0x01) != 0;
+            p.Default = (flags & 0x02) != 0;
             byte type = Byte();
             switch (type)
             {

@@ -264,12 +264,13 @@ CREATE TABLE [dbo].[WeekDayIdentity] (
 )
 GO
 -- contextTyp 0 = user, 3 = partial deduction definition
+-- weekDayID tinyint and abzugProzent int: the time-tracking readers cast them to byte and int
 CREATE TABLE [dbo].[UserWorkDay] (
     [id] [bigint] IDENTITY(1,1) NOT NULL PRIMARY KEY,
     [userID] [bigint] NOT NULL,
-    [weekDayID] [int] NOT NULL,
+    [weekDayID] [tinyint] NOT NULL,
     [workTime] [int] NOT NULL DEFAULT (0),
-    [abzugProzent] [float] NOT NULL DEFAULT (0),
+    [abzugProzent] [int] NOT NULL DEFAULT (0),
     [HistArbeitszeitDef] [bit] NOT NULL DEFAULT (0),
     [contextTyp] [int] NOT NULL DEFAULT (0),
     [geloescht] [bit] NOT NULL DEFAULT (0),
@@ -1054,16 +1055,17 @@ CREATE TABLE [dbo].[TimeTableErrorEx] (
     [ActionState] [int] NULL
 )
 GO
+-- azVon, azBis and pausendauer hold TimeSpan ticks (bigint; no bound: NULL), gueltigVon a datetime, as the time-tracking readers read them
 IF OBJECT_ID(N'TimeSettingAutoPausen', 'U') IS NULL
     CREATE TABLE [dbo].[TimeSettingAutoPausen] (
         [id] [bigint] IDENTITY(1,1) NOT NULL PRIMARY KEY,
         [kontextTypID] [int] NOT NULL,
         [kontextID] [bigint] NOT NULL,
         [gruppe] [int] NOT NULL DEFAULT (0),
-        [azVon] [int] NOT NULL DEFAULT (0),
-        [azBis] [int] NOT NULL DEFAULT (0),
-        [pausendauer] [int] NOT NULL DEFAULT (0),
-        [gueltigVon] [datetimeoffset](7) NOT NULL,
+        [azVon] [bigint] NULL,
+        [azBis] [bigint] NULL,
+        [pausendauer] [bigint] NOT NULL DEFAULT (0),
+        [gueltigVon] [datetime] NOT NULL,
         [deleted] [bit] NOT NULL DEFAULT (0),
         [erstelltUserID] [bigint] NULL,
         [erstelltAm] [datetimeoffset](7) NULL,
@@ -1076,8 +1078,8 @@ IF OBJECT_ID(N'TimeSettingAutoWorktime', 'U') IS NULL
         [id] [bigint] IDENTITY(1,1) NOT NULL PRIMARY KEY,
         [kontextTypID] [int] NOT NULL,
         [kontextID] [bigint] NOT NULL,
-        [von] [time](7) NOT NULL,
-        [gueltigVon] [datetimeoffset](7) NOT NULL,
+        [von] [time](7) NULL,
+        [gueltigVon] [datetime] NOT NULL,
         [deleted] [bit] NOT NULL DEFAULT (0),
         [erstelltUserID] [bigint] NULL,
         [erstelltAm] [datetimeoffset](7) NULL,
@@ -1370,7 +1372,7 @@ CREATE PROCEDURE [dbo].[SetCalendarEntryTypeV4]
     @defaultStatus VARCHAR(20),
     @sollZeit INT,
     @isCommentVisible BIT,
-    @limitValue DECIMAL(18, 2),
+    @limitValue DECIMAL(18, 2) = NULL,
     @limitType INT,
     @notificationType INT,
     @workdayRate DECIMAL(18, 4) = NULL,
@@ -1509,13 +1511,18 @@ BEGIN
     LEFT JOIN CalendarEntryDayType AS dty ON dty.calendarEntryDayTypeID = t.calendarEntryDayTypeID
     LEFT JOIN CalendarEntryCollisionType AS co ON co.calendarEntryCollisionTypeID = t.calendarEntryCollisionTypeID
     LEFT JOIN CalendarEntryDayTime AS edt ON edt.calendarEntryDayTimeID = e.calendarEntryDayTimeID
-    JOIN CalendarEntryChange AS c ON c.calendarEntryID = e.calendarEntryID
+    -- one row per entry: its newest shown change (the readers build one entry from each row)
+    JOIN CalendarEntryChange AS c ON c.calendarEntryChangeID = (
+        SELECT TOP 1 c2.calendarEntryChangeID FROM CalendarEntryChange AS c2
+        JOIN CalendarEntryChangeType AS ct2 ON ct2.calendarEntryChangeTypeID = c2.calendarEntryChangeTypeID
+        WHERE c2.calendarEntryID = e.calendarEntryID AND ct2.displayPriority IS NOT NULL
+        ORDER BY c2.changeDateTime DESC, c2.calendarEntryChangeID DESC)
     JOIN CalendarEntryChangeType AS ct ON ct.calendarEntryChangeTypeID = c.calendarEntryChangeTypeID
     WHERE ct.displayPriority IS NOT NULL
     AND e.userID IN (SELECT CAST(s.value AS BIGINT) FROM dbo.SplitToVarcharTable(@userIDs, ';') AS s WHERE LEN(s.value) > 0)
     AND e.entryStart <= @endDate AND e.entryEnd >= @startDate
     AND (@getInvisible = 1 OR e.visible = 1)
-    ORDER BY e.calendarEntryID, c.changeDateTime ASC, c.calendarEntryChangeID ASC
+    ORDER BY e.calendarEntryID
 END
 GO
 CREATE PROCEDURE [dbo].[GetCalendarEntriesOfDeputies]
@@ -1561,7 +1568,12 @@ BEGIN
     LEFT JOIN CalendarEntryDayType AS dty ON dty.calendarEntryDayTypeID = t.calendarEntryDayTypeID
     LEFT JOIN CalendarEntryCollisionType AS co ON co.calendarEntryCollisionTypeID = t.calendarEntryCollisionTypeID
     LEFT JOIN CalendarEntryDayTime AS edt ON edt.calendarEntryDayTimeID = e.calendarEntryDayTimeID
-    JOIN CalendarEntryChange AS c ON c.calendarEntryID = e.calendarEntryID
+    -- one row per entry: its newest shown change (the readers build one entry from each row)
+    JOIN CalendarEntryChange AS c ON c.calendarEntryChangeID = (
+        SELECT TOP 1 c2.calendarEntryChangeID FROM CalendarEntryChange AS c2
+        JOIN CalendarEntryChangeType AS ct2 ON ct2.calendarEntryChangeTypeID = c2.calendarEntryChangeTypeID
+        WHERE c2.calendarEntryID = e.calendarEntryID AND ct2.displayPriority IS NOT NULL
+        ORDER BY c2.changeDateTime DESC, c2.calendarEntryChangeID DESC)
     JOIN CalendarEntryChangeType AS ct ON ct.calendarEntryChangeTypeID = c.calendarEntryChangeTypeID
     WHERE ct.displayPriority IS NOT NULL
     AND (e.deputyID IN (SELECT CAST(s.value AS BIGINT) FROM dbo.SplitToVarcharTable(@deputyIDs, ';') AS s WHERE LEN(s.value) > 0)
@@ -1571,7 +1583,7 @@ BEGIN
       OR e.deputy5Id IN (SELECT CAST(s.value AS BIGINT) FROM dbo.SplitToVarcharTable(@deputyIDs, ';') AS s WHERE LEN(s.value) > 0))
     AND e.entryStart <= @endDate AND e.entryEnd >= @startDate
     AND (@getInvisible = 1 OR e.visible = 1)
-    ORDER BY e.calendarEntryID, c.changeDateTime ASC, c.calendarEntryChangeID ASC
+    ORDER BY e.calendarEntryID
 END
 GO
 CREATE PROCEDURE [dbo].[GetCalendarEntriesByTypeList]
@@ -1616,13 +1628,18 @@ BEGIN
     LEFT JOIN CalendarEntryDayType AS dty ON dty.calendarEntryDayTypeID = t.calendarEntryDayTypeID
     LEFT JOIN CalendarEntryCollisionType AS co ON co.calendarEntryCollisionTypeID = t.calendarEntryCollisionTypeID
     LEFT JOIN CalendarEntryDayTime AS edt ON edt.calendarEntryDayTimeID = e.calendarEntryDayTimeID
-    JOIN CalendarEntryChange AS c ON c.calendarEntryID = e.calendarEntryID
+    -- one row per entry: its newest shown change (the readers build one entry from each row)
+    JOIN CalendarEntryChange AS c ON c.calendarEntryChangeID = (
+        SELECT TOP 1 c2.calendarEntryChangeID FROM CalendarEntryChange AS c2
+        JOIN CalendarEntryChangeType AS ct2 ON ct2.calendarEntryChangeTypeID = c2.calendarEntryChangeTypeID
+        WHERE c2.calendarEntryID = e.calendarEntryID AND ct2.displayPriority IS NOT NULL
+        ORDER BY c2.changeDateTime DESC, c2.calendarEntryChangeID DESC)
     JOIN CalendarEntryChangeType AS ct ON ct.calendarEntryChangeTypeID = c.calendarEntryChangeTypeID
     WHERE ct.displayPriority IS NOT NULL
     AND e.calendarEntryTypeID IN (SELECT CAST(s.value AS BIGINT) FROM dbo.SplitToVarcharTable(@calendarEntryTypeIDs, ';') AS s WHERE LEN(s.value) > 0)
     AND e.entryStart <= @endDate AND e.entryEnd >= @startDate
     AND e.visible = 1
-    ORDER BY e.calendarEntryID, c.changeDateTime ASC, c.calendarEntryChangeID ASC
+    ORDER BY e.calendarEntryID
 END
 GO
 CREATE PROCEDURE [dbo].[GetEntriesForCurrentView]
@@ -1670,7 +1687,12 @@ BEGIN
     LEFT JOIN CalendarEntryDayType AS dty ON dty.calendarEntryDayTypeID = t.calendarEntryDayTypeID
     LEFT JOIN CalendarEntryCollisionType AS co ON co.calendarEntryCollisionTypeID = t.calendarEntryCollisionTypeID
     LEFT JOIN CalendarEntryDayTime AS edt ON edt.calendarEntryDayTimeID = e.calendarEntryDayTimeID
-    JOIN CalendarEntryChange AS c ON c.calendarEntryID = e.calendarEntryID
+    -- one row per entry: its newest shown change (the readers build one entry from each row)
+    JOIN CalendarEntryChange AS c ON c.calendarEntryChangeID = (
+        SELECT TOP 1 c2.calendarEntryChangeID FROM CalendarEntryChange AS c2
+        JOIN CalendarEntryChangeType AS ct2 ON ct2.calendarEntryChangeTypeID = c2.calendarEntryChangeTypeID
+        WHERE c2.calendarEntryID = e.calendarEntryID AND ct2.displayPriority IS NOT NULL
+        ORDER BY c2.changeDateTime DESC, c2.calendarEntryChangeID DESC)
     JOIN CalendarEntryChangeType AS ct ON ct.calendarEntryChangeTypeID = c.calendarEntryChangeTypeID
     WHERE ct.displayPriority IS NOT NULL
     AND (e.userID IN (SELECT CAST(s.value AS BIGINT) FROM dbo.SplitToVarcharTable(@userIDs, ';') AS s WHERE LEN(s.value) > 0)
@@ -1678,7 +1700,7 @@ BEGIN
           OR e.deputy3Id = @loggedUserID OR e.deputy4Id = @loggedUserID OR e.deputy5Id = @loggedUserID)))
     AND e.entryStart <= @endDate AND e.entryEnd >= @startDate
     AND (@getInvisible = 1 OR e.visible = 1)
-    ORDER BY e.calendarEntryID, c.changeDateTime ASC, c.calendarEntryChangeID ASC
+    ORDER BY e.calendarEntryID
 END
 GO
 CREATE PROCEDURE [dbo].[GetEntriesForCurrentViewForAllUsers]
@@ -1723,12 +1745,17 @@ BEGIN
     LEFT JOIN CalendarEntryDayType AS dty ON dty.calendarEntryDayTypeID = t.calendarEntryDayTypeID
     LEFT JOIN CalendarEntryCollisionType AS co ON co.calendarEntryCollisionTypeID = t.calendarEntryCollisionTypeID
     LEFT JOIN CalendarEntryDayTime AS edt ON edt.calendarEntryDayTimeID = e.calendarEntryDayTimeID
-    JOIN CalendarEntryChange AS c ON c.calendarEntryID = e.calendarEntryID
+    -- one row per entry: its newest shown change (the readers build one entry from each row)
+    JOIN CalendarEntryChange AS c ON c.calendarEntryChangeID = (
+        SELECT TOP 1 c2.calendarEntryChangeID FROM CalendarEntryChange AS c2
+        JOIN CalendarEntryChangeType AS ct2 ON ct2.calendarEntryChangeTypeID = c2.calendarEntryChangeTypeID
+        WHERE c2.calendarEntryID = e.calendarEntryID AND ct2.displayPriority IS NOT NULL
+        ORDER BY c2.changeDateTime DESC, c2.calendarEntryChangeID DESC)
     JOIN CalendarEntryChangeType AS ct ON ct.calendarEntryChangeTypeID = c.calendarEntryChangeTypeID
     WHERE ct.displayPriority IS NOT NULL
     AND e.entryStart <= @endDate AND e.entryEnd >= @startDate
     AND (@getInvisible = 1 OR e.visible = 1)
-    ORDER BY e.calendarEntryID, c.changeDateTime ASC, c.calendarEntryChangeID ASC
+    ORDER BY e.calendarEntryID
 END
 GO
 CREATE PROCEDURE [dbo].[GetOvertimeEntriesOfUser]
@@ -1773,13 +1800,18 @@ BEGIN
     LEFT JOIN CalendarEntryDayType AS dty ON dty.calendarEntryDayTypeID = t.calendarEntryDayTypeID
     LEFT JOIN CalendarEntryCollisionType AS co ON co.calendarEntryCollisionTypeID = t.calendarEntryCollisionTypeID
     LEFT JOIN CalendarEntryDayTime AS edt ON edt.calendarEntryDayTimeID = e.calendarEntryDayTimeID
-    JOIN CalendarEntryChange AS c ON c.calendarEntryID = e.calendarEntryID
+    -- one row per entry: its newest shown change (the readers build one entry from each row)
+    JOIN CalendarEntryChange AS c ON c.calendarEntryChangeID = (
+        SELECT TOP 1 c2.calendarEntryChangeID FROM CalendarEntryChange AS c2
+        JOIN CalendarEntryChangeType AS ct2 ON ct2.calendarEntryChangeTypeID = c2.calendarEntryChangeTypeID
+        WHERE c2.calendarEntryID = e.calendarEntryID AND ct2.displayPriority IS NOT NULL
+        ORDER BY c2.changeDateTime DESC, c2.calendarEntryChangeID DESC)
     JOIN CalendarEntryChangeType AS ct ON ct.calendarEntryChangeTypeID = c.calendarEntryChangeTypeID
     WHERE ct.displayPriority IS NOT NULL
     AND e.userID = @userID
     AND e.overTimeMinutes <> 0
     AND e.entryStart <= @endDate AND e.entryEnd >= @startDate
-    ORDER BY e.calendarEntryID, c.changeDateTime ASC, c.calendarEntryChangeID ASC
+    ORDER BY e.calendarEntryID
 END
 GO
 CREATE PROCEDURE [dbo].[GetOvertimeEntriesOfUsers]
@@ -1824,13 +1856,18 @@ BEGIN
     LEFT JOIN CalendarEntryDayType AS dty ON dty.calendarEntryDayTypeID = t.calendarEntryDayTypeID
     LEFT JOIN CalendarEntryCollisionType AS co ON co.calendarEntryCollisionTypeID = t.calendarEntryCollisionTypeID
     LEFT JOIN CalendarEntryDayTime AS edt ON edt.calendarEntryDayTimeID = e.calendarEntryDayTimeID
-    JOIN CalendarEntryChange AS c ON c.calendarEntryID = e.calendarEntryID
+    -- one row per entry: its newest shown change (the readers build one entry from each row)
+    JOIN CalendarEntryChange AS c ON c.calendarEntryChangeID = (
+        SELECT TOP 1 c2.calendarEntryChangeID FROM CalendarEntryChange AS c2
+        JOIN CalendarEntryChangeType AS ct2 ON ct2.calendarEntryChangeTypeID = c2.calendarEntryChangeTypeID
+        WHERE c2.calendarEntryID = e.calendarEntryID AND ct2.displayPriority IS NOT NULL
+        ORDER BY c2.changeDateTime DESC, c2.calendarEntryChangeID DESC)
     JOIN CalendarEntryChangeType AS ct ON ct.calendarEntryChangeTypeID = c.calendarEntryChangeTypeID
     WHERE ct.displayPriority IS NOT NULL
     AND e.userID IN (SELECT CAST(s.value AS BIGINT) FROM dbo.SplitToVarcharTable(@userIDs, ';') AS s WHERE LEN(s.value) > 0)
     AND e.overTimeMinutes <> 0
     AND e.entryStart <= @endDate AND e.entryEnd >= @startDate
-    ORDER BY e.calendarEntryID, c.changeDateTime ASC, c.calendarEntryChangeID ASC
+    ORDER BY e.calendarEntryID
 END
 GO
 CREATE PROCEDURE [dbo].[GetReportsCalendarEntry]
@@ -2298,7 +2335,7 @@ CREATE PROCEDURE [dbo].[SetUserWorkDay]
 AS
 BEGIN
     INSERT INTO UserWorkDay (userID, weekDayID, workTime, abzugProzent, contextTyp, HistArbeitszeitDef, geloescht, aktiv, erstelltAm)
-    VALUES (@userID, @weekDay, @workTime, ISNULL(@abzugProzent, 0), 0, 0, 0, 1, SYSDATETIMEOFFSET())
+    VALUES (@userID, @weekDay, @workTime, CAST(ROUND(ISNULL(@abzugProzent, 0), 0) AS INT), 0, 0, 0, 1, SYSDATETIMEOFFSET())
 END
 GO
 CREATE PROCEDURE [dbo].[SetManualOverTimeEntry]
@@ -2653,15 +2690,15 @@ INSERT INTO [dbo].[UnitUserLevel] ([unitUserLevelID], [unitUserLevel], [unitUser
 INSERT INTO [dbo].[UnitUserLevel] ([unitUserLevelID], [unitUserLevel], [unitUserLevel_DE]) VALUES (1, N'Assistant', N'Assistenz')
 INSERT INTO [dbo].[UnitUserLevel] ([unitUserLevelID], [unitUserLevel], [unitUserLevel_DE]) VALUES (2, N'Leader', N'Leitung')
 GO
--- week days numbered like System.DayOfWeek (0 = Sunday); 7 stands for every day
-INSERT INTO [dbo].[WeekDayIdentity] ([weekDayID], [WeekDayLabel], [WeekDayLabel_DE]) VALUES (0, N'Sunday', N'Sonntag')
+-- week days numbered as the code reads and writes them (EvroLor.Utils.WorkWeekDay): 1 = Monday ... 7 = Sunday; 0 stands for every day
+INSERT INTO [dbo].[WeekDayIdentity] ([weekDayID], [WeekDayLabel], [WeekDayLabel_DE]) VALUES (0, N'All days', N'Alle Tage')
 INSERT INTO [dbo].[WeekDayIdentity] ([weekDayID], [WeekDayLabel], [WeekDayLabel_DE]) VALUES (1, N'Monday', N'Montag')
 INSERT INTO [dbo].[WeekDayIdentity] ([weekDayID], [WeekDayLabel], [WeekDayLabel_DE]) VALUES (2, N'Tuesday', N'Dienstag')
 INSERT INTO [dbo].[WeekDayIdentity] ([weekDayID], [WeekDayLabel], [WeekDayLabel_DE]) VALUES (3, N'Wednesday', N'Mittwoch')
 INSERT INTO [dbo].[WeekDayIdentity] ([weekDayID], [WeekDayLabel], [WeekDayLabel_DE]) VALUES (4, N'Thursday', N'Donnerstag')
 INSERT INTO [dbo].[WeekDayIdentity] ([weekDayID], [WeekDayLabel], [WeekDayLabel_DE]) VALUES (5, N'Friday', N'Freitag')
 INSERT INTO [dbo].[WeekDayIdentity] ([weekDayID], [WeekDayLabel], [WeekDayLabel_DE]) VALUES (6, N'Saturday', N'Samstag')
-INSERT INTO [dbo].[WeekDayIdentity] ([weekDayID], [WeekDayLabel], [WeekDayLabel_DE]) VALUES (7, N'All days', N'Alle Tage')
+INSERT INTO [dbo].[WeekDayIdentity] ([weekDayID], [WeekDayLabel], [WeekDayLabel_DE]) VALUES (7, N'Sunday', N'Sonntag')
 GO
 INSERT INTO [dbo].[CalendarEntryDayTime] ([calendarEntryDayTimeID], [calendarEntryDayTime], [calendarEntryDayTime_DE]) VALUES (N'ALL_DAY', N'All day', N'Ganztägig')
 INSERT INTO [dbo].[CalendarEntryDayTime] ([calendarEntryDayTimeID], [calendarEntryDayTime], [calendarEntryDayTime_DE]) VALUES (N'MORNING', N'Morning', N'Vormittag')
@@ -2753,7 +2790,8 @@ INSERT INTO [dbo].[CalendarDateType] ([calendarDateTypeID], [calendarDateType]) 
 INSERT INTO [dbo].[CalendarDateType] ([calendarDateTypeID], [calendarDateType]) VALUES (N'COMPLEX', N'Komplex')
 INSERT INTO [dbo].[CalendarDateType] ([calendarDateTypeID], [calendarDateType]) VALUES (N'ROTATION', N'Wechselnd')
 GO
-INSERT INTO [dbo].[CalendarEntryType] ([calendarEntryType], [calendarEntryType_DE], [calendarEntryClassID], [isAbsence], [dayValue], [chargeValue], [foreColor], [backColor], [shortName], [defaultStatus], [approvalRequired], [sortingNumber], [prioritaet], [isCustom], [calendarEntryDayTypeID]) VALUES (N'Vacation', N'Urlaub', N'LEAVESUB_ABSENCE', 1, 1, 1, -16777216, -7278960, N'U', N'APPLICATION', 1, 1, 5, 0, 'WORKDAY')
+-- chargeValue: days booked to the leave account per work day; a leave subtraction (LEAVESUB_ABSENCE) books -1
+INSERT INTO [dbo].[CalendarEntryType] ([calendarEntryType], [calendarEntryType_DE], [calendarEntryClassID], [isAbsence], [dayValue], [chargeValue], [foreColor], [backColor], [shortName], [defaultStatus], [approvalRequired], [sortingNumber], [prioritaet], [isCustom], [calendarEntryDayTypeID]) VALUES (N'Vacation', N'Urlaub', N'LEAVESUB_ABSENCE', 1, 1, -1, -16777216, -7278960, N'U', N'APPLICATION', 1, 1, 5, 0, 'WORKDAY')
 INSERT INTO [dbo].[CalendarEntryType] ([calendarEntryType], [calendarEntryType_DE], [calendarEntryClassID], [isAbsence], [dayValue], [chargeValue], [foreColor], [backColor], [shortName], [defaultStatus], [approvalRequired], [sortingNumber], [prioritaet], [isCustom], [calendarEntryDayTypeID]) VALUES (N'Sickness', N'Krankheit', N'SICKNESS', 1, 0, 0, -16777216, -32640, N'K', N'APPROVAL', 0, 2, 5, 0, 'WORKDAY')
 INSERT INTO [dbo].[CalendarEntryType] ([calendarEntryType], [calendarEntryType_DE], [calendarEntryClassID], [isAbsence], [dayValue], [chargeValue], [foreColor], [backColor], [shortName], [defaultStatus], [approvalRequired], [sortingNumber], [prioritaet], [isCustom], [calendarEntryDayTypeID]) VALUES (N'Special leave', N'Sonderurlaub', N'ABSENCE', 1, 0, 0, -16777216, -3308225, N'S', N'APPLICATION', 1, 3, 4, 0, 'WORKDAY')
 INSERT INTO [dbo].[CalendarEntryType] ([calendarEntryType], [calendarEntryType_DE], [calendarEntryClassID], [isAbsence], [dayValue], [chargeValue], [foreColor], [backColor], [shortName], [defaultStatus], [approvalRequired], [sortingNumber], [prioritaet], [isCustom], [calendarEntryDayTypeID]) VALUES (N'Business trip', N'Dienstreise', N'PRESENCE', 0, 0, 0, -16777216, -5383962, N'D', N'APPLICATION', 1, 4, 3, 0, 'WORKDAY')
