@@ -1,13 +1,15 @@
 #!/usr/bin/env bash
 # Builds the web module and serves it on loopback: fastcgi-mono-server4 (Mono's ASP.NET) behind nginx.
 #
-#   start-web.sh [start|stop] [--port N] [--fcgi-port N] [--run-dir DIR] [--no-build]
+#   start-web.sh [start|stop] [--port N] [--fcgi-port N] [--run-dir DIR] [--connection-string CS] [--no-build]
 #
 #   start      build src/UMWebModul.csproj, then start both servers (default)
 #   stop       stop both servers started from the same run folder
 #   --port     nginx port on 127.0.0.1 (default 8080, or UMWEB_PORT)
 #   --fcgi-port  fastcgi-mono-server4 port on 127.0.0.1 (default 9000, or UMWEB_FCGI_PORT)
 #   --run-dir  folder for the nginx config, pid and log files (default $TMPDIR/umwebmodul, or UMWEB_RUN_DIR)
+#   --connection-string  serve the module from RUN_DIR/site (links to the web root's files) with this database
+#              connection string in its web.config instead of the one in the web root's web.config
 #   --no-build start without building
 #
 # Needs the Debian packages mono-complete, mono-fastcgi-server4 and nginx-light, and the dotnet SDK.
@@ -20,6 +22,7 @@ FCGI_PORT="${UMWEB_FCGI_PORT:-9000}"
 RUN_DIR="${UMWEB_RUN_DIR:-${TMPDIR:-/tmp}/umwebmodul}"
 ACTION=start
 BUILD=1
+CONNECTION_STRING=
 
 while [ $# -gt 0 ]; do
     case "$1" in
@@ -27,6 +30,7 @@ while [ $# -gt 0 ]; do
         --port) PORT="$2"; shift ;;
         --fcgi-port) FCGI_PORT="$2"; shift ;;
         --run-dir) RUN_DIR="$2"; shift ;;
+        --connection-string) CONNECTION_STRING="$2"; shift ;;
         --no-build) BUILD=0 ;;
         *) echo "unknown argument: $1" >&2; exit 2 ;;
     esac
@@ -39,7 +43,13 @@ stop_servers() {
         rm -f "$RUN_DIR/nginx.pid"
     fi
     if [ -f "$RUN_DIR/fastcgi.pid" ]; then
-        kill "$(cat "$RUN_DIR/fastcgi.pid")" 2>/dev/null || true
+        FCGI_PID="$(cat "$RUN_DIR/fastcgi.pid")"
+        kill "$FCGI_PID" 2>/dev/null || true
+        # Wait until it is gone, so a new start finds its port free.
+        for i in $(seq 50); do
+            kill -0 "$FCGI_PID" 2>/dev/null || break
+            sleep 0.2
+        done
         rm -f "$RUN_DIR/fastcgi.pid"
     fi
 }
@@ -56,6 +66,21 @@ fi
 
 mkdir -p "$RUN_DIR"
 stop_servers
+
+if [ -n "$CONNECTION_STRING" ]; then
+    SITE="$RUN_DIR/site"
+    rm -rf "$SITE"
+    mkdir -p "$SITE"
+    for f in "$WEBROOT"/*; do
+        [ "$(basename "$f")" = web.config ] || ln -s "$f" "$SITE/"
+    done
+    # XML-escape the value, then escape it for sed.
+    VALUE="$(printf '%s' "$CONNECTION_STRING" | sed -e 's/&/\&amp;/g; s/</\&lt;/g; s/"/\&quot;/g')"
+    VALUE="$(printf '%s' "$VALUE" | sed -e 's/[|\\]/\\&/g; s/&/\\&/g')"
+    sed -e "/name=\"UM4_DataConnectionString\"/s|connectionString=\"[^\"]*\"|connectionString=\"$VALUE\"|" \
+        "$WEBROOT/web.config" > "$SITE/web.config"
+    WEBROOT="$SITE"
+fi
 
 MONO_IOMAP=all nohup fastcgi-mono-server4 --applications="/:$WEBROOT" --socket="tcp:127.0.0.1:$FCGI_PORT" \
     --logfile="$RUN_DIR/fastcgi.log" --loglevels=Standard > "$RUN_DIR/fastcgi.out" 2>&1 &

@@ -5,6 +5,7 @@ Imports Evrolor.Zeiterfassung.Data
 Imports EvroLor.AbsenceManagement
 Imports Evrolor.Zeiterfassung.Data.Overtime
 Imports EvroLor.UserManagement
+Imports OrganisationalUnit = Evrolor.Zeiterfassung.Data.OrganisationalUnit
 Imports Evrolor.Common.Core
 Imports System.Reflection
 
@@ -187,7 +188,7 @@ Public Class EntryService
 
             CalulationUser.PersonnelNumber = _calEntry.User.PersonalNumber
             CalulationUser.EntryDate = _calEntry.User.EntryDate
-            Dim stats As UserAccountStats = ZEFacade.GetCurrentUserAccountStats(CalulationUser, months)
+            Dim stats As UserAccountStats = ZEFacade.GetCurrentUserAccountStats(CalulationUser, months, False)
 
         End If
         Return UAntrag

@@ -2,7 +2,6 @@ using EvroLor.UserManagement;
 using EvroLor.Utils;
 using Evrolor.Zeiterfassung.Data.Exceptions;
 using Evrolor.Zeiterfassung.Database;
-using Evrolor.Zeiterfassung.Database.DataManager;
 using System.Collections.Generic;
 using Evrolor.Zeiterfassung.Data;
 using OrganisationalUnit = EvroLor.UserManagement.OrganisationalUnit;

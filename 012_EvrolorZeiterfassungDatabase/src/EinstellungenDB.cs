@@ -5,7 +5,6 @@ using Evrolor.Zeiterfassung.Data;
 using Evrolor.Zeiterfassung.Data.Einstellungen;
 using Evrolor.Zeiterfassung.Data.Exceptions;
 using Evrolor.Zeiterfassung.Database.Common;
-using Evrolor.Zeiterfassung.DataAccess;
 using System;
 using System.Collections.Generic;
 using System.Collections.ObjectModel;

@@ -28,7 +28,7 @@ namespace Evrolor.Zeiterfassung.Database {
             SqlConnection conn = new SqlConnection(SingletoneDBConnection.Instance.connectionString);
             try {
                 SqlDataReader rdr;
-                Cryptor c = new Cryptor();
+                EvroLor.Common.Cryptor c = new EvroLor.Common.Cryptor();
                 cmd.Connection = conn;
                 cmd.CommandText = SQL_SELECT_COUNT_AKTIVE_BENUTZER;
                 conn.Open();
@@ -49,7 +49,7 @@ namespace Evrolor.Zeiterfassung.Database {
                 AppLogManager.Error(ex, LogAppModul.ZE);
                 // The message key is passed on in place of the raw exception, which stays
                 // available as the inner exception.
-                throw new ApplicationException("MsgFehlerBeiZaehlenAktiveBenutzer", ex);
+                throw new Evrolor.Zeiterfassung.Data.Exceptions.ApplicationException("MsgFehlerBeiZaehlenAktiveBenutzer", ex);
             } finally {
                 // Runs on every path, so the connection is closed even when Open or the query
                 // throws.

@@ -1,5 +1,4 @@
 using System.Data.SqlClient;
-using Evrolor.Zeiterfassung.DataAccess;
 using Evrolor.Zeiterfassung.Data;
 
 

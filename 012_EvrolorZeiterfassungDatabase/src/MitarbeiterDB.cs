@@ -7,12 +7,10 @@ using System.Data;
 using System.Data.SqlClient;
 using Evrolor.Zeiterfassung.Data;
 using Exceptions = Evrolor.Zeiterfassung.Data.Exceptions;
-using EvroLor.Common.Data.BL;
 using Evrolor.Zeiterfassung.Data.Exceptions;
 using EvroLor.UserManagement;
 using SystemException = Evrolor.Zeiterfassung.Data.Exceptions.SystemException;
 using System.Collections.ObjectModel;
-using EvroLor.UM4.BL;
 using EvroLor.Common.Core;
 using Evrolor.Common.Core;
 using Evrolor.Common;
@@ -123,8 +121,8 @@ namespace Evrolor.Zeiterfassung.Database
                 command.Parameters.Add("@USER_ID", SqlDbType.BigInt).Value = userId;
                 // Either level counts as department leader. The enum values are sent as TinyInt
                 // and must fit in 0 to 255.
-                command.Parameters.Add("@UNIT_USER_LEVEL_LEADER", SqlDbType.TinyInt).Value = UserLevel.Leader;
-                command.Parameters.Add("@UNIT_USER_LEVEL_ASSISTANT", SqlDbType.TinyInt).Value = UserLevel.Assistant;
+                command.Parameters.Add("@UNIT_USER_LEVEL_LEADER", SqlDbType.TinyInt).Value = (byte)Helpers.OrgUnitMemberTypes.CHEF;
+                command.Parameters.Add("@UNIT_USER_LEVEL_ASSISTANT", SqlDbType.TinyInt).Value = (byte)Helpers.OrgUnitMemberTypes.ASSISTENT;
 
 
                 connection.Open();
@@ -218,7 +216,7 @@ namespace Evrolor.Zeiterfassung.Database
             Abteilung result = abteilung;
             try
             {
-                OrganisationalUnit ou = AbsenceManagementConversions.GetOrganisationalUnit(abteilung);
+                var ou = AbsenceManagementConversions.GetOrganisationalUnit(abteilung);
                 // appVisible is passed through unchanged to the user query. It defaults to 1.
                 List<AbsenceUser> users = SingletoneUM4.Instance.am.GetUserList(ou, appVisible, 0, false);
                 foreach (var user in users)

@@ -1,11 +1,6 @@
 using System;
 
-using EvroLor.Security;
-using DataManagement;
-
 using EvroLor.AbsenceManagement;
-using EvroLor.Logging;
-using Database;
 namespace Evrolor.Zeiterfassung.Database
 {
     public class SingletoneUM4

@@ -2143,7 +2143,7 @@ ORDER BY [date] ASC";
         /// Writes all day rows of one closing under angefuegteMetaID in a single transaction:
         /// either every row is stored or none. An empty list commits nothing.
         /// </summary>
-        public static void SetMonatsabschlussProTag(List<Common.Core.ZeitbuchungMonatsabschluss> zeitbuchungMonatsabschluss, long angefuegteMetaID)
+        public static void SetMonatsabschlussProTag(List<Evrolor.Common.Core.ZeitbuchungMonatsabschluss> zeitbuchungMonatsabschluss, long angefuegteMetaID)
         {
             using (var conn = new SqlConnection(SingletoneDBConnection.Instance.connectionString))
             {

@@ -2,7 +2,6 @@ using System;
 using System.Collections.Generic;
 using System.Linq;
 using EvroLor.Utils.Data.BO;
-using EvroLor.Utils.MailHandling;
 using EvroLor.Utils;
 using Evrolor.Zeiterfassung.Data;
 using Evrolor.Zeiterfassung.Database;
@@ -15,7 +14,6 @@ using EvroLor.Utils.Data.BL;
 
 using Zeiterfassung.DataAccess;
 using EvroLor.Utils.Data;
-using Evrolor.Zeiterfassung.Database.Extensions;
 
 namespace Evrolor.Zeiterfassung.Logic
 {
@@ -361,7 +359,7 @@ namespace Evrolor.Zeiterfassung.Logic
                         {
                             issues.Add(TimeTableIssue.StartAndEndHaveDifferentProjects);
                         }
-                        if (matchingEndStamp.KundeId != timestamp.KundeID)
+                        if ((long)matchingEndStamp.KundeId != timestamp.KundeID)
                         {
                             issues.Add(TimeTableIssue.StartAndEndHaveDifferentCustomers);
                         }
@@ -381,7 +379,7 @@ namespace Evrolor.Zeiterfassung.Logic
                         {
                             issues.Add(TimeTableIssue.StartAndEndHaveDifferentProjects);
                         }
-                        if (matchingStartStamp.KundeId != timestamp.KundeID)
+                        if ((long)matchingStartStamp.KundeId != timestamp.KundeID)
                         {
                             issues.Add(TimeTableIssue.StartAndEndHaveDifferentCustomers);
                         }

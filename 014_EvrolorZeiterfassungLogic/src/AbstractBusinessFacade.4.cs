@@ -7,18 +7,13 @@ using Evrolor.Zeiterfassung.Database;
 using Evrolor.Zeiterfassung.Data;
 using Evrolor.Zeiterfassung.Data.Interfaces;
 using Evrolor.Zeiterfassung.Data.Exceptions;
-using Evrolor.Zeiterfassung.Data.ObjectComparers;
 using EvroLor.AbsenceManagement;
 using EvroLor.UserManagement;
-using UserEntryType=Evrolor.Zeiterfassung.Data.UserEntryType;
-using WorkingSchema=Evrolor.Zeiterfassung.Data.WorkingSchema;
-using ExtraTime = Evrolor.Zeiterfassung.Data.ExtraTime;
 using User = Evrolor.Zeiterfassung.Data.User;
 using TimeSetting = EvroLor.Utils.Data.BO.TimeSetting;
 using TimeSettingManagerStatic = EvroLor.Utils.Data.BL.TimeSettingManagerStatic;
 using System.Data;
 using System.Text.RegularExpressions;
-using EvroLor.Utils.Data.Reports;
 using static Evrolor.Zeiterfassung.Logic.Service.UeberstundenService;
 
 namespace Evrolor.Zeiterfassung.Logic
@@ -310,7 +305,7 @@ namespace Evrolor.Zeiterfassung.Logic
                 //set all messages of this action to acted on
                 GetMessagesRelatedToAction(action.ID).ToList().ForEach(delegate(TimeTableMessage msg)
                 {
-                    if (msg.Type == TimeTableMessageTypes.DeleteActionInfo && !msg.IsObsolete && !msg.IsActedOn)
+                    if (msg.Type == MessageType.ZE_MSG_CORRECTION_REQUEST && !msg.IsObsolete && !msg.IsActedOn)
                     {
                         SetMessageActedOnDate(msg.ID, DateTimeOffset.Now);
                     }
@@ -356,7 +351,7 @@ namespace Evrolor.Zeiterfassung.Logic
             //set all messages of this action to acted on
             GetMessagesRelatedToAction(action.ID).ToList().ForEach(delegate(TimeTableMessage msg)
             {
-                if (msg.Type == TimeTableMessageTypes.DeleteActionInfo && !msg.IsObsolete && !msg.IsActedOn)
+                if (msg.Type == MessageType.ZE_MSG_CORRECTION_REQUEST && !msg.IsObsolete && !msg.IsActedOn)
                 {
                     SetMessageActedOnDate(msg.ID, DateTimeOffset.Now);
                 }
@@ -387,7 +382,7 @@ namespace Evrolor.Zeiterfassung.Logic
             //set all messages of this action to obsolete
             GetMessagesRelatedToAction(action.ID).ToList().ForEach(delegate(TimeTableMessage msg)
             {
-                if (msg.Type == TimeTableMessageTypes.DeleteActionInfo && !msg.IsObsolete && !msg.IsActedOn)
+                if (msg.Type == MessageType.ZE_MSG_CORRECTION_REQUEST && !msg.IsObsolete && !msg.IsActedOn)
                 {
                     SetMessageObsoletionDate(msg.ID, DateTimeOffset.Now);
                 }

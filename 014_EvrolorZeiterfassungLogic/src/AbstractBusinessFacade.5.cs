@@ -296,7 +296,7 @@ namespace Evrolor.Zeiterfassung.Logic
 				{
 					var orgUnit = new OrganisationalUnit();
 					orgUnit.ID = abteilung.ID;
-					orgUnit.Name = abteilung.name;
+					orgUnit.Name = abteilung.Bezeichnung;
 					user.OrgUnit = orgUnit;
 					break;
 				}

@@ -1,12 +1,9 @@
 using System;
 using System.Collections.Generic;
 using System.Collections.ObjectModel;
-using Evrolor.Zeiterfassung.Common.Core;
-using Evrolor.Zeiterfassung.Logic.Service.Accounting;
 using Evrolor.Zeiterfassung.Database;
 using Evrolor.Zeiterfassung.Data;
 using Evrolor.Zeiterfassung.Logic.Service;
-using Evrolor.Zeiterfassung.Common;
 using Evrolor.Zeiterfassung.Logic.Service.Berichte;
 using Evrolor.Common;
 using Evrolor.Common.Core;
@@ -18,7 +15,6 @@ using Evrolor.Zeiterfassung.Data.Overtime;
 using EvroLor.AbsenceManagement;
 using Evrolor.Zeiterfassung.Data.Interfaces;
 using DateTime = System.DateTime;
-using LogType = Evrolor.Zeiterfassung.Common.LogType;
 using User = Evrolor.Zeiterfassung.Data.User;
 using OrganisationalUnit = EvroLor.UserManagement.OrganisationalUnit;
 

@@ -21,10 +21,6 @@ namespace Evrolor.Zeiterfassung.Logic
 {
 	public abstract partial class AbstractBusinessFacade : IBusinessFacade
 	{
-		public AuswertungMonatsberichtParameter monatsberichtParameter { get; set; }
-
-		
-		public AbsenceManager UM4Manager { get; set; }
 		public AuswertungMonatsberichtTagDto ErmittleTagesdaten(Mitarbeiter mitarbeiter,
 		                                                        DateTime tag,
 		                                                        TimeSpan? wochenarbeitszeit, TimeSpan? sollWochenarbeitszeit,
@@ -102,7 +98,7 @@ namespace Evrolor.Zeiterfassung.Logic
 			// Start and end are the same midnight, so the calendar query covers only the day of
 			// tag. ohneCalendarEntry is passed through to CalendarEntrysTagesDaten unchanged.
 			DateTime limit = new DateTime(tag.Year, tag.Month, tag.Day, 0, 0, 0, 0);
-			CalendarEntrysTagesDaten cated = new CalendarEntrysTagesDaten(SingletoneUM4.Instance.am.GetCalendarEntriesOfUsers(new List<EvroLor.Utils.AbsenceUser>() { um4ma }, limit, limit, true, true, true, false), ohneCalendarEntry);
+			CalendarEntrysTagesDaten cated = new CalendarEntrysTagesDaten(SingletoneUM4.Instance.am.GetCalendarEntriesOfUsers(new List<EvroLor.Utils.AbsenceUser>() { um4ma }, limit, limit, true, true, true, false), ohneCalendarEntry, false);
 			return MitarbeiterService.ErmittleTagesdaten(mitarbeiter, um4ma, tag,
 			                                             ref zeiterfassungZeitstempel,
 			                                             ref wochenarbeitszeitOhneNull, ref sollWochenarbeitszeitOhneNull,
@@ -192,7 +188,7 @@ namespace Evrolor.Zeiterfassung.Logic
 					else
 					{
 
-						User um4ma = UM4Manager.GetUser(mitarbeiterid, false, false, true, false, false, 1);
+						AbsenceUser um4ma = UM4Manager.GetUser(mitarbeiterid, false, false, true, false, false, 1);
 						DateTime vondate = um4ma.EntryDate;
 
 						// An employee whose entry date lies after the start of time tracking
@@ -425,7 +421,7 @@ namespace Evrolor.Zeiterfassung.Logic
 
 			var collidingEntries = SingletoneUM4.Instance.am.GetCalendarEntriesOfUser(calendarEntry.User.ID, calendarEntry.EntryStart, calendarEntry.EntryEnd, true, true, false);
 			// If the lookup returns null, it is treated as no entries.
-			if (collidingEntries == null) collidingEntries = new List<CalendarEntry>();
+			if (collidingEntries == null) collidingEntries = new CalendarEntryList();
 			foreach (CalendarEntry tmpCE in collidingEntries)
 			{
 				if (tmpCE.ID == calendarEntry.ID)

@@ -1,6 +1,5 @@
 using Evrolor.Zeiterfassung.Data;
 using Evrolor.Zeiterfassung.Database;
-using Evrolor.Zeiterfassung.Logic.Converter;
 using Evrolor.Zeiterfassung.Logic.Service;
 using System;
 using System.Collections.Generic;
@@ -12,7 +11,6 @@ using EvroLor.AbsenceManagement;
 using EvroLor.UserManagement;
 using EvroLor.Utils;
 using EvroLor.Utils.Licence;
-using Data.DataManagment;
 
 namespace Evrolor.Zeiterfassung.Logic
 {

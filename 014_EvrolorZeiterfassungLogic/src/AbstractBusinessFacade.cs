@@ -11,6 +11,7 @@ namespace Evrolor.Zeiterfassung.Logic
     using Evrolor.Zeiterfassung.Data.Einstellungen;
 
     using EvroLor.UserManagement;
+    using User = Evrolor.Zeiterfassung.Data.User;
 
     public abstract partial class AbstractBusinessFacade : IBusinessFacade
     {

@@ -1,5 +1,6 @@
 using Evrolor.Zeiterfassung.Data;
 using EvroLor.Utils.Data.BL;
+using Gender = EvroLor.UserManagement.Gender;
 using System;
 using System.Linq;
 
@@ -64,11 +65,11 @@ namespace Evrolor.Zeiterfassung.Logic
             // that can occur.
             switch (gender)
             {
-                case Gender.None:
+                case Gender.unknown:
                     return templateKey;
-                case Gender.Male:
+                case Gender.male:
                     return templateKey + "_m";
-                case Gender.Female:
+                case Gender.female:
                     return templateKey + "_f";
                 // Reached only for values outside the Gender members, such as an integer cast to
                 // Gender. The value is logged and then thrown as an ArgumentException.
@@ -438,7 +439,7 @@ namespace Evrolor.Zeiterfassung.Logic
 
             // Date drops the time part before the short date is formatted. The issue user comes
             // from the caller rather than from a lookup.
-            return LocalizeDayIssueInfo(message.LinkedObject.DayIssue, ((DateTime)message.LinkedObject.LinkedDate).Date, issueUser);
+            return LocalizeDayIssueInfo(message.LinkedObject.DayIssue, ((DateTimeOffset)message.LinkedObject.LinkedDate).Date, issueUser);
         }
 
 

@@ -1,5 +1,4 @@
 using Evrolor.Zeiterfassung.Database;
-using Evrolor.Zeiterfassung.Database.Exceptions;
 using Evrolor.Zeiterfassung.Logic;
 using System;
 using EvroLor.AbsenceManagement;

@@ -11,7 +11,8 @@ namespace Zeiterfassung.Tests
     /// <summary>
     /// The web module as its README starts it (011_UMWebModul/start-web.sh --no-build, after the solution build) on
     /// free loopback ports, with its run folder and ASP.NET's temporary files (TMPDIR) in one temporary folder;
-    /// stopped and the folder deleted on dispose.
+    /// stopped and the folder deleted on dispose. Its database is the one of the connection string given; without
+    /// one, a loopback port where nothing listens (no database).
     /// </summary>
     public class WebModuleFixture : IDisposable
     {
@@ -21,9 +22,14 @@ namespace Zeiterfassung.Tests
         public int Port { get; } = TestEnvironment.FreePort();
 
         public WebModuleFixture()
+            : this("Data Source=127.0.0.1," + TestEnvironment.FreePort() + ";Initial Catalog=UM4;User ID=sa;Password=none;Connect Timeout=1")
+        {
+        }
+
+        internal WebModuleFixture(string connectionString)
         {
             Directory.CreateDirectory(_temp);
-            string output = Script("start --no-build --port " + Port + " --fcgi-port " + _fcgiPort);
+            string output = Script("start --no-build --port " + Port + " --fcgi-port " + _fcgiPort + " --connection-string \"" + connectionString + "\"");
             if (!TestEnvironment.WaitForPort(Port, true, TimeSpan.FromSeconds(30)))
             {
                 Dispose();

@@ -9,7 +9,7 @@ namespace UMWebModul.Resources {
     [global::System.CodeDom.Compiler.GeneratedCodeAttribute("Microsoft.VisualStudio.Web.Application.StronglyTypedResourceProxyBuilder", "16.0.0.0")]
     [global::System.Diagnostics.DebuggerNonUserCodeAttribute()]
     [global::System.Runtime.CompilerServices.CompilerGeneratedAttribute()]
-    internal class Resource {
+    public class Resource {
         
         private static global::System.Resources.ResourceManager resourceMan;
         
@@ -50,7 +50,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die BTNSTELLVERTRETUNGABLEHNEN ähnelt.
         /// </summary>
-        internal static string BTNSTELLVERTRETUNGABLEHNEN {
+        public static string BTNSTELLVERTRETUNGABLEHNEN {
             get {
                 return ResourceManager.GetString("BTNSTELLVERTRETUNGABLEHNEN", resourceCulture);
             }
@@ -59,7 +59,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die BTNSTELLVERTRETUNGZUSTIMMEN ähnelt.
         /// </summary>
-        internal static string BTNSTELLVERTRETUNGZUSTIMMEN {
+        public static string BTNSTELLVERTRETUNGZUSTIMMEN {
             get {
                 return ResourceManager.GetString("BTNSTELLVERTRETUNGZUSTIMMEN", resourceCulture);
             }
@@ -68,7 +68,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die BTN_ABLEHNEN ähnelt.
         /// </summary>
-        internal static string BTN_ABLEHNEN {
+        public static string BTN_ABLEHNEN {
             get {
                 return ResourceManager.GetString("BTN_ABLEHNEN", resourceCulture);
             }
@@ -77,7 +77,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die BTN_ACCEPT_DEPUTY ähnelt.
         /// </summary>
-        internal static string BTN_ACCEPT_DEPUTY {
+        public static string BTN_ACCEPT_DEPUTY {
             get {
                 return ResourceManager.GetString("BTN_ACCEPT_DEPUTY", resourceCulture);
             }
@@ -86,7 +86,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die BTN_ANWENDEN ähnelt.
         /// </summary>
-        internal static string BTN_ANWENDEN {
+        public static string BTN_ANWENDEN {
             get {
                 return ResourceManager.GetString("BTN_ANWENDEN", resourceCulture);
             }
@@ -95,7 +95,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die BTN_APPLY ähnelt.
         /// </summary>
-        internal static string BTN_APPLY {
+        public static string BTN_APPLY {
             get {
                 return ResourceManager.GetString("BTN_APPLY", resourceCulture);
             }
@@ -104,7 +104,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die BTN_APPLY_CANCELLATION ähnelt.
         /// </summary>
-        internal static string BTN_APPLY_CANCELLATION {
+        public static string BTN_APPLY_CANCELLATION {
             get {
                 return ResourceManager.GetString("BTN_APPLY_CANCELLATION", resourceCulture);
             }
@@ -113,7 +113,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die BTN_APPROVE ähnelt.
         /// </summary>
-        internal static string BTN_APPROVE {
+        public static string BTN_APPROVE {
             get {
                 return ResourceManager.GetString("BTN_APPROVE", resourceCulture);
             }
@@ -122,7 +122,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die BTN_CANCEL ähnelt.
         /// </summary>
-        internal static string BTN_CANCEL {
+        public static string BTN_CANCEL {
             get {
                 return ResourceManager.GetString("BTN_CANCEL", resourceCulture);
             }
@@ -131,7 +131,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die BTN_CANCEL_ENTRY ähnelt.
         /// </summary>
-        internal static string BTN_CANCEL_ENTRY {
+        public static string BTN_CANCEL_ENTRY {
             get {
                 return ResourceManager.GetString("BTN_CANCEL_ENTRY", resourceCulture);
             }
@@ -140,7 +140,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die BTN_CHECK_APPLICATION ähnelt.
         /// </summary>
-        internal static string BTN_CHECK_APPLICATION {
+        public static string BTN_CHECK_APPLICATION {
             get {
                 return ResourceManager.GetString("BTN_CHECK_APPLICATION", resourceCulture);
             }
@@ -149,7 +149,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die BTN_CLOSE ähnelt.
         /// </summary>
-        internal static string BTN_CLOSE {
+        public static string BTN_CLOSE {
             get {
                 return ResourceManager.GetString("BTN_CLOSE", resourceCulture);
             }
@@ -158,7 +158,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die BTN_DISMISS ähnelt.
         /// </summary>
-        internal static string BTN_DISMISS {
+        public static string BTN_DISMISS {
             get {
                 return ResourceManager.GetString("BTN_DISMISS", resourceCulture);
             }
@@ -167,7 +167,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die BTN_GENEHMIGEN ähnelt.
         /// </summary>
-        internal static string BTN_GENEHMIGEN {
+        public static string BTN_GENEHMIGEN {
             get {
                 return ResourceManager.GetString("BTN_GENEHMIGEN", resourceCulture);
             }
@@ -176,7 +176,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die BTN_LOG_IN ähnelt.
         /// </summary>
-        internal static string BTN_LOG_IN {
+        public static string BTN_LOG_IN {
             get {
                 return ResourceManager.GetString("BTN_LOG_IN", resourceCulture);
             }
@@ -185,7 +185,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die BTN_LOG_OUT ähnelt.
         /// </summary>
-        internal static string BTN_LOG_OUT {
+        public static string BTN_LOG_OUT {
             get {
                 return ResourceManager.GetString("BTN_LOG_OUT", resourceCulture);
             }
@@ -194,7 +194,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die BTN_NO ähnelt.
         /// </summary>
-        internal static string BTN_NO {
+        public static string BTN_NO {
             get {
                 return ResourceManager.GetString("BTN_NO", resourceCulture);
             }
@@ -203,7 +203,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die BTN_OK ähnelt.
         /// </summary>
-        internal static string BTN_OK {
+        public static string BTN_OK {
             get {
                 return ResourceManager.GetString("BTN_OK", resourceCulture);
             }
@@ -212,7 +212,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die BTN_PUBLIC_ACCESS ähnelt.
         /// </summary>
-        internal static string BTN_PUBLIC_ACCESS {
+        public static string BTN_PUBLIC_ACCESS {
             get {
                 return ResourceManager.GetString("BTN_PUBLIC_ACCESS", resourceCulture);
             }
@@ -221,7 +221,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die BTN_REJECT_CANCEL_OK ähnelt.
         /// </summary>
-        internal static string BTN_REJECT_CANCEL_OK {
+        public static string BTN_REJECT_CANCEL_OK {
             get {
                 return ResourceManager.GetString("BTN_REJECT_CANCEL_OK", resourceCulture);
             }
@@ -230,7 +230,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die BTN_REJECT_CANCEL_REQUEST ähnelt.
         /// </summary>
-        internal static string BTN_REJECT_CANCEL_REQUEST {
+        public static string BTN_REJECT_CANCEL_REQUEST {
             get {
                 return ResourceManager.GetString("BTN_REJECT_CANCEL_REQUEST", resourceCulture);
             }
@@ -239,7 +239,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die BTN_REJECT_DEPUTY ähnelt.
         /// </summary>
-        internal static string BTN_REJECT_DEPUTY {
+        public static string BTN_REJECT_DEPUTY {
             get {
                 return ResourceManager.GetString("BTN_REJECT_DEPUTY", resourceCulture);
             }
@@ -248,7 +248,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die BTN_SHOW_NOTES ähnelt.
         /// </summary>
-        internal static string BTN_SHOW_NOTES {
+        public static string BTN_SHOW_NOTES {
             get {
                 return ResourceManager.GetString("BTN_SHOW_NOTES", resourceCulture);
             }
@@ -257,7 +257,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die BTN_STELLVERTRETUNGABLEHNEN ähnelt.
         /// </summary>
-        internal static string BTN_STELLVERTRETUNGABLEHNEN {
+        public static string BTN_STELLVERTRETUNGABLEHNEN {
             get {
                 return ResourceManager.GetString("BTN_STELLVERTRETUNGABLEHNEN", resourceCulture);
             }
@@ -266,7 +266,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die BTN_STELLVERTRETUNGANNEHEMEN ähnelt.
         /// </summary>
-        internal static string BTN_STELLVERTRETUNGANNEHEMEN {
+        public static string BTN_STELLVERTRETUNGANNEHEMEN {
             get {
                 return ResourceManager.GetString("BTN_STELLVERTRETUNGANNEHEMEN", resourceCulture);
             }
@@ -275,7 +275,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die BTN_STORNIEREN ähnelt.
         /// </summary>
-        internal static string BTN_STORNIEREN {
+        public static string BTN_STORNIEREN {
             get {
                 return ResourceManager.GetString("BTN_STORNIEREN", resourceCulture);
             }
@@ -284,7 +284,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die BTN_STORNIERENABLEHNEN ähnelt.
         /// </summary>
-        internal static string BTN_STORNIERENABLEHNEN {
+        public static string BTN_STORNIERENABLEHNEN {
             get {
                 return ResourceManager.GetString("BTN_STORNIERENABLEHNEN", resourceCulture);
             }
@@ -293,7 +293,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die BTN_STORNIERENANNEHMEN ähnelt.
         /// </summary>
-        internal static string BTN_STORNIERENANNEHMEN {
+        public static string BTN_STORNIERENANNEHMEN {
             get {
                 return ResourceManager.GetString("BTN_STORNIERENANNEHMEN", resourceCulture);
             }
@@ -302,7 +302,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die BTN_STORNIERENBEANTRAGEN ähnelt.
         /// </summary>
-        internal static string BTN_STORNIERENBEANTRAGEN {
+        public static string BTN_STORNIERENBEANTRAGEN {
             get {
                 return ResourceManager.GetString("BTN_STORNIERENBEANTRAGEN", resourceCulture);
             }
@@ -311,7 +311,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die BTN_STORNIERUNGABLEHNEN ähnelt.
         /// </summary>
-        internal static string BTN_STORNIERUNGABLEHNEN {
+        public static string BTN_STORNIERUNGABLEHNEN {
             get {
                 return ResourceManager.GetString("BTN_STORNIERUNGABLEHNEN", resourceCulture);
             }
@@ -320,7 +320,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die BTN_STORNIERUNGBEANTRAGEN ähnelt.
         /// </summary>
-        internal static string BTN_STORNIERUNGBEANTRAGEN {
+        public static string BTN_STORNIERUNGBEANTRAGEN {
             get {
                 return ResourceManager.GetString("BTN_STORNIERUNGBEANTRAGEN", resourceCulture);
             }
@@ -329,7 +329,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die BTN_STORNOANNEHMEN ähnelt.
         /// </summary>
-        internal static string BTN_STORNOANNEHMEN {
+        public static string BTN_STORNOANNEHMEN {
             get {
                 return ResourceManager.GetString("BTN_STORNOANNEHMEN", resourceCulture);
             }
@@ -338,7 +338,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die BTN_YES ähnelt.
         /// </summary>
-        internal static string BTN_YES {
+        public static string BTN_YES {
             get {
                 return ResourceManager.GetString("BTN_YES", resourceCulture);
             }
@@ -347,7 +347,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die CalendarEntryDayTimeAFTERNOON ähnelt.
         /// </summary>
-        internal static string CalendarEntryDayTimeAFTERNOON {
+        public static string CalendarEntryDayTimeAFTERNOON {
             get {
                 return ResourceManager.GetString("CalendarEntryDayTimeAFTERNOON", resourceCulture);
             }
@@ -356,7 +356,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die CalendarEntryDayTimeALL_DAY ähnelt.
         /// </summary>
-        internal static string CalendarEntryDayTimeALL_DAY {
+        public static string CalendarEntryDayTimeALL_DAY {
             get {
                 return ResourceManager.GetString("CalendarEntryDayTimeALL_DAY", resourceCulture);
             }
@@ -365,7 +365,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die CalendarEntryDayTimeMORNING ähnelt.
         /// </summary>
-        internal static string CalendarEntryDayTimeMORNING {
+        public static string CalendarEntryDayTimeMORNING {
             get {
                 return ResourceManager.GetString("CalendarEntryDayTimeMORNING", resourceCulture);
             }
@@ -374,7 +374,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die DialogCalendarEntryChangeEntryMulti ähnelt.
         /// </summary>
-        internal static string DialogCalendarEntryChangeEntryMulti {
+        public static string DialogCalendarEntryChangeEntryMulti {
             get {
                 return ResourceManager.GetString("DialogCalendarEntryChangeEntryMulti", resourceCulture);
             }
@@ -383,7 +383,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die DialogCalendarEntryChangeEntrySingle ähnelt.
         /// </summary>
-        internal static string DialogCalendarEntryChangeEntrySingle {
+        public static string DialogCalendarEntryChangeEntrySingle {
             get {
                 return ResourceManager.GetString("DialogCalendarEntryChangeEntrySingle", resourceCulture);
             }
@@ -392,7 +392,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die DialogCalendarEntryMsgKannNichtDurch ähnelt.
         /// </summary>
-        internal static string DialogCalendarEntryMsgKannNichtDurch {
+        public static string DialogCalendarEntryMsgKannNichtDurch {
             get {
                 return ResourceManager.GetString("DialogCalendarEntryMsgKannNichtDurch", resourceCulture);
             }
@@ -401,7 +401,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die DialogCalendarEntryMustChangeEntryMulti ähnelt.
         /// </summary>
-        internal static string DialogCalendarEntryMustChangeEntryMulti {
+        public static string DialogCalendarEntryMustChangeEntryMulti {
             get {
                 return ResourceManager.GetString("DialogCalendarEntryMustChangeEntryMulti", resourceCulture);
             }
@@ -410,7 +410,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die DialogCalendarEntryMustChangeEntrySingle ähnelt.
         /// </summary>
-        internal static string DialogCalendarEntryMustChangeEntrySingle {
+        public static string DialogCalendarEntryMustChangeEntrySingle {
             get {
                 return ResourceManager.GetString("DialogCalendarEntryMustChangeEntrySingle", resourceCulture);
             }
@@ -419,7 +419,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die FREIZEITAUSGLEICH ähnelt.
         /// </summary>
-        internal static string FREIZEITAUSGLEICH {
+        public static string FREIZEITAUSGLEICH {
             get {
                 return ResourceManager.GetString("FREIZEITAUSGLEICH", resourceCulture);
             }
@@ -428,7 +428,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die MENU_APPLICATION ähnelt.
         /// </summary>
-        internal static string MENU_APPLICATION {
+        public static string MENU_APPLICATION {
             get {
                 return ResourceManager.GetString("MENU_APPLICATION", resourceCulture);
             }
@@ -437,7 +437,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die MENU_ENTRY ähnelt.
         /// </summary>
-        internal static string MENU_ENTRY {
+        public static string MENU_ENTRY {
             get {
                 return ResourceManager.GetString("MENU_ENTRY", resourceCulture);
             }
@@ -446,7 +446,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die MENU_OVERVIEW ähnelt.
         /// </summary>
-        internal static string MENU_OVERVIEW {
+        public static string MENU_OVERVIEW {
             get {
                 return ResourceManager.GetString("MENU_OVERVIEW", resourceCulture);
             }
@@ -455,7 +455,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die MESSAGE_Absence_exclusion ähnelt.
         /// </summary>
-        internal static string MESSAGE_Absence_exclusion {
+        public static string MESSAGE_Absence_exclusion {
             get {
                 return ResourceManager.GetString("MESSAGE_Absence_exclusion", resourceCulture);
             }
@@ -464,7 +464,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die MESSAGE_ApplyDespiteWarning ähnelt.
         /// </summary>
-        internal static string MESSAGE_ApplyDespiteWarning {
+        public static string MESSAGE_ApplyDespiteWarning {
             get {
                 return ResourceManager.GetString("MESSAGE_ApplyDespiteWarning", resourceCulture);
             }
@@ -473,7 +473,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die MESSAGE_Collision_with_another_entry ähnelt.
         /// </summary>
-        internal static string MESSAGE_Collision_with_another_entry {
+        public static string MESSAGE_Collision_with_another_entry {
             get {
                 return ResourceManager.GetString("MESSAGE_Collision_with_another_entry", resourceCulture);
             }
@@ -482,7 +482,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die MESSAGE_Collision_with_project ähnelt.
         /// </summary>
-        internal static string MESSAGE_Collision_with_project {
+        public static string MESSAGE_Collision_with_project {
             get {
                 return ResourceManager.GetString("MESSAGE_Collision_with_project", resourceCulture);
             }
@@ -491,7 +491,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die MESSAGE_EntryCanBeCreated ähnelt.
         /// </summary>
-        internal static string MESSAGE_EntryCanBeCreated {
+        public static string MESSAGE_EntryCanBeCreated {
             get {
                 return ResourceManager.GetString("MESSAGE_EntryCanBeCreated", resourceCulture);
             }
@@ -500,7 +500,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die MESSAGE_EntryCreated ähnelt.
         /// </summary>
-        internal static string MESSAGE_EntryCreated {
+        public static string MESSAGE_EntryCreated {
             get {
                 return ResourceManager.GetString("MESSAGE_EntryCreated", resourceCulture);
             }
@@ -509,7 +509,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die MESSAGE_ERROR ähnelt.
         /// </summary>
-        internal static string MESSAGE_ERROR {
+        public static string MESSAGE_ERROR {
             get {
                 return ResourceManager.GetString("MESSAGE_ERROR", resourceCulture);
             }
@@ -518,7 +518,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die MESSAGE_HISTARBZEIT_WARNUNG ähnelt.
         /// </summary>
-        internal static string MESSAGE_HISTARBZEIT_WARNUNG {
+        public static string MESSAGE_HISTARBZEIT_WARNUNG {
             get {
                 return ResourceManager.GetString("MESSAGE_HISTARBZEIT_WARNUNG", resourceCulture);
             }
@@ -527,7 +527,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die MESSAGE_INFO ähnelt.
         /// </summary>
-        internal static string MESSAGE_INFO {
+        public static string MESSAGE_INFO {
             get {
                 return ResourceManager.GetString("MESSAGE_INFO", resourceCulture);
             }
@@ -536,7 +536,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die MESSAGE_Max_absent_user_count_exceeded ähnelt.
         /// </summary>
-        internal static string MESSAGE_Max_absent_user_count_exceeded {
+        public static string MESSAGE_Max_absent_user_count_exceeded {
             get {
                 return ResourceManager.GetString("MESSAGE_Max_absent_user_count_exceeded", resourceCulture);
             }
@@ -545,7 +545,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die MESSAGE_MESSAGE ähnelt.
         /// </summary>
-        internal static string MESSAGE_MESSAGE {
+        public static string MESSAGE_MESSAGE {
             get {
                 return ResourceManager.GetString("MESSAGE_MESSAGE", resourceCulture);
             }
@@ -554,7 +554,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die MESSAGE_Min_present_user_count_reached ähnelt.
         /// </summary>
-        internal static string MESSAGE_Min_present_user_count_reached {
+        public static string MESSAGE_Min_present_user_count_reached {
             get {
                 return ResourceManager.GetString("MESSAGE_Min_present_user_count_reached", resourceCulture);
             }
@@ -563,7 +563,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die MESSAGE_NoRightsForThisAction ähnelt.
         /// </summary>
-        internal static string MESSAGE_NoRightsForThisAction {
+        public static string MESSAGE_NoRightsForThisAction {
             get {
                 return ResourceManager.GetString("MESSAGE_NoRightsForThisAction", resourceCulture);
             }
@@ -572,7 +572,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die MESSAGE_SubstitutionLimitExceeded ähnelt.
         /// </summary>
-        internal static string MESSAGE_SubstitutionLimitExceeded {
+        public static string MESSAGE_SubstitutionLimitExceeded {
             get {
                 return ResourceManager.GetString("MESSAGE_SubstitutionLimitExceeded", resourceCulture);
             }
@@ -581,7 +581,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die MESSAGE_Vacation_lock ähnelt.
         /// </summary>
-        internal static string MESSAGE_Vacation_lock {
+        public static string MESSAGE_Vacation_lock {
             get {
                 return ResourceManager.GetString("MESSAGE_Vacation_lock", resourceCulture);
             }
@@ -590,7 +590,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die MESSAGE_WARNING ähnelt.
         /// </summary>
-        internal static string MESSAGE_WARNING {
+        public static string MESSAGE_WARNING {
             get {
                 return ResourceManager.GetString("MESSAGE_WARNING", resourceCulture);
             }
@@ -599,7 +599,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die MSG_EntryExceedsLimitValueInCoherent ähnelt.
         /// </summary>
-        internal static string EntryExceedsLimitValueInCoherent {
+        public static string EntryExceedsLimitValueInCoherent {
             get {
                 return ResourceManager.GetString("MSG_EntryExceedsLimitValueInCoherent", resourceCulture);
             }
@@ -608,7 +608,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die MSG_EntryExceedsLimitValueInPeriod ähnelt.
         /// </summary>
-        internal static string EntryExceedsLimitValueInPeriod {
+        public static string EntryExceedsLimitValueInPeriod {
             get {
                 return ResourceManager.GetString("MSG_EntryExceedsLimitValueInPeriod", resourceCulture);
             }
@@ -617,16 +617,25 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die MSG_GleichTypInGleichPeriod ähnelt.
         /// </summary>
-        internal static string MSG_GleichTypInGleichPeriod {
+        public static string MSG_GleichTypInGleichPeriod {
             get {
                 return ResourceManager.GetString("MSG_GleichTypInGleichPeriod", resourceCulture);
             }
         }
         
         /// <summary>
+        ///   Sucht eine lokalisierte Zeichenfolge, die MSG_DATE_INVALID ähnelt.
+        /// </summary>
+        public static string MSG_DATE_INVALID {
+            get {
+                return ResourceManager.GetString("MSG_DATE_INVALID", resourceCulture);
+            }
+        }
+        
+        /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die MSG_RUECKBLICKGRENZE_ERREICHT ähnelt.
         /// </summary>
-        internal static string MSG_RUECKBLICKGRENZE_ERREICHT {
+        public static string MSG_RUECKBLICKGRENZE_ERREICHT {
             get {
                 return ResourceManager.GetString("MSG_RUECKBLICKGRENZE_ERREICHT", resourceCulture);
             }
@@ -635,7 +644,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die PERIOD_AFTERNOON ähnelt.
         /// </summary>
-        internal static string PERIOD_AFTERNOON {
+        public static string PERIOD_AFTERNOON {
             get {
                 return ResourceManager.GetString("PERIOD_AFTERNOON", resourceCulture);
             }
@@ -644,7 +653,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die PERIOD_ALL_DAY ähnelt.
         /// </summary>
-        internal static string PERIOD_ALL_DAY {
+        public static string PERIOD_ALL_DAY {
             get {
                 return ResourceManager.GetString("PERIOD_ALL_DAY", resourceCulture);
             }
@@ -653,7 +662,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die PERIOD_CUSTOM ähnelt.
         /// </summary>
-        internal static string PERIOD_CUSTOM {
+        public static string PERIOD_CUSTOM {
             get {
                 return ResourceManager.GetString("PERIOD_CUSTOM", resourceCulture);
             }
@@ -662,7 +671,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die PERIOD_MORNING ähnelt.
         /// </summary>
-        internal static string PERIOD_MORNING {
+        public static string PERIOD_MORNING {
             get {
                 return ResourceManager.GetString("PERIOD_MORNING", resourceCulture);
             }
@@ -671,7 +680,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die STATE_APPLICATION ähnelt.
         /// </summary>
-        internal static string STATE_APPLICATION {
+        public static string STATE_APPLICATION {
             get {
                 return ResourceManager.GetString("STATE_APPLICATION", resourceCulture);
             }
@@ -680,7 +689,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die STATE_APPROVAL ähnelt.
         /// </summary>
-        internal static string STATE_APPROVAL {
+        public static string STATE_APPROVAL {
             get {
                 return ResourceManager.GetString("STATE_APPROVAL", resourceCulture);
             }
@@ -689,7 +698,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die STATE_PLAN ähnelt.
         /// </summary>
-        internal static string STATE_PLAN {
+        public static string STATE_PLAN {
             get {
                 return ResourceManager.GetString("STATE_PLAN", resourceCulture);
             }
@@ -698,7 +707,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_ABSENCE ähnelt.
         /// </summary>
-        internal static string TXT_ABSENCE {
+        public static string TXT_ABSENCE {
             get {
                 return ResourceManager.GetString("TXT_ABSENCE", resourceCulture);
             }
@@ -707,7 +716,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_ABSENCETYPE ähnelt.
         /// </summary>
-        internal static string TXT_ABSENCETYPE {
+        public static string TXT_ABSENCETYPE {
             get {
                 return ResourceManager.GetString("TXT_ABSENCETYPE", resourceCulture);
             }
@@ -716,7 +725,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_ABSENT ähnelt.
         /// </summary>
-        internal static string TXT_ABSENT {
+        public static string TXT_ABSENT {
             get {
                 return ResourceManager.GetString("TXT_ABSENT", resourceCulture);
             }
@@ -725,7 +734,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_ACCEPT_SUBSTITUTION ähnelt.
         /// </summary>
-        internal static string TXT_ACCEPT_SUBSTITUTION {
+        public static string TXT_ACCEPT_SUBSTITUTION {
             get {
                 return ResourceManager.GetString("TXT_ACCEPT_SUBSTITUTION", resourceCulture);
             }
@@ -734,7 +743,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_ALL_ENTRIES ähnelt.
         /// </summary>
-        internal static string TXT_ALL_ENTRIES {
+        public static string TXT_ALL_ENTRIES {
             get {
                 return ResourceManager.GetString("TXT_ALL_ENTRIES", resourceCulture);
             }
@@ -743,7 +752,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_ANNUAL_LEAVE ähnelt.
         /// </summary>
-        internal static string TXT_ANNUAL_LEAVE {
+        public static string TXT_ANNUAL_LEAVE {
             get {
                 return ResourceManager.GetString("TXT_ANNUAL_LEAVE", resourceCulture);
             }
@@ -752,7 +761,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_APPLY_CANCELLATION ähnelt.
         /// </summary>
-        internal static string TXT_APPLY_CANCELLATION {
+        public static string TXT_APPLY_CANCELLATION {
             get {
                 return ResourceManager.GetString("TXT_APPLY_CANCELLATION", resourceCulture);
             }
@@ -761,7 +770,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_APPLY_ENTRY ähnelt.
         /// </summary>
-        internal static string TXT_APPLY_ENTRY {
+        public static string TXT_APPLY_ENTRY {
             get {
                 return ResourceManager.GetString("TXT_APPLY_ENTRY", resourceCulture);
             }
@@ -770,7 +779,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_APPROVALSREQUIRED ähnelt.
         /// </summary>
-        internal static string TXT_APPROVALSREQUIRED {
+        public static string TXT_APPROVALSREQUIRED {
             get {
                 return ResourceManager.GetString("TXT_APPROVALSREQUIRED", resourceCulture);
             }
@@ -779,7 +788,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_APPROVE_ENTRY ähnelt.
         /// </summary>
-        internal static string TXT_APPROVE_ENTRY {
+        public static string TXT_APPROVE_ENTRY {
             get {
                 return ResourceManager.GetString("TXT_APPROVE_ENTRY", resourceCulture);
             }
@@ -788,7 +797,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_APPROVE_ENTRYANNEHMEN ähnelt.
         /// </summary>
-        internal static string TXT_APPROVE_ENTRYANNEHMEN {
+        public static string TXT_APPROVE_ENTRYANNEHMEN {
             get {
                 return ResourceManager.GetString("TXT_APPROVE_ENTRYANNEHMEN", resourceCulture);
             }
@@ -797,7 +806,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_APPROVE_ENTRYCANCEL ähnelt.
         /// </summary>
-        internal static string TXT_APPROVE_ENTRYCANCEL {
+        public static string TXT_APPROVE_ENTRYCANCEL {
             get {
                 return ResourceManager.GetString("TXT_APPROVE_ENTRYCANCEL", resourceCulture);
             }
@@ -806,7 +815,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_APPROVE_ENTRYOk ähnelt.
         /// </summary>
-        internal static string TXT_APPROVE_ENTRYOk {
+        public static string TXT_APPROVE_ENTRYOk {
             get {
                 return ResourceManager.GetString("TXT_APPROVE_ENTRYOk", resourceCulture);
             }
@@ -815,7 +824,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_AT ähnelt.
         /// </summary>
-        internal static string TXT_AT {
+        public static string TXT_AT {
             get {
                 return ResourceManager.GetString("TXT_AT", resourceCulture);
             }
@@ -824,7 +833,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_BASEDATA ähnelt.
         /// </summary>
-        internal static string TXT_BASEDATA {
+        public static string TXT_BASEDATA {
             get {
                 return ResourceManager.GetString("TXT_BASEDATA", resourceCulture);
             }
@@ -833,7 +842,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_BY ähnelt.
         /// </summary>
-        internal static string TXT_BY {
+        public static string TXT_BY {
             get {
                 return ResourceManager.GetString("TXT_BY", resourceCulture);
             }
@@ -842,7 +851,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_CANCEL_ENTRY ähnelt.
         /// </summary>
-        internal static string TXT_CANCEL_ENTRY {
+        public static string TXT_CANCEL_ENTRY {
             get {
                 return ResourceManager.GetString("TXT_CANCEL_ENTRY", resourceCulture);
             }
@@ -851,7 +860,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_COMMENT ähnelt.
         /// </summary>
-        internal static string TXT_COMMENT {
+        public static string TXT_COMMENT {
             get {
                 return ResourceManager.GetString("TXT_COMMENT", resourceCulture);
             }
@@ -860,7 +869,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_CONCERNEDHOLIDAYS ähnelt.
         /// </summary>
-        internal static string TXT_CONCERNEDHOLIDAYS {
+        public static string TXT_CONCERNEDHOLIDAYS {
             get {
                 return ResourceManager.GetString("TXT_CONCERNEDHOLIDAYS", resourceCulture);
             }
@@ -869,7 +878,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_CREATIONDATE ähnelt.
         /// </summary>
-        internal static string TXT_CREATIONDATE {
+        public static string TXT_CREATIONDATE {
             get {
                 return ResourceManager.GetString("TXT_CREATIONDATE", resourceCulture);
             }
@@ -878,7 +887,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_CURRENT_ENTRIES ähnelt.
         /// </summary>
-        internal static string TXT_CURRENT_ENTRIES {
+        public static string TXT_CURRENT_ENTRIES {
             get {
                 return ResourceManager.GetString("TXT_CURRENT_ENTRIES", resourceCulture);
             }
@@ -887,7 +896,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_DAYS ähnelt.
         /// </summary>
-        internal static string TXT_DAYS {
+        public static string TXT_DAYS {
             get {
                 return ResourceManager.GetString("TXT_DAYS", resourceCulture);
             }
@@ -896,7 +905,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_DB_CONNECTION_ERROR ähnelt.
         /// </summary>
-        internal static string TXT_DB_CONNECTION_ERROR {
+        public static string TXT_DB_CONNECTION_ERROR {
             get {
                 return ResourceManager.GetString("TXT_DB_CONNECTION_ERROR", resourceCulture);
             }
@@ -905,7 +914,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_DEPUTIZEDBY ähnelt.
         /// </summary>
-        internal static string TXT_DEPUTIZEDBY {
+        public static string TXT_DEPUTIZEDBY {
             get {
                 return ResourceManager.GetString("TXT_DEPUTIZEDBY", resourceCulture);
             }
@@ -914,7 +923,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_DEPUTY ähnelt.
         /// </summary>
-        internal static string TXT_DEPUTY {
+        public static string TXT_DEPUTY {
             get {
                 return ResourceManager.GetString("TXT_DEPUTY", resourceCulture);
             }
@@ -923,7 +932,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_DETAILS ähnelt.
         /// </summary>
-        internal static string TXT_DETAILS {
+        public static string TXT_DETAILS {
             get {
                 return ResourceManager.GetString("TXT_DETAILS", resourceCulture);
             }
@@ -932,7 +941,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_DIALOG_TITLE_INFO ähnelt.
         /// </summary>
-        internal static string TXT_DIALOG_TITLE_INFO {
+        public static string TXT_DIALOG_TITLE_INFO {
             get {
                 return ResourceManager.GetString("TXT_DIALOG_TITLE_INFO", resourceCulture);
             }
@@ -941,7 +950,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_DIALOG_TITLE_WARNUNG ähnelt.
         /// </summary>
-        internal static string TXT_DIALOG_TITLE_WARNUNG {
+        public static string TXT_DIALOG_TITLE_WARNUNG {
             get {
                 return ResourceManager.GetString("TXT_DIALOG_TITLE_WARNUNG", resourceCulture);
             }
@@ -950,7 +959,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_EMPLOYEE ähnelt.
         /// </summary>
-        internal static string TXT_EMPLOYEE {
+        public static string TXT_EMPLOYEE {
             get {
                 return ResourceManager.GetString("TXT_EMPLOYEE", resourceCulture);
             }
@@ -959,7 +968,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_ENTITLEMENT ähnelt.
         /// </summary>
-        internal static string TXT_ENTITLEMENT {
+        public static string TXT_ENTITLEMENT {
             get {
                 return ResourceManager.GetString("TXT_ENTITLEMENT", resourceCulture);
             }
@@ -968,7 +977,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_ENTRY ähnelt.
         /// </summary>
-        internal static string TXT_ENTRY {
+        public static string TXT_ENTRY {
             get {
                 return ResourceManager.GetString("TXT_ENTRY", resourceCulture);
             }
@@ -977,7 +986,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_ERSTER_TAG_NACHMITTAG ähnelt.
         /// </summary>
-        internal static string TXT_ERSTER_TAG_NACHMITTAG {
+        public static string TXT_ERSTER_TAG_NACHMITTAG {
             get {
                 return ResourceManager.GetString("TXT_ERSTER_TAG_NACHMITTAG", resourceCulture);
             }
@@ -986,7 +995,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_EXPIRATION_DATE ähnelt.
         /// </summary>
-        internal static string TXT_EXPIRATION_DATE {
+        public static string TXT_EXPIRATION_DATE {
             get {
                 return ResourceManager.GetString("TXT_EXPIRATION_DATE", resourceCulture);
             }
@@ -995,7 +1004,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_EXPIRED ähnelt.
         /// </summary>
-        internal static string TXT_EXPIRED {
+        public static string TXT_EXPIRED {
             get {
                 return ResourceManager.GetString("TXT_EXPIRED", resourceCulture);
             }
@@ -1004,7 +1013,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_EXPIRED_ESTIMATE ähnelt.
         /// </summary>
-        internal static string TXT_EXPIRED_ESTIMATE {
+        public static string TXT_EXPIRED_ESTIMATE {
             get {
                 return ResourceManager.GetString("TXT_EXPIRED_ESTIMATE", resourceCulture);
             }
@@ -1013,7 +1022,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_EXPORT_CSV ähnelt.
         /// </summary>
-        internal static string TXT_EXPORT_CSV {
+        public static string TXT_EXPORT_CSV {
             get {
                 return ResourceManager.GetString("TXT_EXPORT_CSV", resourceCulture);
             }
@@ -1022,7 +1031,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_EXPORT_EXCEL ähnelt.
         /// </summary>
-        internal static string TXT_EXPORT_EXCEL {
+        public static string TXT_EXPORT_EXCEL {
             get {
                 return ResourceManager.GetString("TXT_EXPORT_EXCEL", resourceCulture);
             }
@@ -1031,7 +1040,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_FROM ähnelt.
         /// </summary>
-        internal static string TXT_FROM {
+        public static string TXT_FROM {
             get {
                 return ResourceManager.GetString("TXT_FROM", resourceCulture);
             }
@@ -1040,7 +1049,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_HELLO ähnelt.
         /// </summary>
-        internal static string TXT_HELLO {
+        public static string TXT_HELLO {
             get {
                 return ResourceManager.GetString("TXT_HELLO", resourceCulture);
             }
@@ -1049,7 +1058,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_HOURS ähnelt.
         /// </summary>
-        internal static string TXT_HOURS {
+        public static string TXT_HOURS {
             get {
                 return ResourceManager.GetString("TXT_HOURS", resourceCulture);
             }
@@ -1058,7 +1067,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_LABEL ähnelt.
         /// </summary>
-        internal static string TXT_LABEL {
+        public static string TXT_LABEL {
             get {
                 return ResourceManager.GetString("TXT_LABEL", resourceCulture);
             }
@@ -1067,7 +1076,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_LANDREGION ähnelt.
         /// </summary>
-        internal static string TXT_LANDREGION {
+        public static string TXT_LANDREGION {
             get {
                 return ResourceManager.GetString("TXT_LANDREGION", resourceCulture);
             }
@@ -1076,7 +1085,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_LASTCHANGED ähnelt.
         /// </summary>
-        internal static string TXT_LASTCHANGED {
+        public static string TXT_LASTCHANGED {
             get {
                 return ResourceManager.GetString("TXT_LASTCHANGED", resourceCulture);
             }
@@ -1085,7 +1094,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_LEAVEDEDUCTIONS ähnelt.
         /// </summary>
-        internal static string TXT_LEAVEDEDUCTIONS {
+        public static string TXT_LEAVEDEDUCTIONS {
             get {
                 return ResourceManager.GetString("TXT_LEAVEDEDUCTIONS", resourceCulture);
             }
@@ -1094,7 +1103,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_LEAVENEVEREXPIRES ähnelt.
         /// </summary>
-        internal static string TXT_LEAVENEVEREXPIRES {
+        public static string TXT_LEAVENEVEREXPIRES {
             get {
                 return ResourceManager.GetString("TXT_LEAVENEVEREXPIRES", resourceCulture);
             }
@@ -1103,7 +1112,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_LEAVE_DATA ähnelt.
         /// </summary>
-        internal static string TXT_LEAVE_DATA {
+        public static string TXT_LEAVE_DATA {
             get {
                 return ResourceManager.GetString("TXT_LEAVE_DATA", resourceCulture);
             }
@@ -1112,7 +1121,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_LEAVE_DEDUCTIONS ähnelt.
         /// </summary>
-        internal static string TXT_LEAVE_DEDUCTIONS {
+        public static string TXT_LEAVE_DEDUCTIONS {
             get {
                 return ResourceManager.GetString("TXT_LEAVE_DEDUCTIONS", resourceCulture);
             }
@@ -1121,7 +1130,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_LEAVE_MOD ähnelt.
         /// </summary>
-        internal static string TXT_LEAVE_MOD {
+        public static string TXT_LEAVE_MOD {
             get {
                 return ResourceManager.GetString("TXT_LEAVE_MOD", resourceCulture);
             }
@@ -1130,7 +1139,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_LEAVE_PAYMENTS ähnelt.
         /// </summary>
-        internal static string TXT_LEAVE_PAYMENTS {
+        public static string TXT_LEAVE_PAYMENTS {
             get {
                 return ResourceManager.GetString("TXT_LEAVE_PAYMENTS", resourceCulture);
             }
@@ -1139,7 +1148,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_LEAVE_PREV_YEAR ähnelt.
         /// </summary>
-        internal static string TXT_LEAVE_PREV_YEAR {
+        public static string TXT_LEAVE_PREV_YEAR {
             get {
                 return ResourceManager.GetString("TXT_LEAVE_PREV_YEAR", resourceCulture);
             }
@@ -1148,7 +1157,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_LETZTER_TAG_VORMITTAG ähnelt.
         /// </summary>
-        internal static string TXT_LETZTER_TAG_VORMITTAG {
+        public static string TXT_LETZTER_TAG_VORMITTAG {
             get {
                 return ResourceManager.GetString("TXT_LETZTER_TAG_VORMITTAG", resourceCulture);
             }
@@ -1157,7 +1166,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_LOG_IN_ERROR ähnelt.
         /// </summary>
-        internal static string TXT_LOG_IN_ERROR {
+        public static string TXT_LOG_IN_ERROR {
             get {
                 return ResourceManager.GetString("TXT_LOG_IN_ERROR", resourceCulture);
             }
@@ -1166,7 +1175,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_LOG_IN_INFO ähnelt.
         /// </summary>
-        internal static string TXT_LOG_IN_INFO {
+        public static string TXT_LOG_IN_INFO {
             get {
                 return ResourceManager.GetString("TXT_LOG_IN_INFO", resourceCulture);
             }
@@ -1175,7 +1184,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_LOG_IN_SAVE ähnelt.
         /// </summary>
-        internal static string TXT_LOG_IN_SAVE {
+        public static string TXT_LOG_IN_SAVE {
             get {
                 return ResourceManager.GetString("TXT_LOG_IN_SAVE", resourceCulture);
             }
@@ -1184,7 +1193,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_MULTIPLEAPPROVALS ähnelt.
         /// </summary>
-        internal static string TXT_MULTIPLEAPPROVALS {
+        public static string TXT_MULTIPLEAPPROVALS {
             get {
                 return ResourceManager.GetString("TXT_MULTIPLEAPPROVALS", resourceCulture);
             }
@@ -1193,7 +1202,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_NAME ähnelt.
         /// </summary>
-        internal static string TXT_NAME {
+        public static string TXT_NAME {
             get {
                 return ResourceManager.GetString("TXT_NAME", resourceCulture);
             }
@@ -1202,7 +1211,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_NAMEORGUNIT ähnelt.
         /// </summary>
-        internal static string TXT_NAMEORGUNIT {
+        public static string TXT_NAMEORGUNIT {
             get {
                 return ResourceManager.GetString("TXT_NAMEORGUNIT", resourceCulture);
             }
@@ -1211,7 +1220,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_NAMETYPE ähnelt.
         /// </summary>
-        internal static string TXT_NAMETYPE {
+        public static string TXT_NAMETYPE {
             get {
                 return ResourceManager.GetString("TXT_NAMETYPE", resourceCulture);
             }
@@ -1220,7 +1229,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_NEW_APPLICATION ähnelt.
         /// </summary>
-        internal static string TXT_NEW_APPLICATION {
+        public static string TXT_NEW_APPLICATION {
             get {
                 return ResourceManager.GetString("TXT_NEW_APPLICATION", resourceCulture);
             }
@@ -1229,7 +1238,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_NEXTAPPROVAL ähnelt.
         /// </summary>
-        internal static string TXT_NEXTAPPROVAL {
+        public static string TXT_NEXTAPPROVAL {
             get {
                 return ResourceManager.GetString("TXT_NEXTAPPROVAL", resourceCulture);
             }
@@ -1238,7 +1247,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_NOHOLIDAYS ähnelt.
         /// </summary>
-        internal static string TXT_NOHOLIDAYS {
+        public static string TXT_NOHOLIDAYS {
             get {
                 return ResourceManager.GetString("TXT_NOHOLIDAYS", resourceCulture);
             }
@@ -1247,7 +1256,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_NOREGIONASSIGNED ähnelt.
         /// </summary>
-        internal static string TXT_NOREGIONASSIGNED {
+        public static string TXT_NOREGIONASSIGNED {
             get {
                 return ResourceManager.GetString("TXT_NOREGIONASSIGNED", resourceCulture);
             }
@@ -1256,7 +1265,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_NOSUBSASSIGNED ähnelt.
         /// </summary>
-        internal static string TXT_NOSUBSASSIGNED {
+        public static string TXT_NOSUBSASSIGNED {
             get {
                 return ResourceManager.GetString("TXT_NOSUBSASSIGNED", resourceCulture);
             }
@@ -1265,7 +1274,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_NOTHING_SELECTED ähnelt.
         /// </summary>
-        internal static string TXT_NOTHING_SELECTED {
+        public static string TXT_NOTHING_SELECTED {
             get {
                 return ResourceManager.GetString("TXT_NOTHING_SELECTED", resourceCulture);
             }
@@ -1274,7 +1283,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_ORGANISATION_UNIT ähnelt.
         /// </summary>
-        internal static string TXT_ORGANISATION_UNIT {
+        public static string TXT_ORGANISATION_UNIT {
             get {
                 return ResourceManager.GetString("TXT_ORGANISATION_UNIT", resourceCulture);
             }
@@ -1283,7 +1292,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_OVERTIME ähnelt.
         /// </summary>
-        internal static string TXT_OVERTIME {
+        public static string TXT_OVERTIME {
             get {
                 return ResourceManager.GetString("TXT_OVERTIME", resourceCulture);
             }
@@ -1292,7 +1301,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_OVERTIMEMADE ähnelt.
         /// </summary>
-        internal static string TXT_OVERTIMEMADE {
+        public static string TXT_OVERTIMEMADE {
             get {
                 return ResourceManager.GetString("TXT_OVERTIMEMADE", resourceCulture);
             }
@@ -1301,7 +1310,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_OVERTIMETAKEN ähnelt.
         /// </summary>
-        internal static string TXT_OVERTIMETAKEN {
+        public static string TXT_OVERTIMETAKEN {
             get {
                 return ResourceManager.GetString("TXT_OVERTIMETAKEN", resourceCulture);
             }
@@ -1310,7 +1319,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_PAID_PREV_YEAR ähnelt.
         /// </summary>
-        internal static string TXT_PAID_PREV_YEAR {
+        public static string TXT_PAID_PREV_YEAR {
             get {
                 return ResourceManager.GetString("TXT_PAID_PREV_YEAR", resourceCulture);
             }
@@ -1319,7 +1328,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_PASSWORD ähnelt.
         /// </summary>
-        internal static string TXT_PASSWORD {
+        public static string TXT_PASSWORD {
             get {
                 return ResourceManager.GetString("TXT_PASSWORD", resourceCulture);
             }
@@ -1328,7 +1337,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_PERIOD ähnelt.
         /// </summary>
-        internal static string TXT_PERIOD {
+        public static string TXT_PERIOD {
             get {
                 return ResourceManager.GetString("TXT_PERIOD", resourceCulture);
             }
@@ -1337,7 +1346,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_PERSONALNUMBER ähnelt.
         /// </summary>
-        internal static string TXT_PERSONALNUMBER {
+        public static string TXT_PERSONALNUMBER {
             get {
                 return ResourceManager.GetString("TXT_PERSONALNUMBER", resourceCulture);
             }
@@ -1346,7 +1355,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_PRESENT ähnelt.
         /// </summary>
-        internal static string TXT_PRESENT {
+        public static string TXT_PRESENT {
             get {
                 return ResourceManager.GetString("TXT_PRESENT", resourceCulture);
             }
@@ -1355,7 +1364,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_REGION ähnelt.
         /// </summary>
-        internal static string TXT_REGION {
+        public static string TXT_REGION {
             get {
                 return ResourceManager.GetString("TXT_REGION", resourceCulture);
             }
@@ -1364,7 +1373,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_REJECT_ANNEHMEN ähnelt.
         /// </summary>
-        internal static string TXT_REJECT_ANNEHMEN {
+        public static string TXT_REJECT_ANNEHMEN {
             get {
                 return ResourceManager.GetString("TXT_REJECT_ANNEHMEN", resourceCulture);
             }
@@ -1373,7 +1382,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_REJECT_ENTRY ähnelt.
         /// </summary>
-        internal static string TXT_REJECT_ENTRY {
+        public static string TXT_REJECT_ENTRY {
             get {
                 return ResourceManager.GetString("TXT_REJECT_ENTRY", resourceCulture);
             }
@@ -1382,7 +1391,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_REJECT_SUBSTITUTION ähnelt.
         /// </summary>
-        internal static string TXT_REJECT_SUBSTITUTION {
+        public static string TXT_REJECT_SUBSTITUTION {
             get {
                 return ResourceManager.GetString("TXT_REJECT_SUBSTITUTION", resourceCulture);
             }
@@ -1391,7 +1400,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_REMAINING ähnelt.
         /// </summary>
-        internal static string TXT_REMAINING {
+        public static string TXT_REMAINING {
             get {
                 return ResourceManager.GetString("TXT_REMAINING", resourceCulture);
             }
@@ -1400,7 +1409,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_REMAINING_LEAVE ähnelt.
         /// </summary>
-        internal static string TXT_REMAINING_LEAVE {
+        public static string TXT_REMAINING_LEAVE {
             get {
                 return ResourceManager.GetString("TXT_REMAINING_LEAVE", resourceCulture);
             }
@@ -1409,7 +1418,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_REPORT ähnelt.
         /// </summary>
-        internal static string TXT_REPORT {
+        public static string TXT_REPORT {
             get {
                 return ResourceManager.GetString("TXT_REPORT", resourceCulture);
             }
@@ -1418,7 +1427,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_REPORT_ANNUAL_LEAVE ähnelt.
         /// </summary>
-        internal static string TXT_REPORT_ANNUAL_LEAVE {
+        public static string TXT_REPORT_ANNUAL_LEAVE {
             get {
                 return ResourceManager.GetString("TXT_REPORT_ANNUAL_LEAVE", resourceCulture);
             }
@@ -1427,7 +1436,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_REPORT_APPROVED ähnelt.
         /// </summary>
-        internal static string TXT_REPORT_APPROVED {
+        public static string TXT_REPORT_APPROVED {
             get {
                 return ResourceManager.GetString("TXT_REPORT_APPROVED", resourceCulture);
             }
@@ -1436,7 +1445,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_REPORT_CARRIED_LEAVE ähnelt.
         /// </summary>
-        internal static string TXT_REPORT_CARRIED_LEAVE {
+        public static string TXT_REPORT_CARRIED_LEAVE {
             get {
                 return ResourceManager.GetString("TXT_REPORT_CARRIED_LEAVE", resourceCulture);
             }
@@ -1445,7 +1454,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_REPORT_EMPLOYEE ähnelt.
         /// </summary>
-        internal static string TXT_REPORT_EMPLOYEE {
+        public static string TXT_REPORT_EMPLOYEE {
             get {
                 return ResourceManager.GetString("TXT_REPORT_EMPLOYEE", resourceCulture);
             }
@@ -1454,7 +1463,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_REPORT_EXPIRED ähnelt.
         /// </summary>
-        internal static string TXT_REPORT_EXPIRED {
+        public static string TXT_REPORT_EXPIRED {
             get {
                 return ResourceManager.GetString("TXT_REPORT_EXPIRED", resourceCulture);
             }
@@ -1463,7 +1472,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_REPORT_HEADER ähnelt.
         /// </summary>
-        internal static string TXT_REPORT_HEADER {
+        public static string TXT_REPORT_HEADER {
             get {
                 return ResourceManager.GetString("TXT_REPORT_HEADER", resourceCulture);
             }
@@ -1472,7 +1481,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_REPORT_LEAVE_ENTITLEMENT ähnelt.
         /// </summary>
-        internal static string TXT_REPORT_LEAVE_ENTITLEMENT {
+        public static string TXT_REPORT_LEAVE_ENTITLEMENT {
             get {
                 return ResourceManager.GetString("TXT_REPORT_LEAVE_ENTITLEMENT", resourceCulture);
             }
@@ -1481,7 +1490,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_REPORT_PAID_AFTER_EXP ähnelt.
         /// </summary>
-        internal static string TXT_REPORT_PAID_AFTER_EXP {
+        public static string TXT_REPORT_PAID_AFTER_EXP {
             get {
                 return ResourceManager.GetString("TXT_REPORT_PAID_AFTER_EXP", resourceCulture);
             }
@@ -1490,7 +1499,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_REPORT_PAID_BEFORE_EXP ähnelt.
         /// </summary>
-        internal static string TXT_REPORT_PAID_BEFORE_EXP {
+        public static string TXT_REPORT_PAID_BEFORE_EXP {
             get {
                 return ResourceManager.GetString("TXT_REPORT_PAID_BEFORE_EXP", resourceCulture);
             }
@@ -1499,7 +1508,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_REPORT_REMAINING_LEAVE ähnelt.
         /// </summary>
-        internal static string TXT_REPORT_REMAINING_LEAVE {
+        public static string TXT_REPORT_REMAINING_LEAVE {
             get {
                 return ResourceManager.GetString("TXT_REPORT_REMAINING_LEAVE", resourceCulture);
             }
@@ -1508,7 +1517,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_REPORT_REMAINING_LEAVE_ALL ähnelt.
         /// </summary>
-        internal static string TXT_REPORT_REMAINING_LEAVE_ALL {
+        public static string TXT_REPORT_REMAINING_LEAVE_ALL {
             get {
                 return ResourceManager.GetString("TXT_REPORT_REMAINING_LEAVE_ALL", resourceCulture);
             }
@@ -1517,7 +1526,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_REPORT_REQUESTED ähnelt.
         /// </summary>
-        internal static string TXT_REPORT_REQUESTED {
+        public static string TXT_REPORT_REQUESTED {
             get {
                 return ResourceManager.GetString("TXT_REPORT_REQUESTED", resourceCulture);
             }
@@ -1526,7 +1535,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_REPORT_SPECIAL_LEAVE ähnelt.
         /// </summary>
-        internal static string TXT_REPORT_SPECIAL_LEAVE {
+        public static string TXT_REPORT_SPECIAL_LEAVE {
             get {
                 return ResourceManager.GetString("TXT_REPORT_SPECIAL_LEAVE", resourceCulture);
             }
@@ -1535,7 +1544,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_REQUESTED ähnelt.
         /// </summary>
-        internal static string TXT_REQUESTED {
+        public static string TXT_REQUESTED {
             get {
                 return ResourceManager.GetString("TXT_REQUESTED", resourceCulture);
             }
@@ -1544,7 +1553,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_REQUESTETREPRESENTATION ähnelt.
         /// </summary>
-        internal static string TXT_REQUESTETREPRESENTATION {
+        public static string TXT_REQUESTETREPRESENTATION {
             get {
                 return ResourceManager.GetString("TXT_REQUESTETREPRESENTATION", resourceCulture);
             }
@@ -1553,7 +1562,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_SEARCH_EMPLOYEE ähnelt.
         /// </summary>
-        internal static string TXT_SEARCH_EMPLOYEE {
+        public static string TXT_SEARCH_EMPLOYEE {
             get {
                 return ResourceManager.GetString("TXT_SEARCH_EMPLOYEE", resourceCulture);
             }
@@ -1562,7 +1571,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_SELECT_ORG_UNIT ähnelt.
         /// </summary>
-        internal static string TXT_SELECT_ORG_UNIT {
+        public static string TXT_SELECT_ORG_UNIT {
             get {
                 return ResourceManager.GetString("TXT_SELECT_ORG_UNIT", resourceCulture);
             }
@@ -1571,7 +1580,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_SHORT_ABSENT ähnelt.
         /// </summary>
-        internal static string TXT_SHORT_ABSENT {
+        public static string TXT_SHORT_ABSENT {
             get {
                 return ResourceManager.GetString("TXT_SHORT_ABSENT", resourceCulture);
             }
@@ -1580,7 +1589,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_SHORT_PRESENT ähnelt.
         /// </summary>
-        internal static string TXT_SHORT_PRESENT {
+        public static string TXT_SHORT_PRESENT {
             get {
                 return ResourceManager.GetString("TXT_SHORT_PRESENT", resourceCulture);
             }
@@ -1589,7 +1598,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_SPECIAL_LEAVE ähnelt.
         /// </summary>
-        internal static string TXT_SPECIAL_LEAVE {
+        public static string TXT_SPECIAL_LEAVE {
             get {
                 return ResourceManager.GetString("TXT_SPECIAL_LEAVE", resourceCulture);
             }
@@ -1598,7 +1607,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_STARTEND ähnelt.
         /// </summary>
-        internal static string TXT_STARTEND {
+        public static string TXT_STARTEND {
             get {
                 return ResourceManager.GetString("TXT_STARTEND", resourceCulture);
             }
@@ -1607,7 +1616,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_STATUS ähnelt.
         /// </summary>
-        internal static string TXT_STATUS {
+        public static string TXT_STATUS {
             get {
                 return ResourceManager.GetString("TXT_STATUS", resourceCulture);
             }
@@ -1616,7 +1625,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_TIME_OF_DAY ähnelt.
         /// </summary>
-        internal static string TXT_TIME_OF_DAY {
+        public static string TXT_TIME_OF_DAY {
             get {
                 return ResourceManager.GetString("TXT_TIME_OF_DAY", resourceCulture);
             }
@@ -1625,7 +1634,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_TO ähnelt.
         /// </summary>
-        internal static string TXT_TO {
+        public static string TXT_TO {
             get {
                 return ResourceManager.GetString("TXT_TO", resourceCulture);
             }
@@ -1634,7 +1643,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_USERDEFINEDFIELDS ähnelt.
         /// </summary>
-        internal static string TXT_USERDEFINEDFIELDS {
+        public static string TXT_USERDEFINEDFIELDS {
             get {
                 return ResourceManager.GetString("TXT_USERDEFINEDFIELDS", resourceCulture);
             }
@@ -1643,7 +1652,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_USERNAME ähnelt.
         /// </summary>
-        internal static string TXT_USERNAME {
+        public static string TXT_USERNAME {
             get {
                 return ResourceManager.GetString("TXT_USERNAME", resourceCulture);
             }
@@ -1652,7 +1661,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_VACATION_NOTES ähnelt.
         /// </summary>
-        internal static string TXT_VACATION_NOTES {
+        public static string TXT_VACATION_NOTES {
             get {
                 return ResourceManager.GetString("TXT_VACATION_NOTES", resourceCulture);
             }
@@ -1661,7 +1670,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_WHAT ähnelt.
         /// </summary>
-        internal static string TXT_WHAT {
+        public static string TXT_WHAT {
             get {
                 return ResourceManager.GetString("TXT_WHAT", resourceCulture);
             }
@@ -1670,7 +1679,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_WHO ähnelt.
         /// </summary>
-        internal static string TXT_WHO {
+        public static string TXT_WHO {
             get {
                 return ResourceManager.GetString("TXT_WHO", resourceCulture);
             }
@@ -1679,7 +1688,7 @@ namespace UMWebModul.Resources {
         /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die TXT_WORKDAYS ähnelt.
         /// </summary>
-        internal static string TXT_WORKDAYS {
+        public static string TXT_WORKDAYS {
             get {
                 return ResourceManager.GetString("TXT_WORKDAYS", resourceCulture);
             }

@@ -6,14 +6,10 @@ using EvroLor.Utils;
 using EvroLor.Utils.Data.BL;
 using Evrolor.Common;
 using Evrolor.Common.Core;
-using Evrolor.Common.Core.Projekt;
+using Evrolor.Common.Core.Zeiterfassung;
 using Evrolor.Zeiterfassung.Data;
-using Evrolor.Zeiterfassung.Data.ArbeitszeitApp;
 using Evrolor.Zeiterfassung.Data.Einstellungen;
-using Evrolor.Zeiterfassung.Data.Zeiterfassung;
 using Evrolor.Zeiterfassung.Database;
-using Evrolor.Zeiterfassung.Database.DataAccess;
-using Evrolor.Zeiterfassung.Logic.Service.ArbeitszeitApp;
 
 namespace Evrolor.Zeiterfassung.Logic.Service
 {
@@ -168,7 +164,7 @@ namespace Evrolor.Zeiterfassung.Logic.Service
                 }
                 else if (mitarbeiter.IstHistorischeArbeitszeitAktiv)
                 {
-                    pw = ErmittleArbeitszeitDefinitionMitGueltigkeitAmTag(mitarbeiter.ID, dt.DateTime).BerechnetTimeInMinuten();
+                    pw = (decimal)ErmittleArbeitszeitDefinitionMitGueltigkeitAmTag(mitarbeiter.ID, dt.DateTime).BerechnetTimeInMinuten();
                 }
                 else
                 {
@@ -313,7 +309,7 @@ namespace Evrolor.Zeiterfassung.Logic.Service
                 }
                 else if (mitarbeiter.IstHistorischeArbeitszeitAktiv)
                 {
-                    pw = ErmittleArbeitszeitDefinitionMitGueltigkeitAmTag(absenceUser.ID, dt.DateTime).BerechnetTimeInMinuten();
+                    pw = (decimal)ErmittleArbeitszeitDefinitionMitGueltigkeitAmTag(absenceUser.ID, dt.DateTime).BerechnetTimeInMinuten();
                 }
                 else
                 {
@@ -605,7 +601,7 @@ namespace Evrolor.Zeiterfassung.Logic.Service
                 new DateTimeOffset(DateTimeUtil.GetStartOfDay(referenzTagAnfang), offset);
 
 			DateTimeOffset endeDesTages =
-                new DateTimeOffset(DateTimeUtil.GetEndOfDay(referenzTagAnfang), offset);
+                new DateTimeOffset(DateTimeUtil.GetEndOfDay(referenzTagAnfang).DateTime, offset);
 
 			if (lastTagStempel == null)
 			{
@@ -720,7 +716,7 @@ namespace Evrolor.Zeiterfassung.Logic.Service
 				//anfang des Tages immer eine Sekunde zurück als BIS IHR mit einer sekunde abstand noch zum Kommen gehört
 
 				var endeDesTages =
-                    new DateTimeOffset(DateTimeUtil.GetEndOfDay(referenzTagAnfang), offset);
+                    new DateTimeOffset(DateTimeUtil.GetEndOfDay(referenzTagAnfang).DateTime, offset);
 
 				if (lastTagStempel == null)
 				{
@@ -1658,7 +1654,7 @@ namespace Evrolor.Zeiterfassung.Logic.Service
 						{
 
 							AbschliessbarInfo.GrundAbschlussverhinderung =
-							   AbschlussVerhinderungsgrund.KRITISCHER_FEHLER;
+							   AbschlussVerhinderungsgrund.KritischerFehler;
 
 							AbschliessbarInfo.KritischeFehler.Add(i, dayData);
 							kritFehlervorhanden = 1;
@@ -1688,7 +1684,7 @@ namespace Evrolor.Zeiterfassung.Logic.Service
 								if (timetableAvtionState.Value.IsCountedAsPending())
 								{
 									AbschliessbarInfo.GrundAbschlussverhinderung =
-										  AbschlussVerhinderungsgrund.KRITISCHER_FEHLER;
+										  AbschlussVerhinderungsgrund.KritischerFehler;
 
 									AbschliessbarInfo.KritischeFehler.Add(TimeTableDayIssue.OpenJustifications, dayData);
 
@@ -1723,11 +1719,11 @@ namespace Evrolor.Zeiterfassung.Logic.Service
 		public static ArbeitszeitDefinition ErmittleArbeitszeitDefinitionMitGueltigkeitAmTag(ulong userId, DateTime tag)
 		{
 			// Serialized on the shared AZDef lock together with other users of that cache.
-			lock (DBCache.Instance.AZDef_lock)
+			lock (Database.DBCache.Instance.AZDef_lock)
 			{
 				ArbeitszeitDefinition azDef = new ArbeitszeitDefinition();
 
-				int dotw = ArbeitszeitDefinition.TransformToWorkWeekDay(tag.DayOfWeek);
+				var dotw = ArbeitszeitDefinition.TransformToWorkWeekDay(tag.DayOfWeek);
 
 				var AZDefS = ArbeitstagDB.ErmittleArbeitszeitDefinitionFuerTagUndMitarbeiter(userId, dotw);
 

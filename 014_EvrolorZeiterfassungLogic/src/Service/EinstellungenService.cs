@@ -6,15 +6,12 @@ using System.Globalization;
 using System.Linq;
 using Evrolor.Common;
 using Evrolor.Zeiterfassung.Data;
-using Evrolor.Zeiterfassung.Data.Berechtigung;
 using Evrolor.Zeiterfassung.Data.Einstellungen;
 using Evrolor.Zeiterfassung.Database;
 using EvroLor.Utils;
 using EvroLor.Utils.Data.BL;
 using Evrolor.Zeiterfassung.Database.Common;
 using System.Data;
-using EvrolorUtils;
-using Evrolor.Zeiterfassung.Database.Urlaubsmanager;
 using EvroLor.UserManagement;
 
 namespace Evrolor.Zeiterfassung.Logic.Service
@@ -128,7 +125,7 @@ namespace Evrolor.Zeiterfassung.Logic.Service
                 result = new MitarbeiterEinstellungen();
             }
 
-            StringHashMap dbData = GetEinstellungenFuerKontext(kontextId, kontextTyp);
+            StringHashMapText dbData = new StringHashMapText(GetEinstellungenFuerKontext(kontextId, kontextTyp));
 
             // In temp mode the inheritance switches come from the caller, so an unsaved choice in
             // the UI can be previewed without reading the stored switches.
@@ -829,22 +826,22 @@ namespace Evrolor.Zeiterfassung.Logic.Service
         public static List<PausenabzugDefinition> GetPausenDefinitionOfMitarbeiter(ulong userId, DateTime tagesdatum)
         {
             List<PausenabzugDefinition> defsAlternativen;
-            if (DBCache.Instance.PauseDefinitioCache.Exists(a => a.Key == userId))
+            if (Database.DBCache.Instance.PauseDefinitioCache.Exists(a => a.Key == userId))
             {
-                defsAlternativen = DBCache.Instance.PauseDefinitioCache.Find(a => a.Key == userId).Value;
+                defsAlternativen = Database.DBCache.Instance.PauseDefinitioCache.Find(a => a.Key == userId).Value;
             }
             else
             {
                 MitarbeiterEinstellungen mitarbeiterEinstellungen = MitarbeiterService.GetMitarbeiterEinstellungen(userId, false);
 
-                PausenabzugArt pausenabzugArt = PausenabzugArt.Standard;
+                PausenabzugArt pausenabzugArt = PausenabzugArt.STANDARD;
                 if (mitarbeiterEinstellungen.Jugendlicher)
                 {
-                    pausenabzugArt = PausenabzugArt.Jugendliche;
+                    pausenabzugArt = PausenabzugArt.JUGENDLICHEN;
                 }
                 else
                 {
-                    pausenabzugArt = PausenabzugArt.Standard;
+                    pausenabzugArt = PausenabzugArt.STANDARD;
                 }
 
 
@@ -870,7 +867,7 @@ namespace Evrolor.Zeiterfassung.Logic.Service
 
                 // The unfiltered list is cached so that later calls for other days can filter it
                 // again by their own date.
-                DBCache.Instance.PauseDefinitioCache.Add(new KeyValuePair<ulong, List<PausenabzugDefinition>>(userId, defsAlternativen));
+                Database.DBCache.Instance.PauseDefinitioCache.Add(new KeyValuePair<ulong, List<PausenabzugDefinition>>(userId, defsAlternativen));
             }
 
             // Only definitions already valid on the given day remain; several versions of one step

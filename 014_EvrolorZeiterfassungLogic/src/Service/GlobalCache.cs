@@ -8,7 +8,6 @@ using System;
 using System.Collections.Generic;
 using System.Collections.Concurrent;
 using Evrolor.Common.Core;
-using Evrolor.Zeiterfassung.Logic.Service.Abhaengigkeiten;
 using Evrolor.Common;
 
 namespace Evrolor.Zeiterfassung.Logic.Service

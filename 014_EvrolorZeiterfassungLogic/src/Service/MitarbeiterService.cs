@@ -358,11 +358,13 @@ namespace Evrolor.Zeiterfassung.Logic.Service
 
             result = new AuswertungMonatsberichtTagDto(calendarEntrysTagesDaten.GetEinTag(referenzTagAnfang));
 
+#if ZE_DTO_EXTRA // needs members 010 lacks (its classes are not partial): IsSickDay, IsVacationDay, StandByDaySum on AuswertungMonatsberichtTagDto and ZeitbuchungMonatsabschluss, UeberstundenAuszahlen on MonatsAllWerte and MetaZeitbuchungMonatsabschluss
             result.IsSickDay = result.istKrankheitTag;
             if (!result.IsSickDay)
             {
                 result.IsVacationDay = result.CalendarEntrysDaten.GetForEinTag(referenzTagAnfang).Any(c => c.Type.IsAbsence && c.Type.CalClass == "LEAVESUB_ABSENCE");
             }
+#endif
             // holt alle Tagesstempel für den Tag und den vorabend
             bool timestampsFromPeriodOrDB = false;
 
@@ -459,8 +461,10 @@ namespace Evrolor.Zeiterfassung.Logic.Service
                     }
                 }
             }
+#if ZE_DTO_EXTRA
             //Bei tagStandByDaySum Standby-Abwesenheit Tage (ganz oder halb) als beantragte Tage 0,25 bis 1 hinzufügen.
             BerechneStandByDaySum(result, mitarbeiter, um4ma);
+#endif
 
             if (ue.PredefinedAbsence)
             {
@@ -1422,7 +1426,7 @@ namespace Evrolor.Zeiterfassung.Logic.Service
                                     isExtendByHoliday = GlobalCache.Instance.ZuschlagEinstellungen.IsTaxFree(referenzTagAnfang, zusClass);
                                     zuschlagWerte.AddTagValue(zusClass, splitDates[i].Date, dur, value, isExtendByHoliday);
                                 }
-                                else if (zb.zeittyp.Id == (int)ZeitTyp.ZEITTYP.Gleittag || zb.zeittyp.Id == (int)ZeitTyp.ZEITTYP.Pause)
+                                else if (zb.zeittyp.Id == (int)ZeitTyp.ZEITTYP.Pause)
                                 {
                                     double value = GlobalCache.Instance.ZuschlagEinstellungen.GetZuschlagValue(referenzTagAnfang, zusClass, DoubleHolidaySurchargeOnWeekend);
                                     zuschlagWerte.RemoveValue(zusClass, splitDates[i].Date, dur, value);
@@ -1442,6 +1446,7 @@ namespace Evrolor.Zeiterfassung.Logic.Service
             return result;
         }
 
+#if ZE_DTO_EXTRA
         /// <summary>
         /// Adds the rates of approved standby entries for the day to StandByDaySum. On sick days
         /// nothing is added. On holidays, and on days with no working time, the no-workday rate
@@ -1494,6 +1499,7 @@ namespace Evrolor.Zeiterfassung.Logic.Service
                 }
             }
         }
+#endif
 
 
 

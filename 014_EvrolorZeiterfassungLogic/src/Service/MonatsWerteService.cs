@@ -1,4 +1,3 @@
-using Evrolor.Zeiterfassung.Data.Berichte;
 using System;
 using Evrolor.Zeiterfassung.Data;
 using Evrolor.Common;

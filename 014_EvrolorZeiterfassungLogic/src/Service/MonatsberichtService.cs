@@ -1,36 +1,25 @@
 using System;
 using System.Collections.Generic;
 using Stimulsoft.Report;
-using Evrolor.Zeiterfassung.Common;
 using Evrolor.Zeiterfassung.Data;
 using Evrolor.Zeiterfassung.Data.Einstellungen;
 using Evrolor.Zeiterfassung.Database;
-using Evrolor.Zeiterfassung.Logic.BusinessFacade;
-using Evrolor.Zeiterfassung.Logic.PlanService;
 using Stimulsoft.Report.Export;
 using EvroLor.Utils;
 using Evrolor.Common;
 using EvroLor.UserManagement;
+using OrganisationalUnit = EvroLor.UserManagement.OrganisationalUnit;
 using Evrolor.Common.Core;
 using System.Data;
 using Evrolor.Zeiterfassung.Data.Auswertungen;
 using Evrolor.Zeiterfassung.Data.Overtime;
 using EvroLor.Utils.Data;
 using Evrolor.Common.Core.Zeiterfassung.Berichte;
-using Evrolor.Zeiterfassung.Database.AbsenceManagement;
-using Evrolor.Zeiterfassung.Database.UserManagement;
-using EvroLor.Commons.Database.Connection.RessourceLock;
 using System.IO;
 using System.Collections.ObjectModel;
 using System.Linq;
 using System.Globalization;
 using System.Text;
-using EvroLor.Commons.Database.Query.Parameter;
-using Evrolor.Zeiterfassung.Database.Transactions;
-using EvroLor.Commons.Database.Connection;
-using EvroLor.UserManagement.DataAccess;
-using EvroLor.AbsenceManagement.DataAccess.RevisionDto;
-using EvroLor.CommonDatabase.DataAccess;
 
 namespace Evrolor.Zeiterfassung.Logic.Service
 {
@@ -665,8 +654,10 @@ namespace Evrolor.Zeiterfassung.Logic.Service
             double? ueberstundenKontoMax = MitarbeiterService.GetUeberstundenKontoMaxDesMitarbeiters(mitarbeiter.ID);
             retWerte.UeberstundenkontoMax = ueberstundenKontoMax;
 
+#if ZE_DTO_EXTRA // needs members 010 lacks (its classes are not partial): IsSickDay, IsVacationDay, StandByDaySum on AuswertungMonatsberichtTagDto and ZeitbuchungMonatsabschluss, UeberstundenAuszahlen on MonatsAllWerte and MetaZeitbuchungMonatsabschluss
             bool ueberstundenAuszahlen = MitarbeiterService.GetUeberstundenAuszahlenDesMitarbeiters(mitarbeiter.ID);
             retWerte.UeberstundenAuszahlen = ueberstundenAuszahlen;
+#endif
             double? ueberstundenMax = MitarbeiterService.GetUeberstundenMaxDesMitarbeiters(mitarbeiter.ID);
             retWerte.UeberstundenMax = ueberstundenMax;
 
@@ -827,14 +818,14 @@ namespace Evrolor.Zeiterfassung.Logic.Service
             DateTimeOffset? tagStempelNachMaxArbeitzeitWennIstStempelImTagNach = null;
             if (isWholeMonth)
             {
-                endeDesTages = new DateTimeOffset(DateTimeUtil.GetEndOfDay(new DateTime(tag.Year, tag.Month, DateTime.DaysInMonth(tag.Year, tag.Month))), lokalOffset);
+                endeDesTages = new DateTimeOffset(DateTimeUtil.GetEndOfDay(new DateTime(tag.Year, tag.Month, DateTime.DaysInMonth(tag.Year, tag.Month))).DateTime, lokalOffset);
                 //Wir starten einen Tag früher, weil wir am 16.01. auch den Stempel des 15.01. benötigen
                 anfangDesTages = anfangDesTages.AddDays(-1);
                 endeDesTages = endeDesTages.AddDays(1);
             }
             else
             {
-                endeDesTages = new DateTimeOffset(DateTimeUtil.GetEndOfDay(tag), lokalOffset);
+                endeDesTages = new DateTimeOffset(DateTimeUtil.GetEndOfDay(tag).DateTime, lokalOffset);
             }
 
 
@@ -1546,14 +1537,14 @@ namespace Evrolor.Zeiterfassung.Logic.Service
 
 
                         rowInfo[String.Format("ZuschlagName_{0}", id)] = "    " + cds;
-                        var rtest1 = TimeSpanUtil.getTimeSpanStundenFormatted(item.Value, localCulture, industrieZeit);
+                        var rtest1 = TimeSpanUtil.getTimespanFormatted(item.Value, industrieZeit);
                         var ch = monatsbericht.ZuschlagWerte.GetZuschlagCombOfMonatOfProzent(item.Comb, monat, false);
                         var chf = monatsbericht.ZuschlagWerte.GetZuschlagCombOfMonatOfProzent(item.Comb, monat, true);
 
                         // Zero amounts are shown as empty cells, not as a formatted zero.
                         if (ch != new TimeSpan())
                         {
-                            cha = TimeSpanUtil.getTimeSpanStundenFormatted(ch, localCulture, industrieZeit);
+                            cha = TimeSpanUtil.getTimespanFormatted(ch, industrieZeit);
                         }
                         else
                         {
@@ -1562,7 +1553,7 @@ namespace Evrolor.Zeiterfassung.Logic.Service
 
                         if (chf != new TimeSpan())
                         {
-                            chff = TimeSpanUtil.getTimeSpanStundenFormatted(chf, localCulture, industrieZeit);
+                            chff = TimeSpanUtil.getTimespanFormatted(chf, industrieZeit);
                         }
                         else
                         {
@@ -1584,8 +1575,8 @@ namespace Evrolor.Zeiterfassung.Logic.Service
                 // balance. With all 12 combinations set, that is 12 + 6 = 18 slots.
                 rowInfo[String.Format("ZuschlagName_{0}", id)] = "Zwischensaldo:";
                 cds = "";
-                cha = TimeSpanUtil.getTimeSpanStundenFormatted(monatsbericht.ZuschlagWerte.GetSumOfMonatOfProzent(monat, false), localCulture, industrieZeit);
-                chff = TimeSpanUtil.getTimeSpanStundenFormatted(monatsbericht.ZuschlagWerte.GetSumOfMonatOfProzent(monat, true), localCulture, industrieZeit);
+                cha = TimeSpanUtil.getTimespanFormatted(monatsbericht.ZuschlagWerte.GetSumOfMonatOfProzent(monat, false), industrieZeit);
+                chff = TimeSpanUtil.getTimespanFormatted(monatsbericht.ZuschlagWerte.GetSumOfMonatOfProzent(monat, true), industrieZeit);
                 rowInfo[String.Format("ZuschlagWerte_{0}", id)] = cds;
                 rowInfo[String.Format("ZuschlagWerte2_{0}", id)] = cha;
                 rowInfo[String.Format("ZuschlagWerte3_{0}", id)] = chff;
@@ -1600,14 +1591,14 @@ namespace Evrolor.Zeiterfassung.Logic.Service
                 cds = "";
                 if (monatsbericht.ZuschlageZahlungTax != 0)
                 {
-                    cha = TimeSpanUtil.getTimeSpanStundenFormatted(TimeSpan.FromHours(monatsbericht.ZuschlageZahlungTax), localCulture, industrieZeit);
+                    cha = TimeSpanUtil.getTimespanFormatted(TimeSpan.FromHours(monatsbericht.ZuschlageZahlungTax), industrieZeit);
                 }else
                 {
                     cha = "";
                 }
                 if (monatsbericht.ZuschlageZahlungTaxFree != 0)
                 {
-                    chff = TimeSpanUtil.getTimeSpanStundenFormatted(TimeSpan.FromHours(monatsbericht.ZuschlageZahlungTaxFree), localCulture, industrieZeit);
+                    chff = TimeSpanUtil.getTimespanFormatted(TimeSpan.FromHours(monatsbericht.ZuschlageZahlungTaxFree), industrieZeit);
                 }
                 else
                 {
@@ -1623,7 +1614,7 @@ namespace Evrolor.Zeiterfassung.Logic.Service
                 cds = "";
                 if (monatsbericht.UeberstundenAusZuschlageTax != 0)
                 {
-                    cha = TimeSpanUtil.getTimeSpanStundenFormatted(TimeSpan.FromHours(monatsbericht.UeberstundenAusZuschlageTax), localCulture, industrieZeit);
+                    cha = TimeSpanUtil.getTimespanFormatted(TimeSpan.FromHours(monatsbericht.UeberstundenAusZuschlageTax), industrieZeit);
                 }
                 else
                 {
@@ -1631,7 +1622,7 @@ namespace Evrolor.Zeiterfassung.Logic.Service
                 }
                 if (monatsbericht.UeberstundenAusZuschlageTaxFree != 0)
                 {
-                    chff = TimeSpanUtil.getTimeSpanStundenFormatted(TimeSpan.FromHours(monatsbericht.UeberstundenAusZuschlageTaxFree), localCulture, industrieZeit);
+                    chff = TimeSpanUtil.getTimespanFormatted(TimeSpan.FromHours(monatsbericht.UeberstundenAusZuschlageTaxFree), industrieZeit);
                 }
                 else
                 {
@@ -1645,8 +1636,8 @@ namespace Evrolor.Zeiterfassung.Logic.Service
                 rowInfo[String.Format("ZuschlagName_{0}", id)] = "Monatssaldo:";
 
                 cds = "";
-                cha = TimeSpanUtil.getTimeSpanStundenFormatted(zsu, localCulture, industrieZeit);
-                chff = TimeSpanUtil.getTimeSpanStundenFormatted(zsuf, localCulture, industrieZeit);
+                cha = TimeSpanUtil.getTimespanFormatted(zsu, industrieZeit);
+                chff = TimeSpanUtil.getTimespanFormatted(zsuf, industrieZeit);
                 rowInfo[String.Format("ZuschlagWerte_{0}", id)] = cds;
                 rowInfo[String.Format("ZuschlagWerte2_{0}", id)] = cha;
                 rowInfo[String.Format("ZuschlagWerte3_{0}", id)] = chff;
@@ -1656,8 +1647,8 @@ namespace Evrolor.Zeiterfassung.Logic.Service
                 {
                     rowInfo[String.Format("ZuschlagName_{0}", id)] = "Übertrag Vormonate:";
                     cds = "";
-                    cha = TimeSpanUtil.getTimeSpanStundenFormatted(monatsbericht.ZuschlagWerte.VorMonatTax, localCulture, industrieZeit);
-                    chff = TimeSpanUtil.getTimeSpanStundenFormatted(monatsbericht.ZuschlagWerte.VorMonatTaxFree, localCulture, industrieZeit);
+                    cha = TimeSpanUtil.getTimespanFormatted(monatsbericht.ZuschlagWerte.VorMonatTax, industrieZeit);
+                    chff = TimeSpanUtil.getTimespanFormatted(monatsbericht.ZuschlagWerte.VorMonatTaxFree, industrieZeit);
 
                     rowInfo[String.Format("ZuschlagWerte_{0}", id)] = cds;
                     rowInfo[String.Format("ZuschlagWerte2_{0}", id)] = cha;
@@ -1668,8 +1659,8 @@ namespace Evrolor.Zeiterfassung.Logic.Service
                     cds = "";
                     // The overall balance adds the previous month's surcharge balance to the month
                     // balance. Example: 5 h + 4 h = 9 h.
-                    cha = TimeSpanUtil.getTimeSpanStundenFormatted(zsu + monatsbericht.ZuschlagWerte.VorMonatTax, localCulture, industrieZeit);
-                    chff = TimeSpanUtil.getTimeSpanStundenFormatted(zsuf + monatsbericht.ZuschlagWerte.VorMonatTaxFree, localCulture, industrieZeit);
+                    cha = TimeSpanUtil.getTimespanFormatted(zsu + monatsbericht.ZuschlagWerte.VorMonatTax, industrieZeit);
+                    chff = TimeSpanUtil.getTimespanFormatted(zsuf + monatsbericht.ZuschlagWerte.VorMonatTaxFree, industrieZeit);
                     rowInfo[String.Format("ZuschlagWerte_{0}", id)] = cds;
                     rowInfo[String.Format("ZuschlagWerte2_{0}", id)] = cha;
                     rowInfo[String.Format("ZuschlagWerte3_{0}", id)] = chff;
@@ -1789,8 +1780,8 @@ namespace Evrolor.Zeiterfassung.Logic.Service
                 if (monatsbericht.vyInfo == null)
                 {
                     var userlocal = SingletoneUM4.Instance.am.GetUser(mitarbeiter.ID, true, true, true, false, false, 1);
-                    bool created;
-                    SingletoneUM4.Instance.am.EnsureVacationYearForUser(userlocal, monat.Year, out created);
+                    bool created = false;
+                    SingletoneUM4.Instance.am.EnsureVacationYearForUser(userlocal, monat.Year, ref created);
 
                     monatsbericht.vyInfo = SingletoneUM4.Instance.am.GetVacationYearStatisticsForUserWithID(mitarbeiter.ID,monat.Year, monat.AddMonths(1).AddDays(-1));
                 }

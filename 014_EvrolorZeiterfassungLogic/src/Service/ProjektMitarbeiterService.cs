@@ -1,6 +1,7 @@
 using Evrolor.Zeiterfassung.Data;
 using Evrolor.Zeiterfassung.Database;
 using EvroLor.UserManagement;
+using User = EvroLor.UserManagement.User;
 using EvroLor.Utils.Data.BL;
 using System.Collections.Generic;
 

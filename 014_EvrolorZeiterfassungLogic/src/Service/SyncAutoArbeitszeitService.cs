@@ -3,6 +3,7 @@ using Evrolor.Common.Core;
 using Evrolor.Zeiterfassung.Data;
 using Evrolor.Zeiterfassung.Database;
 using EvroLor.UserManagement;
+using User = EvroLor.UserManagement.User;
 using EvroLor.Utils;
 using EvroLor.Utils.Data.BL;
 using System;
@@ -23,7 +24,7 @@ namespace Evrolor.Zeiterfassung.Logic.Service
       // Datum des Tages als Anfang des Tages
       var referenzTagAnfang = new DateTime(tag.Year, tag.Month, tag.Day, 0, 0, 0, 0);
 
-      var absenceUser = SingletoneUM4.Instance.am.GetUser(mitarbeiterId, loadSettings: false, loadDisplaySettings: true, loadDefaultCalendarParameters: false, loadNotificationSettings: false, getDayInformation: true);
+      var absenceUser = SingletoneUM4.Instance.am.GetUser(mitarbeiterId);
 
       var istZeiterfassungAktiv = GlobalService.IsZeiterfassungAktiviert();
       DateTimeOffset? zeiterfassungAbTag = GlobalService.GetZeiterfassungAktivSeit();
@@ -114,7 +115,7 @@ namespace Evrolor.Zeiterfassung.Logic.Service
       {
         // No stored working time exists for this booking, so -1 and zero spans are passed to the
         // break calculation.
-        Int64 arbeitszeitIdAmTag = -1;
+        int arbeitszeitIdAmTag = -1;
         TimeSpan arbeitszeit = new TimeSpan();
         double ArbeitszeitBerechnet = 0.0;
         TimeSpan? timeToTheNextPause = null; // macht genau das was der name sagt

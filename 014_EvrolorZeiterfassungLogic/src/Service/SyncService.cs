@@ -20,15 +20,15 @@ namespace Evrolor.Zeiterfassung.Logic.Service
             var globalCache = GlobalCache.Instance;
             // The global settings are reloaded into the cache on every run, so changes made since
             // the previous run apply to this check.
-            globalCache.GlobaleEinstellungen = EinstellungenService.ErmittleEinstellungen(0, KontextTyp.Global, false, false);
+            globalCache.GlobaleEinstellungen = (Data.Einstellungen.GlobaleEinstellungen)EinstellungenService.ErmittleEinstellungen(0, KontextTyp.Global, false, false);
 
             List<User> allUsers = MitarbeiterService.GetVisibleUsers();
             AppLogManager.Info("##### Prüfung der Ereignisse für " + zeitpunkt.ToLocalTime().ToString() + " bis " + zeitpunkt.Hour + ":" + zeitpunkt.Minute + " Uhr ...");
 
             foreach (User user in allUsers)
             {
-                DateTimeOffset letzteTagpruefung = EinstellungenService.GetLetzteTagpruefungFuerMitarbeiter(user.ID);
-                AppLogManager.Info("Prüfung der Ereignisse für Mitarbeiter" + (user.Gender != Gender.Male ? "in" : "") + " " + user.FullName + " zw. " + letzteTagpruefung.ToLocalTime().ToString() + " und " + zeitpunkt.ToLocalTime().ToString()
+                DateTimeOffset letzteTagpruefung = EinstellungenService.GetLetzteTagpruefungFuerMitarbeiter((ulong)user.ID);
+                AppLogManager.Info("Prüfung der Ereignisse für Mitarbeiter" + (user.Gender != EvroLor.UserManagement.Gender.male ? "in" : "") + " " + user.FullName + " zw. " + letzteTagpruefung.ToLocalTime().ToString() + " und " + zeitpunkt.ToLocalTime().ToString()
                     );
 
                 var tableData = ArbeitstagService.GetWorkDayDataForTimeIntervalShortTerm(user, letzteTagpruefung, zeitpunkt, true);
@@ -58,7 +58,7 @@ namespace Evrolor.Zeiterfassung.Logic.Service
                 }
 
                 // Prüfung abgeschlossen: Speichere Tagesprüfung
-                EinstellungenService.LetzteTagpruefungSpeichern(user.ID, zeitpunkt);
+                EinstellungenService.LetzteTagpruefungSpeichern((ulong)user.ID, zeitpunkt);
             }
         }
 
@@ -72,7 +72,7 @@ namespace Evrolor.Zeiterfassung.Logic.Service
             List<User> allUsers = MitarbeiterService.GetVisibleUsers();
             foreach (User user in allUsers)
             {
-                DateTimeOffset letzteNachtpruefung = EinstellungenService.GetLetzteNachtpruefungFuerMitarbeiter(user.ID);
+                DateTimeOffset letzteNachtpruefung = EinstellungenService.GetLetzteNachtpruefungFuerMitarbeiter((ulong)user.ID);
                 bool isNachtpruefungNotwendig = false;
                 if (letzteNachtpruefung > DateTimeOffset.MinValue)
                 {
@@ -118,7 +118,7 @@ namespace Evrolor.Zeiterfassung.Logic.Service
                     }
 
                     // Prüfung abgeschlossen: Speichere Tagesprüfung
-                    EinstellungenService.LetzteNachtpruefungSpeichern(user.ID, tag);
+                    EinstellungenService.LetzteNachtpruefungSpeichern((ulong)user.ID, tag);
                 }
             }
         }

@@ -1,23 +1,18 @@
-using EvroLor.Database.Persistence;
 using EvroLor.Utils;
 using EvroLor.Utils.Data;
 using EvroLor.Utils.Data.BL;
-using EvrolorUtils;
 using Evrolor.Common;
 using Evrolor.Common.Collections;
 using Evrolor.Common.Core;
-using Evrolor.Common.Core.Components;
-using Evrolor.Common.Core.Services;
 using Evrolor.Common.Core.Zeiterfassung;
-using Evrolor.Zeiterfassung.Database.Persistence;
 using Evrolor.Zeiterfassung.Data;
 using Evrolor.Zeiterfassung.Data.Einstellungen;
 using Evrolor.Zeiterfassung.Data.Exceptions;
 using Evrolor.Zeiterfassung.Data.Overtime;
-using Evrolor.Zeiterfassung.Data.Prognose;
 using Evrolor.Zeiterfassung.Database;
 using EvroLor.AbsenceManagement;
 using EvroLor.UserManagement;
+using OrganisationalUnit = EvroLor.UserManagement.OrganisationalUnit;
 using System;
 using System.Collections.Generic;
 
@@ -258,8 +253,8 @@ public class UeberstundenService
             if (buchungIndex == 0)
             {
               monatsabschluss.Hinweis = UeberstundenService.GetHinweis(monatsberichtTag, zeitbuchung);
-              monatsabschluss.AbwesenheitDetail = monatsberichtTag.AbwesenheitsdetailsKummuliert();
-              monatsabschluss.AnwesenheitDetail = monatsberichtTag.AnwesenheitsEntryDetailsKumuliert();
+              monatsabschluss.AbwesenheitDetail = monatsberichtTag.AbwesenheitsdetailsKummuliert(null);
+              monatsabschluss.AnwesenheitDetail = monatsberichtTag.AnwesenheitsEntryDetailsKumuliert(null);
               monatsabschluss.TotalAbgefeiert = monatsberichtTag.TotalAbgefeiert;
               monatsabschluss.TotalAusgezahlt = monatsberichtTag.TotalAusgezahlt;
               monatsabschluss.TotalGutschrift = monatsberichtTag.TotalGutschrift;
@@ -282,9 +277,11 @@ public class UeberstundenService
             monatsabschluss.Zeittyp = zeitbuchung.zeittyp.Id;
             monatsabschluss.Zeittyptext = zeitbuchung.zeittyp.Bezeichnung;
             monatsabschluss.IsKorrektur = zeitbuchung.korrekturbuchung;
+#if ZE_DTO_EXTRA // needs members 010 lacks (its classes are not partial): IsSickDay, IsVacationDay, StandByDaySum on AuswertungMonatsberichtTagDto and ZeitbuchungMonatsabschluss, UeberstundenAuszahlen on MonatsAllWerte and MetaZeitbuchungMonatsabschluss
             monatsabschluss.StandByDaySum = monatsberichtTag.StandByDaySum;
             monatsabschluss.IsSickDay = monatsberichtTag.IsSickDay;
             monatsabschluss.IsVacationDay = monatsberichtTag.IsVacationDay;
+#endif
             list.Add(monatsabschluss);
           }
         }
@@ -293,8 +290,8 @@ public class UeberstundenService
           ZeitbuchungMonatsabschluss monatsabschluss = new ZeitbuchungMonatsabschluss()
           {
             Hinweis = UeberstundenService.GetHinweis(monatsberichtTag, (Zeitbuchung) null),
-            AbwesenheitDetail = monatsberichtTag.AbwesenheitsdetailsKummuliert(),
-            AnwesenheitDetail = monatsberichtTag.AnwesenheitsEntryDetailsKumuliert(),
+            AbwesenheitDetail = monatsberichtTag.AbwesenheitsdetailsKummuliert(null),
+            AnwesenheitDetail = monatsberichtTag.AnwesenheitsEntryDetailsKumuliert(null),
             TotalAbgefeiert = monatsberichtTag.TotalAbgefeiert,
             TotalAusgezahlt = monatsberichtTag.TotalAusgezahlt,
             TotalGutschrift = monatsberichtTag.TotalGutschrift,
@@ -307,9 +304,11 @@ public class UeberstundenService
             Anwesenheit = monatsberichtTag.anwesenheit,
             Abwesenheit = monatsberichtTag.abwesenheit,
             feiertagName = monatsberichtTag.FeiertagName,
+#if ZE_DTO_EXTRA
             StandByDaySum = monatsberichtTag.StandByDaySum,
             IsSickDay = monatsberichtTag.IsSickDay,
             IsVacationDay = monatsberichtTag.IsVacationDay
+#endif
           };
           list.Add(monatsabschluss);
         }
@@ -347,7 +346,9 @@ public class UeberstundenService
       metaMonatsabschluss.UeberstundenGekappt = monatsberichtTageEinzeln.Gekappt;
       if (monatsberichtTageEinzeln.UeberstundenkontoMax.HasValue)
         metaMonatsabschluss.UeberstundenktoMax = new double?(monatsberichtTageEinzeln.UeberstundenkontoMax.Value);
+#if ZE_DTO_EXTRA
       metaMonatsabschluss.UeberstundenAuszahlen = monatsberichtTageEinzeln.UeberstundenAuszahlen;
+#endif
       metaMonatsabschluss.UeberstundenktoIsGek = monatsberichtTageEinzeln.IstVerfall_KontoMax;
       metaMonatsabschluss.UeberstundenktoGekRest = monatsberichtTageEinzeln.Verfall_KontoMax;
       metaMonatsabschluss.UeberstundenAuszAZ = monatsberichtTageEinzeln.UeberstundenAusbezahlt;

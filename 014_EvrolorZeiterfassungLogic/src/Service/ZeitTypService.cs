@@ -54,9 +54,9 @@ namespace Evrolor.Zeiterfassung.Logic.Service
                 {
                     // Only types that are both assigned to the customer and bookable by the user
                     // are returned.
-                    if (zeitTypenUser.Contains(artikel))
+                    if (zeitTypenUser.Exists(t => t.ID == artikel.ID))
                     {
-                        zeitArten.Add(artikel);
+                        zeitArten.Add(zeitTypenUser.Find(t => t.ID == artikel.ID));
                     }
                 }
             }

@@ -93,6 +93,7 @@ namespace UMWebModul.Controllers
 
             TempData["entryPeriod"] = collection["EntryPeriod"];
             TempData["dateStart"] = collection["datepickerStart"];
+            bool dateInvalid = false;
             DateTime dateStart = DateTime.Now;
 
             try
@@ -104,7 +105,11 @@ namespace UMWebModul.Controllers
             }
             catch
             {
-                dateStart = DateTime.ParseExact(TempData["dateStart"].ToString(), "dd.MM.yyyy", CultureInfo.InvariantCulture);
+                if (!DateTime.TryParseExact(Convert.ToString(TempData["dateStart"]), "dd.MM.yyyy", CultureInfo.InvariantCulture, DateTimeStyles.None, out dateStart))
+                {
+                    dateStart = DateTime.Now;
+                    dateInvalid = true;
+                }
             }
 
             TempData["dateStart"] = dateStart.ToShortDateString();
@@ -123,7 +128,11 @@ namespace UMWebModul.Controllers
             }
             catch
             {
-                dateEnd = DateTime.ParseExact(TempData["dateEnd"].ToString(), "dd.MM.yyyy", CultureInfo.InvariantCulture);
+                if (!DateTime.TryParseExact(Convert.ToString(TempData["dateEnd"]), "dd.MM.yyyy", CultureInfo.InvariantCulture, DateTimeStyles.None, out dateEnd))
+                {
+                    dateEnd = DateTime.Now;
+                    dateInvalid = true;
+                }
             }
 
             TempData["dateEnd"] = dateEnd.ToShortDateString();
@@ -165,7 +174,11 @@ namespace UMWebModul.Controllers
             }
             catch
             {
-                dateOvertime = DateTime.ParseExact(TempData["dateOvertime"].ToString(), "dd.MM.yyyy", CultureInfo.InvariantCulture);
+                if (!DateTime.TryParseExact(Convert.ToString(TempData["dateOvertime"]), "dd.MM.yyyy", CultureInfo.InvariantCulture, DateTimeStyles.None, out dateOvertime))
+                {
+                    dateOvertime = DateTime.Now;
+                    dateInvalid = true;
+                }
             }
 
             TempData["dateOvertime"] = dateOvertime.ToShortDateString();
@@ -208,6 +221,15 @@ namespace UMWebModul.Controllers
             mgr.PersonalLizenz = SingletonBusinessFacade.Instance.IsPersonalModulAktiviert() || mgr.EnabledModules.Contains("PERSONAL");
 
             TempData["msg"] = null;
+
+            // A date field left empty or not a date: nothing is checked or submitted, the form says so.
+            if (dateInvalid && (collection["btnProof"] != null || collection["btnApprove"] != null || collection["btnOkApprove"] != null))
+            {
+                TempData["msg"] = Resource.MESSAGE_ERROR + "<br/>" + Resource.MSG_DATE_INVALID + "<br/>";
+                TempData["ShowEntryMessage"] = true;
+                TempData["ShowButtonCancel"] = true;
+                return RedirectToAction("Index");
+            }
 
             if (collection["btnProof"] != null)
             {
@@ -331,6 +353,9 @@ namespace UMWebModul.Controllers
             foreach (ActionMessageEX amx in messagelist)
             {
 
+                // The manager's finer kinds (mail notes, leave warnings...) count as the four the form knows.
+                AType kind = amx.ActionType >= AType.Error ? AType.Error : amx.ActionType >= AType.Warning ? AType.Warning
+                    : amx.ActionType >= AType.Question ? AType.Question : AType.Information;
                 if (compiletext != amx.LongText && ((string)TempData["msg"]).IndexOf(amx.LongText) == -1)
                 {
                     compiletext = amx.LongText;
@@ -348,7 +373,7 @@ namespace UMWebModul.Controllers
                             Session["Stellvertretung"] = amx.ShortText;
                         }
 
-                        switch (amx.ActionType)
+                        switch (kind)
                         {
                             case AType.Error:
                                 TempData["msg"] += Resource.MESSAGE_ERROR + "<br/> " + amx.AssociatedUser.UserFullName + ": " + amx.LongText + "<br/><br/>";
@@ -367,12 +392,12 @@ namespace UMWebModul.Controllers
                                 break;
                         }
                     }
-                    if (amx.ActionType > actionStatus)
+                    if (kind > actionStatus)
                     {
                         TempData["ShowButtonYesNo"] = null;
                         TempData["ShowButtonOK"] = null;
 
-                        switch (amx.ActionType)
+                        switch (kind)
                         {
                             case AType.Error:
                                 TempData["ShowButtonOK"] = true;
@@ -388,7 +413,7 @@ namespace UMWebModul.Controllers
                                 TempData["ShowButtonOK"] = true;
                                 break;
                         }
-                        actionStatus = amx.ActionType;
+                        actionStatus = kind;
                     }
 
                     if (amx.dontAskTyp == ActionMessageTyp.ALREADY_EXISTS_OWN_ENTRY || amx.dontAskTyp == ActionMessageTyp.ALREADY_EXISTS_ENTRY)
@@ -936,7 +961,7 @@ namespace UMWebModul.Controllers
                         if (calEntryTypes[i].Visible != null)
                         {
                             // is this entryTypeVisable
-                            if ((calEntryTypes[i].Visible != false) || ((LoggedUser)mgr.LoggedUser).HasAuthorisation("UM_ENTRY_CHANGE_DEACTIVATED"))
+                            if ((calEntryTypes[i].Visible != false) || mgr.LoggedUser.HasAuthorisation("UM_ENTRY_CHANGE_DEACTIVATED"))
                             {
                                 // will the user need overtimehours?
                                 if (isUserOverTime)

@@ -6,8 +6,6 @@ using System.Web.Mvc;
 using EvroLor.AbsenceManagement;
 using EvroLor.UserManagement;
 using EvroLor.Utils;
-using EvroLor.UserManagement.UserConfiguration;
-using EvroLor.Utils.Convert;
 using EvroLor.Utils.Data;
 using EvroLor.Utils.Data.BL;
 using UMWebModul.LocaleServices;
@@ -402,6 +400,7 @@ namespace UMWebModul.Controllers
         /// <param name="allEntries">If true, all entries are given.
         ///                          Else: only the pending entries are given.</param>
         /// <returns>The relevant entries as a CalendarEntry list</returns>
+        [NonAction]
         public List<CalendarEntry> GetCurrentEntries(bool allEntries)
         {
             AbsenceManager mgr = (AbsenceManager)Session["_mgr"];

@@ -10,7 +10,6 @@ using Evrolor.Common.Core.Zeiterfassung;
 using Evrolor.Common.Core.Zeiterfassung.Berichte;
 using Evrolor.Zeiterfassung.Data;
 using Evrolor.Zeiterfassung.Data.Einstellungen;
-using Evrolor.Zeiterfassung.Logic.Service.Exception;
 using System.Drawing;
 using Stimulsoft.Report.Components;
 using System.Drawing.Printing;
@@ -23,11 +22,8 @@ using Stimulsoft.Report.Components.Table;
 using EvroLor.AbsenceManagement;
 using Evrolor.Common.Core;
 using EvroLor.UserManagement;
-using EvroLor.Utils.Data.DAO;
-using EvroLor.Utils.Data.DAO.DBConnection;
-using EvroLor.Utils.Data.DAO.DBConnection.Dialect;
-using EvroLor.Utils.Data.DAO.DBConnection.I18N;
 using User = EvroLor.UserManagement.User;
+using OrganisationalUnit = EvroLor.UserManagement.OrganisationalUnit;
 
 namespace Evrolor.Zeiterfassung.Logic.Service.Berichte
 {
@@ -592,7 +588,7 @@ namespace Evrolor.Zeiterfassung.Logic.Service.Berichte
                                                     // values, its translation is shown instead of the
                                                     // raw value.
                                                     UserAttributePredefinedValue prVal = userAttribute.PossibleValues.FirstOrDefault(p => p.Value.Equals(value));
-                                                    if (prVal != null && prVal.TranslatedValue != null) {
+                                                    if (prVal.TranslatedValue != null) {
                                                         value = prVal.TranslatedValue;
                                                     }
                                                 }
@@ -886,7 +882,7 @@ namespace Evrolor.Zeiterfassung.Logic.Service.Berichte
             MitarbeiterEinstellungen mEinstellungen = MitarbeiterService.GetMitarbeiterEinstellungen(bOpt.MaAusgewaehlt.ID, false);
 
             StringHashMap resultMap = new StringHashMap();
-            AbsenceUser user = SingletoneUM4.Instance.am.GetUser(bOpt.MaAusgewaehlt.ID, false, true, false, false, false, (int)EntryQueryMode.ALL_ENTRIES);
+            AbsenceUser user = SingletoneUM4.Instance.am.GetUser(bOpt.MaAusgewaehlt.ID, false, true, false, false, false);
                         
             int ruestzeit = MitarbeiterService.GetRuestzeitDesMitarbeiters(bOpt.MaAusgewaehlt.ID);
             // Set-up time is given in minutes, e.g. 15 becomes 00:15:00.
