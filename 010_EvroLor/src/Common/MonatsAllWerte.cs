@@ -216,6 +216,8 @@ namespace Evrolor.Common
         public double AnzahlFeiertage { get; set; }
         public double? DayAnzahlAbwesenheitTage { get; set; }
         public bool NeedRecalculation { get; set; }
+        /// <summary>Whether the employee's overtime is paid out.</summary>
+        public bool UeberstundenAuszahlen { get; set; }
         /// <summary>
         /// A stored absence count wins. Otherwise the days are recounted, and each day adds at most
         /// 1.0, 0.5 per half, however many entries cover it. Holidays and days without planned work

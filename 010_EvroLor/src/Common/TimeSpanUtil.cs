@@ -56,5 +56,18 @@ namespace Evrolor.Common
         {
             return getTimespanFormatted(value, industrieStunden) + " " + stundenAbkuerzung;
         }
+
+        /// <summary>
+        /// The formatted duration followed by " h" for a report in the language of lcid (0: the current culture):
+        /// the decimal hours of industrieStunden use that culture's separator, e.g. "8,50 h" for German.
+        /// </summary>
+        public static string getTimeSpanStundenFormatted(TimeSpan value, int lcid, bool industrieStunden = false)
+        {
+            CultureInfo culture = lcid > 0 ? new CultureInfo(lcid) : CultureInfo.CurrentCulture;
+            string text = industrieStunden
+                ? Math.Round(value.TotalHours, 2, MidpointRounding.AwayFromZero).ToString("0.00", culture)
+                : getTimespanFormatted(value);
+            return text + " h";
+        }
     }
 }

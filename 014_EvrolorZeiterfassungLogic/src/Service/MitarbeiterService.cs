@@ -358,13 +358,11 @@ namespace Evrolor.Zeiterfassung.Logic.Service
 
             result = new AuswertungMonatsberichtTagDto(calendarEntrysTagesDaten.GetEinTag(referenzTagAnfang));
 
-#if ZE_DTO_EXTRA // needs members 010 lacks (its classes are not partial): IsSickDay, IsVacationDay, StandByDaySum on AuswertungMonatsberichtTagDto and ZeitbuchungMonatsabschluss, UeberstundenAuszahlen on MonatsAllWerte and MetaZeitbuchungMonatsabschluss
             result.IsSickDay = result.istKrankheitTag;
             if (!result.IsSickDay)
             {
                 result.IsVacationDay = result.CalendarEntrysDaten.GetForEinTag(referenzTagAnfang).Any(c => c.Type.IsAbsence && c.Type.CalClass == "LEAVESUB_ABSENCE");
             }
-#endif
             // holt alle Tagesstempel für den Tag und den vorabend
             bool timestampsFromPeriodOrDB = false;
 
@@ -461,10 +459,8 @@ namespace Evrolor.Zeiterfassung.Logic.Service
                     }
                 }
             }
-#if ZE_DTO_EXTRA
             //Bei tagStandByDaySum Standby-Abwesenheit Tage (ganz oder halb) als beantragte Tage 0,25 bis 1 hinzufügen.
             BerechneStandByDaySum(result, mitarbeiter, um4ma);
-#endif
 
             if (ue.PredefinedAbsence)
             {
@@ -1446,7 +1442,6 @@ namespace Evrolor.Zeiterfassung.Logic.Service
             return result;
         }
 
-#if ZE_DTO_EXTRA
         /// <summary>
         /// Adds the rates of approved standby entries for the day to StandByDaySum. On sick days
         /// nothing is added. On holidays, and on days with no working time, the no-workday rate
@@ -1499,7 +1494,6 @@ namespace Evrolor.Zeiterfassung.Logic.Service
                 }
             }
         }
-#endif
 
 
 

@@ -654,10 +654,8 @@ namespace Evrolor.Zeiterfassung.Logic.Service
             double? ueberstundenKontoMax = MitarbeiterService.GetUeberstundenKontoMaxDesMitarbeiters(mitarbeiter.ID);
             retWerte.UeberstundenkontoMax = ueberstundenKontoMax;
 
-#if ZE_DTO_EXTRA // needs members 010 lacks (its classes are not partial): IsSickDay, IsVacationDay, StandByDaySum on AuswertungMonatsberichtTagDto and ZeitbuchungMonatsabschluss, UeberstundenAuszahlen on MonatsAllWerte and MetaZeitbuchungMonatsabschluss
             bool ueberstundenAuszahlen = MitarbeiterService.GetUeberstundenAuszahlenDesMitarbeiters(mitarbeiter.ID);
             retWerte.UeberstundenAuszahlen = ueberstundenAuszahlen;
-#endif
             double? ueberstundenMax = MitarbeiterService.GetUeberstundenMaxDesMitarbeiters(mitarbeiter.ID);
             retWerte.UeberstundenMax = ueberstundenMax;
 
@@ -1537,14 +1535,14 @@ namespace Evrolor.Zeiterfassung.Logic.Service
 
 
                         rowInfo[String.Format("ZuschlagName_{0}", id)] = "    " + cds;
-                        var rtest1 = TimeSpanUtil.getTimespanFormatted(item.Value, industrieZeit);
+                        var rtest1 = TimeSpanUtil.getTimeSpanStundenFormatted(item.Value, localCulture, industrieZeit);
                         var ch = monatsbericht.ZuschlagWerte.GetZuschlagCombOfMonatOfProzent(item.Comb, monat, false);
                         var chf = monatsbericht.ZuschlagWerte.GetZuschlagCombOfMonatOfProzent(item.Comb, monat, true);
 
                         // Zero amounts are shown as empty cells, not as a formatted zero.
                         if (ch != new TimeSpan())
                         {
-                            cha = TimeSpanUtil.getTimespanFormatted(ch, industrieZeit);
+                            cha = TimeSpanUtil.getTimeSpanStundenFormatted(ch, localCulture, industrieZeit);
                         }
                         else
                         {
@@ -1553,7 +1551,7 @@ namespace Evrolor.Zeiterfassung.Logic.Service
 
                         if (chf != new TimeSpan())
                         {
-                            chff = TimeSpanUtil.getTimespanFormatted(chf, industrieZeit);
+                            chff = TimeSpanUtil.getTimeSpanStundenFormatted(chf, localCulture, industrieZeit);
                         }
                         else
                         {
@@ -1575,8 +1573,8 @@ namespace Evrolor.Zeiterfassung.Logic.Service
                 // balance. With all 12 combinations set, that is 12 + 6 = 18 slots.
                 rowInfo[String.Format("ZuschlagName_{0}", id)] = "Zwischensaldo:";
                 cds = "";
-                cha = TimeSpanUtil.getTimespanFormatted(monatsbericht.ZuschlagWerte.GetSumOfMonatOfProzent(monat, false), industrieZeit);
-                chff = TimeSpanUtil.getTimespanFormatted(monatsbericht.ZuschlagWerte.GetSumOfMonatOfProzent(monat, true), industrieZeit);
+                cha = TimeSpanUtil.getTimeSpanStundenFormatted(monatsbericht.ZuschlagWerte.GetSumOfMonatOfProzent(monat, false), localCulture, industrieZeit);
+                chff = TimeSpanUtil.getTimeSpanStundenFormatted(monatsbericht.ZuschlagWerte.GetSumOfMonatOfProzent(monat, true), localCulture, industrieZeit);
                 rowInfo[String.Format("ZuschlagWerte_{0}", id)] = cds;
                 rowInfo[String.Format("ZuschlagWerte2_{0}", id)] = cha;
                 rowInfo[String.Format("ZuschlagWerte3_{0}", id)] = chff;
@@ -1591,14 +1589,14 @@ namespace Evrolor.Zeiterfassung.Logic.Service
                 cds = "";
                 if (monatsbericht.ZuschlageZahlungTax != 0)
                 {
-                    cha = TimeSpanUtil.getTimespanFormatted(TimeSpan.FromHours(monatsbericht.ZuschlageZahlungTax), industrieZeit);
+                    cha = TimeSpanUtil.getTimeSpanStundenFormatted(TimeSpan.FromHours(monatsbericht.ZuschlageZahlungTax), localCulture, industrieZeit);
                 }else
                 {
                     cha = "";
                 }
                 if (monatsbericht.ZuschlageZahlungTaxFree != 0)
                 {
-                    chff = TimeSpanUtil.getTimespanFormatted(TimeSpan.FromHours(monatsbericht.ZuschlageZahlungTaxFree), industrieZeit);
+                    chff = TimeSpanUtil.getTimeSpanStundenFormatted(TimeSpan.FromHours(monatsbericht.ZuschlageZahlungTaxFree), localCulture, industrieZeit);
                 }
                 else
                 {
@@ -1614,7 +1612,7 @@ namespace Evrolor.Zeiterfassung.Logic.Service
                 cds = "";
                 if (monatsbericht.UeberstundenAusZuschlageTax != 0)
                 {
-                    cha = TimeSpanUtil.getTimespanFormatted(TimeSpan.FromHours(monatsbericht.UeberstundenAusZuschlageTax), industrieZeit);
+                    cha = TimeSpanUtil.getTimeSpanStundenFormatted(TimeSpan.FromHours(monatsbericht.UeberstundenAusZuschlageTax), localCulture, industrieZeit);
                 }
                 else
                 {
@@ -1622,7 +1620,7 @@ namespace Evrolor.Zeiterfassung.Logic.Service
                 }
                 if (monatsbericht.UeberstundenAusZuschlageTaxFree != 0)
                 {
-                    chff = TimeSpanUtil.getTimespanFormatted(TimeSpan.FromHours(monatsbericht.UeberstundenAusZuschlageTaxFree), industrieZeit);
+                    chff = TimeSpanUtil.getTimeSpanStundenFormatted(TimeSpan.FromHours(monatsbericht.UeberstundenAusZuschlageTaxFree), localCulture, industrieZeit);
                 }
                 else
                 {
@@ -1636,8 +1634,8 @@ namespace Evrolor.Zeiterfassung.Logic.Service
                 rowInfo[String.Format("ZuschlagName_{0}", id)] = "Monatssaldo:";
 
                 cds = "";
-                cha = TimeSpanUtil.getTimespanFormatted(zsu, industrieZeit);
-                chff = TimeSpanUtil.getTimespanFormatted(zsuf, industrieZeit);
+                cha = TimeSpanUtil.getTimeSpanStundenFormatted(zsu, localCulture, industrieZeit);
+                chff = TimeSpanUtil.getTimeSpanStundenFormatted(zsuf, localCulture, industrieZeit);
                 rowInfo[String.Format("ZuschlagWerte_{0}", id)] = cds;
                 rowInfo[String.Format("ZuschlagWerte2_{0}", id)] = cha;
                 rowInfo[String.Format("ZuschlagWerte3_{0}", id)] = chff;
@@ -1647,8 +1645,8 @@ namespace Evrolor.Zeiterfassung.Logic.Service
                 {
                     rowInfo[String.Format("ZuschlagName_{0}", id)] = "Übertrag Vormonate:";
                     cds = "";
-                    cha = TimeSpanUtil.getTimespanFormatted(monatsbericht.ZuschlagWerte.VorMonatTax, industrieZeit);
-                    chff = TimeSpanUtil.getTimespanFormatted(monatsbericht.ZuschlagWerte.VorMonatTaxFree, industrieZeit);
+                    cha = TimeSpanUtil.getTimeSpanStundenFormatted(monatsbericht.ZuschlagWerte.VorMonatTax, localCulture, industrieZeit);
+                    chff = TimeSpanUtil.getTimeSpanStundenFormatted(monatsbericht.ZuschlagWerte.VorMonatTaxFree, localCulture, industrieZeit);
 
                     rowInfo[String.Format("ZuschlagWerte_{0}", id)] = cds;
                     rowInfo[String.Format("ZuschlagWerte2_{0}", id)] = cha;
@@ -1659,8 +1657,8 @@ namespace Evrolor.Zeiterfassung.Logic.Service
                     cds = "";
                     // The overall balance adds the previous month's surcharge balance to the month
                     // balance. Example: 5 h + 4 h = 9 h.
-                    cha = TimeSpanUtil.getTimespanFormatted(zsu + monatsbericht.ZuschlagWerte.VorMonatTax, industrieZeit);
-                    chff = TimeSpanUtil.getTimespanFormatted(zsuf + monatsbericht.ZuschlagWerte.VorMonatTaxFree, industrieZeit);
+                    cha = TimeSpanUtil.getTimeSpanStundenFormatted(zsu + monatsbericht.ZuschlagWerte.VorMonatTax, localCulture, industrieZeit);
+                    chff = TimeSpanUtil.getTimeSpanStundenFormatted(zsuf + monatsbericht.ZuschlagWerte.VorMonatTaxFree, localCulture, industrieZeit);
                     rowInfo[String.Format("ZuschlagWerte_{0}", id)] = cds;
                     rowInfo[String.Format("ZuschlagWerte2_{0}", id)] = cha;
                     rowInfo[String.Format("ZuschlagWerte3_{0}", id)] = chff;

@@ -277,11 +277,9 @@ public class UeberstundenService
             monatsabschluss.Zeittyp = zeitbuchung.zeittyp.Id;
             monatsabschluss.Zeittyptext = zeitbuchung.zeittyp.Bezeichnung;
             monatsabschluss.IsKorrektur = zeitbuchung.korrekturbuchung;
-#if ZE_DTO_EXTRA // needs members 010 lacks (its classes are not partial): IsSickDay, IsVacationDay, StandByDaySum on AuswertungMonatsberichtTagDto and ZeitbuchungMonatsabschluss, UeberstundenAuszahlen on MonatsAllWerte and MetaZeitbuchungMonatsabschluss
             monatsabschluss.StandByDaySum = monatsberichtTag.StandByDaySum;
             monatsabschluss.IsSickDay = monatsberichtTag.IsSickDay;
             monatsabschluss.IsVacationDay = monatsberichtTag.IsVacationDay;
-#endif
             list.Add(monatsabschluss);
           }
         }
@@ -304,11 +302,9 @@ public class UeberstundenService
             Anwesenheit = monatsberichtTag.anwesenheit,
             Abwesenheit = monatsberichtTag.abwesenheit,
             feiertagName = monatsberichtTag.FeiertagName,
-#if ZE_DTO_EXTRA
             StandByDaySum = monatsberichtTag.StandByDaySum,
             IsSickDay = monatsberichtTag.IsSickDay,
             IsVacationDay = monatsberichtTag.IsVacationDay
-#endif
           };
           list.Add(monatsabschluss);
         }
@@ -346,9 +342,7 @@ public class UeberstundenService
       metaMonatsabschluss.UeberstundenGekappt = monatsberichtTageEinzeln.Gekappt;
       if (monatsberichtTageEinzeln.UeberstundenkontoMax.HasValue)
         metaMonatsabschluss.UeberstundenktoMax = new double?(monatsberichtTageEinzeln.UeberstundenkontoMax.Value);
-#if ZE_DTO_EXTRA
       metaMonatsabschluss.UeberstundenAuszahlen = monatsberichtTageEinzeln.UeberstundenAuszahlen;
-#endif
       metaMonatsabschluss.UeberstundenktoIsGek = monatsberichtTageEinzeln.IstVerfall_KontoMax;
       metaMonatsabschluss.UeberstundenktoGekRest = monatsberichtTageEinzeln.Verfall_KontoMax;
       metaMonatsabschluss.UeberstundenAuszAZ = monatsberichtTageEinzeln.UeberstundenAusbezahlt;

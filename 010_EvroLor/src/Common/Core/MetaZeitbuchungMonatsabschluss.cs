@@ -20,6 +20,8 @@ namespace Evrolor.Common.Core
         public double AnzahlFeiertage { get; set; }
         public double AutoPauseAbzuege { get; set; }
         public double AbwesenheitTage { get; set; }
+        /// <summary>Whether the employee's overtime is paid out.</summary>
+        public bool UeberstundenAuszahlen { get; set; }
         public double MonatPauseZeit { get; set; }
         /// <summary>
         /// UeberstundenMax and UeberstundenktoMax are nullable, so "not set" can be told apart from

@@ -37,6 +37,11 @@ namespace Evrolor.Common.Core
         public bool Anwesenheit { get; set; }
         public string AnwesenheitDetail { get; set; }
         public bool Abwesenheit { get; set; }
+
+        /// <summary>Sick day, vacation day, and the summed standby rates of the day's approved standby entries.</summary>
+        public bool IsSickDay { get; set; }
+        public bool IsVacationDay { get; set; }
+        public decimal StandByDaySum { get; set; }
         public string AbwesenheitDetail { get; set; }
         public string feiertagName { get; set; }
         public bool IsKorrektur { get; set; }

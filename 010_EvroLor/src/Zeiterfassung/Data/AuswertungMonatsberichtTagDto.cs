@@ -57,6 +57,11 @@ namespace Evrolor.Zeiterfassung.Data
 
         public bool WeekRow { get; set; }
 
+        /// <summary>Sick day, vacation day, and the summed standby rates of the day's approved standby entries.</summary>
+        public bool IsSickDay { get; set; }
+        public bool IsVacationDay { get; set; }
+        public decimal StandByDaySum { get; set; }
+
         /// <summary>
         /// The week number follows the current culture's week rule and first day of week, so the
         /// same date can give a different number under another culture.
