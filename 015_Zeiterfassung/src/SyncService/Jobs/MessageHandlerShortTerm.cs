@@ -27,7 +27,7 @@ namespace Zeiterfassung.SyncService.Jobs
 
                 // Fetched after the check, so messages created just above are sent in this same
                 // run.
-                IList<TimeTableMessage> l = EvrolorService.Instance.GetPendingShortTermMessages();
+                IEnumerable<TimeTableMessage> l = EvrolorService.Instance.GetPendingShortTermMessages();
 
                 foreach (TimeTableMessage msg in l)
                 {

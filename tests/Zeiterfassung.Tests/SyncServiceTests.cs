@@ -1,0 +1,153 @@
+using System;
+using System.Data.SqlClient;
+using System.Diagnostics;
+using System.IO;
+using System.Linq;
+using System.Text;
+using System.Text.RegularExpressions;
+using Evrolor.Common;
+using Xunit;
+using Zeiterfassung.SyncService;
+using Zeiterfassung.SyncServiceConfig;
+
+namespace Zeiterfassung.Tests
+{
+    /// <summary>
+    /// What the sync service needs, on free loopback ports in one temporary folder: the SQL Server stand-in with a
+    /// fresh time-tracking database (UM4, from the base schema) and the ERP database (WAWI, from
+    /// stubs/ErpDatabase), the SMTP sink (stubs/SmtpSink) storing the mails, an import folder, and the settings file
+    /// written through the service's Settings. Two users in the root unit: an employee and his leader, both with a
+    /// mail address. The service's start (AppStart) has run against UM4.
+    /// </summary>
+    public class SyncServiceFixture : SqlServerFixture, IDisposable
+    {
+        public const string SenderMail = "zeiterfassung@example.com";
+        public const string EmployeeMail = "erika.muster@example.com";
+        public const string LeaderMail = "leo.leiter@example.com";
+
+        private readonly Process _sink;
+
+        public string Temp { get; } = Path.Combine(Path.GetTempPath(), "SyncServiceFixture-" + Guid.NewGuid().ToString("N"));
+        public string MailDir => Path.Combine(Temp, "mails");
+        public string ImportDir => Path.Combine(Temp, "import");
+        public string SettingsFile => Path.Combine(Temp, "SyncSettings.xml");
+        public int SmtpPort { get; } = TestEnvironment.FreePort();
+        public long EmployeeId { get; }
+        public long LeaderId { get; }
+
+        public SyncServiceFixture()
+            : base(("UM4", RepositoryFile("001_EvroLorAbsenceManagement", "src", "Database", "BaseSchema.sql")),
+                   ("WAWI", RepositoryFile("stubs", "ErpDatabase", "ErpDatabase.sql")))
+        {
+            Directory.CreateDirectory(MailDir);
+            Directory.CreateDirectory(ImportDir);
+
+            string sink = RepositoryFile("stubs", "SmtpSink", "bin", "Debug", "net10.0", "SmtpSink.dll");
+            var start = new ProcessStartInfo("dotnet", "\"" + sink + "\" --dir \"" + MailDir + "\" --port " + SmtpPort)
+            {
+                UseShellExecute = false,
+                RedirectStandardOutput = true,
+                RedirectStandardError = true,
+            };
+            start.EnvironmentVariables["DOTNET_EnableDiagnostics"] = "0";
+            _sink = Process.Start(start);
+            if (!TestEnvironment.WaitForPort(SmtpPort, true, TimeSpan.FromSeconds(30), () => _sink.HasExited))
+            {
+                Dispose();
+                throw new InvalidOperationException("The SMTP sink did not start.");
+            }
+
+            EmployeeId = InsertUser("Muster", "Erika", "female", EmployeeMail, 0);
+            LeaderId = InsertUser("Leiter", "Leo", "male", LeaderMail, 2);
+
+            RemoteSettingsPath.Instance.path = SettingsFile;
+            Settings settings = Settings.Instance;
+            settings.LCID = 1031;
+            settings.ConnectionString = ConnectionString("UM4");
+            settings.WawiConnectionString = ConnectionString("WAWI");
+            settings.SmtpServer = "127.0.0.1";
+            settings.SmtpPort = SmtpPort;
+            settings.SmtpMail = SenderMail;
+            settings.SmtpName = "Zeiterfassung";
+            settings.SmtpSSL = false;
+            settings.SmtpLogin = false;
+            settings.SmtpUser = "";
+            settings.SmtpPW = "";
+            settings.AdminMail = "";
+            settings.ShortInterval = 5;
+            settings.LongInterval = new TimeOfDay { Hour = 3, Minute = 15 };
+            settings.WawiSyncInterval = 60;
+            settings.ImportDir = ImportDir;
+            settings.SaveSettings();
+            settings.LoadSettings();
+
+            ZESyncServiceInstanceManager.AppStart(settings.ConnectionString);
+        }
+
+        public static string RepositoryFile(params string[] parts)
+        {
+            return Path.Combine(new[] { TestEnvironment.RepositoryRoot() }.Concat(parts).ToArray());
+        }
+
+        /// <summary>A user in the root unit (0) at the given level (0 member, 2 leader).</summary>
+        private long InsertUser(string surname, string firstname, string gender, string email, int level)
+        {
+            long id = Convert.ToInt64(Scalar("UM4",
+                "INSERT INTO [User] (surname, firstname, email, loginName, genderValue, entryDate, retirementDate, visible, appVisible) "
+                + "VALUES (@SURNAME, @FIRSTNAME, @EMAIL, @LOGIN, @GENDER, '2000-01-01', '2200-01-01', 1, 1); SELECT SCOPE_IDENTITY()",
+                ("@SURNAME", surname), ("@FIRSTNAME", firstname), ("@EMAIL", email), ("@GENDER", gender), ("@LOGIN", (firstname + "." + surname).ToUpperInvariant())));
+            Scalar("UM4", "INSERT INTO OrganisationalUnit_has_User (organisationalUnitID, userID, unitUserLevelID) VALUES (0, @ID, @LEVEL)",
+                ("@ID", id), ("@LEVEL", level));
+            return id;
+        }
+
+        public object Scalar(string database, string sql, params (string Name, object Value)[] parameters)
+        {
+            using (var connection = new SqlConnection(ConnectionString(database)))
+            using (var command = new SqlCommand(sql, connection))
+            {
+                foreach (var p in parameters)
+                    command.Parameters.AddWithValue(p.Name, p.Value ?? DBNull.Value);
+                connection.Open();
+                return command.ExecuteScalar();
+            }
+        }
+
+        /// <summary>The mails the sink holds, as stored (envelope headers first).</summary>
+        public string[] Mails()
+        {
+            return Directory.GetFiles(MailDir, "*.eml").OrderBy(f => f).Select(File.ReadAllText).ToArray();
+        }
+
+        /// <summary>The subject of a stored mail, its encoded words decoded.</summary>
+        public static string Subject(string mail)
+        {
+            Match header = Regex.Match(mail, @"^Subject:(.*(?:\r\n[ \t].*)*)", RegexOptions.Multiline);
+            // Adjacent encoded words of the header joined into one, so that no character is split.
+            string value = Regex.Replace(header.Groups[1].Value, @"\?=\s*=\?utf-8\?[BQ]\?", "", RegexOptions.IgnoreCase);
+            return Regex.Replace(value, @"=\?utf-8\?(B|Q)\?(.*?)\?=", m => Encoding.UTF8.GetString(m.Groups[1].Value.ToUpperInvariant() == "B"
+                ? Convert.FromBase64String(m.Groups[2].Value)
+                : Regex.Matches(m.Groups[2].Value.Replace('_', ' '), "=([0-9A-F]{2})|.").Cast<Match>()
+                    .Select(q => q.Groups[1].Success ? Convert.ToByte(q.Groups[1].Value, 16) : (byte)q.Value[0]).ToArray()),
+                RegexOptions.IgnoreCase).Trim();
+        }
+
+        public new void Dispose()
+        {
+            if (_sink != null && !_sink.HasExited)
+            {
+                _sink.Kill();
+                _sink.WaitForExit(10000);
+            }
+            _sink?.Dispose();
+            base.Dispose();
+            if (Directory.Exists(Temp))
+                Directory.Delete(Temp, true);
+        }
+    }
+
+    [CollectionDefinition("SyncService")]
+    public class SyncServiceCollection : ICollectionFixture<SyncServiceFixture>
+    {
+    }
+}
