@@ -365,7 +365,7 @@ namespace Zeiterfassung.DesktopClient
 
             XmlElement rootNode = configFile.DocumentElement;
 
-            EvroLor.Utils.Cryptor cryptor = new EvroLor.Utils.Cryptor();
+            EvroLor.Common.Cryptor cryptor = new EvroLor.Common.Cryptor();
 
             try
             {
@@ -413,7 +413,7 @@ namespace Zeiterfassung.DesktopClient
                 return;
             }
 
-            EvroLor.Utils.Cryptor cryptor = new EvroLor.Utils.Cryptor();
+            EvroLor.Common.Cryptor cryptor = new EvroLor.Common.Cryptor();
             string connectionString = null;
             try
             {

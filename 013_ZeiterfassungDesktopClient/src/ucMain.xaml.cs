@@ -9,8 +9,6 @@ using Evrolor.Zeiterfassung.Logic;
 using Zeiterfassung.DesktopClient.Common;
 using EvroLor.Utils.Data.Tools;
 using EvroLor.Utils.Data.BL;
-using Evrolor.Zeiterfassung.Data.Enums;
-using Zeiterfassung.DesktopClient.Common.Business.Datastructures;
 using EvroLor.Utils.Data;
 
 namespace Zeiterfassung.DesktopClient

@@ -9,7 +9,6 @@ using System.Windows;
 using System.Windows.Controls;
 using System.Windows.Controls.Primitives;
 using System.Windows.Input;
-using EvroLor.Properties;
 using System.Windows.Markup;
 using System.Configuration;
 using Zeiterfassung.DesktopClient.GuiLogic;
@@ -25,13 +24,10 @@ using Evrolor.Zeiterfassung.Logic;
 using EvroLor.UserManagement;
 using Zeiterfassung.DesktopClient.Common;
 using EvroLor.Utils;
-using EvroLor.Utils.Properties;
-using Zeiterfassung.DesktopClient.GuiLogic.Reports;
 using Microsoft.Win32;
 using Stimulsoft.Report;
 using EvroLor.Utils.Data.BL;
 using System.Windows.Media;
-using EvroLor.Utils.Data.BL.Types;
 
 namespace Zeiterfassung.DesktopClient {
 	public partial class wndAuswertungen : Window {
@@ -333,7 +329,7 @@ namespace Zeiterfassung.DesktopClient {
 		private void AbgeschlossenAnzeigeAktualisieren(AuswertungMonatsberichtParameter mp) {
 			MitarbeiterEinstellungen mitarbeiterEinstellungen = SingletonBusinessFacade.Instance.ErmittleMitarbeiterEinstellungen(mp.mitarbeiterId);
 			UeberstundenStandDesMitarbeiters ueKontostand = new UeberstundenStandDesMitarbeiters();
-			ueKontostand.MitarbeiterId = (long)mp.mitarbeiterId;
+			ueKontostand.MitarbeiterId = mp.mitarbeiterId;
 			ueKontostand.Monat = mp.Monat;
 			ueKontostand.KontoTyp = UeberstundenkontoTyp.UeberstundenkontoTyp_Standard;
 
@@ -497,7 +493,7 @@ namespace Zeiterfassung.DesktopClient {
 
 							IsWochensumme = IsWochensumme,
 							IsAusGezahlt = tag.IsAusGezahtl,
-							IsPauseInNextDay = zeitbuchung.IsPauseInNextDay
+							IsPauseInNextDay = zeitbuchung.IsPauseInNextDay(tagesdatum)
 						});
 						zeilenzahl++;
 					}
@@ -565,7 +561,7 @@ namespace Zeiterfassung.DesktopClient {
 			}
 			LblMonatDiff.Text = TimeSpanUtil.getTimeSpanStundenFormatted(istMinusSoll, HourAbk, DauerInIndustriestundenAnzeigen);
 
-			User mitarbeiter = SingletonBusinessFacade.Instance.GetUserByID((long)monatsberichtParameter.mitarbeiterId, false, false, true, false, false);
+			Evrolor.Zeiterfassung.Data.User mitarbeiter = SingletonBusinessFacade.Instance.GetUserByID((long)monatsberichtParameter.mitarbeiterId, false, false, true, false, false);
 			Dictionary<DateTime, TimeSpan> Vormonte = new Dictionary<DateTime, TimeSpan>();
 			// Vormonte is filled by reference but not read here. Only the returned carry-over is
 			// shown.
@@ -576,7 +572,7 @@ namespace Zeiterfassung.DesktopClient {
 
 
 			UeberstundenStandDesMitarbeiters ueKontostand = new UeberstundenStandDesMitarbeiters();
-			ueKontostand.MitarbeiterId = (long)monatsberichtParameter.mitarbeiterId;
+			ueKontostand.MitarbeiterId = monatsberichtParameter.mitarbeiterId;
 			ueKontostand.Monat = monatsberichtParameter.Monat;
 			ueKontostand.KontoTyp = UeberstundenkontoTyp.UeberstundenkontoTyp_Standard;
 

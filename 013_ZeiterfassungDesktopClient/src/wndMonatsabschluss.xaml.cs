@@ -416,13 +416,13 @@ namespace Zeiterfassung.DesktopClient
                         DatenLaden = true;
                     }
 
-                    if (TimeTable.selectedtUser.ID != mitarbeiter.ID)
+                    if (TimeTable.selectedtUser.ID != (long)mitarbeiter.ID)
                     {
                         // As with the dates, the user change is made with the handler removed; the
                         // shared reload further down picks it up.
                         TimeTable.comboUser.SelectionChanged -= new SelectionChangedEventHandler(TimeTable.comboUser_SelectionChanged);
 
-                        TimeTable.selectedtUser = SingletonBusinessFacade.Instance.GetUserByID(mitarbeiter.ID, false, false, true);
+                        TimeTable.selectedtUser = SingletonBusinessFacade.Instance.GetUserByID((long)mitarbeiter.ID, false, false, true);
                         foreach (LoginUser item in TimeTable.availableUser)
                         {
                             if (item.UserId == TimeTable.selectedtUser.ID)

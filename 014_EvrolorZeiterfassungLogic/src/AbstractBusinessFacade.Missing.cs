@@ -2,6 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.Data;
 using System.Data.SqlClient;
+using System.Globalization;
 using EvroLor.Utils;
 using Evrolor.Common;
 using Evrolor.Zeiterfassung.Database;
@@ -99,6 +100,19 @@ namespace Evrolor.Zeiterfassung.Logic
             return null;
         }
 
+        /// <summary>
+        /// The balance of the standard account stored for the month, in hours.
+        /// </summary>
+        public double? GetKontostandUeberstundenStandardkonto(ulong mitarbeiterId, DateTime monat)
+        {
+            return (double)GetKontostandUeberstundenStandardkonto((long)mitarbeiterId, monat);
+        }
+
+        public DateTime? GetAbschlussdatumUeberstundenStandardkonto(ulong mitarbeiterId, DateTime monat)
+        {
+            return GetAbschlussdatumUeberstundenStandardkonto((long)mitarbeiterId, monat);
+        }
+
         public DateTimeOffset? GetLetztenAbgeschlossenenMonat(ulong mitarbeiterId)
         {
             return GetLetztenAbgeschlossenenMonat(GetMitarbeiter(mitarbeiterId));
@@ -106,7 +120,7 @@ namespace Evrolor.Zeiterfassung.Logic
 
         public bool IsMonatAbgeschlossen(UeberstundenStandDesMitarbeiters stand)
         {
-            return IsMonatAbgeschlossen((ulong)stand.MitarbeiterId, stand.Monat);
+            return IsMonatAbgeschlossen(stand.MitarbeiterId, stand.Monat);
         }
 
         /// <summary>
@@ -117,7 +131,7 @@ namespace Evrolor.Zeiterfassung.Logic
         {
             foreach (UeberstundenStandDesMitarbeiters stand in staende)
             {
-                MonatsfreigabeSpeichern((ulong)stand.MitarbeiterId, stand.Monat, stand.Kommentar);
+                MonatsfreigabeSpeichern(stand.MitarbeiterId, stand.Monat, stand.Kommentar);
             }
         }
 
@@ -204,11 +218,33 @@ ORDER BY id DESC";
         #region Auswertungen
 
         /// <summary>
-        /// The month's figures for the evaluation window, with its days.
+        /// The month's figures for the evaluation window, with its days. Each week's last day gets
+        /// the week's worked and target time, counting the days before today as the day loop of
+        /// the month does (it sets the target only for an open month).
         /// </summary>
         public UeberstundenMonatswerte GetUeberstundenMonatswerte(AuswertungMonatsberichtParameter parameter, bool isZuschlagNeed)
         {
             MonatsAllWerte werte = GetUeberstundenMonatswerte(parameter.mitarbeiter ?? GetMitarbeiter(parameter.mitarbeiterId), parameter.Monat, isZuschlagNeed);
+            TimeSpan wochensumme = TimeSpan.Zero;
+            TimeSpan wochenSoll = TimeSpan.Zero;
+            foreach (AuswertungMonatsberichtTagDto tag in werte.Tage ?? new List<AuswertungMonatsberichtTagDto>())
+            {
+                if (DateTimeUtil.GetFirstDayOfWeek(tag.tagesdatum, CultureInfo.CurrentCulture) == tag.tagesdatum)
+                {
+                    wochensumme = TimeSpan.Zero;
+                    wochenSoll = TimeSpan.Zero;
+                }
+                if (tag.tagesdatum < DateTime.Today)
+                {
+                    wochensumme += tag.Tagesarbeitszeit;
+                    wochenSoll += tag.SollTagesarbeitszeit;
+                }
+                if (tag.IsWochensumme)
+                {
+                    tag.Wochensumme = wochensumme;
+                    tag.WochenSoll = wochenSoll;
+                }
+            }
             return new UeberstundenMonatswerte
             {
                 MonatSollIstDiff = werte.DiffArbeitszeit.TotalHours,
@@ -247,11 +283,13 @@ ORDER BY id DESC";
         }
 
         /// <summary>
-        /// The report in the culture of the running program (LCID 0), in hours and minutes.
+        /// The report in the language of Locale (the culture of the running program, LCID 0,
+        /// without one), in hours and minutes.
         /// </summary>
         public StringHashMap GetMonatsberichtPdfPfad(AuswertungMonatsberichtParameter parameter, bool isZuschlagNeed)
         {
-            return GetMonatsberichtPdfPfad(parameter.mitarbeiter ?? GetMitarbeiter(parameter.mitarbeiterId), parameter.Monat, 0, isZuschlagNeed, false);
+            int lcid = string.IsNullOrWhiteSpace(parameter.Locale) ? 0 : CultureInfo.GetCultureInfo(parameter.Locale).LCID;
+            return GetMonatsberichtPdfPfad(parameter.mitarbeiter ?? GetMitarbeiter(parameter.mitarbeiterId), parameter.Monat, lcid, isZuschlagNeed, false);
         }
 
         #endregion

@@ -8,7 +8,7 @@ namespace Evrolor.Zeiterfassung.Data.Overtime
     /// </summary>
     public class UeberstundenStandDesMitarbeiters
     {
-        public long MitarbeiterId { get; set; }
+        public ulong MitarbeiterId { get; set; }
         public DateTime Monat { get; set; }
         public UeberstundenkontoTyp KontoTyp { get; set; }
         public string Kommentar { get; set; }

@@ -14,5 +14,16 @@ namespace Evrolor.Zeiterfassung.Data
         public ulong mitarbeiterId { get; set; }
         public string mitarbeiterAbteilung { get; set; }
         public string mitarbeiterPersonalnummer { get; set; }
+
+        /// <summary>
+        /// Culture name of the report language, as the client's UILanguage setting gives it (e.g.
+        /// de-DE); empty for the culture of the running program.
+        /// </summary>
+        public string Locale { get; set; }
+
+        /// <summary>
+        /// The client's program folder.
+        /// </summary>
+        public string ApplicationPath { get; set; }
     }
 }

@@ -92,6 +92,14 @@ namespace Evrolor.Zeiterfassung.Data
         }
 
         /// <summary>
+        /// Same as IsFeiertag.
+        /// </summary>
+        public bool feiertag
+        {
+            get { return IsFeiertag; }
+        }
+
+        /// <summary>
         /// Any non-zero VacationSubtractionValue counts as a half holiday, not only a value of one
         /// half.
         /// </summary>
@@ -335,6 +343,14 @@ namespace Evrolor.Zeiterfassung.Data
             
         }
 
+        /// <summary>
+        /// The absence details with the times in hours and minutes.
+        /// </summary>
+        public string abwesenheitsdetailsKummuliert
+        {
+            get { return AbwesenheitsdetailsKummuliert(false); }
+        }
+
         public string DayAnwesenheitDetail { get; set; }
         /// <summary>
         /// Same rules as AbwesenheitsdetailsKummuliert, using the attendance template and
@@ -357,6 +373,14 @@ namespace Evrolor.Zeiterfassung.Data
             }
         }
 
+
+        /// <summary>
+        /// The attendance details with the times in hours and minutes.
+        /// </summary>
+        public string anwesenheitsdetailsKummuliert
+        {
+            get { return AnwesenheitsEntryDetailsKumuliert(false); }
+        }
 
         /// <summary>
         /// Each overtime category appears at most once, with the day total rather than the entry's
@@ -525,6 +549,16 @@ namespace Evrolor.Zeiterfassung.Data
         public List<Zeitbuchung> zeitbuchungen = new List<Zeitbuchung>();
 
         public TimeSpan WochenSoll;
+
+        /// <summary>
+        /// Like WochenSoll set on the week's last day: the time worked in the week up to that day.
+        /// </summary>
+        public TimeSpan Wochensumme;
+
+        public TimeSpan WochenDiff
+        {
+            get { return Wochensumme - WochenSoll; }
+        }
 
         private TimeSpan _reineTagesarbeitszeit;
         private TimeSpan _tagesarbeitszeit;

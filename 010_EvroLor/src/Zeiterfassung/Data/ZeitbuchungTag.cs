@@ -15,7 +15,8 @@ namespace Evrolor.Zeiterfassung.Data
 
         /// <summary>
         /// Builds a display row. All values arrive as preformatted strings, and KW is turned into
-        /// one. DateTag, Tagesdiff, IsPauseInNextDay and IsAusGezahlt keep their defaults.
+        /// one. DateTag, Tagesdiff, Tagessaldo, Wochensumme, IsMinusWochensaldo, IsPauseInNextDay
+        /// and IsAusGezahlt keep their defaults.
         /// </summary>
         public ZeitbuchungTag(string Tag, string Von, string Bis, string Dauer,
            bool IsPause, bool IsKorrektur, string Kommentar, string Soll, string Tagesarbeitszeit,
@@ -68,6 +69,7 @@ namespace Evrolor.Zeiterfassung.Data
         public string AutomPausenabzug { get; set; }
         public string Tagesarbeitszeit { get; set; }
         public string Tagesdiff { get; set; }
+        public string Tagessaldo { get; set; }
         public bool IsMinusTagessaldo { get; set; }
         public bool IsWochenende { get; set; }
         public bool IsFeiertag { get; set; }
@@ -145,7 +147,9 @@ namespace Evrolor.Zeiterfassung.Data
         public bool IsWochensumme { get; set; }
         public string KW { get; set; }
         public string KumTagesDiff { get; set; }
+        public string Wochensumme { get; set; }
         public string WochenSoll { get; set; }
         public string WochenDiff { get; set; }
+        public bool IsMinusWochensaldo { get; set; }
     }
 }

@@ -238,6 +238,52 @@ namespace EvroLor.Utils
         /// <summary>The month of the entry is closed in time tracking.</summary>
         public bool MonatAbgeschlossen { get; set; }
 
+        // The columns of the payments overview. They keep their types, so sorting a column orders
+        // by date and by number.
+
+        /// <summary>The entry's day.</summary>
+        public DateTime Tag
+        {
+            get { return EntryStart.Date; }
+        }
+
+        /// <summary>The name of the entry's type.</summary>
+        public string Art
+        {
+            get { return Type != null ? Type.AbsName : string.Empty; }
+        }
+
+        /// <summary>The overtime in hours, e.g. 90 minutes give 1.5.</summary>
+        public double Stunden
+        {
+            get { return OverTimeMinutes / 60.0; }
+        }
+
+        public string Kommentar
+        {
+            get { return Comment; }
+        }
+
+        /// <summary>Full name of the user who made the first change; empty without one.</summary>
+        public string Erfasser
+        {
+            get
+            {
+                var first = ChangeEntries != null ? ChangeEntries.FirstOrDefault() : null;
+                return first != null && first.ChangerUser != null ? first.ChangerUser.UserFullName : string.Empty;
+            }
+        }
+
+        /// <summary>Time of the first change; null without one.</summary>
+        public DateTime? Erfasst
+        {
+            get
+            {
+                var first = ChangeEntries != null ? ChangeEntries.FirstOrDefault() : null;
+                return first != null ? first.ChangeDate : (DateTime?)null;
+            }
+        }
+
         /// <summary>Calendar days from the first to the last day, the end day included; half days count 0.5.</summary>
         public decimal TotalLengthInDays
         {

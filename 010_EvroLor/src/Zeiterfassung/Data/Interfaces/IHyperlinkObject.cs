@@ -14,7 +14,7 @@ namespace Evrolor.Zeiterfassung.Data.Interfaces
         // Names the callers use; one named here after an existing member is another name for its value.
         View = show,
         Thumb_Down = reject,
-        App = 1,
+        App = accept,
 }
 
     public interface IHyperlinkObject
