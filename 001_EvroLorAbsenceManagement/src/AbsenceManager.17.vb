@@ -239,12 +239,13 @@ Partial Public Class AbsenceManager
                 End Select
 
                 Dim userGender As Gender = Gender.Unknown
-                Dim genderID As Integer? = SafeReaders.GetValueAsInteger(dtr, "unitUserTypeID")
-                If genderID = 1 Then
-                    userGender = Gender.Male
-                ElseIf genderID = 2 Then
-                    userGender = Gender.Female
-                End If
+                ' The gender is in genderValue ("male"/"female"), as the other user readers read it.
+                Select Case SafeReaders.GetValueAsString(dtr, "genderValue")
+                    Case "male"
+                        userGender = Gender.Male
+                    Case "female"
+                        userGender = Gender.Female
+                End Select
 
                 Dim dateListID As Integer? = SafeReaders.GetValueAsInteger(dtr, "dateListID")
                 ' A holiday list is built only when dateListID is not null. Otherwise

@@ -1,6 +1,7 @@
 using System;
+using System.IO;
 using System.Linq;
-using Evrolor.Zeiterfassung.Data;
+using Evrolor.Zeiterfassung.Data.Einstellungen;
 using Evrolor.Zeiterfassung.Logic;
 using Xunit;
 using Zeiterfassung.SyncService.Jobs;
@@ -21,21 +22,38 @@ namespace Zeiterfassung.Tests
         [Fact]
         public void ADayIssueIsMailedToTheLeaderAndMarkedSent()
         {
+            // A user who works every day, never checked before. The administrator switches her time tracking on
+            // since yesterday (her own general settings; an employee's time tracking is off until then).
+            long user = _fixture.InsertUser("Neu", "Nora", "female", "nora.neu@example.com", 0);
+            _fixture.InsertWorkDays(user);
+            DateTime yesterday = DateTime.Today.AddDays(-1);
             SingletonBusinessFacade facade = SingletonBusinessFacade.Instance;
-            User employee = facade.GetUserByID(_fixture.EmployeeId);
-            DateTimeOffset day = new DateTimeOffset(DateTime.Today.AddDays(-3));
-            // The message the day check stores for an issue it finds.
-            facade.InsertTimeTableMessage(facade.CreateIssueNotificationMessage(TimeTableDayIssue.NoEntriesOnWorkDay, day, employee));
-            Assert.Contains(facade.GetPendingShortTermMessages(), m => m.RecipientParty.UserID == employee.ID);
-            int mailsBefore = _fixture.Mails().Length;
+            MitarbeiterEinstellungen settings = facade.ErmittleMitarbeiterEinstellungenFuerAdministrierung((ulong)user);
+            settings.SwitchAlgemeinEinstellungen = false;
+            settings.ZeiterfassungAktiv = true;
+            settings.ZeiterfassungAktivSeit = new DateTimeOffset(yesterday);
+            Assert.True(facade.MitarbeiterEinstellungenSpeichern(settings, facade.GetMitarbeiter((ulong)user)));
 
+            // The terminal delivered her check-in of yesterday, and no check-out.
+            File.WriteAllLines(Path.Combine(_fixture.ImportDir, "terminal-" + Guid.NewGuid().ToString("N") + ".csv"),
+                new[] { user + ";" + yesterday.AddHours(8).ToString("yyyy-MM-ddTHH:mm:ss") + ";KOMMEN" });
+
+            // The long-term job books it and checks the days up to yesterday; the short-term job mails what it found.
+            new MessageHandlerLongTerm().Execute(null);
+            int mailsBefore = _fixture.Mails().Length;
             new MessageHandlerShortTerm().Execute(null);
 
-            string mail = _fixture.Mails().Skip(mailsBefore).Single(m => SyncServiceFixture.Subject(m).Contains(day.Date.ToShortDateString()));
+            // The day check reports a check-in without check-out as FutureTime ("Buchung in der Zukunft").
+            string mail = Assert.Single(_fixture.Mails().Skip(mailsBefore), m => SyncServiceFixture.Subject(m).Contains("Nora Neu"));
+            Assert.Equal("Zeiterfassung: Buchung in der Zukunft – Nora Neu, " + yesterday.ToShortDateString(), SyncServiceFixture.Subject(mail));
             Assert.Contains("X-Envelope-To: <" + SyncServiceFixture.LeaderMail + ">", mail);
             Assert.Contains("X-Envelope-From: <" + SyncServiceFixture.SenderMail + ">", mail);
-            Assert.Equal("Zeiterfassung: Keine Buchungen an einem Arbeitstag – Erika Muster, " + day.Date.ToShortDateString(), SyncServiceFixture.Subject(mail));
-            Assert.DoesNotContain(facade.GetPendingShortTermMessages(), m => m.RecipientParty.UserID == employee.ID);
+            Assert.DoesNotContain(facade.GetPendingShortTermMessages(), m => m.RecipientParty.UserID == user);
+
+            // Sent once: the next run finds nothing new for her.
+            int mailsAfter = _fixture.Mails().Length;
+            new MessageHandlerShortTerm().Execute(null);
+            Assert.DoesNotContain(_fixture.Mails().Skip(mailsAfter), m => SyncServiceFixture.Subject(m).Contains("Nora Neu"));
         }
     }
 }

@@ -81,7 +81,21 @@ namespace Zeiterfassung.Tests
             settings.SaveSettings();
             settings.LoadSettings();
 
+            // The jobs' log lines go to the application log, as the program's App.config sets it.
+            global::Common.Logging.LogManager.Adapter = new Zeiterfassung.SyncService.Common.AppLogLoggerFactoryAdapter(
+                new global::Common.Logging.Configuration.NameValueCollection { { "level", "DEBUG" } });
+            // The facade is one per process: its caches may hold another test database's rows.
+            Evrolor.Zeiterfassung.Logic.ZEDesktopInstanceManager.ResetGlobalCache();
             ZESyncServiceInstanceManager.AppStart(settings.ConnectionString);
+
+            // The administrator has switched the time tracking on ten days ago (global setting), so the day checks
+            // look at the days since then.
+            var facade = Evrolor.Zeiterfassung.Logic.SingletonBusinessFacade.Instance;
+            var global = facade.ErmittleGlobaleEinstellungen();
+            global.ZeiterfassungAktiv = true;
+            global.ZeiterfassungAktivSeit = new DateTimeOffset(DateTime.Today.AddDays(-10));
+            if (!facade.GlobaleEinstellungenSpeichern(global))
+                throw new InvalidOperationException("The global time-tracking settings were not saved.");
         }
 
         public static string RepositoryFile(params string[] parts)
@@ -90,7 +104,7 @@ namespace Zeiterfassung.Tests
         }
 
         /// <summary>A user in the root unit (0) at the given level (0 member, 2 leader).</summary>
-        private long InsertUser(string surname, string firstname, string gender, string email, int level)
+        public long InsertUser(string surname, string firstname, string gender, string email, int level)
         {
             long id = Convert.ToInt64(Scalar("UM4",
                 "INSERT INTO [User] (surname, firstname, email, loginName, genderValue, entryDate, retirementDate, visible, appVisible) "
@@ -99,6 +113,13 @@ namespace Zeiterfassung.Tests
             Scalar("UM4", "INSERT INTO OrganisationalUnit_has_User (organisationalUnitID, userID, unitUserLevelID) VALUES (0, @ID, @LEVEL)",
                 ("@ID", id), ("@LEVEL", level));
             return id;
+        }
+
+        /// <summary>Working days of the user: every day of the week (1 Monday ... 7 Sunday), eight hours.</summary>
+        public void InsertWorkDays(long userId)
+        {
+            for (int weekDay = 1; weekDay <= 7; weekDay++)
+                Scalar("UM4", "EXEC SetUserWorkDay @USER, @DAY, 480", ("@USER", userId), ("@DAY", weekDay));
         }
 
         public object Scalar(string database, string sql, params (string Name, object Value)[] parameters)
@@ -146,7 +167,7 @@ namespace Zeiterfassung.Tests
         }
     }
 
-    [CollectionDefinition("SyncService")]
+    [CollectionDefinition("SyncService", DisableParallelization = true)]
     public class SyncServiceCollection : ICollectionFixture<SyncServiceFixture>
     {
     }

@@ -122,6 +122,7 @@ CREATE TABLE [dbo].[User] (
     [deletedDate] [datetime] NULL
 )
 GO
+-- the root unit (0) has the parent -1: the unit lists ask for the units below -1 to find it
 CREATE TABLE [dbo].[OrganisationalUnit] (
     [organisationalUnitID] [int] IDENTITY(0,1) NOT NULL PRIMARY KEY,
     [organisationalUnitName] [nvarchar](255) NOT NULL,
@@ -749,6 +750,7 @@ CREATE TABLE [dbo].[TimeSetting] (
     [geaendertAm] [datetimeoffset](7) NULL
 )
 GO
+-- wawiID: the ERP article (isWawiImported = 1), 0 for the types made here; the time type readers read it as bigint, never NULL
 CREATE TABLE [dbo].[TimeTableType] (
     [timeTableTypeID] [int] IDENTITY(0,1) NOT NULL PRIMARY KEY,
     [timeTableType] [nvarchar](100) NOT NULL,
@@ -760,7 +762,9 @@ CREATE TABLE [dbo].[TimeTableType] (
     [isCustom] [bit] NOT NULL DEFAULT (1),
     [foreColor] [int] NULL,
     [backColor] [int] NULL,
-    [wawiID] [nvarchar](50) NULL,
+    [syncExchange] [bit] NOT NULL DEFAULT (0),
+    [sendMail] [bit] NOT NULL DEFAULT (0),
+    [wawiID] [bigint] NOT NULL DEFAULT (0),
     [isWawiImported] [bit] NOT NULL DEFAULT (0),
     [artikelnummer] [nvarchar](100) NULL,
     [erstelltUserID] [bigint] NULL,
@@ -772,15 +776,20 @@ GO
 CREATE TABLE [dbo].[TimeTableProject] (
     [timeTableProjectID] [int] IDENTITY(0,1) NOT NULL PRIMARY KEY,
     [timeTableProject] [nvarchar](100) NOT NULL,
+    [timeTableProject_DE] [nvarchar](100) NULL,
     [isEnabled] [bit] NOT NULL DEFAULT (1),
-    [isAbsence] [bit] NOT NULL DEFAULT (0),
-    [isOutOfOffice] [bit] NOT NULL DEFAULT (0),
+    [isAbsence] [bit] NULL DEFAULT (0),
+    [isOutOfOffice] [bit] NULL DEFAULT (0),
     [isVisible] [bit] NOT NULL DEFAULT (1),
-    [isCustom] [bit] NOT NULL DEFAULT (1),
+    [isCustom] [bit] NULL DEFAULT (1),
     [foreColor] [int] NULL,
-    [backColor] [int] NULL
+    [backColor] [int] NULL,
+    [syncExchange] [bit] NOT NULL DEFAULT (0),
+    [sendMail] [bit] NOT NULL DEFAULT (0)
 )
 GO
+-- isMehrArtbeit: work beyond the maximum working time approved (1), refused (0) or not decided (NULL)
+-- manuallySetBy/manuallySetDate: read by the month report's stamp queries
 CREATE TABLE [dbo].[TimeTable] (
     [timestampID] [bigint] IDENTITY(1,1) NOT NULL PRIMARY KEY,
     [userID] [bigint] NOT NULL,
@@ -795,7 +804,9 @@ CREATE TABLE [dbo].[TimeTable] (
     [comment] [nvarchar](1024) NULL,
     [lastActivity] [datetimeoffset](7) NULL,
     [nettoZeitKorrekturTyp] [int] NOT NULL DEFAULT (0),
-    [isMehrArtbeit] [bit] NOT NULL DEFAULT (0)
+    [isMehrArtbeit] [bit] NULL,
+    [manuallySetBy] [bigint] NULL,
+    [manuallySetDate] [datetimeoffset](7) NULL
 )
 GO
 CREATE INDEX [IX_TimeTable_User_Stamp] ON [dbo].[TimeTable] ([userID], [timeStamp])
@@ -815,7 +826,7 @@ CREATE TABLE [dbo].[TimeTableActions] (
     [sourceIp] [nvarchar](100) NULL,
     [sourceIpAddress] [nvarchar](100) NULL,
     [sourceDeviceName] [nvarchar](255) NULL,
-    [sourceGeretTyp] [int] NULL,
+    [sourceGeretTyp] [nvarchar](50) NULL,
     [comment] [nvarchar](max) NULL
 )
 GO
@@ -831,7 +842,7 @@ CREATE TABLE [dbo].[TimeTableMessage] (
     [linkedObjectType] [int] NOT NULL DEFAULT (0),
     [linkedObjectID] [bigint] NULL,
     [linkedObjectDate] [datetimeoffset](7) NULL,
-    [linkedObjectFlags] [int] NOT NULL DEFAULT (0),
+    [linkedObjectFlags] [int] NULL,
     [sentDate] [datetimeoffset](7) NULL,
     [readDate] [datetimeoffset](7) NULL,
     [actedOnDate] [datetimeoffset](7) NULL,
@@ -844,7 +855,7 @@ CREATE TABLE [dbo].[TimeTableUserState] (
     [userID] [bigint] NOT NULL PRIMARY KEY,
     [runningProject] [int] NOT NULL DEFAULT (0),
     [isPaused] [bit] NOT NULL DEFAULT (0),
-    [pausedType] [int] NOT NULL DEFAULT (0)
+    [pausedType] [int] NULL
 )
 GO
 CREATE TABLE [dbo].[TimeUeberstunden] (
@@ -997,7 +1008,8 @@ CREATE TABLE [dbo].[ZuschlagsSaldo] (
     [monat] [datetime] NOT NULL,
     [saldoTax] [int] NOT NULL DEFAULT (0),
     [saldoTaxFree] [int] NOT NULL DEFAULT (0),
-    [lastCalc] [datetime] NULL
+    [lastCalc] [datetime] NULL,
+    [isDeleted] [bit] NOT NULL DEFAULT (0)
 )
 GO
 CREATE TABLE [dbo].[Time_Projekt_User] (
@@ -1146,8 +1158,8 @@ CREATE TABLE [dbo].[TimeAbrechnung] (
     [id] [bigint] IDENTITY(1,1) NOT NULL PRIMARY KEY,
     [userId] [bigint] NOT NULL,
     [kundeId] [bigint] NOT NULL DEFAULT (0),
-    [projektId] [bigint] NOT NULL DEFAULT (0),
-    [typeId] [bigint] NOT NULL DEFAULT (0),
+    [projektId] [int] NOT NULL DEFAULT (0),
+    [typeId] [int] NOT NULL DEFAULT (0),
     [timestampIdVon] [bigint] NULL,
     [timestampIdBis] [bigint] NULL,
     [timestampVon] [datetimeoffset](7) NULL,
@@ -2671,7 +2683,7 @@ INSERT INTO [dbo].[GlobalParameter] ([parameter], [value]) VALUES (N'LEGACY_RECA
 GO
 SET IDENTITY_INSERT [dbo].[OrganisationalUnit] ON
 GO
-INSERT INTO [dbo].[OrganisationalUnit] ([organisationalUnitID], [organisationalUnitName], [parentOrganisationalUnitID], [foreColor], [backColor], [erstelltAm]) VALUES (0, N'Organisation', NULL, -16777216, -5383962, SYSDATETIMEOFFSET())
+INSERT INTO [dbo].[OrganisationalUnit] ([organisationalUnitID], [organisationalUnitName], [parentOrganisationalUnitID], [foreColor], [backColor], [erstelltAm]) VALUES (0, N'Organisation', -1, -16777216, -5383962, SYSDATETIMEOFFSET())
 GO
 SET IDENTITY_INSERT [dbo].[OrganisationalUnit] OFF
 GO

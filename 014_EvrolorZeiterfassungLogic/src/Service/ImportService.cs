@@ -28,7 +28,9 @@ namespace Evrolor.Zeiterfassung.Logic.Service
     /// Each stamp is booked as a stamp recorded offline (SetManualTimeStamp with an offline session
     /// of its user, the stamp's own time as the action time), with the file name as the action
     /// comment. A file read to its end is renamed to "name.csv.yyyyMMddHHmmss.done", so the next run
-    /// does not book it again.
+    /// does not book it again. A file with a line whose booking failed (e.g. the database refused it)
+    /// keeps its name: the next run reads it again, books that line and skips the lines booked
+    /// before as already booked.
     /// </summary>
     public class ImportService
     {
@@ -51,6 +53,7 @@ namespace Evrolor.Zeiterfassung.Logic.Service
             foreach (string datei in Directory.GetFiles(importDir, DATEI_MUSTER).OrderBy(d => d))
             {
                 string[] zeilen = File.ReadAllLines(datei);
+                bool buchungFehlgeschlagen = false;
                 for (int i = 0; i < zeilen.Length; i++)
                 {
                     if (String.IsNullOrWhiteSpace(zeilen[i]))
@@ -82,12 +85,23 @@ namespace Evrolor.Zeiterfassung.Logic.Service
                         else
                         {
                             AppLogManager.Important("ImportBySync: " + Path.GetFileName(datei) + " Zeile " + (i + 1) + " nicht gebucht");
+                            buchungFehlgeschlagen = true;
                         }
+                    }
+                    catch (FormatException ex)
+                    {
+                        AppLogManager.Error(ex, "ImportBySync: " + Path.GetFileName(datei) + " Zeile " + (i + 1) + ": " + zeilen[i]);
                     }
                     catch (Exception ex)
                     {
                         AppLogManager.Error(ex, "ImportBySync: " + Path.GetFileName(datei) + " Zeile " + (i + 1) + ": " + zeilen[i]);
+                        buchungFehlgeschlagen = true;
                     }
+                }
+                if (buchungFehlgeschlagen)
+                {
+                    AppLogManager.Important("ImportBySync: " + Path.GetFileName(datei) + " bleibt für den nächsten Lauf liegen (nicht alle Zeilen gebucht)");
+                    continue;
                 }
                 File.Move(datei, datei + "." + DateTime.Now.ToString("yyyyMMddHHmmss") + ".done");
             }

@@ -356,6 +356,11 @@ namespace Evrolor.Zeiterfassung.Logic.Service
 
             GlobaleEinstellungen ue = EinstellungenService.ErmittleGlobaleEinstellungen();//Globale Einstellungen
 
+            // The pause deduction below takes the employee's first unit; an employee read from the
+            // user list carries no units yet, so they are looked up as getPausendauer does.
+            if (mitarbeiter.Abteilungen == null)
+                mitarbeiter.Abteilungen = GetAbteilungenDesMitarbeiters(mitarbeiter.ID);
+
             result = new AuswertungMonatsberichtTagDto(calendarEntrysTagesDaten.GetEinTag(referenzTagAnfang));
 
             result.IsSickDay = result.istKrankheitTag;

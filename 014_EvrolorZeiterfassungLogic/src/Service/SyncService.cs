@@ -27,6 +27,10 @@ namespace Evrolor.Zeiterfassung.Logic.Service
 
             foreach (User user in allUsers)
             {
+                // Without a start date of the time tracking (global or the user's) there is no day
+                // to check: the check would start at DateTimeOffset.MinValue.
+                if (!MitarbeiterService.GetMitarbeiterEinstellungen((ulong)user.ID).ZeiterfassungAktivSeit.HasValue)
+                    continue;
                 DateTimeOffset letzteTagpruefung = EinstellungenService.GetLetzteTagpruefungFuerMitarbeiter((ulong)user.ID);
                 AppLogManager.Info("Prüfung der Ereignisse für Mitarbeiter" + (user.Gender != EvroLor.UserManagement.Gender.male ? "in" : "") + " " + user.FullName + " zw. " + letzteTagpruefung.ToLocalTime().ToString() + " und " + zeitpunkt.ToLocalTime().ToString()
                     );
@@ -72,6 +76,9 @@ namespace Evrolor.Zeiterfassung.Logic.Service
             List<User> allUsers = MitarbeiterService.GetVisibleUsers();
             foreach (User user in allUsers)
             {
+                // As in the short-term check: no start date of the time tracking, no day to check.
+                if (!MitarbeiterService.GetMitarbeiterEinstellungen((ulong)user.ID).ZeiterfassungAktivSeit.HasValue)
+                    continue;
                 DateTimeOffset letzteNachtpruefung = EinstellungenService.GetLetzteNachtpruefungFuerMitarbeiter((ulong)user.ID);
                 bool isNachtpruefungNotwendig = false;
                 if (letzteNachtpruefung > DateTimeOffset.MinValue)

@@ -36,6 +36,9 @@ namespace Zeiterfassung.SyncService
 
             EvroLor.Utils.Data.DAL.Contect.ConnectionString = connectionString;
             SingletonBusinessFacade bf = SingletonBusinessFacade.Instance;
+            // As the desktop start does: the setter below builds the manager for this database only
+            // when there is none.
+            bf.UM4Manager = null;
             bf.ConnectionString = connectionString;
             SingletoneDBConnection.Instance.connectionString = connectionString;
             SingletoneUM4.Instance.am = bf.UM4Manager;

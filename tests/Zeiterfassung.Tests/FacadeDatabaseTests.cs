@@ -1,0 +1,222 @@
+using System;
+using System.Collections.Generic;
+using System.Linq;
+using EvroLor.UserManagement;
+using EvroLor.Utils;
+using Evrolor.Zeiterfassung.Data;
+using Evrolor.Zeiterfassung.Data.Exceptions;
+using Evrolor.Zeiterfassung.Logic;
+using Xunit;
+
+namespace Zeiterfassung.Tests
+{
+    /// <summary>
+    /// The business facade (014) started the way the desktop client starts it: the SQL Server stand-in with a fresh
+    /// database from the base schema, ZEDesktopInstanceManager.AppStart, then a login of the administrator, who
+    /// makes the employees the tests book for (AbsenceManager.SetUser, unit 0, Monday to Friday 8 hours) and switches
+    /// the time tracking on since the first day of last month (global and the employee's own settings).
+    /// The facade is one per process: the caches are cleared before the start and after the tests, as the desktop
+    /// does when it switches databases.
+    /// </summary>
+    public class FacadeFixture : SqlServerFixture, IDisposable
+    {
+        public const string AdminPassword = "Admin#2026";
+        public const string Password = "Team#2026";
+
+        public string Connection { get; }
+        public DateTimeOffset ActiveSince { get; } = new DateTimeOffset(new DateTime(DateTime.Today.Year, DateTime.Today.Month, 1).AddMonths(-1));
+        public bool Started { get; }
+        public LoginInfo AdminLogin { get; }
+
+        public FacadeFixture()
+            : base(("UM4", SyncServiceFixture.RepositoryFile("001_EvroLorAbsenceManagement", "src", "Database", "BaseSchema.sql")))
+        {
+            Connection = ConnectionString("UM4");
+            try
+            {
+                ZEDesktopInstanceManager.ResetGlobalCache();
+                Started = ZEDesktopInstanceManager.AppStart(Connection);
+                AdminLogin = Facade.LoginManual(new ManualLoginCredentials { Name = "ADMIN", Password = AdminPassword });
+                // The administrator switches the time tracking on since the first day of last month.
+                var global = Facade.ErmittleGlobaleEinstellungen();
+                global.ZeiterfassungAktiv = true;
+                global.ZeiterfassungAktivSeit = ActiveSince;
+                Assert.True(Facade.GlobaleEinstellungenSpeichern(global));
+            }
+            catch
+            {
+                Dispose();
+                throw;
+            }
+        }
+
+        public SingletonBusinessFacade Facade => SingletonBusinessFacade.Instance;
+
+        /// <summary>A new employee in the root unit with a password, made by the administrator.</summary>
+        public AbsenceUser NewEmployee(string surname, string firstname)
+        {
+            Facade.LoginManual(new ManualLoginCredentials { Name = "ADMIN", Password = AdminPassword });
+            var manager = Facade.UM4Manager;
+            string login = (firstname + "." + surname + "." + Guid.NewGuid().ToString("N").Substring(0, 6)).ToLowerInvariant();
+            var user = new AbsenceUser(0UL, surname, firstname)
+            {
+                LoginName = login,
+                Email = login + "@example.org",
+                OrgUnit = manager.GetOrganisationalUnitByID(0),
+                EntryDate = new DateTime(2000, 1, 1),
+                RetirementDate = new DateTime(2200, 1, 1),
+            };
+            user.ID = manager.SetUser(user, Password);
+            Assert.NotEqual(0UL, user.ID);
+            user.OrgUnitLevel = EvroLor.UserManagement.User.LVL_STANDARD;
+            Assert.True(manager.SetUserOrganisationalUnit(user, user.OrgUnit));
+            foreach (WorkWeekDay day in new[] { WorkWeekDay.Montag, WorkWeekDay.Dienstag, WorkWeekDay.Mittwoch, WorkWeekDay.Donnerstag, WorkWeekDay.Freitag })
+                user.WorkDays.Add(new WorkDay(day, 480));
+            Assert.True(manager.SetUserWorkDays(user));
+            // His own general settings: time tracking on since the global start (an employee's is off until then).
+            var settings = Facade.ErmittleMitarbeiterEinstellungenFuerAdministrierung(user.ID);
+            settings.SwitchAlgemeinEinstellungen = false;
+            settings.ZeiterfassungAktiv = true;
+            settings.ZeiterfassungAktivSeit = ActiveSince;
+            Assert.True(Facade.MitarbeiterEinstellungenSpeichern(settings, Facade.GetMitarbeiter(user.ID)));
+            // Logged off as the desktop does: the caches (units with their members, settings) are read anew.
+            ZEDesktopInstanceManager.LogOff();
+            return user;
+        }
+
+        public LoginInfo Login(AbsenceUser user)
+        {
+            return Facade.LoginManual(new ManualLoginCredentials { Name = user.LoginName, Password = Password });
+        }
+
+        public new void Dispose()
+        {
+            ZEDesktopInstanceManager.ResetGlobalCache();
+            ZEDesktopInstanceManager.ConnectionStringReset();
+            SingletonBusinessFacade.Instance.UM4Manager = null;
+            base.Dispose();
+        }
+    }
+
+    [CollectionDefinition("Facade", DisableParallelization = true)]
+    public class FacadeCollection : ICollectionFixture<FacadeFixture>
+    {
+    }
+
+    /// <summary>The facade on a fresh database: start, logins, a day's time booking, month values, refusals.</summary>
+    [Collection("Facade")]
+    public class FacadeDatabaseTests
+    {
+        private readonly FacadeFixture _fixture;
+
+        public FacadeDatabaseTests(FacadeFixture fixture)
+        {
+            _fixture = fixture;
+        }
+
+        [Fact]
+        public void TheDesktopAndWebStartsRunAndTheAdministratorLogsIn()
+        {
+            Assert.True(_fixture.Started);
+            Assert.Equal(0L, _fixture.AdminLogin.LoggedUser.ID);
+            ZEWebClientInstanceManager.AppStart(_fixture.Connection);
+            Assert.Equal(_fixture.Connection, ZEWebClientInstanceManager.ConnectionString);
+            LoginInfo admin = _fixture.Facade.LoginManual(new ManualLoginCredentials { Name = "ADMIN", Password = FacadeFixture.AdminPassword });
+            Assert.Equal(0L, admin.LoggedUser.ID);
+        }
+
+        [Fact]
+        public void TheListsTheDesktopLoadsAfterTheLoginAreRead()
+        {
+            SingletonBusinessFacade facade = _fixture.Facade;
+            facade.LoginManual(new ManualLoginCredentials { Name = "ADMIN", Password = FacadeFixture.AdminPassword });
+            Assert.Equal(new[] { 0, 1, 2 }, facade.GetTimeTypes().Select(t => t.ID).OrderBy(i => i).Take(3));
+            Assert.Contains(facade.GetTimeProjects(), p => p.ID == 0);
+            Assert.NotNull(facade.GetVisibleUsers());
+            Assert.NotNull(facade.ErmittleMitarbeiter());
+            Assert.NotNull(facade.ErmittleProjekte());
+            Assert.NotNull(facade.GetPendingTimeTableActionsForApproval().ToList());
+            Assert.NotNull(facade.GetPendingShortTermMessages().ToList());
+            Assert.NotNull(facade.GetZuschlagEinstellungen());
+            Assert.NotNull(facade.ErmittlePausenGlobalEinstellungStandard());
+            Assert.NotNull(facade.ErmittleEinstellungKurzPausen());
+            Assert.NotNull(facade.GetUeberstundenEntnahmeArten());
+            Assert.NotNull(facade.GetLoginUsersForZE());
+        }
+
+        [Fact]
+        public void ADayIsBookedWithAPauseAndReadBack()
+        {
+            AbsenceUser employee = _fixture.NewEmployee("Muster", "Erika");
+            LoginInfo session = _fixture.Login(employee);
+            SingletonBusinessFacade facade = _fixture.Facade;
+
+            facade.StartWorkDay(session);
+            Assert.True(facade.GetCurrentStatus(session).AtWork);
+            facade.StartPause(session);
+            Assert.True(facade.GetCurrentStatus(session).InType?.IsPause ?? false);
+            facade.EndPause(session);
+            facade.EndWorkDay(session);
+            Assert.False(facade.GetCurrentStatus(session).AtWork);
+
+            DateTimeOffset today = new DateTimeOffset(DateTime.Today);
+            List<TimeTableEntry> stamps = facade.GetTimeStampsInDayRange(session, today, today).OrderBy(s => s.TimeStamp).ThenBy(s => s.ID).ToList();
+            Assert.Equal(new[] { "0 start", "1 start", "1 end", "0 end" }, stamps.Select(s => s.Type.ID + (s.IsStart ? " start" : " end")));
+            Assert.All(stamps, s => Assert.Equal((long)employee.ID, s.UserID));
+        }
+
+        [Fact]
+        public void TheMonthValuesOfAUserAreCalculated()
+        {
+            AbsenceUser employee = _fixture.NewEmployee("Monat", "Max");
+            SingletonBusinessFacade facade = _fixture.Facade;
+            // A terminal recorded a working day of last month for him, 08:00 to 16:00 (stamps recorded offline,
+            // booked as the sync service's import books them).
+            DateTime month = new DateTime(DateTime.Today.Year, DateTime.Today.Month, 1).AddMonths(-1);
+            DateTime day = Enumerable.Range(0, 7).Select(d => month.AddDays(d)).First(d => d.DayOfWeek == DayOfWeek.Tuesday);
+            LoginInfo terminal = new LoginInfo { LoggedUser = facade.GetUserByID((long)employee.ID), fromOffLine = true };
+            foreach (var (hour, isStart) in new[] { (8, true), (16, false) })
+                Assert.NotNull(facade.SetManualTimeStamp(terminal, new TimeTableEntryRequest
+                {
+                    UserID = (long)employee.ID, TypeID = 0, IsStart = isStart, TimeStamp = new DateTimeOffset(day.AddHours(hour)), isFingerEntry = true,
+                }, "terminal"));
+
+            Mitarbeiter mitarbeiter = facade.GetMitarbeiter(employee.ID);
+            var werte = facade.GetMonatsWerte(mitarbeiter, month);
+            int workDays = Enumerable.Range(0, DateTime.DaysInMonth(month.Year, month.Month)).Select(d => month.AddDays(d))
+                .Count(d => d.DayOfWeek != DayOfWeek.Saturday && d.DayOfWeek != DayOfWeek.Sunday);
+            Assert.Equal(TimeSpan.FromHours(8 * workDays), werte.SollArbeitszeit);
+            Assert.Equal(TimeSpan.FromHours(8), werte.Arbeitszeit);
+            Assert.Equal(TimeSpan.FromHours(8 - 8 * workDays), werte.DiffArbeitszeit);
+
+            // The same month as the report reads it, day by day.
+            var bericht = facade.GetData4Monatsbericht(employee.ID, month);
+            Assert.Equal(DateTime.DaysInMonth(month.Year, month.Month), bericht.Tage.Count);
+            Assert.Equal(TimeSpan.FromHours(8), bericht.Tage.Single(t => t.tagesdatum == day).Tagesarbeitszeit);
+        }
+
+        [Fact]
+        public void WrongLoginsAndImpossibleBookingsAreRefused()
+        {
+            AbsenceUser employee = _fixture.NewEmployee("Fehler", "Fritz");
+            SingletonBusinessFacade facade = _fixture.Facade;
+            Assert.Throws<WrongPasswordException>(() => facade.LoginManual(new ManualLoginCredentials { Name = employee.LoginName, Password = "wrong" }));
+            Assert.Throws<WrongPasswordException>(() => facade.LoginManual(new ManualLoginCredentials { Name = "ADMIN", Password = "wrong" }));
+            Assert.Throws<WrongPasswordException>(() => facade.LoginAdmin("wrong"));
+            Assert.ThrowsAny<LoginException>(() => facade.LoginManual(new ManualLoginCredentials { Name = "nobody.here", Password = "x" }));
+
+            // Not at work: no pause, no end of pause, no end of the day.
+            LoginInfo session = _fixture.Login(employee);
+            Assert.Throws<TimeTrackingStateException>(() => facade.StartPause(session));
+            Assert.Throws<TimeTrackingStateException>(() => facade.EndPause(session));
+            Assert.Throws<TimeTrackingStateException>(() => facade.EndWorkDay(session));
+
+            // At work: a second start of the day is refused, and so is the end of a pause not started.
+            facade.StartWorkDay(session);
+            Assert.Throws<TimeTrackingStateException>(() => facade.StartWorkDay(session));
+            Assert.Throws<TimeTrackingStateException>(() => facade.EndPause(session));
+            DateTimeOffset today = new DateTimeOffset(DateTime.Today);
+            Assert.Single(facade.GetTimeStampsInDayRange(session, today, today));
+        }
+    }
+}
