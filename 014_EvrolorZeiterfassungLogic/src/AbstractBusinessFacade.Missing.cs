@@ -218,33 +218,11 @@ ORDER BY id DESC";
         #region Auswertungen
 
         /// <summary>
-        /// The month's figures for the evaluation window, with its days. Each week's last day gets
-        /// the week's worked and target time, counting the days before today as the day loop of
-        /// the month does (it sets the target only for an open month).
+        /// The month's figures for the evaluation window, with its days.
         /// </summary>
         public UeberstundenMonatswerte GetUeberstundenMonatswerte(AuswertungMonatsberichtParameter parameter, bool isZuschlagNeed)
         {
             MonatsAllWerte werte = GetUeberstundenMonatswerte(parameter.mitarbeiter ?? GetMitarbeiter(parameter.mitarbeiterId), parameter.Monat, isZuschlagNeed);
-            TimeSpan wochensumme = TimeSpan.Zero;
-            TimeSpan wochenSoll = TimeSpan.Zero;
-            foreach (AuswertungMonatsberichtTagDto tag in werte.Tage ?? new List<AuswertungMonatsberichtTagDto>())
-            {
-                if (DateTimeUtil.GetFirstDayOfWeek(tag.tagesdatum, CultureInfo.CurrentCulture) == tag.tagesdatum)
-                {
-                    wochensumme = TimeSpan.Zero;
-                    wochenSoll = TimeSpan.Zero;
-                }
-                if (tag.tagesdatum < DateTime.Today)
-                {
-                    wochensumme += tag.Tagesarbeitszeit;
-                    wochenSoll += tag.SollTagesarbeitszeit;
-                }
-                if (tag.IsWochensumme)
-                {
-                    tag.Wochensumme = wochensumme;
-                    tag.WochenSoll = wochenSoll;
-                }
-            }
             return new UeberstundenMonatswerte
             {
                 MonatSollIstDiff = werte.DiffArbeitszeit.TotalHours,

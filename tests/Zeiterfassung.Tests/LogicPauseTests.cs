@@ -66,11 +66,10 @@ namespace Zeiterfassung.Tests
 
         /// <summary>
         /// The month report sums automPausenzeit as the month's automatic pause deductions. With a
-        /// stamped pause between the two tiers only the part up to the full tier is deducted, but
-        /// the whole tier step is counted. Skipped until ArbeitstagService.getPausendauerVollstaendig
-        /// is mended (the file is being edited by someone else).
+        /// stamped pause between the two tiers only the part up to the full tier is deducted, and
+        /// only that part is counted, not the whole tier step.
         /// </summary>
-        [Fact(Skip = "Fault in ArbeitstagService.getPausendauerVollstaendig: counts the whole tier step (15 min) as automatic pause when only 10 min were deducted")]
+        [Fact]
         public void FullTiersCountOnlyWhatWasDeductedAsAutomaticPause()
         {
             var r = Full(35, 10);

@@ -1231,7 +1231,7 @@ namespace Evrolor.Zeiterfassung.Logic.Service
 				if (unModPausezeitStufeVorher + unModPausezeitStufeHoeher > furAutoPausen)
 				{
 					DauerAutomatischerPausenabzug = unModPausezeitStufeVorher + unModPausezeitStufeHoeher - furAutoPausen;
-					automPausenzeit = automPausenzeit + unModPausezeitStufeHoeher.TotalHours;
+					automPausenzeit = automPausenzeit + (unModPausezeitStufeVorher + unModPausezeitStufeHoeher - newPausenZeit).TotalHours;
 					newPausenZeit = unModPausezeitStufeVorher + unModPausezeitStufeHoeher;
 				}
 			}

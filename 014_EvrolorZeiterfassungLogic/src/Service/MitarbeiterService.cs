@@ -1088,6 +1088,7 @@ namespace Evrolor.Zeiterfassung.Logic.Service
             if (DateTimeUtil.GetLastDayOfWeek(referenzTagAnfang, CultureInfo.CurrentCulture) == referenzTagAnfang)
             {
                 result.WochenSoll = sollWochenarbeitszeit;
+                result.Wochensumme = wochenarbeitszeit;
             }
 
 

@@ -40,7 +40,7 @@ namespace Evrolor.Zeiterfassung.Data
         RequestManual = 41,
         CreateEntry = 42,
         ComingOrGoingOutside = 43,
-        AddTimeTableEntry = 44,
+        AddTimeTableEntry = CreateEntry,
         InitiatedEntry = 45,
         EditTimeStampValue = 46,
         Move = 47,
