@@ -236,7 +236,6 @@ Public Class AbsenceManagerDatabaseTests
         Dim leader = leaderMgr.GetUser(team.Leader.ID, False, False, True, False, False, 1)
         Dim lists As New Dictionary(Of String, CalendarEntryList) From {
             {"GetCalendarEntriesOfUsers", leaderMgr.GetCalendarEntriesOfUsers({member}, monday, monday.AddDays(6), False, True)},
-            {"GetEntriesForCurrentViewNew", leaderMgr.GetEntriesForCurrentViewNew({member}, monday, monday.AddDays(6))},
             {"GetCalendarEntriesOfDeputies", leaderMgr.GetCalendarEntriesOfDeputies({leader}, monday, monday.AddDays(6))},
             {"GetCalendarEntriesByTypeList", leaderMgr.GetCalendarEntriesByTypeList(New CalendarEntryTypeList From {entry.Type}, monday, monday.AddDays(6))}
         }
@@ -245,6 +244,8 @@ Public Class AbsenceManagerDatabaseTests
             Assert.True(found.Count = 1, pair.Key & " gave the entry " & found.Count & " times")
             Assert.Equal("APPROVAL", found(0).ActualStatus)
         Next
+        ' The current view lists pending entries only: the approved one is not among them.
+        Assert.DoesNotContain(leaderMgr.GetEntriesForCurrentViewNew({member}, monday, monday.AddDays(6)), Function(e) e.ID = entry.ID)
         AssertNothingLogged()
     End Sub
 

@@ -342,6 +342,10 @@ namespace Zeiterfassung.Tests
 
             Assert.Equal("/Entry", leader.Post("/Entry/Details/" + id, "btnGenehmigen=x").Location);
             Assert.Equal("APPROVAL", Status(leader, id));
+            // Decided: no longer pending, still among all requests.
+            string link = "href=\"/Entry/Details/" + id + "\"";
+            Assert.DoesNotContain(link, leader.Get("/Entry/Index").Body);
+            Assert.Contains(link, leader.Get("/Entry/All").Body);
         }
 
         // W6

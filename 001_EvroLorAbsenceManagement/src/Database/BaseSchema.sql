@@ -1707,6 +1707,8 @@ BEGIN
         ORDER BY c2.changeDateTime DESC, c2.calendarEntryChangeID DESC)
     JOIN CalendarEntryChangeType AS ct ON ct.calendarEntryChangeTypeID = c.calendarEntryChangeTypeID
     WHERE ct.displayPriority IS NOT NULL
+    -- pending only: the newest status still awaits a decision
+    AND c.calendarEntryChangeTypeID IN ('APPLICATION','PARTIALAPPROVAL','DEPUTYAPPROVAL','CANCELAPPLICATION')
     AND (e.userID IN (SELECT CAST(s.value AS BIGINT) FROM dbo.SplitToVarcharTable(@userIDs, ';') AS s WHERE LEN(s.value) > 0)
       OR (@loggedUserID > 0 AND (e.deputyID = @loggedUserID OR e.deputy2Id = @loggedUserID
           OR e.deputy3Id = @loggedUserID OR e.deputy4Id = @loggedUserID OR e.deputy5Id = @loggedUserID)))
