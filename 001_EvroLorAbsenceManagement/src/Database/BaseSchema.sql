@@ -2695,6 +2695,11 @@ INSERT INTO [dbo].[User] ([userID], [surname], [firstname], [loginName], [loginP
 GO
 SET IDENTITY_INSERT [dbo].[User] OFF
 GO
+-- the administrator's leave year of the year the database is made: the web module's lists start after the last
+-- locked year among the users' years (AbsenceManager.GetLastLockedYear), so at least one year must exist
+IF NOT EXISTS (SELECT 1 FROM VacationLimit WHERE userID = 0 AND vacationYear = YEAR(GETDATE()))
+    INSERT INTO VacationLimit (userID, vacationYear) VALUES (0, YEAR(GETDATE()))
+GO
 -- the administrator (user 0) belongs to the top unit 0 as leader
 IF NOT EXISTS (SELECT 1 FROM OrganisationalUnit_has_User WHERE userID = 0 AND organisationalUnitID = 0)
     INSERT INTO OrganisationalUnit_has_User (organisationalUnitID, userID, unitUserLevelID, unitUserTypeID, priority)
