@@ -307,18 +307,6 @@ namespace Zeiterfassung.DesktopClient
 
         #region Menu
 
-        private void btnMenuBooking_Click(object sender, RoutedEventArgs e)
-        {
-            ShowUserPanel();
-        }
-
-        private void btnMenuTimeTable_Click(object sender, RoutedEventArgs e)
-        {
-            wndTimeTable wnd = new wndTimeTable();
-            wnd.Owner = this;
-            wnd.ShowDialog();
-        }
-
         private void btnMenuPayments_Click(object sender, RoutedEventArgs e)
         {
             WndZahlungsuebersicht wnd = new WndZahlungsuebersicht((ulong)loginInfo.LoggedUser.ID);

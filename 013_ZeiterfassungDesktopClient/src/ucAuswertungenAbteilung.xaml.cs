@@ -15,39 +15,35 @@ namespace Zeiterfassung.DesktopClient
     /// user may see, exported one by one as month report (PDF or Excel) into a folder through the
     /// evaluations window.
     /// </summary>
-    public class ucAuswertungenAbteilung : UserControl
+    public partial class ucAuswertungenAbteilung : UserControl
     {
-        private readonly MainWindow mainWindow;
-        private readonly ComboBox comboAbteilung = new ComboBox { DisplayMemberPath = "Name", Margin = new Thickness(0, 0, 0, 5) };
-        private readonly ListBox listMitarbeiter = new ListBox();
-        private readonly DatePicker dateMonat = new DatePicker { SelectedDate = DateTime.Today, Margin = new Thickness(0, 0, 5, 0) };
         private bool geladen;
 
         public ucAuswertungenAbteilung()
         {
-            mainWindow = Application.Current.MainWindow as MainWindow;
-            DockPanel panel = new DockPanel();
-            DockPanel.SetDock(comboAbteilung, Dock.Top);
-            panel.Children.Add(comboAbteilung);
-            StackPanel buttons = new StackPanel { Orientation = Orientation.Horizontal, Margin = new Thickness(0, 5, 0, 0) };
-            DockPanel.SetDock(buttons, Dock.Bottom);
-            buttons.Children.Add(dateMonat);
-            Button btnPdf = new Button { Content = mainWindow?.GetResourceString("BtnPdfBericht"), Padding = new Thickness(8, 2, 8, 2), Margin = new Thickness(0, 0, 5, 0) };
-            btnPdf.Click += (s, e) => Exportieren(true);
-            Button btnExcel = new Button { Content = mainWindow?.GetResourceString("BtnExcelBericht"), Padding = new Thickness(8, 2, 8, 2) };
-            btnExcel.Click += (s, e) => Exportieren(false);
-            buttons.Children.Add(btnPdf);
-            buttons.Children.Add(btnExcel);
-            panel.Children.Add(buttons);
-            panel.Children.Add(listMitarbeiter);
-            Content = panel;
+            InitializeComponent();
+            dateMonat.SelectedDate = DateTime.Today;
+        }
 
-            comboAbteilung.SelectionChanged += (s, e) => ZeigeMitarbeiter();
-            IsVisibleChanged += (s, e) =>
-            {
-                if (IsVisible && !geladen)
-                    LadeAbteilungen();
-            };
+        private void UserControl_IsVisibleChanged(object sender, DependencyPropertyChangedEventArgs e)
+        {
+            if (IsVisible && !geladen)
+                LadeAbteilungen();
+        }
+
+        private void comboAbteilung_SelectionChanged(object sender, SelectionChangedEventArgs e)
+        {
+            ZeigeMitarbeiter();
+        }
+
+        private void btnPdf_Click(object sender, RoutedEventArgs e)
+        {
+            Exportieren(true);
+        }
+
+        private void btnExcel_Click(object sender, RoutedEventArgs e)
+        {
+            Exportieren(false);
         }
 
         private void LadeAbteilungen()

@@ -3,7 +3,6 @@ using System.Collections.Generic;
 using System.Globalization;
 using System.Linq;
 using System.Windows;
-using System.Windows.Controls;
 using Evrolor.Zeiterfassung.Data;
 using Evrolor.Zeiterfassung.Logic;
 using EvroLor.Utils;
@@ -16,14 +15,10 @@ namespace Zeiterfassung.DesktopClient
     /// reduction) on a day with its hours and comment, booked through the absence management
     /// (CreateOvertimeEntryInUM4), which checks the rights and may turn it into an application.
     /// </summary>
-    public class wndOvertime : Window
+    public partial class wndOvertime : Window
     {
         private readonly MainWindow mainWindow;
         private readonly CalendarEntry entry;
-        private readonly ComboBox comboArt = new ComboBox { DisplayMemberPath = "AbsName", Margin = new Thickness(0, 2, 0, 5) };
-        private readonly DatePicker dateTag = new DatePicker { Margin = new Thickness(0, 2, 0, 5) };
-        private readonly TextBox txtStunden = new TextBox { Margin = new Thickness(0, 2, 0, 5) };
-        private readonly TextBox txtKommentar = new TextBox { Height = 60, TextWrapping = TextWrapping.Wrap, AcceptsReturn = true, Margin = new Thickness(0, 2, 0, 5) };
 
         /// <summary>A new entry of the employee.</summary>
         public wndOvertime(Mitarbeiter mitarbeiter) : this(new CalendarEntry { UserID = mitarbeiter.ID, EntryStart = DateTime.Today, EntryEnd = DateTime.Today })
@@ -33,30 +28,10 @@ namespace Zeiterfassung.DesktopClient
         /// <summary>Changes the entry.</summary>
         public wndOvertime(CalendarEntry calEntry)
         {
+            InitializeComponent();
             entry = calEntry;
             mainWindow = Application.Current.MainWindow as MainWindow;
-            Title = mainWindow.GetResourceString("TitleOvertime") + " " + mainWindow.titleVersion;
-            Width = 360;
-            SizeToContent = SizeToContent.Height;
-            ResizeMode = ResizeMode.NoResize;
-            WindowStartupLocation = WindowStartupLocation.CenterOwner;
-
-            StackPanel panel = new StackPanel { Margin = new Thickness(10) };
-            panel.Children.Add(new TextBlock { Text = mainWindow.GetResourceString("TxtArt") });
-            panel.Children.Add(comboArt);
-            panel.Children.Add(new TextBlock { Text = mainWindow.GetResourceString("TxtDate") });
-            panel.Children.Add(dateTag);
-            panel.Children.Add(new TextBlock { Text = mainWindow.GetResourceString("TxtHours") });
-            panel.Children.Add(txtStunden);
-            panel.Children.Add(new TextBlock { Text = mainWindow.GetResourceString("TxtComment") });
-            panel.Children.Add(txtKommentar);
-            StackPanel buttons = new StackPanel { Orientation = Orientation.Horizontal, HorizontalAlignment = HorizontalAlignment.Right };
-            Button btnOk = new Button { Content = mainWindow.GetResourceString("BtnSave"), MinWidth = 80, Margin = new Thickness(0, 0, 5, 0), IsDefault = true };
-            btnOk.Click += BtnOk_Click;
-            buttons.Children.Add(btnOk);
-            buttons.Children.Add(new Button { Content = mainWindow.GetResourceString("BtnCancel"), MinWidth = 80, IsCancel = true });
-            panel.Children.Add(buttons);
-            Content = panel;
+            Title += " " + mainWindow.titleVersion;
 
             // The kinds of entry that book against the overtime account.
             List<CalendarEntryType> arten = SingletonBusinessFacade.Instance.UM4Manager.GetCalendarEntryTypes().Cast<CalendarEntryType>()

@@ -19,61 +19,40 @@ namespace Zeiterfassung.DesktopClient
     /// absence report (employees, months, columns) or the weekly report of marginal employees
     /// (one employee, one week).
     /// </summary>
-    public class WndBerichtsoptionen : Window
+    public partial class WndBerichtsoptionen : Window
     {
         /// <summary>The report columns that are not calendar entry types.</summary>
         private static readonly string[] StandardSpalten = { "Mitarbeitername", "Personalnummer", "Abteilung", "Urlaubsabzuege", "Resturlaubsanspruch" };
 
         private readonly BerichtTyp typ;
         private readonly MainWindow mainWindow;
-        private readonly ListBox listMitarbeiter = new ListBox { Height = 200, SelectionMode = SelectionMode.Extended, DisplayMemberPath = "FullName" };
-        private readonly ListBox listSpalten = new ListBox { Height = 150 };
-        private readonly DatePicker dateVon = new DatePicker();
-        private readonly DatePicker dateBis = new DatePicker();
 
         public WndBerichtsoptionen(BerichtTyp typ)
         {
+            InitializeComponent();
             this.typ = typ;
             mainWindow = Application.Current.MainWindow as MainWindow;
             Owner = mainWindow;
             Title = mainWindow.GetResourceString(typ == BerichtTyp.WochenberichtKleinstarbeitnehmer ? "TitleBerichtKleinstarbeitnehmer" : "TitleBerichtAnAbwesenheit") + " " + mainWindow.titleVersion;
-            Width = 420;
-            SizeToContent = SizeToContent.Height;
-            WindowStartupLocation = WindowStartupLocation.CenterOwner;
 
-            StackPanel panel = new StackPanel { Margin = new Thickness(10) };
-            panel.Children.Add(new TextBlock { Text = mainWindow.GetResourceString("TxtEmployee") });
-            panel.Children.Add(listMitarbeiter);
             DateTime firstOfMonth = new DateTime(DateTime.Today.Year, DateTime.Today.Month, 1);
             if (typ == BerichtTyp.WochenberichtKleinstarbeitnehmer)
             {
                 listMitarbeiter.SelectionMode = SelectionMode.Single;
-                panel.Children.Add(new TextBlock { Text = mainWindow.GetResourceString("TxtDayInWeek"), Margin = new Thickness(0, 5, 0, 0) });
+                lblVon.SetResourceReference(TextBlock.TextProperty, "TxtDayInWeek");
                 dateVon.SelectedDate = DateTime.Today;
-                panel.Children.Add(dateVon);
+                panelMonat.Visibility = Visibility.Collapsed;
             }
             else
             {
-                panel.Children.Add(new TextBlock { Text = mainWindow.GetResourceString("TxtFrom"), Margin = new Thickness(0, 5, 0, 0) });
                 dateVon.SelectedDate = firstOfMonth;
-                panel.Children.Add(dateVon);
-                panel.Children.Add(new TextBlock { Text = mainWindow.GetResourceString("TxtTo") });
                 dateBis.SelectedDate = firstOfMonth.AddMonths(1).AddDays(-1);
-                panel.Children.Add(dateBis);
-                panel.Children.Add(new TextBlock { Text = mainWindow.GetResourceString("TxtColumns"), Margin = new Thickness(0, 5, 0, 0) });
-                panel.Children.Add(listSpalten);
             }
-            StackPanel buttons = new StackPanel { Orientation = Orientation.Horizontal, HorizontalAlignment = HorizontalAlignment.Right, Margin = new Thickness(0, 8, 0, 0) };
-            Button btnPdf = new Button { Content = mainWindow.GetResourceString("BtnPdfBericht"), MinWidth = 80, Margin = new Thickness(0, 0, 5, 0), IsDefault = true };
-            btnPdf.Click += BtnPdf_Click;
-            Button btnClose = new Button { Content = mainWindow.GetResourceString("BtnClose"), MinWidth = 80, IsCancel = true };
-            btnClose.Click += (s, e) => Close();
-            buttons.Children.Add(btnPdf);
-            buttons.Children.Add(btnClose);
-            panel.Children.Add(buttons);
-            Content = panel;
+        }
 
-            Loaded += WndBerichtsoptionen_Loaded;
+        private void BtnClose_Click(object sender, RoutedEventArgs e)
+        {
+            Close();
         }
 
         /// <summary>The employees whose times the user may see; for the monthly report also the columns.</summary>
