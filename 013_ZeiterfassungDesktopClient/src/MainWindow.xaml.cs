@@ -325,6 +325,11 @@ namespace Zeiterfassung.DesktopClient
             ShowPanel(panelSettings);
         }
 
+        private void btnSettingsClose_Click(object sender, RoutedEventArgs e)
+        {
+            ShowUserPanel();
+        }
+
         private void btnMenuConnect_Click(object sender, RoutedEventArgs e)
         {
             Logoff();
