@@ -52,8 +52,8 @@ namespace Zeiterfassung.Tests
 
         public SingletonBusinessFacade Facade => SingletonBusinessFacade.Instance;
 
-        /// <summary>A new employee in the root unit with a password, made by the administrator.</summary>
-        public AbsenceUser NewEmployee(string surname, string firstname)
+        /// <summary>A new employee in the root unit with a password, made by the administrator (a leader with LVL_LEADER).</summary>
+        public AbsenceUser NewEmployee(string surname, string firstname, int level = EvroLor.UserManagement.User.LVL_STANDARD)
         {
             Facade.LoginManual(new ManualLoginCredentials { Name = "ADMIN", Password = AdminPassword });
             var manager = Facade.UM4Manager;
@@ -68,7 +68,7 @@ namespace Zeiterfassung.Tests
             };
             user.ID = manager.SetUser(user, Password);
             Assert.NotEqual(0UL, user.ID);
-            user.OrgUnitLevel = EvroLor.UserManagement.User.LVL_STANDARD;
+            user.OrgUnitLevel = level;
             Assert.True(manager.SetUserOrganisationalUnit(user, user.OrgUnit));
             foreach (WorkWeekDay day in new[] { WorkWeekDay.Montag, WorkWeekDay.Dienstag, WorkWeekDay.Mittwoch, WorkWeekDay.Donnerstag, WorkWeekDay.Freitag })
                 user.WorkDays.Add(new WorkDay(day, 480));
@@ -103,7 +103,7 @@ namespace Zeiterfassung.Tests
     {
     }
 
-    /// <summary>The facade on a fresh database: start, logins, a day's time booking, month values, refusals.</summary>
+    /// <summary>The facade on a fresh database: start, logins, a day's time booking, month values, corrections, refusals.</summary>
     [Collection("Facade")]
     public class FacadeDatabaseTests
     {
@@ -193,6 +193,58 @@ namespace Zeiterfassung.Tests
             var bericht = facade.GetData4Monatsbericht(employee.ID, month);
             Assert.Equal(DateTime.DaysInMonth(month.Year, month.Month), bericht.Tage.Count);
             Assert.Equal(TimeSpan.FromHours(8), bericht.Tage.Single(t => t.tagesdatum == day).Tagesarbeitszeit);
+        }
+
+        [Fact]
+        public void TheAdministratorsCorrectionOfAStampIsApplied()
+        {
+            AbsenceUser employee = _fixture.NewEmployee("Korrektur", "Klara");
+            SingletonBusinessFacade facade = _fixture.Facade;
+            facade.StartWorkDay(_fixture.Login(employee));
+            long stampId = facade.GetLastStampOfUser((long)employee.ID).ID;
+
+            // As the correction window sends it: a whole minute of the day.
+            DateTimeOffset corrected = new DateTimeOffset(DateTime.Today.AddHours(7));
+            LoginInfo admin = facade.LoginManual(new ManualLoginCredentials { Name = "ADMIN", Password = FacadeFixture.AdminPassword });
+            facade.EditTimeStamp(admin, stampId, corrected, "Terminal ausgefallen");
+            Assert.Equal(corrected, facade.GetTimeStampByID(stampId).TimeStamp);
+            Assert.True(facade.GetActionHistoryOfTimeStamp(stampId).Last().ActionState.IsCountedAsExecuted());
+        }
+
+        [Fact]
+        public void AnEmployeesCorrectionWaitsIsShownPendingAndTheLeadersApprovalAppliesIt()
+        {
+            AbsenceUser employee = _fixture.NewEmployee("Antrag", "Anton");
+            AbsenceUser leader = _fixture.NewEmployee("Leiter", "Lena", EvroLor.UserManagement.User.LVL_LEADER);
+            SingletonBusinessFacade facade = _fixture.Facade;
+            LoginInfo session = _fixture.Login(employee);
+            facade.StartWorkDay(session);
+            TimeTableEntry stamp = facade.GetLastStampOfUser((long)employee.ID);
+            DateTimeOffset corrected = new DateTimeOffset(DateTime.Today.AddHours(7));
+            facade.EditTimeStamp(session, stamp.ID, corrected, "Zug verspätet");
+            Assert.Equal(stamp.TimeStamp, facade.GetTimeStampByID(stamp.ID).TimeStamp);
+
+            // The time table (LoadEntrieClass) marks the entry: its latest change counts as pending, and the pending
+            // action is the move to the new time.
+            List<TimeTableAction> history = facade.GetActionHistoryOfTimeStamp(stamp.ID).ToList();
+            TimeTableAction change = history.Last(a => a.ActionType == TimeTableActionTypes.Move || a.ActionType == TimeTableActionTypes.Manual
+                || a.ActionType == TimeTableActionTypes.RequestManual || a.ActionType == TimeTableActionTypes.Delete);
+            Assert.True(change.ActionState.IsCountedAsPending());
+            TimeTableAction pending = history.Last(a => a.ActionState == TimeTableActionStates.Pending);
+            Assert.Equal(TimeTableActionTypes.Move, pending.ActionType);
+            Assert.Equal(corrected, pending.NewEntryValue);
+
+            // The leader approves it as the message link does (HyperlinkHandler.NavigateAction).
+            LoginInfo leaderSession = _fixture.Login(leader);
+            Assert.Contains(facade.GetPendingTimeTableActionsForApproval(), a => a.ID == pending.ID);
+            TimeTableAction zeItem = facade.GetTimeTableAction(pending.ID);
+            Assert.Equal(TimeTableActionStates.Open, zeItem.ActionState);
+            Assert.True(facade.LoggedUserMayDecideAction(zeItem.ActionType, zeItem.TargetUserID));
+            facade.AcceptTimeTableDecisionAction(leaderSession, zeItem);
+
+            Assert.Equal(corrected, facade.GetTimeStampByID(stamp.ID).TimeStamp);
+            Assert.True(facade.GetTimeTableAction(pending.ID).ActionState.IsCountedAsExecuted());
+            Assert.DoesNotContain(facade.GetPendingTimeTableActionsForApproval(), a => a.ID == pending.ID);
         }
 
         [Fact]

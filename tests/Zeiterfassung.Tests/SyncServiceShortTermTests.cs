@@ -1,6 +1,7 @@
 using System;
 using System.IO;
 using System.Linq;
+using Evrolor.Zeiterfassung.Data;
 using Evrolor.Zeiterfassung.Data.Einstellungen;
 using Evrolor.Zeiterfassung.Logic;
 using Xunit;
@@ -8,7 +9,7 @@ using Zeiterfassung.SyncService.Jobs;
 
 namespace Zeiterfassung.Tests
 {
-    /// <summary>S2: the short-term job mails the urgent messages of the day checks to the leaders.</summary>
+    /// <summary>S2: the short-term job mails the urgent messages: what the day checks found to the leaders, a changed stamp to its employee.</summary>
     [Collection("SyncService")]
     public class SyncServiceShortTermTests
     {
@@ -54,6 +55,26 @@ namespace Zeiterfassung.Tests
             int mailsAfter = _fixture.Mails().Length;
             new MessageHandlerShortTerm().Execute(null);
             Assert.DoesNotContain(_fixture.Mails().Skip(mailsAfter), m => SyncServiceFixture.Subject(m).Contains("Nora Neu"));
+        }
+
+        [Fact]
+        public void AStampTheAdministratorAddedIsMailedToTheEmployeeAndMarkedSent()
+        {
+            // The administrator (user 0, as the service works) adds a forgotten check-in of yesterday for the employee.
+            SingletonBusinessFacade facade = SingletonBusinessFacade.Instance;
+            LoginInfo admin = new LoginInfo { LoggedUser = facade.GetUserByID(0) };
+            long? stampId = facade.SetManualTimeStamp(admin, new TimeTableEntryRequest
+            {
+                UserID = _fixture.EmployeeId, TypeID = 0, IsStart = true, TimeStamp = new DateTimeOffset(DateTime.Today.AddDays(-1).AddHours(7)),
+            }, "vergessen");
+            long actionId = facade.GetActionHistoryOfTimeStamp(stampId.Value).Single().ID;
+
+            int mailsBefore = _fixture.Mails().Length;
+            new MessageHandlerShortTerm().Execute(null);
+
+            string mail = Assert.Single(_fixture.Mails().Skip(mailsBefore), m => m.Contains("X-Envelope-To: <" + SyncServiceFixture.EmployeeMail + ">"));
+            Assert.Equal("Zeiterfassung: Buchungsänderung – Erika Muster", SyncServiceFixture.Subject(mail));
+            Assert.True(Assert.Single(facade.GetMessagesRelatedToAction(actionId)).IsSent);
         }
     }
 }

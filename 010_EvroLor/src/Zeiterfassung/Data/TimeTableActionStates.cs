@@ -16,18 +16,21 @@ namespace Evrolor.Zeiterfassung.Data
 
         ApprovedAL = 21,
         ApprovedHR = 22,
+
+        // Further states the callers use, each with a value of its own.
+        Created = 3,
+        RECIVED = 5,
+        PendingIn = 12,
+
         // Names the callers use; one named here after an existing member is another name for its value.
         PENDING = Pending,
         PendingApproval = Pending,
         AwaitingApproval = Pending,
-        Approved = ApprovedAL,
+        Open = Pending,
+        ZE_ACTION_STATE_MGTREQ = Pending,
+        Approved = Executed,
         ClosedExecuted = Executed,
         CanceledByInitiatingUser = CancelledByRequester,
-        Created = 3,
-        NEW = Created,
-        Open = 4,
-        PendingIn = 12,
-        RECIVED = 5,
-        ZE_ACTION_STATE_MGTREQ = 13,
-}
+        NEW = Created
+    }
 }

@@ -31,31 +31,34 @@ namespace Evrolor.Zeiterfassung.Data
         Deletion = 21,
 
         Comment = 31,
-        // Names the callers use; one named here after an existing member is another name for its value.
-        Normal = NormalEntry,
-        Manual = ManualEntry,
-        CORRECT_TIMESTAMP = Correction,
-        DeleteEntry = Deletion,
-        CommentInserted = Comment,
-        RequestManual = 41,
-        CreateEntry = 42,
+
+        // Further actions the callers use, each with a value of its own.
         ComingOrGoingOutside = 43,
-        AddTimeTableEntry = CreateEntry,
-        InitiatedEntry = 45,
-        EditTimeStampValue = 46,
-        Move = 47,
         UPDATED = 48,
-        Delete = 49,
-        STAMP_EDIT = 50,
-        STAMP_CHANGE = 51,
-        STAMP_DELETE = 52,
-        STAMP_DELETE_JUSTIFY = 53,
         StampCheck = 54,
         EXTERN = 55,
         TimeStart = 56,
-        NettoZeitKorrektur = 57,
         MAX_ARBEITSZEIT = 58,
         SettingChange = 59,
         ACCEPT_DECLINE_TIMESTAMP_CORRECTION = 60,
-}
+
+        // Names the callers use; one named here after an existing member is another name for its value.
+        Normal = NormalEntry,
+        Manual = ManualEntry,
+        RequestManual = ManualEntry,
+        CreateEntry = ManualEntry,
+        AddTimeTableEntry = ManualEntry,
+        InitiatedEntry = ManualEntry,
+        CORRECT_TIMESTAMP = Correction,
+        EditTimeStampValue = Correction,
+        NettoZeitKorrektur = Correction,
+        Move = Correction,
+        STAMP_EDIT = Correction,
+        STAMP_CHANGE = Correction,
+        DeleteEntry = Deletion,
+        Delete = Deletion,
+        STAMP_DELETE = Deletion,
+        STAMP_DELETE_JUSTIFY = Deletion,
+        CommentInserted = Comment
+    }
 }
