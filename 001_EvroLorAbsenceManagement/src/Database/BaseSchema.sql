@@ -1270,6 +1270,14 @@ BEGIN
         INSERT INTO GlobalParameter (parameter, value) VALUES (@parameter, @value)
 END
 GO
+-- the desktop client's connect check runs it to tell the program's database from others
+CREATE PROCEDURE [dbo].[GetGlobalParameter]
+    @parameter NVARCHAR(100)
+AS
+BEGIN
+    SELECT value FROM GlobalParameter WHERE parameter = @parameter
+END
+GO
 CREATE PROCEDURE [dbo].[GetCalendarEntryTypes]
     @lang NVARCHAR(3)
 AS
