@@ -2602,6 +2602,17 @@ FROM [TimeTableMessage] WHERE ([sentDate] IS NULL) AND ([actedOnDate] IS NULL) A
             return GetMessagesRelatedToLinkedObjectCriteria(mloTypes, timeStampID);
         }
 
+        /// <summary>
+        /// retrieves all messages of the day checks of a user (day issues), each with the day in its linked object
+        /// </summary>
+        /// <param name="userID">the ID of the user whose days were checked</param>
+        /// <returns>collection of related time table messages</returns>
+        public IEnumerable<TimeTableMessage> GetMessagesRelatedToDayIssues(long userID)
+        {
+            List<MessageLinkedObjectType> mloTypes = new List<MessageLinkedObjectType> { MessageLinkedObjectType.DayIssue };
+            return GetMessagesRelatedToLinkedObjectCriteria(mloTypes, userID);
+        }
+
         private IEnumerable<TimeTableMessage> GetMessagesRelatedToLinkedObjectCriteria(List<MessageLinkedObjectType> mloTypes, long mloID)
         {
             using (SqlConnection conn = new SqlConnection(ConnString))

@@ -12,6 +12,7 @@ using Evrolor.Zeiterfassung.Logic;
 using EvroLor.Utils;
 using EvroLor.Utils.Data.BL;
 using Zeiterfassung.DesktopClient.Common;
+using Zeiterfassung.DesktopClient.GuiLogic;
 
 namespace Zeiterfassung.DesktopClient
 {
@@ -426,30 +427,12 @@ namespace Zeiterfassung.DesktopClient
             EntryListItemObject row = SelectedRow;
             if (row?.EntryID == null || row.EntryID.Value <= 0)
                 return;
-            foreach (TimeTableMessage message in SingletonBusinessFacade.Instance.GetMessagesRelatedToTimeStamp(row.EntryID.Value))
+            foreach (TimeTableMessage message in ZeittabelleGuiService.NachrichtenDesEintrags(row.Entry))
             {
                 TextBlock text = new TextBlock { TextWrapping = TextWrapping.Wrap };
                 text.Inlines.Add(new Run(message.CreationDate.LocalDateTime.ToString("g") + "  " + message.MessageSubject + ": " + message.MessageText + "  "));
-                MessageLinkedObject linked = message.LinkedObject;
-                if (linked?.StampActionID != null)
-                {
-                    TimeTableAction action = SingletonBusinessFacade.Instance.GetTimeTableAction(linked.StampActionID.Value);
-                    AddLink(text, "LinkShow", action.GetBaseUri().AddAction(HyperlinkAction.View));
-                    if (action.ActionState == TimeTableActionStates.Pending)
-                    {
-                        AddLink(text, "BtnApprove", action.GetBaseUri().AddAction(HyperlinkAction.App));
-                        AddLink(text, "BtnReject", action.GetBaseUri().AddAction(HyperlinkAction.Thumb_Down));
-                    }
-                }
-                else if (linked?.TimeStampID != null)
-                {
-                    AddLink(text, "LinkEntry", new TimeTableEntry { ID = linked.TimeStampID.Value }.GetBaseUri().AddAction(HyperlinkAction.View));
-                }
-                if (linked?.UserID != null && linked.LinkedDate.HasValue)
-                {
-                    User user = new User { ID = linked.UserID.Value };
-                    AddLink(text, "LinkUserDay", new TimeTableDay { User = user, Date = linked.LinkedDate.Value }.GetBaseUri().AddAction(HyperlinkAction.View));
-                }
+                foreach (KeyValuePair<string, Uri> link in ZeittabelleGuiService.Verweise(message))
+                    AddLink(text, link.Key, link.Value);
                 listMessages.Items.Add(text);
             }
         }

@@ -215,6 +215,11 @@ namespace Evrolor.Zeiterfassung.Logic
 			return _databaseClient.GetMessagesRelatedToTimeStamp(timeStampID);
 		}
 
+		public IEnumerable<TimeTableMessage> GetMessagesRelatedToDayIssues(long userID)
+		{
+			return _databaseClient.GetMessagesRelatedToDayIssues(userID);
+		}
+
 		#endregion
 
 		#region State/Stats

@@ -249,7 +249,7 @@ namespace Evrolor.Zeiterfassung.Logic.Service
             {
                 Type = msgType,
                 SenderParty = MessageParty.ForSystem(),
-                LinkedObject = MessageLinkedObject.ForIssueWithDay(issue, date),
+                LinkedObject = MessageLinkedObject.ForIssueWithDay(issue, date, user.ID),
                 RecipientParty = MessageParty.ForAllLeadersOfUser(user.ID),
                 UrgencyLevel = issue.GetIssueLevel() <= IssueLevel.BusinessWarning ? MessageUrgencyLevel.NORMAL : MessageUrgencyLevel.HIGH,
                 CreationDate = GlobalService.GetCurrentSQLTime()

@@ -99,13 +99,15 @@ namespace Evrolor.Zeiterfassung.Data
             };
         }
 
-        public static MessageLinkedObject ForIssueWithDay(TimeTableDayIssue issue, DateTimeOffset date)
+        /// <param name="userID">the user whose day it is, stored as the link's id (DBID)</param>
+        public static MessageLinkedObject ForIssueWithDay(TimeTableDayIssue issue, DateTimeOffset date, long? userID = null)
         {
             return new MessageLinkedObject()
             {
                 Type = MessageLinkedObjectType.DayIssue,
                 DayIssue = issue,
-                LinkedDate = date
+                LinkedDate = date,
+                UserID = userID
             };
         }
 
@@ -139,11 +141,11 @@ namespace Evrolor.Zeiterfassung.Data
                         return Empty();
                     }
 
-                // A day issue needs flags and a date; dbID is not read here.
+                // A day issue needs flags and a date; dbID is the user whose day it is.
                 case MessageLinkedObjectType.DayIssue:
                     if (dbFlags != null && dbDate != null)
                     {
-                        return ForIssueWithDay((TimeTableDayIssue)dbFlags.Value, dbDate.Value);
+                        return ForIssueWithDay((TimeTableDayIssue)dbFlags.Value, dbDate.Value, dbID);
                     }
                     else
                     {
