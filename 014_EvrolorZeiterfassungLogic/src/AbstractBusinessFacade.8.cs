@@ -4,6 +4,7 @@ using Evrolor.Zeiterfassung.Logic.Service;
 using System;
 using System.Collections.Generic;
 using System.Collections.ObjectModel;
+using System.ComponentModel;
 using System.Linq;
 using System.Threading;
 using Evrolor.Common;
@@ -263,9 +264,9 @@ namespace Evrolor.Zeiterfassung.Logic
             return ZahlungAbfeiernService.GetPaymentsAndLeisureBalancing(mitarbeiter, UeEintragArt, von, bis, nurMit0Stunden);
         }
 
-        public StringHashMap GetZahlungsuebersichtBerichtPdfPfad(Mitarbeiter mitarbeiter, int UeEintragArt, DateTime? von, DateTime? bis, bool nurMit0Stunden, bool isSuite = false)
+        public StringHashMap GetZahlungsuebersichtBerichtPdfPfad(Mitarbeiter mitarbeiter, int UeEintragArt, DateTime? von, DateTime? bis, bool nurMit0Stunden, bool isSuite = false, string sortColumn = null, ListSortDirection sortDirection = ListSortDirection.Ascending)
         {
-            return ZahlungAbfeiernService.GetZahlungsuebersichtBerichtPdfPfad(mitarbeiter, UeEintragArt, von, bis, nurMit0Stunden, isSuite);
+            return ZahlungAbfeiernService.GetZahlungsuebersichtBerichtPdfPfad(mitarbeiter, UeEintragArt, von, bis, nurMit0Stunden, isSuite, sortColumn, sortDirection);
         }
         #endregion TimestampRecord
 

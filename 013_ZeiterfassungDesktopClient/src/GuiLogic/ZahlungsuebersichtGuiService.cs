@@ -15,13 +15,13 @@ namespace Zeiterfassung.DesktopClient.GuiLogic
     {
         /// <summary>
         /// Has the logic layer write the overview of the employee's entries of the kind and range
-        /// as a PDF and returns its path; null when no file came back. The rows follow the order
-        /// of the logic layer's query: the list's sort column and direction are not passed on.
+        /// as a PDF and returns its path; null when no file came back. The rows follow the list's
+        /// sort column and direction (the query's order while no column was clicked).
         /// </summary>
         public static string PdfBerichtGenerieren(Mitarbeiter mitarbeiter, int ueEintragArt, DateTime? von, DateTime? bis,
             string sortColumn, ListSortDirection sortDirection, bool nurMit0Stunden)
         {
-            StringHashMap hash = SingletonBusinessFacade.Instance.GetZahlungsuebersichtBerichtPdfPfad(mitarbeiter, ueEintragArt, von, bis, nurMit0Stunden, false);
+            StringHashMap hash = SingletonBusinessFacade.Instance.GetZahlungsuebersichtBerichtPdfPfad(mitarbeiter, ueEintragArt, von, bis, nurMit0Stunden, false, sortColumn, sortDirection);
             if (hash.ContainsKey("tempPath"))
                 return (string)hash.Value("tempPath");
             return null;

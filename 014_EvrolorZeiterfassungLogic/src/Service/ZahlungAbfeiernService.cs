@@ -8,8 +8,11 @@ using Stimulsoft.Report.Export;
 using System;
 using System.Collections.Generic;
 using System.Collections.ObjectModel;
+using System.ComponentModel;
 using System.Data;
 using System.IO;
+using System.Linq;
+using System.Reflection;
 
 namespace Evrolor.Zeiterfassung.Logic.Service
 {
@@ -52,13 +55,18 @@ namespace Evrolor.Zeiterfassung.Logic.Service
         }
         /// <summary>
         /// Returns a map holding the temp PDF path under "tempPath" and the rendered report under
-        /// "report". Callers read these two keys.
+        /// "report". Callers read these two keys. With sortColumn, the name of an entry property as
+        /// the overview's list sorts by it (Tag, Art, Stunden, ...), the rows follow that order.
         /// </summary>
         public static StringHashMap GetZahlungsuebersichtBerichtPdfPfad(Mitarbeiter mitarbeiter, int ueEintragArt,
-            DateTime? von, DateTime? bis, bool nurMit0Stunden, bool isSuite = false)
+            DateTime? von, DateTime? bis, bool nurMit0Stunden, bool isSuite = false, string sortColumn = null, ListSortDirection sortDirection = ListSortDirection.Ascending)
         {
             ObservableCollection<CalendarEntry> ueberArbeitszeiten =
                 GetPaymentsAndLeisureBalancing(mitarbeiter, ueEintragArt, von, bis, nurMit0Stunden);
+            PropertyInfo sortProperty = string.IsNullOrEmpty(sortColumn) ? null : typeof(CalendarEntry).GetProperty(sortColumn);
+            if (sortProperty != null)
+                ueberArbeitszeiten = new ObservableCollection<CalendarEntry>(sortDirection == ListSortDirection.Descending
+                    ? ueberArbeitszeiten.OrderByDescending(e => sortProperty.GetValue(e)) : ueberArbeitszeiten.OrderBy(e => sortProperty.GetValue(e)));
 
             Bericht designReport = new Bericht();
             const string PATH = "Zahlungsuebersicht.mrt";

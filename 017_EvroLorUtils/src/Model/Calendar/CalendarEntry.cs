@@ -49,7 +49,8 @@ namespace EvroLor.Utils
 
         public DateTime EntryStart { get; set; }
         public DateTime EntryEnd { get; set; }
-        public CalendarEntryDayTime EntryDayTime { get; set; }
+        /// <summary>All day unless set, as the database stores an entry saved without one.</summary>
+        public CalendarEntryDayTime EntryDayTime { get; set; } = new CalendarEntryDayTime("ALL_DAY", "");
         public string Caption { get; set; } = string.Empty;
         public string Comment { get; set; } = string.Empty;
 
