@@ -1,13 +1,16 @@
 using System;
+using System.Collections.Generic;
 using System.ComponentModel;
 using System.Configuration;
 using System.Globalization;
 using System.IO;
+using System.Linq;
 using System.Reflection;
 using System.Windows;
 using System.Windows.Threading;
 using System.Xml;
 using EvroLor.Common;
+using Evrolor.Common;
 using EvroLor.Utils.Data.BL;
 using EvroLor.Utils.Licence;
 using Evrolor.Zeiterfassung.Data;
@@ -357,12 +360,41 @@ namespace Zeiterfassung.DesktopClient
                 panelMain.currentDate.Text = DateTime.Now.ToLongDateString();
                 panelMain.currentTime.Text = DateTime.Now.ToShortTimeString();
                 if (HasUserLogin)
+                {
                     panelMain.txtUserName.Text = loginInfo.LoggedUser.FullName;
+                    ShowDayFigures();
+                }
             }
             catch (Exception ex)
             {
                 AppLogManager.Error(ex);
             }
+        }
+
+        /// <summary>
+        /// The figures of the booking panel: today's worked time and balance, the time account,
+        /// the total balance, the remaining leave (blank while the user's time tracking is off)
+        /// and the number of requests awaiting the user's decision.
+        /// </summary>
+        private void ShowDayFigures()
+        {
+            SingletonBusinessFacade bf = SingletonBusinessFacade.Instance;
+            Dictionary<DateTime, TimeSpan> saldenDerMonate = new Dictionary<DateTime, TimeSpan>();
+            bool cancel = false;
+            UserAccountStats stats = bf.GetCurrentUserAccountStats(loginInfo.LoggedUser, ref saldenDerMonate, ref cancel);
+            panelMain.txtDaySum.Text = Figure("TxtDaySum", stats?.TodayActualWorkTime);
+            panelMain.txtDayBalance.Text = Figure("TxtDayBalance", stats?.TodayWorkTimeBalance);
+            panelMain.txtTimeAccount.Text = Figure("TxtTimeAccount", stats?.AccumulatedWorkTimeBalance);
+            panelMain.txtTotalAccount.Text = Figure("TxtGesamtSaldo", stats?.CurrentWorkTimeBalance);
+            panelMain.txtRemainingLeave.Text = stats?.RemainingLeaveInDays == null ? ""
+                : GetResourceString("TxtRemainingLeave") + ": " + stats.RemainingLeaveInDays.Value.ToString("0.##") + " " + GetResourceString("TxtDays");
+            panelMain.txtMailCount.Text = bf.GetPendingTimeTableActionsForApproval().Count().ToString();
+        }
+
+        /// <summary>"caption: hours" of a figure, blank without a value.</summary>
+        private string Figure(string captionKey, TimeSpan? value)
+        {
+            return value == null ? "" : GetResourceString(captionKey) + ": " + TimeSpanUtil.getTimeSpanStundenFormatted(value.Value, GetResourceString("TxtHoursKurz"));
         }
 
         private void Window_Closing(object sender, CancelEventArgs e)
