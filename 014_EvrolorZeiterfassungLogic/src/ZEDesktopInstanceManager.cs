@@ -72,6 +72,8 @@ namespace Evrolor.Zeiterfassung.Logic
 
 
                 EvroLor.Utils.Data.DAL.Contect.ConnectionString = connectionString;
+                // The licence is read anew from this database, not kept from the one before.
+                LicService.ResetLicense();
 
                 // Dropping the manager forces the ConnectionString setter to build a new one for
                 // this database.
