@@ -122,7 +122,7 @@ namespace Zeiterfassung.Tests
         public void DeputiesMustApproveOnlyWhenGloballyOnAndTheTypeAsks()
         {
             var entry = Entry(Monday, Monday);
-            entry.Type = new CalendarEntryType { IsStellvertreterAktiviert = true };
+            entry.Type = new CalendarEntryType { DeputyActivation = DeputyTypesOfActivation.Optional };
             Assert.False(entry.isStellvetreterMussGenehmigt(true));
             Assert.False(entry.isInfoNachtichtSoll(true));
 
@@ -132,7 +132,7 @@ namespace Zeiterfassung.Tests
             Assert.False(entry.isStellvetreterMussGenehmigt(false));
             Assert.True(entry.isInfoNachtichtSoll(false));
 
-            entry.Type.IsStellvertreterAktiviert = false;
+            entry.Type.DeputyActivation = DeputyTypesOfActivation.NONE;
             Assert.False(entry.isStellvetreterMussGenehmigt(true));
             Assert.True(entry.isInfoNachtichtSoll(true));
         }

@@ -13,7 +13,7 @@ using Xunit;
 namespace Zeiterfassung.Tests
 {
     /// <summary>
-    /// A unit below the root with a leader and a member (both working Monday to Friday), made through the
+    /// A unit below the root with a leader and two members (all working Monday to Friday), made through the
     /// AbsenceManager's own methods as the administration does. The test project does not reference the absence
     /// management assembly, so it is loaded from the web module's bin folder and called by reflection.
     /// </summary>
@@ -25,6 +25,7 @@ namespace Zeiterfassung.Tests
         public AbsenceOrganisationalUnit Unit { get; }
         public AbsenceUser Leader { get; }
         public AbsenceUser Member { get; }
+        public AbsenceUser Deputy { get; }
 
         private readonly object _manager;
 
@@ -43,6 +44,18 @@ namespace Zeiterfassung.Tests
                 throw new InvalidOperationException("SetOrganisationalUnit gave " + Unit.ID);
             Leader = NewUser("Leiter", "Lena", "lena.leiter", User.LVL_LEADER);
             Member = NewUser("Muster", "Erika", "erika.muster", User.LVL_STANDARD);
+            Deputy = NewUser("Vertreter", "Max", "max.vertreter", User.LVL_STANDARD);
+        }
+
+        /// <summary>Deputies named on a request of the type must accept it first (DEPUTY_MUST_APPROVE, the type's deputy activation).</summary>
+        public void DeputiesMustApprove(int typeId)
+        {
+            if (!(bool)Call("SetGlobalParameter", "DEPUTY_MUST_APPROVE", "1"))
+                throw new InvalidOperationException("SetGlobalParameter failed");
+            CalendarEntryType type = ((CalendarEntryTypeList)Call("GetCalendarEntryTypes")).Single(t => t.ID == typeId);
+            type.DeputyActivation = DeputyTypesOfActivation.Optional;
+            if ((int)Call("SetCalendarEntryType", type) <= 0)
+                throw new InvalidOperationException("SetCalendarEntryType failed");
         }
 
         private AbsenceUser NewUser(string surname, string firstname, string login, int level)
@@ -205,9 +218,10 @@ namespace Zeiterfassung.Tests
             _db = db;
         }
 
-        private static string Text(string name)
+        /// <summary>A text of the web module's resources (or of the resx given), as the page shows it.</summary>
+        private static string Text(string name, string resx = "011_UMWebModul/src/Resources/Resource.resx")
         {
-            string resx = Path.Combine(TestEnvironment.RepositoryRoot(), "011_UMWebModul", "src", "Resources", "Resource.resx");
+            resx = Path.Combine(TestEnvironment.RepositoryRoot(), resx);
             return WebUtility.HtmlEncode(XDocument.Load(resx).Root.Elements("data").Single(d => (string)d.Attribute("name") == name).Element("value").Value);
         }
 
@@ -233,15 +247,21 @@ namespace Zeiterfassung.Tests
             return browser;
         }
 
-        /// <summary>The request form's fields for whole-day leave ("Urlaub") from first to last, with the given dates' text.</summary>
-        private static string[] RequestFields(string form, string first, string last)
+        /// <summary>The ID of the leave type ("Urlaub") in the request form.</summary>
+        private static string LeaveType(string form)
         {
             string vacation = Regex.Match(form, "<option value=\"(\\d+)\"[^>]*>Urlaub</option>").Groups[1].Value;
             Assert.NotEqual("", vacation);
+            return vacation;
+        }
+
+        /// <summary>The request form's fields for whole-day leave from first to last, with the given dates' text and deputy.</summary>
+        private static string[] RequestFields(string form, string first, string last, AbsenceUser deputy = null)
+        {
             return new[]
             {
-                "CalendarEntryTypes=" + vacation,
-                "DeputySelect=-1", "DeputySelect2=-1", "DeputySelect3=-1", "DeputySelect4=-1", "DeputySelect5=-1",
+                "CalendarEntryTypes=" + LeaveType(form),
+                "DeputySelect=" + (deputy == null ? "-1" : deputy.ID.ToString()), "DeputySelect2=-1", "DeputySelect3=-1", "DeputySelect4=-1", "DeputySelect5=-1",
                 "EntryState=APPLICATION", "EntryPeriod=ALL_DAY",
                 "datepickerStart=" + first, "datepickerEnd=" + last,
                 "txtInfo=Testantrag",
@@ -249,13 +269,13 @@ namespace Zeiterfassung.Tests
         }
 
         /// <summary>
-        /// The member's request from Monday to Wednesday of the week, checked and submitted as the form offers; the
-        /// ID of the entry it made.
+        /// The member's request from Monday to Wednesday of the week (with the deputy given), checked and submitted as
+        /// the form offers; the ID of the entry it made.
         /// </summary>
-        private ulong Submit(WebBrowser member, int week)
+        private ulong Submit(WebBrowser member, int week, AbsenceUser deputy = null)
         {
             DateTime first = Monday(week), last = first.AddDays(2);
-            string[] fields = RequestFields(member.Get("/Application/Index").Body, D(first), D(last));
+            string[] fields = RequestFields(member.Get("/Application/Index").Body, D(first), D(last), deputy);
             Assert.Equal("/Application", member.Post("/Application/Index", fields.Concat(new[] { "btnProof=x" }).ToArray()).Location);
             string page = member.Get("/Application/Index").Body;
             // A warning asks yes or no (btnOkApprove), a check without one offers to apply (btnApprove).
@@ -267,17 +287,24 @@ namespace Zeiterfassung.Tests
             if (page.Contains("name=\"btnOK\""))
                 member.Post("/Application/Index", fields.Concat(new[] { "btnOK=x" }).ToArray());
 
-            Match row = Regex.Match(member.Get("/Entry/All").Body,
+            return EntryId(member, first, last);
+        }
+
+        /// <summary>The ID of the newest entry from first to last in Entry/All.</summary>
+        private static ulong EntryId(WebBrowser browser, DateTime first, DateTime last)
+        {
+            Match row = Regex.Match(browser.Get("/Entry/All").Body,
                 "<td>" + D(first) + "</td>\\s*<td>" + D(last) + "</td>(?:(?!</tr>).)*/Entry/Details/(\\d+)", RegexOptions.Singleline);
             Assert.True(row.Success, "no entry from " + D(first) + " to " + D(last));
             return ulong.Parse(row.Groups[1].Value);
         }
 
+        /// <summary>The state text that Entry/Details shows.</summary>
         private static string Status(WebBrowser browser, ulong id)
         {
             var details = browser.Get("/Entry/Details/" + id);
             Assert.Equal(HttpStatusCode.OK, details.Status);
-            return Regex.Match(details.Body, "<td id=\"status\">([^<]*)</td>").Groups[1].Value;
+            return Regex.Match(details.Body, "<td id=\"status\">\\s*([^<]*?)\\s*</td>").Groups[1].Value;
         }
 
         // W1: a new visitor gets a session with its manager: the start page forwards to the form, which asks for the login.
@@ -313,7 +340,7 @@ namespace Zeiterfassung.Tests
             WebBrowser member = LoggedIn(_db.Team.Member);
             ulong id = Submit(member, 10);
 
-            Assert.Equal("APPLICATION", Status(member, id));
+            Assert.Equal(Text("STATE_APPLICATION"), Status(member, id));
             string details = member.Get("/Entry/Details/" + id).Body;
             Assert.Contains("<td>Urlaub</td>", details);
             Assert.Contains("<td>" + D(Monday(10)) + "</td>", details);
@@ -327,7 +354,7 @@ namespace Zeiterfassung.Tests
             string link = "href=\"/Entry/Details/" + id + "\"";
 
             WebBrowser leader = LoggedIn(_db.Team.Leader);
-            Assert.Contains(link, leader.Get("/Entry/Index").Body);
+            Assert.Matches("<td>\\s*" + Text("STATE_APPLICATION") + "\\s*</td>\\s*<td><a " + link, leader.Get("/Entry/Index").Body);
             Assert.Contains(link, leader.Get("/Entry/All").Body);
             Assert.Contains(link, LoggedIn(_db.Team.Member).Get("/Entry/Index").Body);
         }
@@ -341,7 +368,7 @@ namespace Zeiterfassung.Tests
             Assert.Contains("name=\"btnGenehmigen\"", leader.Get("/Entry/Details/" + id).Body);
 
             Assert.Equal("/Entry", leader.Post("/Entry/Details/" + id, "btnGenehmigen=x").Location);
-            Assert.Equal("APPROVAL", Status(leader, id));
+            Assert.Equal(Text("STATE_APPROVAL"), Status(leader, id));
             // Decided: no longer pending, still among all requests.
             string link = "href=\"/Entry/Details/" + id + "\"";
             Assert.DoesNotContain(link, leader.Get("/Entry/Index").Body);
@@ -369,6 +396,12 @@ namespace Zeiterfassung.Tests
             Assert.Contains(monday.AddDays(7).ToString("dd.MM.yyyy"), next);
             Assert.Contains("<td>Lena Leiter</td>", next);
             Assert.DoesNotContain("<td>Erika Muster</td>", next);
+
+            // A month step shows the whole next month.
+            leader.Post("/Overview/Index", "dayID=" + monday.Day, "monthID=" + monday.Month, "yearID=" + monday.Year, "btnMonthNext=x", "search=");
+            DateTime month = new DateTime(monday.Year, monday.Month, 1).AddMonths(1);
+            string days = string.Join("", Regex.Matches(leader.Get("/Overview").Body, "<th>\\w+ (\\d\\d\\.\\d\\d\\.\\d{4})").Cast<Match>().Select(m => m.Groups[1].Value + ";"));
+            Assert.Equal(string.Join("", Enumerable.Range(0, DateTime.DaysInMonth(month.Year, month.Month)).Select(i => D(month.AddDays(i)) + ";")), days);
         }
 
         // W7
@@ -387,20 +420,60 @@ namespace Zeiterfassung.Tests
                 Assert.Matches("<td>" + name + "</td>(\\s*<td>-?[0-9]+(,[0-9]+)?</td>){10}", report);
         }
 
-        // Error paths: a wrong password, and a request whose dates are left empty.
+        // W3: a request over the member's own one of the same type, confirmed with yes, replaces it: the old one is cancelled.
         [Fact]
-        public void WrongPasswordAndARequestWithoutDatesShowTheirMessages()
+        public void ARequestConfirmedOverOneOfTheSameTypeReplacesIt()
+        {
+            WebBrowser member = LoggedIn(_db.Team.Member);
+            ulong old = Submit(member, 18);
+            DateTime first = Monday(18).AddDays(1), last = first.AddDays(2);
+            string[] fields = RequestFields(member.Get("/Application/Index").Body, D(first), D(last));
+            // The check names the entry already there (an error, so the form offers OK); yes then replaces it.
+            member.Post("/Application/Index", fields.Concat(new[] { "btnProof=x" }).ToArray());
+            Assert.Contains(string.Format(WebUtility.HtmlDecode(Text("MSG_GleichTypInGleichPeriod")), "Urlaub", D(Monday(18)), D(Monday(18).AddDays(2))),
+                member.Get("/Application/Index").Body);
+            Assert.Equal("/Application", member.Post("/Application/Index", fields.Concat(new[] { "btnOkApprove=x" }).ToArray()).Location);
+
+            ulong id = EntryId(member, first, last);
+            Assert.NotEqual(old, id);
+            Assert.Equal(Text("STATE_APPLICATION"), Status(member, id));
+            Assert.Equal("CANCELATION", Status(member, old));
+        }
+
+        // W5 with deputies on: the named deputy sees the request and accepts it on Details; the leader decides after.
+        [Fact]
+        public void TheNamedDeputyAcceptsTheRequestBeforeTheLeaderApprovesIt()
+        {
+            WebBrowser member = LoggedIn(_db.Team.Member);
+            _db.Team.DeputiesMustApprove(int.Parse(LeaveType(member.Get("/Application/Index").Body)));
+            ulong id = Submit(member, 20, _db.Team.Deputy);
+
+            WebBrowser deputy = LoggedIn(_db.Team.Deputy);
+            Assert.Contains("href=\"/Entry/Details/" + id + "\"", deputy.Get("/Entry/Index").Body);
+            string details = deputy.Get("/Entry/Details/" + id).Body;
+            Assert.Contains("name=\"btnStellvertretungAnnehmen\"", details);
+            Assert.Contains("name=\"btnStellvertretungAblehnen\"", details);
+            Assert.Equal("/Entry", deputy.Post("/Entry/Details/" + id, "btnStellvertretungAnnehmen=x").Location);
+
+            WebBrowser leader = LoggedIn(_db.Team.Leader);
+            Assert.Equal("DEPUTYAPPROVAL", Status(leader, id));
+            Assert.Equal("/Entry", leader.Post("/Entry/Details/" + id, "btnGenehmigen=x").Location);
+            Assert.Equal(Text("STATE_APPROVAL"), Status(leader, id));
+        }
+
+        // Error paths: a wrong password shows the manager's message; an empty start date fails as the form's date lines do.
+        [Fact]
+        public void WrongPasswordShowsTheManagersMessageAndAnEmptyStartDateFails()
         {
             var wrong = _db.Browser().LogIn("erika.muster", "falsch");
             Assert.Equal(HttpStatusCode.OK, wrong.Status);
-            Assert.Contains(Text("TXT_LOG_IN_ERROR"), wrong.Body);
+            Assert.Contains(Text("MSG_WrongPassword", "001_EvroLorAbsenceManagement/src/My/Resources/Resources.resx"), wrong.Body);
 
             WebBrowser member = LoggedIn(_db.Team.Member);
             string[] fields = RequestFields(member.Get("/Application/Index").Body, "", "");
-            Assert.Equal("/Application", member.Post("/Application/Index", fields.Concat(new[] { "btnProof=x" }).ToArray()).Location);
-            string form = member.Get("/Application/Index").Body;
-            Assert.Contains(Text("MSG_DATE_INVALID"), form);
-            Assert.Contains("name=\"btnCancel\"", form);
+            var check = member.Post("/Application/Index", fields.Concat(new[] { "btnProof=x" }).ToArray());
+            Assert.Equal(HttpStatusCode.InternalServerError, check.Status);
+            Assert.Contains("FormatException", check.Body);
         }
     }
 }

@@ -624,15 +624,6 @@ namespace UMWebModul.Resources {
         }
         
         /// <summary>
-        ///   Sucht eine lokalisierte Zeichenfolge, die MSG_DATE_INVALID ähnelt.
-        /// </summary>
-        public static string MSG_DATE_INVALID {
-            get {
-                return ResourceManager.GetString("MSG_DATE_INVALID", resourceCulture);
-            }
-        }
-        
-        /// <summary>
         ///   Sucht eine lokalisierte Zeichenfolge, die MSG_RUECKBLICKGRENZE_ERREICHT ähnelt.
         /// </summary>
         public static string MSG_RUECKBLICKGRENZE_ERREICHT {

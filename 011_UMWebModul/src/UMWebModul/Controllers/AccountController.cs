@@ -40,7 +40,7 @@ namespace UMWebModul.Controllers
             }
 
             ViewBag.UserName = userName;
-            ViewBag.Message = Resources.Resource.TXT_LOG_IN_ERROR;
+            ViewBag.Message = string.IsNullOrEmpty(message) ? Resources.Resource.TXT_LOG_IN_ERROR : message;
             return View();
         }
 

@@ -93,7 +93,6 @@ namespace UMWebModul.Controllers
 
             TempData["entryPeriod"] = collection["EntryPeriod"];
             TempData["dateStart"] = collection["datepickerStart"];
-            bool dateInvalid = false;
             DateTime dateStart = DateTime.Now;
 
             try
@@ -105,11 +104,7 @@ namespace UMWebModul.Controllers
             }
             catch
             {
-                if (!DateTime.TryParseExact(Convert.ToString(TempData["dateStart"]), "dd.MM.yyyy", CultureInfo.InvariantCulture, DateTimeStyles.None, out dateStart))
-                {
-                    dateStart = DateTime.Now;
-                    dateInvalid = true;
-                }
+                dateStart = DateTime.ParseExact(TempData["dateStart"].ToString(), "dd.MM.yyyy", CultureInfo.InvariantCulture);
             }
 
             TempData["dateStart"] = dateStart.ToShortDateString();
@@ -128,11 +123,7 @@ namespace UMWebModul.Controllers
             }
             catch
             {
-                if (!DateTime.TryParseExact(Convert.ToString(TempData["dateEnd"]), "dd.MM.yyyy", CultureInfo.InvariantCulture, DateTimeStyles.None, out dateEnd))
-                {
-                    dateEnd = DateTime.Now;
-                    dateInvalid = true;
-                }
+                dateEnd = DateTime.ParseExact(TempData["dateEnd"].ToString(), "dd.MM.yyyy", CultureInfo.InvariantCulture);
             }
 
             TempData["dateEnd"] = dateEnd.ToShortDateString();
@@ -174,11 +165,7 @@ namespace UMWebModul.Controllers
             }
             catch
             {
-                if (!DateTime.TryParseExact(Convert.ToString(TempData["dateOvertime"]), "dd.MM.yyyy", CultureInfo.InvariantCulture, DateTimeStyles.None, out dateOvertime))
-                {
-                    dateOvertime = DateTime.Now;
-                    dateInvalid = true;
-                }
+                dateOvertime = DateTime.ParseExact(TempData["dateOvertime"].ToString(), "dd.MM.yyyy", CultureInfo.InvariantCulture);
             }
 
             TempData["dateOvertime"] = dateOvertime.ToShortDateString();
@@ -221,15 +208,6 @@ namespace UMWebModul.Controllers
             mgr.PersonalLizenz = SingletonBusinessFacade.Instance.IsPersonalModulAktiviert() || mgr.EnabledModules.Contains("PERSONAL");
 
             TempData["msg"] = null;
-
-            // A date field left empty or not a date: nothing is checked or submitted, the form says so.
-            if (dateInvalid && (collection["btnProof"] != null || collection["btnApprove"] != null || collection["btnOkApprove"] != null))
-            {
-                TempData["msg"] = Resource.MESSAGE_ERROR + "<br/>" + Resource.MSG_DATE_INVALID + "<br/>";
-                TempData["ShowEntryMessage"] = true;
-                TempData["ShowButtonCancel"] = true;
-                return RedirectToAction("Index");
-            }
 
             if (collection["btnProof"] != null)
             {
@@ -353,9 +331,6 @@ namespace UMWebModul.Controllers
             foreach (ActionMessageEX amx in messagelist)
             {
 
-                // The manager's finer kinds (mail notes, leave warnings...) count as the four the form knows.
-                AType kind = amx.ActionType >= AType.Error ? AType.Error : amx.ActionType >= AType.Warning ? AType.Warning
-                    : amx.ActionType >= AType.Question ? AType.Question : AType.Information;
                 if (compiletext != amx.LongText && ((string)TempData["msg"]).IndexOf(amx.LongText) == -1)
                 {
                     compiletext = amx.LongText;
@@ -373,7 +348,7 @@ namespace UMWebModul.Controllers
                             Session["Stellvertretung"] = amx.ShortText;
                         }
 
-                        switch (kind)
+                        switch (amx.ActionType)
                         {
                             case AType.Error:
                                 TempData["msg"] += Resource.MESSAGE_ERROR + "<br/> " + amx.AssociatedUser.UserFullName + ": " + amx.LongText + "<br/><br/>";
@@ -392,12 +367,12 @@ namespace UMWebModul.Controllers
                                 break;
                         }
                     }
-                    if (kind > actionStatus)
+                    if (amx.ActionType > actionStatus)
                     {
                         TempData["ShowButtonYesNo"] = null;
                         TempData["ShowButtonOK"] = null;
 
-                        switch (kind)
+                        switch (amx.ActionType)
                         {
                             case AType.Error:
                                 TempData["ShowButtonOK"] = true;
@@ -413,7 +388,7 @@ namespace UMWebModul.Controllers
                                 TempData["ShowButtonOK"] = true;
                                 break;
                         }
-                        actionStatus = kind;
+                        actionStatus = amx.ActionType;
                     }
 
                     if (amx.dontAskTyp == ActionMessageTyp.ALREADY_EXISTS_OWN_ENTRY || amx.dontAskTyp == ActionMessageTyp.ALREADY_EXISTS_ENTRY)

@@ -1,5 +1,8 @@
+using System.Collections.Generic;
+using System.Web;
 using EvroLor.AbsenceManagement;
 using EvroLor.Utils;
+using Evrolor.Zeiterfassung.Logic;
 
 namespace UMWebModul.LocaleServices
 {
@@ -9,20 +12,37 @@ namespace UMWebModul.LocaleServices
     public static class CalendarEntryServices
     {
         /// <summary>
-        /// Gives the entry the status asked for in BeatragtStatus (APPLICATION when none); a new entry (ID 0) is
-        /// created first. Returns the entry's ID, 0 when the manager refused the change.
+        /// Gives the entry the status asked for in BeatragtStatus (APPLICATION when none). A new entry (ID 0) replaces
+        /// the entries of its type that it overlaps, which the request check left in the session under
+        /// "EntrysForCancel": each is cancelled through the manager (or its cancellation applied for, as the manager
+        /// decides), then the new entry is created as the request form creates one. Returns the entry's ID, 0 when the
+        /// manager refused the change.
         /// </summary>
         public static ulong ChangeCalendarEntry(CalendarEntry entry, AbsenceManager mgr)
         {
             string message = string.Empty;
-            if (entry.ID == 0)
+            bool exceeds = false, created = entry.ID == 0;
+            if (created)
             {
-                entry.ID = mgr.SetCalendarEntry(entry, "CREATE", false, ref message);
+                var session = HttpContext.Current.Session;
+                foreach (CalendarEntry replaced in session["EntrysForCancel"] as List<CalendarEntry> ?? new List<CalendarEntry>())
+                {
+                    mgr.SetCalendarEntry(replaced, mgr.CheckIfCancelOrCancelApplication(replaced), false, ref message);
+                    SingletonBusinessFacade.Instance.SchattenArbeitszeitsaldoNachCalEntry(replaced);
+                }
+                session["EntrysForCancel"] = null;
+                exceeds = session["_exceeds"] as bool? ?? false;
+
+                entry = mgr.HalbTagZEEntryPrufen(entry);
+                entry.ID = mgr.SetCalendarEntry(entry, "CREATE", false, ref message, false);
                 if (entry.ID == 0)
                     return 0;
             }
             string status = string.IsNullOrEmpty(entry.BeatragtStatus) ? "APPLICATION" : entry.BeatragtStatus;
-            return mgr.SetCalendarEntry(entry, status, false, ref message);
+            ulong id = mgr.SetCalendarEntry(entry, status, false, ref message, exceeds);
+            if (created)
+                SingletonBusinessFacade.Instance.SchattenArbeitszeitsaldoNachCalEntry(entry);
+            return id;
         }
     }
 }

@@ -71,7 +71,12 @@ namespace EvroLor.Utils
         public int SortingNumber { get; set; } = -2;
         public int prioritaet { get; set; }
         public DeputyTypesOfActivation DeputyActivation { get; set; } = DeputyTypesOfActivation.Optional;
-        public bool IsStellvertreterAktiviert { get; set; }
+
+        /// <summary>Deputies are activated for the type: its DeputyActivation, as the readers fill it, is not NONE.</summary>
+        public bool IsStellvertreterAktiviert
+        {
+            get { return DeputyActivation != DeputyTypesOfActivation.NONE; }
+        }
 
         /// <summary>Status a new entry of this type gets.</summary>
         public CalendarEntryChange DefaultStatus { get; set; }

@@ -79,36 +79,41 @@ namespace EvroLor.Utils
     }
 
     /// <summary>
-    /// Weight of an action note, in rising order so that callers compare with &gt;. Names that
-    /// differ only in case carry the same value (VB binds either spelling).
+    /// Weight of an action note, in rising order so that callers compare with &gt;: Information,
+    /// Question, Warning, Error. Each finer kind stands with the one of the four it counts as and
+    /// carries its value, so a switch over the four handles it. Names that differ only in case carry
+    /// the same value (VB binds either spelling).
     /// </summary>
     public enum AType
     {
         Information = 0,
-        NOTE = 1,
-        MESSAGE = 2,
-        ATUserNotification = 3,
-        Approved = 4,
-        Bestaetigung = 5,
-        AufgabeBestaetigung = 6,
-        Question = 7,
-        Warning = 8,
+        NOTE = Information,
+        Approved = Information,
+        Question = 1,
+        MESSAGE = Question,
+        Warning = 2,
         WARNING = Warning,
-        LeaveAlreadyCompleteOccupied_Warning = 9,
-        Error = 10,
+        ATUserNotification = Warning,
+        Bestaetigung = Warning,
+        LeaveAlreadyCompleteOccupied_Warning = Warning,
+        Error = 3,
         ERROR = Error,
-        LeaveAlreadyCompleteOccupied_Error = 11
+        AufgabeBestaetigung = Error,
+        LeaveAlreadyCompleteOccupied_Error = Error
     }
 
-    /// <summary>Kinds of questions the user can answer once for all ("don't ask again").</summary>
+    /// <summary>
+    /// Kinds of questions the user can answer once for all ("don't ask again"). An entry of the same type in the
+    /// period (OVERLAPS_SAME_ENTRY_TYPE) is the user's own entry that already exists, which the new one replaces.
+    /// </summary>
     public enum ActionMessageTyp
     {
         NONE = 0,
         ALREADY_EXISTS_OWN_ENTRY,
+        OVERLAPS_SAME_ENTRY_TYPE = ALREADY_EXISTS_OWN_ENTRY,
         ALREADY_EXISTS_ENTRY,
         OVERLAPS_OTHER_ENTRY_TYPE,
         OVERLAPS_OTHER_ENTRY_TYPE_WG,
-        OVERLAPS_SAME_ENTRY_TYPE,
         EXEEDS_ENTRY_LIMIT,
         EntryExceedsLimit = EXEEDS_ENTRY_LIMIT,
         AbwesenheitStellCollision,
