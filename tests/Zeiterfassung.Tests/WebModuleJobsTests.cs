@@ -428,10 +428,11 @@ namespace Zeiterfassung.Tests
             ulong old = Submit(member, 18);
             DateTime first = Monday(18).AddDays(1), last = first.AddDays(2);
             string[] fields = RequestFields(member.Get("/Application/Index").Body, D(first), D(last));
-            // The check names the entry already there (an error, so the form offers OK); yes then replaces it.
+            // The check names the entry already there (an error); its OK replaces it.
             member.Post("/Application/Index", fields.Concat(new[] { "btnProof=x" }).ToArray());
-            Assert.Contains(string.Format(WebUtility.HtmlDecode(Text("MSG_GleichTypInGleichPeriod")), "Urlaub", D(Monday(18)), D(Monday(18).AddDays(2))),
-                member.Get("/Application/Index").Body);
+            string checkedForm = member.Get("/Application/Index").Body;
+            Assert.Contains(string.Format(WebUtility.HtmlDecode(Text("MSG_GleichTypInGleichPeriod")), "Urlaub", D(Monday(18)), D(Monday(18).AddDays(2))), checkedForm);
+            Assert.Contains("name=\"btnOkApprove\"", checkedForm);
             Assert.Equal("/Application", member.Post("/Application/Index", fields.Concat(new[] { "btnOkApprove=x" }).ToArray()).Location);
 
             ulong id = EntryId(member, first, last);

@@ -15,8 +15,8 @@ namespace UMWebModul.LocaleServices
         /// Gives the entry the status asked for in BeatragtStatus (APPLICATION when none). A new entry (ID 0) replaces
         /// the entries of its type that it overlaps, which the request check left in the session under
         /// "EntrysForCancel": each is cancelled through the manager (or its cancellation applied for, as the manager
-        /// decides), then the new entry is created as the request form creates one. Returns the entry's ID, 0 when the
-        /// manager refused the change.
+        /// decides), the session's replacement flags are cleared, then the new entry is created as the request form
+        /// creates one. Returns the entry's ID, 0 when the manager refused the change.
         /// </summary>
         public static ulong ChangeCalendarEntry(CalendarEntry entry, AbsenceManager mgr)
         {
@@ -31,6 +31,7 @@ namespace UMWebModul.LocaleServices
                     SingletonBusinessFacade.Instance.SchattenArbeitszeitsaldoNachCalEntry(replaced);
                 }
                 session["EntrysForCancel"] = null;
+                session["EntryIsReplaced"] = null;
                 exceeds = session["_exceeds"] as bool? ?? false;
 
                 entry = mgr.HalbTagZEEntryPrufen(entry);
