@@ -11,9 +11,6 @@ Partial Public Class AbsenceManager
 
     Private Function CalEntryStatusMayBeChangedTo(calEntry As CalendarEntry, newStatus As String, Optional isAlwaysAllowed As Boolean = False) As Boolean
         Dim calEntryActualStatus = calEntry.ActualStatus
-        ' An entry not saved yet has no change and stands where CREATE puts it: the request form
-        ' checks the status it asks for (APPLICATION, APPROVAL ...) before it saves the entry.
-        If calEntryActualStatus = String.Empty Then calEntryActualStatus = "CREATE"
 
         Select Case newStatus
             Case "CHANGE"

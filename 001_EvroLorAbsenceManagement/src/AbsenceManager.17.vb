@@ -174,8 +174,9 @@ Partial Public Class AbsenceManager
 
                 'Hier nun jeweils nicht jeden User einzeln abfragen (sehr ZeitIntensiv), sondern das Array aller WorkDays im Scope des Users
                 absenceUser.WorkDays = New WorkDayList()
-                ' Filters the set loaded before the loop by the user's ID.
-                absenceUser.WorkDays.AddRange(allUserWorkDays.FindAll(Function(wd) wd.UserId = myuser.ID))
+                ' Filters the set loaded before the loop. BelongsTo is bound to a new User with
+                ' only the ID set, so matching depends on the ID alone.
+                absenceUser.WorkDays.AddRange(allUserWorkDays.FindAll(AddressOf myuser.BelongsTo))
 
                 absenceUser.IstHistorischeArbeitszeitAktiv = (Me.IstHistorischeArbeitszeitAktiv(absenceUser.ID))
                 absenceUser.IstMaxArbeitsZeitAktiv = (Me.IstMaxArbeitsZeitAktiv(absenceUser.ID))

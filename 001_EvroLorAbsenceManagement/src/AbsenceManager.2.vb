@@ -56,7 +56,7 @@ Partial Public Class AbsenceManager
             If (suiteVersionMin = "0") Then
                 Call SetGlobalParameter("SUITE_VERSION_MIN", suiteVersionMin)
             Else
-                If (VersionUtil.IsVersionLarger(suiteVersionMin, New Version(versionMinValue)) = True) Then
+                If (VersionUtil2.IsVersionLarger(suiteVersionMin, versionMinValue) = True) Then
                     Call SetGlobalParameter("SUITE_VERSION_MIN", suiteVersionMin)
                 End If
             End If

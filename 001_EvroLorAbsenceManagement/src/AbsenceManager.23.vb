@@ -67,7 +67,7 @@ Partial Public Class AbsenceManager
         Dim lstUser As New DateListCollection
         Dim datesOfUser As New List(Of CalendarDate)
         For Each dlist As Datelist In lstStandard
-            If dlist.UserList.Exists(Function(u) u.ID = usr.ID) Then
+            If dlist.UserList.Exists(Function(u) u = usr) Then
                 datesOfUser.AddRange(dlist.GetAllDates)
             End If
         Next
@@ -77,7 +77,7 @@ Partial Public Class AbsenceManager
     Public Function GetHolidays(usr As AbsenceUser, startDate As Date, endDate As Date) As CalendarDateList
 
         usr.DefaultHolidayDateList = GetHolidaysByUser(usr)
-        Dim dates As IEnumerable(Of CalendarDate) = usr.DefaultHolidayDateList.GetAllDates
+        Dim dates As CalendarDateList = usr.DefaultHolidayDateList.GetAllDates
 
         Dim holidays As New CalendarDateList
         For y As Integer = startDate.Year To endDate.Year

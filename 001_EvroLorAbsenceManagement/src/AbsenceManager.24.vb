@@ -135,8 +135,8 @@ Partial Public Class AbsenceManager
                 Dim limitValue As Decimal = SafeReaders.GetValueAsDecimal(r, "limitValue")
                 Dim limitType As Integer = SafeReaders.GetValueAsIntegerOrError(r, "limitType")
                 Dim notificationType As Integer = SafeReaders.GetValueAsIntegerOrError(r, "notificationType")
-                Dim workDayRate As Decimal? = SafeReaders.GetValueAsDecimal(r, "workdayRate")
-                Dim noWorkdayRate As Decimal? = SafeReaders.GetValueAsDecimal(r, "noWorkdayRate")
+                Dim workDayRate As Decimal = SafeReaders.GetValueAsDecimal(r, "workdayRate")
+                Dim noWorkdayRate As Decimal = SafeReaders.GetValueAsDecimal(r, "noWorkdayRate")
                 entryType = New CalendarEntryType(calEntryTypeID, calEntryType, isAbsence, visible, planMode, multipleApproval, fullAssistantRights, outOfOfficeEmail, doExchangeEntry,
                                                   chargeValue, foreColor, backColor, calEntryClassID, calEntryDayTypeID, dayValue, hourValue)
                 entryType.SendEmail = SafeReaders.GetValueAsBoolean(r, "sendEmail").GetValueOrDefault
@@ -410,8 +410,8 @@ Partial Public Class AbsenceManager
             Dim limitValue As Decimal = SafeReaders.GetValueAsDecimal(r, "limitValue")
             Dim limitType As Integer = SafeReaders.GetValueAsIntegerOrError(r, "limitType")
             Dim notificationType As Integer = SafeReaders.GetValueAsIntegerOrError(r, "notificationType")
-            Dim workDayRate As Decimal? = SafeReaders.GetValueAsDecimal(r, "workdayRate")
-            Dim noWorkdayRate As Decimal? = SafeReaders.GetValueAsDecimal(r, "noWorkdayRate")
+            Dim workDayRate As Decimal = SafeReaders.GetValueAsDecimal(r, "workdayRate")
+            Dim noWorkdayRate As Decimal = SafeReaders.GetValueAsDecimal(r, "noWorkdayRate")
             Dim sollZeit As Integer?
             sollZeit = SafeReaders.GetValueAsInteger(r, "sollZeit")
             entryType = New CalendarEntryType(calEntryTypeID, calEntryType, isAbsence, visible, planMode, multipleApproval, fullAssistantRights, outOfOfficeEmail, doExchangeEntry, chargeValue,

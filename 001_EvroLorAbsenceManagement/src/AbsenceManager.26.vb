@@ -506,8 +506,8 @@ Partial Public Class AbsenceManager
 
         If usr.ID > 0 Then
             ' Only applied for a specific user. Years up to the current one are always kept, while
-            ' later years stay only when the user has a VacationLimit row for them.
-            result = result.FindAll(Function(y) y <= Date.Now.Year OrElse YearHasData(usr, y))
+            ' later years stay only when _dbinfo.VacationLimitExists returns True.
+            result = result.FindAll(Function(y) y <= Date.Now.Year OrElse _dbinfo.VacationLimitExists(usr, y, Nothing))
         End If
         result.Sort()
         Return result

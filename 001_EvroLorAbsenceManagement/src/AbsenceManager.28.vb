@@ -393,9 +393,8 @@ Partial Public Class AbsenceManager
 
         trOW.Close()
 
-        ' Nur auf der Sicht erstmal. An ID without a row (0 for an entry not saved yet, as
-        ' SetCalendarEntry asks for it) gives the empty entry, which has no user to hide.
-        If calEntry.User IsNot Nothing Then calEntry = ReplaceWithAbsencePresence(calEntry)
+        ' Nur auf der Sicht erstmal.
+        calEntry = ReplaceWithAbsencePresence(calEntry)
 
 
         calEntry.EntryDays = GetEntryDaysWithCalculation(calEntry)

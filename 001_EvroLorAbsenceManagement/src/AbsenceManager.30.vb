@@ -307,7 +307,7 @@ Partial Public Class AbsenceManager
             dtr = _connection.ThreadSafeQueryCommand(sql, True).CreateDataReader
             ' If several priority rows match, the last one read is compared.
             While dtr.Read
-                alteprioritaet = SafeReaders.GetValueAsIntegerOrDefault(dtr, "priority", 0)
+                alteprioritaet = DataManagement.SafeReaders.GetValueAsIntegerOrDefault(dtr, "priority", 0)
                 gefunden = True
             End While
             If gefunden Then
@@ -411,7 +411,7 @@ Partial Public Class AbsenceManager
             ' row comes back, id stays 0, which is also what a logged failure returns.
             dtr = _connection.ThreadSafeQueryCommand(sql, True).CreateDataReader
             While dtr.Read
-                id = SafeReaders.GetValueAsIntegerOrError(dtr, "organisationalUnitID")
+                id = DataManagement.SafeReaders.GetValueAsIntegerOrError(dtr, "organisationalUnitID")
             End While
             dtr.Close()
         Catch ex As Exception

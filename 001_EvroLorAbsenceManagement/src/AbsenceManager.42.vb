@@ -112,7 +112,7 @@ Partial Public Class AbsenceManager
         RaiseEvent UpdateDbProgress(0, sumYears)
 
         If Jahre_Sperren = True Then
-            For Each year As Integer In yearsLockedList
+            For Each year In yearsLockedList
 
                 If Not yearsList.Contains(year) Then
                     cntYears += 1
@@ -166,7 +166,7 @@ Partial Public Class AbsenceManager
             Next
         End If
 
-        For Each year As Integer In yearsNotLockedList
+        For Each year In yearsNotLockedList
 
             ' Years outside the selected range still advance the progress counter, because
             ' sumYears counts every year.
@@ -265,7 +265,7 @@ Partial Public Class AbsenceManager
         Dim calculatedCarriedLeave As Decimal = 0
         For Each user As AbsenceUser In userList2 ' liste von User
 
-            For Each year As Integer In recalcYears
+            For Each year In recalcYears
                 ' A carry that was modified by hand is kept; only untouched years get the computed
                 ' value.
                 If Not IsCarriedLeaveModfied(user, year) Then

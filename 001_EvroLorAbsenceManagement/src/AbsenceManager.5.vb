@@ -215,7 +215,7 @@ Partial Public Class AbsenceManager
         Dim resultList As New List(Of Common.ArbeitszeitDefinition)
         Dim arbeitszeitdefiniotions As New List(Of Common.ArbeitszeitDefinition)
         Try
-            For Each value As WorkWeekDay In System.Enum.GetValues(GetType(WorkWeekDay)).Cast(Of WorkWeekDay)().Distinct()
+            For Each value As WorkWeekDay In System.Enum.GetValues(GetType(WorkWeekDay))
                 resultList = ArbeitszeitUtil.ErmittleArbeitszeitDefinitionFuerTagUndMitarbeiter(userId, value, Connection.ConnectionString, False)
                 If (resultList.Count = 1) Then
                     arbeitszeitdefiniotions.Add(resultList(0))

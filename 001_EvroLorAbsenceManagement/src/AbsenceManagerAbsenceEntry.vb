@@ -165,7 +165,7 @@ Partial Public Class AbsenceManager
                                                     calendarEntryTemplate.EntryStart,
                                                     calendarEntryTemplate.EntryEnd,
                                                     False, False, True)
-                Dim entries = userEntries.Where(Function(ce As CalendarEntry) ce.Type.ID > 0 AndAlso ce.Type.IsExclusionRelevant AndAlso ce.IsPending OrElse ce.IsCompleted)
+                Dim entries = userEntries.Where(Function(ce As CalendarEntry) ce.Type.ID > 0 AndAlso ce.Type.IsExclusionRelevant AndAlso ce.Status.isKAction2Warning OrElse ce.Status.isKAction2Error)
                 For Each exclusionEntry In entries
                     ' When ABSENCE_EXCLUSION_ACTION is "ERROR" each colliding entry of an excluded
                     ' colleague aborts the entry; any other value only warns.

@@ -188,7 +188,7 @@ Public Class EntryService
 
             CalulationUser.PersonnelNumber = _calEntry.User.PersonalNumber
             CalulationUser.EntryDate = _calEntry.User.EntryDate
-            Dim stats As UserAccountStats = ZEFacade.GetCurrentUserAccountStats(CalulationUser, months, False)
+            Dim stats As UserAccountStats = ZEFacade.GetCurrentUserAccountStats(CalulationUser, months)
 
         End If
         Return UAntrag

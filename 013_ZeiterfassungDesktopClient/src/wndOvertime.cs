@@ -62,7 +62,7 @@ namespace Zeiterfassung.DesktopClient
             List<CalendarEntryType> arten = SingletonBusinessFacade.Instance.UM4Manager.GetCalendarEntryTypes().Cast<CalendarEntryType>()
                 .Where(t => t.IstAusZahlung || t.IsZeAbsenceDays || t.IstGutSchrift || t.IstReduzierung).ToList();
             comboArt.ItemsSource = arten;
-            comboArt.SelectedItem = entry.Type == null ? arten.FirstOrDefault() : arten.FirstOrDefault(t => t.ID == entry.Type.ID);
+            comboArt.SelectedItem = entry.Type == null || entry.Type.ID == 0 ? arten.FirstOrDefault() : arten.FirstOrDefault(t => t.ID == entry.Type.ID);
             dateTag.SelectedDate = entry.EntryStart.Date;
             txtStunden.Text = entry.ID == 0 ? "" : (entry.OverTimeMinutes / 60.0).ToString("0.##", CultureInfo.CurrentCulture);
             txtKommentar.Text = entry.Comment;

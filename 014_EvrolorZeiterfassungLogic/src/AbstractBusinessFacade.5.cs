@@ -305,6 +305,13 @@ namespace Evrolor.Zeiterfassung.Logic
 			return ArbeitstagService.GetWorkDayDataForTimeInterval(user, startDate, endDate, true, isCheckStatus);
 		}
 
+        /// <summary>As the overload below, for a caller without a worker that can be cancelled.</summary>
+        public UserAccountStats GetCurrentUserAccountStats(User user, ref Dictionary<DateTime, TimeSpan> saldenDerMonateCache)
+        {
+            bool isWorkerCancel = false;
+            return GetCurrentUserAccountStats(user, ref saldenDerMonateCache, ref isWorkerCancel);
+        }
+
         public UserAccountStats GetCurrentUserAccountStats(User user, ref Dictionary<DateTime, TimeSpan> saldenDerMonateCache, ref bool isWorkerCancel)
         {
             // A worker that was already cancelled gets null before any database call is made.

@@ -74,6 +74,24 @@ Public Class AbsenceManagerDatabaseTests
     End Sub
 
     <Fact>
+    Public Sub AnOlderDatabaseIsNotStampedWithTheLatestVersion()
+        ' No script of a schema older than the base schema is known: the steps fail and the version
+        ' stays. The recalculation that follows an update is marked done so that it leaves the
+        ' other tests' data alone.
+        _db.Scalar("UPDATE DBVersion SET Version = 2170")
+        _db.Scalar("INSERT INTO GlobalParameter (parameter, value) VALUES ('CALCULATE_METHOD_MIGRATION_OVER', '1')")
+        Try
+            _db.Manager.UpdateDatabase(False)
+            Assert.Equal(2170, CInt(_db.Scalar("SELECT MAX(Version) FROM DBVersion")))
+            Assert.Equal(1, CInt(_db.Scalar("SELECT COUNT(*) FROM DBVersion")))
+        Finally
+            _db.Scalar("DELETE FROM GlobalParameter WHERE parameter = 'CALCULATE_METHOD_MIGRATION_OVER'")
+            _db.Scalar("UPDATE DBVersion SET Version = 2171")
+        End Try
+        AssertNothingLogged()
+    End Sub
+
+    <Fact>
     Public Sub AParameterWithoutValueIsNotSuppliedAsOnSqlServer()
         ' SqlClient sends a parameter whose Value is Nothing as "default": the procedure's default
         ' applies (here @getInvisible = 1), and a parameter without default is missing (error 201).

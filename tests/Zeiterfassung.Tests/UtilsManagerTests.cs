@@ -72,23 +72,6 @@ namespace Zeiterfassung.Tests
         }
 
         [Fact]
-        public void GlobalParameterIsSavedAndReadBack()
-        {
-            GlobalParameterManager.Refresh();
-            Assert.Equal(string.Empty, GlobalParameterManager.GetItem("UTILS_TEST_PARAMETER", false).value);
-
-            Assert.True(GlobalParameterManager.Save(new GlobalParameter { parameter = "UTILS_TEST_PARAMETER", value = "first" }));
-            Assert.True(GlobalParameterManager.Save(new GlobalParameter { parameter = "UTILS_TEST_PARAMETER", value = "second" }));
-            Assert.Equal("second", GlobalParameterManager.GetItem("UTILS_TEST_PARAMETER", false).value);
-
-            GlobalParameterManager.Refresh();
-            Assert.Equal("second", GlobalParameterManager.GetGlobalParameter("UTILS_TEST_PARAMETER").value);
-            Assert.Equal("second", _db.Scalar("SELECT value FROM GlobalParameter WHERE parameter = @p",
-                new SqlParameter("@p", SqlDbType.NVarChar, 100) { Value = "UTILS_TEST_PARAMETER" }));
-            Assert.False(GlobalParameterManager.Save(new GlobalParameter { parameter = "", value = "x" }));
-        }
-
-        [Fact]
         public void UserIsStoredAndReadBackAndAnUpdateKeepsThePassword()
         {
             var user = new AbsenceUser(0, "Berg", "Anna") { Email = "anna.berg@example.org", PersonalNumber = "P-17", EntryApprovalCount = 2 };

@@ -80,7 +80,7 @@ namespace Zeiterfassung.Tests
         [Fact]
         public void StatusIsTheNewestChange()
         {
-            Assert.Equal(string.Empty, Entry(Monday, Monday).ActualStatus);
+            Assert.Equal("CREATE", Entry(Monday, Monday).ActualStatus);
 
             var planned = Entry(Monday, Monday, 1, "PLAN");
             Assert.True(planned.IstNochNichtAbgeschickt);

@@ -1514,7 +1514,8 @@ BEGIN
         t.requestMode, t.approvalRequired, t.ignoreVisibleALTA, t.sortingNumber, t.prioritaet,
         t.isStellvertreterAktiviert, t.deputyActivation, t.defaultStatus, t.isDeleted, t.istVerfuegbar,
         t.isCommentVisible, t.limitPossible, t.limitValue, t.limitType, t.notificationType,
-        t.workdayRate, t.noWorkdayRate, t.sollZeit,
+        -- the entry readers take the rates as numbers: a type without a rate gives 0
+        ISNULL(t.workdayRate, 0) AS workdayRate, ISNULL(t.noWorkdayRate, 0) AS noWorkdayRate, t.sollZeit,
         t.calculatedChargeInDays AS typeCalculatedChargeInDays,
         t.cancelApplication, t.cancelExecution, t.deputyVacationApprovalEnabled
     FROM CalendarEntry AS e

@@ -21,13 +21,19 @@ namespace EvroLor.Utils.Data.BL
         private static Dictionary<string, GlobalParameter> _cache;
 
         /// <summary>
-        /// Whether the AbsenceManager serves its reads from the Utils caches. The caches are not
-        /// told of changes made by other processes (and AbsenceManager.SetUser does not update
-        /// the user cache), so the switch is off and the AbsenceManager reads the database.
+        /// Whether the AbsenceManager serves its reads from the Utils caches. No setting turns them
+        /// on, so the switch is off: the AbsenceManager reads and writes the database itself, and
+        /// the members that only its cache branches call reject the call.
         /// </summary>
         public static bool DataCacheOnOff()
         {
             return false;
+        }
+
+        /// <summary>Thrown by the members that only the AbsenceManager's cache branches call.</summary>
+        internal static NotSupportedException CacheIsOff()
+        {
+            return new NotSupportedException("The data cache is off (GlobalParameterManager.DataCacheOnOff).");
         }
 
         /// <summary>
@@ -57,30 +63,10 @@ namespace EvroLor.Utils.Data.BL
             return GetItem(parameter, true);
         }
 
-        /// <summary>Stores the parameter (stored procedure SetGlobalParameter) and updates the cache.</summary>
+        /// <summary>Called only while DataCacheOnOff is on.</summary>
         public static bool Save(GlobalParameter globalParameter)
         {
-            if (globalParameter == null || string.IsNullOrEmpty(globalParameter.parameter))
-                return false;
-
-            try
-            {
-                Db.Procedure("SetGlobalParameter",
-                    Db.Param("@parameter", SqlDbType.NVarChar, globalParameter.parameter),
-                    Db.Param("@value", SqlDbType.NVarChar, globalParameter.value));
-            }
-            catch (Exception ex)
-            {
-                AppLogManager.Error(ex, "SetGlobalParameter " + globalParameter.parameter);
-                return false;
-            }
-
-            lock (_lock)
-            {
-                if (_cache != null)
-                    _cache[globalParameter.parameter] = new GlobalParameter { parameter = globalParameter.parameter, value = globalParameter.value };
-            }
-            return true;
+            throw CacheIsOff();
         }
 
         /// <summary>Empties the cache; the next read loads the table again.</summary>

@@ -87,7 +87,7 @@ namespace EvroLor.Utils.Data.BL
         {
             DataTable table = Db.Procedure("SetCalendarEntry",
                 Db.Param("@calendarEntryID", SqlDbType.BigInt, (long)calEntry.ID),
-                Db.Param("@userID", SqlDbType.BigInt, (long)(calEntry.User != null ? calEntry.User.ID : calEntry.UserID)),
+                Db.Param("@userID", SqlDbType.BigInt, (long)(calEntry.User != null && calEntry.User.ID != 0 ? calEntry.User.ID : calEntry.UserID)),
                 Db.Param("@entryStart", SqlDbType.DateTime, calEntry.EntryStart),
                 Db.Param("@entryEnd", SqlDbType.DateTime, calEntry.EntryEnd),
                 Db.Param("@caption", SqlDbType.NVarChar, calEntry.Caption ?? string.Empty),
@@ -122,7 +122,7 @@ namespace EvroLor.Utils.Data.BL
         {
             DataTable table = Db.Procedure("SetManualOverTimeEntry",
                 Db.Param("@calendarEntryID", SqlDbType.BigInt, (long)calEntry.ID),
-                Db.Param("@userID", SqlDbType.BigInt, (long)(calEntry.User != null ? calEntry.User.ID : calEntry.UserID)),
+                Db.Param("@userID", SqlDbType.BigInt, (long)(calEntry.User != null && calEntry.User.ID != 0 ? calEntry.User.ID : calEntry.UserID)),
                 Db.Param("@entryStart", SqlDbType.DateTime, calEntry.EntryStart),
                 Db.Param("@entryEnd", SqlDbType.DateTime, calEntry.EntryEnd),
                 Db.Param("@caption", SqlDbType.NVarChar, calEntry.Caption ?? string.Empty),

@@ -12,8 +12,13 @@ namespace EvroLor.Utils
     [Serializable]
     public class CalendarEntry
     {
+        /// <summary>
+        /// An entry not saved yet: an empty type and a user without ID until the caller sets them.
+        /// </summary>
         public CalendarEntry()
         {
+            Type = new CalendarEntryType();
+            User = new AbsenceUser();
         }
 
         /// <summary>
@@ -89,17 +94,26 @@ namespace EvroLor.Utils
         public CalendarEntryChangeList ChangeEntries { get; set; } = new CalendarEntryChangeList();
 
         /// <summary>
-        /// ChangeID of the newest change (PLAN, APPLICATION, APPROVAL, PARTIALAPPROVAL,
-        /// DEPUTYAPPROVAL, DISAPPROVAL, CANCELAPPLICATION, CANCELATION ...); empty without changes.
+        /// The newest change (its ChangeID is ActualStatus); an entry without changes is not saved
+        /// yet and stands where CREATE puts it.
         /// </summary>
-        public string ActualStatus
+        public CalendarEntryChange Status
         {
             get
             {
                 if (ChangeEntries == null || ChangeEntries.Count == 0)
-                    return string.Empty;
-                return ChangeEntries[ChangeEntries.Count - 1].ChangeID ?? string.Empty;
+                    return new CalendarEntryChange("CREATE");
+                return ChangeEntries[ChangeEntries.Count - 1];
             }
+        }
+
+        /// <summary>
+        /// ChangeID of the newest change (CREATE, PLAN, APPLICATION, APPROVAL, PARTIALAPPROVAL,
+        /// DEPUTYAPPROVAL, DISAPPROVAL, CANCELAPPLICATION, CANCELATION ...).
+        /// </summary>
+        public string ActualStatus
+        {
+            get { return Status.ChangeID ?? string.Empty; }
         }
 
         /// <summary>
@@ -140,18 +154,13 @@ namespace EvroLor.Utils
         /// <summary>Approved: the entry is in force.</summary>
         public bool IsCompleted
         {
-            get { return ActualStatus == "APPROVAL"; }
+            get { return Status.isKAction2Error; }
         }
 
         /// <summary>Sent and waiting for a decision.</summary>
         public bool IsPending
         {
-            get
-            {
-                var status = ActualStatus;
-                return status == "APPLICATION" || status == "PARTIALAPPROVAL" || status == "DEPUTYAPPROVAL" ||
-                       status == "CANCELAPPLICATION";
-            }
+            get { return Status.isKAction2Warning; }
         }
 
         /// <summary>Only planned, not yet sent as an application.</summary>

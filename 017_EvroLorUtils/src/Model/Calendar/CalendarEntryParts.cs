@@ -34,6 +34,25 @@ namespace EvroLor.Utils
         public DateTime ChangeDate { get; set; }
         public User ChangerUser { get; set; }
 
+        /// <summary>
+        /// An entry in this status waits for a decision (APPLICATION, PARTIALAPPROVAL,
+        /// DEPUTYAPPROVAL, CANCELAPPLICATION): colliding with it gives a warning.
+        /// </summary>
+        public bool isKAction2Warning
+        {
+            get
+            {
+                return ChangeID == "APPLICATION" || ChangeID == "PARTIALAPPROVAL" || ChangeID == "DEPUTYAPPROVAL" ||
+                       ChangeID == "CANCELAPPLICATION";
+            }
+        }
+
+        /// <summary>An entry in this status is approved (APPROVAL): colliding with it is an error.</summary>
+        public bool isKAction2Error
+        {
+            get { return ChangeID == "APPROVAL"; }
+        }
+
         public override string ToString()
         {
             return ChangeID;

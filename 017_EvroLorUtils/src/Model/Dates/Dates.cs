@@ -69,9 +69,10 @@ namespace EvroLor.Utils
         /// The list's own dates followed by those of the lists above it: a region inherits the
         /// holidays of its country.
         /// </summary>
-        public IEnumerable<CalendarDate> GetAllDates()
+        public CalendarDateList GetAllDates()
         {
-            var result = new List<CalendarDate>(Dates);
+            var result = new CalendarDateList();
+            result.AddRange(Dates);
             var parent = Parent;
             while (parent != null && parent != this)
             {

@@ -1,12 +1,12 @@
 using System;
 using System.Collections.Generic;
 using System.Linq;
+using EvroLor.UserManagement;
 
 namespace EvroLor.Utils
 {
     /// <summary>
     /// Day of the week as stored in weekDayID: 1 Monday to 7 Sunday; 0 stands for all days.
-    /// The German and the short English names are the same values.
     /// </summary>
     public enum WorkWeekDay
     {
@@ -16,15 +16,31 @@ namespace EvroLor.Utils
         Donnerstag = 4,
         Freitag = 5,
         Samstag = 6,
-        Sonntag = 7,
+        Sonntag = 7
+    }
 
-        Mo = Montag,
-        Tu = Dienstag,
-        We = Mittwoch,
-        Th = Donnerstag,
-        Fr = Freitag,
-        Sa = Samstag,
-        Su = Sonntag
+    public static class WorkDayExtensions
+    {
+        /// <summary>
+        /// The short English names of the week days (WorkWeekDay.Mo ... Su): the same days, kept
+        /// out of the enum so that its values list each day once.
+        /// </summary>
+        extension(WorkWeekDay)
+        {
+            public static WorkWeekDay Mo => WorkWeekDay.Montag;
+            public static WorkWeekDay Tu => WorkWeekDay.Dienstag;
+            public static WorkWeekDay We => WorkWeekDay.Mittwoch;
+            public static WorkWeekDay Th => WorkWeekDay.Donnerstag;
+            public static WorkWeekDay Fr => WorkWeekDay.Freitag;
+            public static WorkWeekDay Sa => WorkWeekDay.Samstag;
+            public static WorkWeekDay Su => WorkWeekDay.Sonntag;
+        }
+
+        /// <summary>The work day is a row of the user (same ID).</summary>
+        public static bool BelongsTo(this User user, WorkDay day)
+        {
+            return day.UserId == user.ID;
+        }
     }
 
     /// <summary>Work time of one week day (of a user or a unit), in minutes.</summary>

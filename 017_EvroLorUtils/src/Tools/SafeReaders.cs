@@ -2,7 +2,7 @@ using System;
 using System.Data;
 using EvroLor.Utils.Data.BL;
 
-namespace EvroLor.Utils.Data
+namespace EvroLor.DataManagement
 {
     /// <summary>
     /// Readers for one named column of the current row, as extension methods
@@ -11,7 +11,7 @@ namespace EvroLor.Utils.Data
     /// OrError throws for NULL, a wrong value or a missing column. Numbers are parsed from the
     /// text form with the current culture; booleans accept 0/1/False/True.
     /// </summary>
-    public static class DataTableReaderExtensions
+    public static class SafeReaders
     {
         public static ulong? GetValueAsUlong(this DataTableReader dr, string key)
         {
