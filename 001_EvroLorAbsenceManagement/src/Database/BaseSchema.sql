@@ -348,6 +348,7 @@ CREATE TABLE [dbo].[CalendarEntryType] (
     [foreColor] [int] NULL,
     [backColor] [int] NULL,
     [calendarEntryDayTypeID] [varchar](10) NOT NULL DEFAULT ('WORKDAY'),
+    [calendarEntryDayTimeID] [varchar](10) NOT NULL DEFAULT ('ALL_DAY'),
     [dayValue] [float] NOT NULL DEFAULT (1),
     [hourValue] [float] NOT NULL DEFAULT (0),
     [isCustom] [bit] NOT NULL DEFAULT (1),
@@ -2789,6 +2790,14 @@ IF NOT EXISTS (SELECT 1 FROM CalendarEntryClass WHERE calendarEntryClassID = 'ZU
     INSERT INTO CalendarEntryClass (calendarEntryClassID, calendarEntryClass, calendarEntryClass_DE) VALUES ('ZUSCHLAGE_FREE_CONV', N'Tax-free surcharge conversion', N'Umwandlung steuerfreier Zuschläge')
 IF NOT EXISTS (SELECT 1 FROM CalendarEntryClass WHERE calendarEntryClassID = 'ZUSCHLAGE_TAX_CONV')
     INSERT INTO CalendarEntryClass (calendarEntryClassID, calendarEntryClass, calendarEntryClass_DE) VALUES ('ZUSCHLAGE_TAX_CONV', N'Taxed surcharge conversion', N'Umwandlung steuerpflichtiger Zuschläge')
+IF NOT EXISTS (SELECT 1 FROM CalendarEntryClass WHERE calendarEntryClassID = 'ZE_MOD_ABSENCE_DAYS')
+    INSERT INTO CalendarEntryClass (calendarEntryClassID, calendarEntryClass, calendarEntryClass_DE) VALUES ('ZE_MOD_ABSENCE_DAYS', N'Time off in lieu (days)', N'Freizeitausgleich (Tage)')
+IF NOT EXISTS (SELECT 1 FROM CalendarEntryClass WHERE calendarEntryClassID = 'ZE_MOD_AUSZAHLUNG')
+    INSERT INTO CalendarEntryClass (calendarEntryClassID, calendarEntryClass, calendarEntryClass_DE) VALUES ('ZE_MOD_AUSZAHLUNG', N'Payout', N'Auszahlung')
+IF NOT EXISTS (SELECT 1 FROM CalendarEntryClass WHERE calendarEntryClassID = 'ZE_GUT_SCHRIFT')
+    INSERT INTO CalendarEntryClass (calendarEntryClassID, calendarEntryClass, calendarEntryClass_DE) VALUES ('ZE_GUT_SCHRIFT', N'Credit', N'Gutschrift')
+IF NOT EXISTS (SELECT 1 FROM CalendarEntryClass WHERE calendarEntryClassID = 'ZE_REDUZIERUNG')
+    INSERT INTO CalendarEntryClass (calendarEntryClassID, calendarEntryClass, calendarEntryClass_DE) VALUES ('ZE_REDUZIERUNG', N'Reduction', N'Reduzierung')
 GO
 INSERT INTO [dbo].[CalendarEntryDayType] ([calendarEntryDayTypeID], [calendarEntryDayType], [calendarEntryDayType_DE]) VALUES ('WORKDAY', N'Work days', N'Arbeitstage')
 INSERT INTO [dbo].[CalendarEntryDayType] ([calendarEntryDayTypeID], [calendarEntryDayType], [calendarEntryDayType_DE]) VALUES ('CALENDARDAY', N'Calendar days', N'Kalendertage')
@@ -2817,6 +2826,11 @@ INSERT INTO [dbo].[CalendarEntryType] ([calendarEntryType], [calendarEntryType_D
 INSERT INTO [dbo].[CalendarEntryType] ([calendarEntryType], [calendarEntryType_DE], [calendarEntryClassID], [isAbsence], [dayValue], [chargeValue], [foreColor], [backColor], [shortName], [defaultStatus], [approvalRequired], [sortingNumber], [prioritaet], [isCustom], [calendarEntryDayTypeID]) VALUES (N'Training', N'Fortbildung', N'PRESENCE', 0, 0, 0, -16777216, -4144960, N'F', N'APPLICATION', 1, 5, 3, 0, 'WORKDAY')
 INSERT INTO [dbo].[CalendarEntryType] ([calendarEntryType], [calendarEntryType_DE], [calendarEntryClassID], [isAbsence], [dayValue], [chargeValue], [foreColor], [backColor], [shortName], [defaultStatus], [approvalRequired], [sortingNumber], [prioritaet], [isCustom], [calendarEntryDayTypeID]) VALUES (N'Overtime reduction', N'Überstundenabbau', N'OVERTIME_TAKEN', 1, 0, 0, -16777216, -2968436, N'Ü', N'APPLICATION', 1, 6, 4, 0, 'WORKDAY')
 INSERT INTO [dbo].[CalendarEntryType] ([calendarEntryType], [calendarEntryType_DE], [calendarEntryClassID], [isAbsence], [dayValue], [chargeValue], [foreColor], [backColor], [shortName], [defaultStatus], [approvalRequired], [sortingNumber], [prioritaet], [isCustom], [calendarEntryDayTypeID]) VALUES (N'Overtime', N'Überstunden', N'OVERTIME_MADE', 0, 0, 0, -16777216, -2354116, N'M', N'APPLICATION', 1, 7, 2, 0, 'WORKDAY')
+-- overtime account bookings of the time tracking (desktop client's payments and time-off overview), one type per class
+INSERT INTO [dbo].[CalendarEntryType] ([calendarEntryType], [calendarEntryType_DE], [calendarEntryClassID], [isAbsence], [dayValue], [chargeValue], [foreColor], [backColor], [shortName], [defaultStatus], [approvalRequired], [sortingNumber], [prioritaet], [isCustom], [calendarEntryDayTypeID]) VALUES (N'Time off in lieu', N'Freizeitausgleich', N'ZE_MOD_ABSENCE_DAYS', 1, 0, 0, -16777216, -5192482, N'FA', N'APPLICATION', 1, 8, 4, 0, 'WORKDAY')
+INSERT INTO [dbo].[CalendarEntryType] ([calendarEntryType], [calendarEntryType_DE], [calendarEntryClassID], [isAbsence], [dayValue], [chargeValue], [foreColor], [backColor], [shortName], [defaultStatus], [approvalRequired], [sortingNumber], [prioritaet], [isCustom], [calendarEntryDayTypeID]) VALUES (N'Payout', N'Auszahlung', N'ZE_MOD_AUSZAHLUNG', 0, 0, 0, -16777216, -663885, N'AZ', N'APPLICATION', 1, 9, 3, 0, 'WORKDAY')
+INSERT INTO [dbo].[CalendarEntryType] ([calendarEntryType], [calendarEntryType_DE], [calendarEntryClassID], [isAbsence], [dayValue], [chargeValue], [foreColor], [backColor], [shortName], [defaultStatus], [approvalRequired], [sortingNumber], [prioritaet], [isCustom], [calendarEntryDayTypeID]) VALUES (N'Credit', N'Gutschrift', N'ZE_GUT_SCHRIFT', 0, 0, 0, -16777216, -7155632, N'GS', N'APPLICATION', 1, 10, 3, 0, 'WORKDAY')
+INSERT INTO [dbo].[CalendarEntryType] ([calendarEntryType], [calendarEntryType_DE], [calendarEntryClassID], [isAbsence], [dayValue], [chargeValue], [foreColor], [backColor], [shortName], [defaultStatus], [approvalRequired], [sortingNumber], [prioritaet], [isCustom], [calendarEntryDayTypeID]) VALUES (N'Reduction', N'Reduzierung', N'ZE_REDUZIERUNG', 0, 0, 0, -16777216, -2987746, N'RD', N'APPLICATION', 1, 11, 3, 0, 'WORKDAY')
 GO
 IF NOT EXISTS (SELECT 1 FROM Authorisation WHERE authorisationID = 'UM_ADM_USERS')
     INSERT INTO Authorisation (authorisationID, authorisation, authorisation_DE) VALUES ('UM_ADM_USERS', N'Administer users', N'Benutzer verwalten')
