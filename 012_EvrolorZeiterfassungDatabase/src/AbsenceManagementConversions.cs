@@ -30,7 +30,7 @@ namespace Evrolor.Zeiterfassung.Database
                 IsDeleted = !umUser.Visible,
                 IsHidden = !umUser.AppVisible,
                 LoginName = umUser.LoginName,
-                Gender = umUser.Gender,
+                Gender = (Gender)umUser.Gender,
                 IsActive = umUser.IsActive
             };
 

@@ -29,8 +29,9 @@ namespace Evrolor.Zeiterfassung.Database
         public const string SQL_TYPE_KUNDE_ZUORDNUNG_ENTFERNEN = "UPDATE Time_Kunde_Type SET deleted = 1, geaendertUserID = @GEAENDERT_USER_ID, geaendertAm = @GEAENDERT_DATUM WHERE deleted = 0 AND kundeId = @KD_ID AND typeId = @TYPE_ID";
 
         /// <summary>
-        /// Returns the customers linked to a booking type (by the Artikel's id). Customers that
-        /// cannot be loaded are skipped.
+        /// Returns the customers linked to a booking type. The Artikel is cast to TimeTableType to
+        /// get its id. A different subtype throws InvalidCastException inside the try, which is
+        /// logged and rethrown as SystemException. Customers that cannot be loaded are skipped.
         /// </summary>
         public static List<Kunde> ErmittleTypeZugeordneteKunden(Artikel artikel)
         {
@@ -46,7 +47,7 @@ namespace Evrolor.Zeiterfassung.Database
                 myCommand.Connection = myConn;
 
                 myCommand.CommandText = SQL_SELECT_TYPE_ZUGEORDNETE_KUNDEN;
-                myCommand.Parameters.Add("@TYPE_ID", System.Data.SqlDbType.Int).Value = artikel.ID;
+                myCommand.Parameters.Add("@TYPE_ID", System.Data.SqlDbType.Int).Value = ((TimeTableType)artikel).ID;
                 myConn.Open();
                 SqlDataReader myReader = myCommand.ExecuteReader();
                 if (myReader.HasRows == true)
@@ -129,7 +130,8 @@ namespace Evrolor.Zeiterfassung.Database
             return myResult;
         }
         /// <summary>
-        /// Inserts one link per booking type in one transaction, all or nothing. No existing link
+        /// Inserts one link per booking type in one transaction, all or nothing. Each entry must be
+        /// a TimeTableType, or the cast throws and the whole batch is rolled back. No existing link
         /// is checked first. Returns true or throws.
         /// </summary>
         public static bool TypenKundeZuordnen(Kunde kunde, List<Artikel> typenZuordnen)
@@ -162,7 +164,7 @@ namespace Evrolor.Zeiterfassung.Database
                         // before the new ones are added.
                         myCommand.Parameters.Clear();
                         myCommand.Parameters.Add("@KD_ID", System.Data.SqlDbType.BigInt).Value = (Int64)kunde.ID;
-                        myCommand.Parameters.Add("@TYPE_ID", System.Data.SqlDbType.BigInt).Value = (Int64)typen.ID;
+                        myCommand.Parameters.Add("@TYPE_ID", System.Data.SqlDbType.BigInt).Value = (Int64)((TimeTableType)typen).ID;
 
                         // This call comes after Clear so that the tracking parameters survive
                         // until execution.
@@ -235,7 +237,7 @@ namespace Evrolor.Zeiterfassung.Database
                         myCommand.CommandText = SQL_TYPE_KUNDE_ZUORDNUNG_ENTFERNEN;
                         myCommand.Parameters.Clear();
                         myCommand.Parameters.Add("@KD_ID", System.Data.SqlDbType.BigInt).Value = (Int64)kunde.ID;
-                        myCommand.Parameters.Add("@TYPE_ID", System.Data.SqlDbType.Int).Value = (Int64)typen.ID;
+                        myCommand.Parameters.Add("@TYPE_ID", System.Data.SqlDbType.Int).Value = (Int64)((TimeTableType)typen).ID;
 
                         // The update names only the change stamp, so the creation data stays as it
                         // was.

@@ -9,6 +9,7 @@ using Evrolor.Zeiterfassung.Data;
 using Exceptions = Evrolor.Zeiterfassung.Data.Exceptions;
 using Evrolor.Zeiterfassung.Data.Exceptions;
 using EvroLor.UserManagement;
+using OrganisationalUnit = EvroLor.UserManagement.OrganisationalUnit;
 using SystemException = Evrolor.Zeiterfassung.Data.Exceptions.SystemException;
 using System.Collections.ObjectModel;
 using EvroLor.Common.Core;
@@ -121,8 +122,8 @@ namespace Evrolor.Zeiterfassung.Database
                 command.Parameters.Add("@USER_ID", SqlDbType.BigInt).Value = userId;
                 // Either level counts as department leader. The enum values are sent as TinyInt
                 // and must fit in 0 to 255.
-                command.Parameters.Add("@UNIT_USER_LEVEL_LEADER", SqlDbType.TinyInt).Value = (byte)Helpers.OrgUnitMemberTypes.CHEF;
-                command.Parameters.Add("@UNIT_USER_LEVEL_ASSISTANT", SqlDbType.TinyInt).Value = (byte)Helpers.OrgUnitMemberTypes.ASSISTENT;
+                command.Parameters.Add("@UNIT_USER_LEVEL_LEADER", SqlDbType.TinyInt).Value = UserLevel.Leader;
+                command.Parameters.Add("@UNIT_USER_LEVEL_ASSISTANT", SqlDbType.TinyInt).Value = UserLevel.Assistant;
 
 
                 connection.Open();
@@ -216,7 +217,7 @@ namespace Evrolor.Zeiterfassung.Database
             Abteilung result = abteilung;
             try
             {
-                var ou = AbsenceManagementConversions.GetOrganisationalUnit(abteilung);
+                OrganisationalUnit ou = AbsenceManagementConversions.GetOrganisationalUnit(abteilung);
                 // appVisible is passed through unchanged to the user query. It defaults to 1.
                 List<AbsenceUser> users = SingletoneUM4.Instance.am.GetUserList(ou, appVisible, 0, false);
                 foreach (var user in users)

@@ -305,7 +305,7 @@ namespace Evrolor.Zeiterfassung.Logic
                 //set all messages of this action to acted on
                 GetMessagesRelatedToAction(action.ID).ToList().ForEach(delegate(TimeTableMessage msg)
                 {
-                    if (msg.Type == MessageType.ZE_MSG_CORRECTION_REQUEST && !msg.IsObsolete && !msg.IsActedOn)
+                    if (msg.Type == TimeTableMessageTypes.DeleteActionInfo && !msg.IsObsolete && !msg.IsActedOn)
                     {
                         SetMessageActedOnDate(msg.ID, DateTimeOffset.Now);
                     }
@@ -351,7 +351,7 @@ namespace Evrolor.Zeiterfassung.Logic
             //set all messages of this action to acted on
             GetMessagesRelatedToAction(action.ID).ToList().ForEach(delegate(TimeTableMessage msg)
             {
-                if (msg.Type == MessageType.ZE_MSG_CORRECTION_REQUEST && !msg.IsObsolete && !msg.IsActedOn)
+                if (msg.Type == TimeTableMessageTypes.DeleteActionInfo && !msg.IsObsolete && !msg.IsActedOn)
                 {
                     SetMessageActedOnDate(msg.ID, DateTimeOffset.Now);
                 }
@@ -382,7 +382,7 @@ namespace Evrolor.Zeiterfassung.Logic
             //set all messages of this action to obsolete
             GetMessagesRelatedToAction(action.ID).ToList().ForEach(delegate(TimeTableMessage msg)
             {
-                if (msg.Type == MessageType.ZE_MSG_CORRECTION_REQUEST && !msg.IsObsolete && !msg.IsActedOn)
+                if (msg.Type == TimeTableMessageTypes.DeleteActionInfo && !msg.IsObsolete && !msg.IsActedOn)
                 {
                     SetMessageObsoletionDate(msg.ID, DateTimeOffset.Now);
                 }

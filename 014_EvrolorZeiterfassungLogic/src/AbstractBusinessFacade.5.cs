@@ -296,7 +296,7 @@ namespace Evrolor.Zeiterfassung.Logic
 				{
 					var orgUnit = new OrganisationalUnit();
 					orgUnit.ID = abteilung.ID;
-					orgUnit.Name = abteilung.Bezeichnung;
+					orgUnit.Name = abteilung.name;
 					user.OrgUnit = orgUnit;
 					break;
 				}

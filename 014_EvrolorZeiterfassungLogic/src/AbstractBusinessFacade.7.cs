@@ -3,6 +3,7 @@ using System.Collections.Generic;
 using System.Linq;
 using EvroLor.AbsenceManagement;
 using EvroLor.UserManagement;
+using User = EvroLor.UserManagement.User;
 using EvroLor.Utils;
 using EvroLor.Utils.Data.BL;
 using Evrolor.Common;
@@ -98,7 +99,7 @@ namespace Evrolor.Zeiterfassung.Logic
 			// Start and end are the same midnight, so the calendar query covers only the day of
 			// tag. ohneCalendarEntry is passed through to CalendarEntrysTagesDaten unchanged.
 			DateTime limit = new DateTime(tag.Year, tag.Month, tag.Day, 0, 0, 0, 0);
-			CalendarEntrysTagesDaten cated = new CalendarEntrysTagesDaten(SingletoneUM4.Instance.am.GetCalendarEntriesOfUsers(new List<EvroLor.Utils.AbsenceUser>() { um4ma }, limit, limit, true, true, true, false), ohneCalendarEntry, false);
+			CalendarEntrysTagesDaten cated = new CalendarEntrysTagesDaten(SingletoneUM4.Instance.am.GetCalendarEntriesOfUsers(new List<EvroLor.Utils.AbsenceUser>() { um4ma }, limit, limit, true, true, true, false), ohneCalendarEntry);
 			return MitarbeiterService.ErmittleTagesdaten(mitarbeiter, um4ma, tag,
 			                                             ref zeiterfassungZeitstempel,
 			                                             ref wochenarbeitszeitOhneNull, ref sollWochenarbeitszeitOhneNull,
@@ -188,7 +189,7 @@ namespace Evrolor.Zeiterfassung.Logic
 					else
 					{
 
-						AbsenceUser um4ma = UM4Manager.GetUser(mitarbeiterid, false, false, true, false, false, 1);
+						User um4ma = UM4Manager.GetUser(mitarbeiterid, false, false, true, false, false, 1);
 						DateTime vondate = um4ma.EntryDate;
 
 						// An employee whose entry date lies after the start of time tracking

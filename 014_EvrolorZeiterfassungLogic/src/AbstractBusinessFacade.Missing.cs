@@ -7,6 +7,7 @@ using EvroLor.Utils;
 using Evrolor.Common;
 using Evrolor.Zeiterfassung.Database;
 using Evrolor.Zeiterfassung.Data;
+using Evrolor.Zeiterfassung.Data.Einstellungen;
 using Evrolor.Zeiterfassung.Data.Import;
 using Evrolor.Zeiterfassung.Data.Overtime;
 using Evrolor.Zeiterfassung.Logic.Service;
@@ -28,7 +29,7 @@ namespace Evrolor.Zeiterfassung.Logic
         /// </summary>
         public ImportSyncInfo ImportBySync(string importDir)
         {
-            return ImportService.ImportBySync(importDir);
+            return new ImportService().ImportBySync(importDir);
         }
 
         /// <summary>
@@ -51,6 +52,26 @@ namespace Evrolor.Zeiterfassung.Logic
         public AutoWorktimeStatus InsertAutomaticWorktime4User(DateTime tag, long userId, string appInfo, long ipData, string AutoZeitbuchungKommentar = null)
         {
             return InsertAutomaticWorktime4User(tag, userId, AutoZeitbuchungKommentar);
+        }
+
+        #endregion
+
+        #region Einstellungen
+
+        /// <summary>
+        /// The settings of a time-recording user (Data.User.ID), as for the employee with that ID.
+        /// </summary>
+        public MitarbeiterEinstellungen ErmittleMitarbeiterEinstellungen(long userId)
+        {
+            return ErmittleMitarbeiterEinstellungen((ulong)userId);
+        }
+
+        /// <summary>
+        /// The settings of a time-recording user's org unit (Data.OrganisationalUnit.ID).
+        /// </summary>
+        public AbteilungEinstellungen ErmittleAbteilungsEinstellungen(int orgUnitId)
+        {
+            return ErmittleAbteilungsEinstellungen((ulong)orgUnitId);
         }
 
         #endregion

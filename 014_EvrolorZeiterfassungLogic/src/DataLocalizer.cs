@@ -1,6 +1,5 @@
 using Evrolor.Zeiterfassung.Data;
 using EvroLor.Utils.Data.BL;
-using Gender = EvroLor.UserManagement.Gender;
 using System;
 using System.Linq;
 
@@ -65,11 +64,11 @@ namespace Evrolor.Zeiterfassung.Logic
             // that can occur.
             switch (gender)
             {
-                case Gender.unknown:
+                case Gender.None:
                     return templateKey;
-                case Gender.male:
+                case Gender.Male:
                     return templateKey + "_m";
-                case Gender.female:
+                case Gender.Female:
                     return templateKey + "_f";
                 // Reached only for values outside the Gender members, such as an integer cast to
                 // Gender. The value is logged and then thrown as an ArgumentException.

@@ -26,12 +26,12 @@ namespace Evrolor.Zeiterfassung.Logic
             if (!timeStamp.HasValue)
                 return null;
 
-			var mitarbeiterEinstellungen = SingletonBusinessFacade.Instance.ErmittleMitarbeiterEinstellungen((ulong)session.LoggedUser.ID);
+			var mitarbeiterEinstellungen = SingletonBusinessFacade.Instance.ErmittleMitarbeiterEinstellungen(session.LoggedUser.ID);
 			bool nettoZeitVerwalten = (SingletonBusinessFacade.Instance.ErmittleGlobaleEinstellungen().IstNettoZeitGlobalAktiviert == true);
 
 			if (mitarbeiterEinstellungen.ZeiterfassungAktiv && nettoZeitVerwalten && mitarbeiterEinstellungen.NettoZeitAktiv)
 			{
-				var entSettings = SingletonBusinessFacade.Instance.ErmittleAbteilungsEinstellungen((ulong)session.LoggedUser.OrgUnit.ID);
+				var entSettings = SingletonBusinessFacade.Instance.ErmittleAbteilungsEinstellungen(session.LoggedUser.OrgUnit.ID);
 
 				// The weekday comes from the stamp, but the window's date comes from the current
 				// clock. So the window is always placed on today's date, even when the stamp is
@@ -180,7 +180,7 @@ namespace Evrolor.Zeiterfassung.Logic
         public static bool IstNettoZeitAktiv(User user)
         {
 			var returnValue = false;
-			var mitarbeiterEinstellungen = SingletonBusinessFacade.Instance.ErmittleMitarbeiterEinstellungen((ulong)user.ID);
+			var mitarbeiterEinstellungen = SingletonBusinessFacade.Instance.ErmittleMitarbeiterEinstellungen(user.ID);
 			bool nettoZeitVerwalten = (SingletonBusinessFacade.Instance.ErmittleGlobaleEinstellungen().IstNettoZeitGlobalAktiviert == true);
 			if (mitarbeiterEinstellungen.ZeiterfassungAktiv && nettoZeitVerwalten && mitarbeiterEinstellungen.NettoZeitAktiv)
 			{
@@ -197,11 +197,11 @@ namespace Evrolor.Zeiterfassung.Logic
         {
 			var returnValue = false;
             // read settings
-            var mitarbeiterEinstellungen = SingletonBusinessFacade.Instance.ErmittleMitarbeiterEinstellungen((ulong)user.ID);
+            var mitarbeiterEinstellungen = SingletonBusinessFacade.Instance.ErmittleMitarbeiterEinstellungen(user.ID);
 			bool nettoZeitVerwalten = (SingletonBusinessFacade.Instance.ErmittleGlobaleEinstellungen().IstNettoZeitGlobalAktiviert == true);
 			if (mitarbeiterEinstellungen.ZeiterfassungAktiv && nettoZeitVerwalten && mitarbeiterEinstellungen.NettoZeitAktiv)
             {
-                var entSettings = SingletonBusinessFacade.Instance.ErmittleAbteilungsEinstellungen((ulong)user.OrgUnit.ID);
+                var entSettings = SingletonBusinessFacade.Instance.ErmittleAbteilungsEinstellungen(user.OrgUnit.ID);
 
                 switch (timeStamp.DayOfWeek)
                 {
@@ -283,11 +283,11 @@ namespace Evrolor.Zeiterfassung.Logic
 			var returnValue = false;
 			
 			// read settings
-			var mitarbeiterEinstellungen = SingletonBusinessFacade.Instance.ErmittleMitarbeiterEinstellungen((ulong)user.ID);
+			var mitarbeiterEinstellungen = SingletonBusinessFacade.Instance.ErmittleMitarbeiterEinstellungen(user.ID);
 			bool nettoZeitVerwalten = (SingletonBusinessFacade.Instance.ErmittleGlobaleEinstellungen().IstNettoZeitGlobalAktiviert == true);
 			if (mitarbeiterEinstellungen.ZeiterfassungAktiv && nettoZeitVerwalten && mitarbeiterEinstellungen.NettoZeitAktiv)
 			{
-				var entSettings = SingletonBusinessFacade.Instance.ErmittleAbteilungsEinstellungen((ulong)user.OrgUnit.ID);
+				var entSettings = SingletonBusinessFacade.Instance.ErmittleAbteilungsEinstellungen(user.OrgUnit.ID);
 
 				var now = DateTimeOffset.Now;
 				var temneVon = new TimeSpan();
@@ -414,11 +414,11 @@ namespace Evrolor.Zeiterfassung.Logic
 			var returnValue = new KeyValuePair<DateTimeOffset?, DateTimeOffset?> (null,null);
 			
 			// read settings
-			var mitarbeiterEinstellungen = SingletonBusinessFacade.Instance.ErmittleMitarbeiterEinstellungen((ulong)user.ID);
+			var mitarbeiterEinstellungen = SingletonBusinessFacade.Instance.ErmittleMitarbeiterEinstellungen(user.ID);
 			bool nettoZeitVerwalten = (SingletonBusinessFacade.Instance.ErmittleGlobaleEinstellungen().IstNettoZeitGlobalAktiviert == true);
 			if (mitarbeiterEinstellungen.ZeiterfassungAktiv && nettoZeitVerwalten && mitarbeiterEinstellungen.NettoZeitAktiv)
 			{
-				var entSettings = SingletonBusinessFacade.Instance.ErmittleAbteilungsEinstellungen((ulong)user.OrgUnit.ID);
+				var entSettings = SingletonBusinessFacade.Instance.ErmittleAbteilungsEinstellungen(user.OrgUnit.ID);
 
 				var now = DateTimeOffset.Now;
 				var temneVon = new TimeSpan();
@@ -544,11 +544,11 @@ namespace Evrolor.Zeiterfassung.Logic
             var korrekturTyp = NettoZeitKorrekturTyp.Keine;
 			
 			// read settings
-			var mitarbeiterEinstellungen = SingletonBusinessFacade.Instance.ErmittleMitarbeiterEinstellungen((ulong)session.LoggedUser.ID);
+			var mitarbeiterEinstellungen = SingletonBusinessFacade.Instance.ErmittleMitarbeiterEinstellungen(session.LoggedUser.ID);
 			bool nettoZeitVerwalten = (SingletonBusinessFacade.Instance.ErmittleGlobaleEinstellungen().IstNettoZeitGlobalAktiviert == true);
 			if (mitarbeiterEinstellungen.ZeiterfassungAktiv && nettoZeitVerwalten && mitarbeiterEinstellungen.NettoZeitAktiv)
 			{
-				var entSettings = SingletonBusinessFacade.Instance.ErmittleAbteilungsEinstellungen((ulong)session.LoggedUser.OrgUnit.ID);
+				var entSettings = SingletonBusinessFacade.Instance.ErmittleAbteilungsEinstellungen(session.LoggedUser.OrgUnit.ID);
 
 				var now = DateTimeOffset.Now;
 				var temneVon = new TimeSpan();
@@ -640,11 +640,11 @@ namespace Evrolor.Zeiterfassung.Logic
             if (status.AtWork)
             {
                 // read settings
-				var mitarbeiterEinstellungen = SingletonBusinessFacade.Instance.ErmittleMitarbeiterEinstellungen((ulong)session.LoggedUser.ID);
+				var mitarbeiterEinstellungen = SingletonBusinessFacade.Instance.ErmittleMitarbeiterEinstellungen(session.LoggedUser.ID);
 				bool nettoZeitVerwalten = (SingletonBusinessFacade.Instance.ErmittleGlobaleEinstellungen().IstNettoZeitGlobalAktiviert == true);
 				if (mitarbeiterEinstellungen.ZeiterfassungAktiv && nettoZeitVerwalten && mitarbeiterEinstellungen.NettoZeitAktiv)
                 {
-                    var entSettings = SingletonBusinessFacade.Instance.ErmittleAbteilungsEinstellungen((ulong)session.LoggedUser.OrgUnit.ID);
+                    var entSettings = SingletonBusinessFacade.Instance.ErmittleAbteilungsEinstellungen(session.LoggedUser.OrgUnit.ID);
 
                     var now = DateTimeOffset.Now;
                     var temneVon = new TimeSpan();
@@ -805,7 +805,7 @@ namespace Evrolor.Zeiterfassung.Logic
                         // The .Value reads below have no null checks. They rely on
                         // IstTimeStampNachNettoZeit having returned true, which it only does when
                         // both the start and end for today are set.
-                        var entSettings = SingletonBusinessFacade.Instance.ErmittleAbteilungsEinstellungen((ulong)user.OrgUnit.ID);
+                        var entSettings = SingletonBusinessFacade.Instance.ErmittleAbteilungsEinstellungen(user.OrgUnit.ID);
                         var fromTime = new TimeSpan();
                         var toTime = new TimeSpan();
 
@@ -891,7 +891,7 @@ namespace Evrolor.Zeiterfassung.Logic
 
             try
             {
-                var mitarbeiterEinstellungen = SingletonBusinessFacade.Instance.ErmittleMitarbeiterEinstellungen((ulong)session.LoggedUser.ID);
+                var mitarbeiterEinstellungen = SingletonBusinessFacade.Instance.ErmittleMitarbeiterEinstellungen(session.LoggedUser.ID);
                 bool nettoZeitVerwalten = (SingletonBusinessFacade.Instance.ErmittleGlobaleEinstellungen().IstNettoZeitGlobalAktiviert == true);
                 // When net time is off globally, the result is Ok with no change, even if the
                 // employee has net time enabled.
@@ -900,7 +900,7 @@ namespace Evrolor.Zeiterfassung.Logic
 
                 if (mitarbeiterEinstellungen.ZeiterfassungAktiv && mitarbeiterEinstellungen.NettoZeitAktiv)
                 {                    
-                    var entSettings = SingletonBusinessFacade.Instance.ErmittleAbteilungsEinstellungen((ulong)session.LoggedUser.OrgUnit.ID);
+                    var entSettings = SingletonBusinessFacade.Instance.ErmittleAbteilungsEinstellungen(session.LoggedUser.OrgUnit.ID);
 
                     var now = DateTimeOffset.Now;
                     var temneVon = new TimeSpan();

@@ -4,7 +4,7 @@ using Evrolor.Zeiterfassung.Data;
 using Evrolor.Zeiterfassung.Data.Interfaces;
 using Evrolor.Zeiterfassung.Logic;
 using Xunit;
-using Gender = EvroLor.UserManagement.Gender;
+using Gender = Evrolor.Zeiterfassung.Gender;
 
 namespace Zeiterfassung.Tests
 {
@@ -73,20 +73,20 @@ namespace Zeiterfassung.Tests
         [Fact]
         public void GenderPicksTheKeySuffix()
         {
-            Assert.Equal("Template_OfUser", DataLocalizer.GenderizeTemplateKey("Template_OfUser", Gender.unknown));
-            Assert.Equal("Template_OfUser_m", DataLocalizer.GenderizeTemplateKey("Template_OfUser", Gender.male));
-            Assert.Equal("Template_OfUser_f", DataLocalizer.GenderizeTemplateKey("Template_OfUser", Gender.female));
+            Assert.Equal("Template_OfUser", DataLocalizer.GenderizeTemplateKey("Template_OfUser", Gender.None));
+            Assert.Equal("Template_OfUser_m", DataLocalizer.GenderizeTemplateKey("Template_OfUser", Gender.Male));
+            Assert.Equal("Template_OfUser_f", DataLocalizer.GenderizeTemplateKey("Template_OfUser", Gender.Female));
         }
 
         [Fact]
         public void UserPhrasesUseTheGenderedTemplateAroundTheName()
         {
             var localizer = Localizer();
-            Assert.Equal("Erika Muster", localizer.LocalizeUser(Erika(Gender.female)));
-            Assert.Equal("by her, Erika Muster", localizer.LocalizeByUserStamp(Erika(Gender.female)));
-            Assert.Equal("by him, Erika Muster", localizer.LocalizeByUserStamp(Erika(Gender.male)));
-            Assert.Equal("by Erika Muster", localizer.LocalizeByUserStamp(Erika(Gender.unknown)));
-            Assert.Equal("at her, Erika Muster", localizer.LocalizeAtUser(Erika(Gender.female)));
+            Assert.Equal("Erika Muster", localizer.LocalizeUser(Erika(Gender.Female)));
+            Assert.Equal("by her, Erika Muster", localizer.LocalizeByUserStamp(Erika(Gender.Female)));
+            Assert.Equal("by him, Erika Muster", localizer.LocalizeByUserStamp(Erika(Gender.Male)));
+            Assert.Equal("by Erika Muster", localizer.LocalizeByUserStamp(Erika(Gender.None)));
+            Assert.Equal("at her, Erika Muster", localizer.LocalizeAtUser(Erika(Gender.Female)));
         }
 
         [Fact]
@@ -122,10 +122,10 @@ namespace Zeiterfassung.Tests
             var message = new TimeTableMessage { LinkedObject = MessageLinkedObject.ForIssueWithDay(TimeTableDayIssue.MaximumWorkTimeExceeded, day) };
 
             Assert.Equal("too long / at her, Erika Muster / " + new DateTime(2024, 3, 5).ToShortDateString(),
-                localizer.LocalizeDayIssueRelatedMail(message, Erika(Gender.female)));
+                localizer.LocalizeDayIssueRelatedMail(message, Erika(Gender.Female)));
 
             var other = new TimeTableMessage { LinkedObject = MessageLinkedObject.ForAction(4) };
-            Assert.Throws<ArgumentException>(() => localizer.LocalizeDayIssueRelatedMail(other, Erika(Gender.female)));
+            Assert.Throws<ArgumentException>(() => localizer.LocalizeDayIssueRelatedMail(other, Erika(Gender.Female)));
         }
 
         [Fact]

@@ -3273,6 +3273,8 @@ INSERT INTO [dbo].[TimeTableType] ([timeTableTypeID], [timeTableType], [timeTabl
 VALUES (1, N'Pause', N'Pause', 1, 0, 0, 1, 0, -16777216, -256)
 INSERT INTO [dbo].[TimeTableType] ([timeTableTypeID], [timeTableType], [timeTableType_DE], [isEnabled], [isAbsence], [isOutOfOffice], [isVisible], [isCustom], [foreColor], [backColor])
 VALUES (2, N'Automatische Pause', N'Automatische Pause', 1, 0, 0, 0, 0, -16777216, -256)
+INSERT INTO [dbo].[TimeTableType] ([timeTableTypeID], [timeTableType], [timeTableType_DE], [isEnabled], [isAbsence], [isOutOfOffice], [isVisible], [isCustom], [foreColor], [backColor])
+VALUES (3, N'Gleittag', N'Gleittag', 1, 1, 0, 1, 0, -16777216, -5383962)
 GO
 SET IDENTITY_INSERT [dbo].[TimeTableType] OFF
 GO
@@ -3283,15 +3285,18 @@ VALUES (0, N'Kein Projekt', 1, 0, 0, 1, 0, -16777216, -5383962)
 GO
 SET IDENTITY_INSERT [dbo].[TimeTableProject] OFF
 GO
--- global time-tracking settings (kontextTypID 0 = global context, kontextID 0)
+-- global time-tracking settings (kontextTypID 1 = global context, kontextID 0); time tracking is on since the day the
+-- database is made (UTC midnight, in the "u" form the settings are read in)
 INSERT INTO [dbo].[TimeSetting] ([kontextTypID], [kontextID], [setting], [value], [gueltigVon], [erstelltUserID], [erstelltAm])
-VALUES (0, 0, N'ZeiterfassungAktiv', N'True', '1900-01-01T00:00:00', 0, SYSDATETIMEOFFSET())
+VALUES (1, 0, N'ZeiterfassungAktiv', N'True', '1900-01-01T00:00:00', 0, SYSDATETIMEOFFSET())
 INSERT INTO [dbo].[TimeSetting] ([kontextTypID], [kontextID], [setting], [value], [gueltigVon], [erstelltUserID], [erstelltAm])
-VALUES (0, 0, N'MinusstundenVerrechnen', N'True', '1900-01-01T00:00:00', 0, SYSDATETIMEOFFSET())
+VALUES (1, 0, N'ZeiterfassungAktivSeit', CONVERT(nvarchar(10), SYSUTCDATETIME(), 120) + N' 00:00:00Z', '1900-01-01T00:00:00', 0, SYSDATETIMEOFFSET())
 INSERT INTO [dbo].[TimeSetting] ([kontextTypID], [kontextID], [setting], [value], [gueltigVon], [erstelltUserID], [erstelltAm])
-VALUES (0, 0, N'AktTagImSaldoBeruecksichtigen', N'False', '1900-01-01T00:00:00', 0, SYSDATETIMEOFFSET())
+VALUES (1, 0, N'MinusstundenVerrechnen', N'True', '1900-01-01T00:00:00', 0, SYSDATETIMEOFFSET())
 INSERT INTO [dbo].[TimeSetting] ([kontextTypID], [kontextID], [setting], [value], [gueltigVon], [erstelltUserID], [erstelltAm])
-VALUES (0, 0, N'ZuschlagAktiv', N'False', '1900-01-01T00:00:00', 0, SYSDATETIMEOFFSET())
+VALUES (1, 0, N'AktTagImSaldoBeruecksichtigen', N'False', '1900-01-01T00:00:00', 0, SYSDATETIMEOFFSET())
+INSERT INTO [dbo].[TimeSetting] ([kontextTypID], [kontextID], [setting], [value], [gueltigVon], [erstelltUserID], [erstelltAm])
+VALUES (1, 0, N'ZuschlagAktiv', N'False', '1900-01-01T00:00:00', 0, SYSDATETIMEOFFSET())
 GO
 IF NOT EXISTS (SELECT 1 FROM [dbo].[TimeKunde] WHERE [id] = 0)
 BEGIN

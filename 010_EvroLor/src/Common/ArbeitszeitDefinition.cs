@@ -31,9 +31,9 @@ namespace Evrolor.Common
         /// The working time in minutes that counts: the minutes times Prozentual / 100, e.g.
         /// 8 hours at 50 % give 240.
         /// </summary>
-        public double BerechnetTimeInMinuten()
+        public decimal BerechnetTimeInMinuten()
         {
-            return Minuten() * Prozentual / 100;
+            return (decimal)(Minuten() * Prozentual / 100);
         }
 
         /// <summary>

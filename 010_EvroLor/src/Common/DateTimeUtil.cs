@@ -42,6 +42,14 @@ namespace Evrolor.Common
         }
 
         /// <summary>
+        /// 23:59:59.999 of the value's date.
+        /// </summary>
+        public static DateTime GetEndOfDay(DateTime date)
+        {
+            return date.Date + LastMillisecondOfDay;
+        }
+
+        /// <summary>
         /// Midnight of the value's own date, keeping its offset.
         /// </summary>
         public static DateTimeOffset GetStartOfDateWithOffset(this DateTimeOffset date)

@@ -9,6 +9,7 @@ using System.Windows.Controls.Primitives;
 using System.Windows.Media;
 using Evrolor.Zeiterfassung.Data;
 using EvroLor.UserManagement;
+using Gender = Evrolor.Zeiterfassung.Gender;
 using EvroLor.Utils;
 using EvroLor.Common.Core;
 using System.Windows.Media.Animation;

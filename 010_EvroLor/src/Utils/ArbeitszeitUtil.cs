@@ -250,9 +250,9 @@ namespace EvroLor.Utils
 
                             string gender = ZuString(reader["genderValue"]);
                             if (gender == "male")
-                                result.Gender = Gender.male;
+                                result.Gender = Evrolor.Zeiterfassung.Gender.Male;
                             else if (gender == "female")
-                                result.Gender = Gender.female;
+                                result.Gender = Evrolor.Zeiterfassung.Gender.Female;
 
                             result.EntryDate = ZuDatum(reader["entryDate"]) ?? new DateTime(1900, 1, 1);
                             result.RetirementDate = ZuDatum(reader["retirementDate"]) ?? new DateTime(2200, 1, 1);

@@ -105,7 +105,7 @@ namespace Evrolor.Zeiterfassung.Logic.Service
             List<OrganisationalUnit> Ou = SingletoneUM4.Instance.am.AuthOrgUnits.FlattenTree().ToList() ;
             foreach (Data.OrganisationalUnit ou in Ou.ConvertAll<Data.OrganisationalUnit>(ou => AbteilungDB.GetZeiterfassungAbteilung(ou))) 
             {
-                Data.Abteilung abt = new Data.Abteilung { ID = ou.ID, Bezeichnung = ou.Name };
+                Data.Abteilung abt = new Data.Abteilung(ou);
 
 
                 MitarbeiterService.MitarbeiterNachladen(abt, false);
@@ -160,7 +160,7 @@ namespace Evrolor.Zeiterfassung.Logic.Service
             // Kinderabteilungen
             foreach (Data.TreeOrganisationalUnit orgUnitCh in abtTree.DirectChildren)
             {
-                Data.Abteilung abtChild = new Data.Abteilung { ID = orgUnitCh.ID, Bezeichnung = orgUnitCh.Name };
+                Data.Abteilung abtChild = new Data.Abteilung(orgUnitCh);
 
                 // Level und ParentID
                 abtChild.Level = orgUnitCh.TreeLevel;

@@ -164,7 +164,7 @@ namespace Evrolor.Zeiterfassung.Logic.Service
                 }
                 else if (mitarbeiter.IstHistorischeArbeitszeitAktiv)
                 {
-                    pw = (decimal)ErmittleArbeitszeitDefinitionMitGueltigkeitAmTag(mitarbeiter.ID, dt.DateTime).BerechnetTimeInMinuten();
+                    pw = ErmittleArbeitszeitDefinitionMitGueltigkeitAmTag(mitarbeiter.ID, dt.DateTime).BerechnetTimeInMinuten();
                 }
                 else
                 {
@@ -309,7 +309,7 @@ namespace Evrolor.Zeiterfassung.Logic.Service
                 }
                 else if (mitarbeiter.IstHistorischeArbeitszeitAktiv)
                 {
-                    pw = (decimal)ErmittleArbeitszeitDefinitionMitGueltigkeitAmTag(absenceUser.ID, dt.DateTime).BerechnetTimeInMinuten();
+                    pw = ErmittleArbeitszeitDefinitionMitGueltigkeitAmTag(absenceUser.ID, dt.DateTime).BerechnetTimeInMinuten();
                 }
                 else
                 {
@@ -601,7 +601,7 @@ namespace Evrolor.Zeiterfassung.Logic.Service
                 new DateTimeOffset(DateTimeUtil.GetStartOfDay(referenzTagAnfang), offset);
 
 			DateTimeOffset endeDesTages =
-                new DateTimeOffset(DateTimeUtil.GetEndOfDay(referenzTagAnfang).DateTime, offset);
+                new DateTimeOffset(DateTimeUtil.GetEndOfDay(referenzTagAnfang), offset);
 
 			if (lastTagStempel == null)
 			{
@@ -716,7 +716,7 @@ namespace Evrolor.Zeiterfassung.Logic.Service
 				//anfang des Tages immer eine Sekunde zurück als BIS IHR mit einer sekunde abstand noch zum Kommen gehört
 
 				var endeDesTages =
-                    new DateTimeOffset(DateTimeUtil.GetEndOfDay(referenzTagAnfang).DateTime, offset);
+                    new DateTimeOffset(DateTimeUtil.GetEndOfDay(referenzTagAnfang), offset);
 
 				if (lastTagStempel == null)
 				{
@@ -1653,7 +1653,7 @@ namespace Evrolor.Zeiterfassung.Logic.Service
 						{
 
 							AbschliessbarInfo.GrundAbschlussverhinderung =
-							   AbschlussVerhinderungsgrund.KritischerFehler;
+							   AbschlussVerhinderungsgrund.KRITISCHER_FEHLER;
 
 							AbschliessbarInfo.KritischeFehler.Add(i, dayData);
 							kritFehlervorhanden = 1;
@@ -1683,7 +1683,7 @@ namespace Evrolor.Zeiterfassung.Logic.Service
 								if (timetableAvtionState.Value.IsCountedAsPending())
 								{
 									AbschliessbarInfo.GrundAbschlussverhinderung =
-										  AbschlussVerhinderungsgrund.KritischerFehler;
+										  AbschlussVerhinderungsgrund.KRITISCHER_FEHLER;
 
 									AbschliessbarInfo.KritischeFehler.Add(TimeTableDayIssue.OpenJustifications, dayData);
 

@@ -834,14 +834,14 @@ namespace Evrolor.Zeiterfassung.Logic.Service
             {
                 MitarbeiterEinstellungen mitarbeiterEinstellungen = MitarbeiterService.GetMitarbeiterEinstellungen(userId, false);
 
-                PausenabzugArt pausenabzugArt = PausenabzugArt.STANDARD;
+                PausenabzugArt pausenabzugArt = PausenabzugArt.Standard;
                 if (mitarbeiterEinstellungen.Jugendlicher)
                 {
-                    pausenabzugArt = PausenabzugArt.JUGENDLICHEN;
+                    pausenabzugArt = PausenabzugArt.Jugendliche;
                 }
                 else
                 {
-                    pausenabzugArt = PausenabzugArt.STANDARD;
+                    pausenabzugArt = PausenabzugArt.Standard;
                 }
 
 
@@ -1652,6 +1652,27 @@ namespace Evrolor.Zeiterfassung.Logic.Service
         public static DateTimeOffset GetLetzteTagpruefungFuerMitarbeiter(ulong MitarbeiterId)
         {
             return EinstellungenDB.GetMitarbeiterEinstellungLetzteTagpruefung(MitarbeiterId);
+        }
+
+        // The four above for a time-recording user's ID (Data.User.ID).
+        public static bool LetzteNachtpruefungSpeichern(long MitarbeiterId, DateTimeOffset Zeitpunkt)
+        {
+            return LetzteNachtpruefungSpeichern((ulong)MitarbeiterId, Zeitpunkt);
+        }
+
+        public static bool LetzteTagpruefungSpeichern(long MitarbeiterId, DateTimeOffset Zeitpunkt)
+        {
+            return LetzteTagpruefungSpeichern((ulong)MitarbeiterId, Zeitpunkt);
+        }
+
+        public static DateTimeOffset GetLetzteNachtpruefungFuerMitarbeiter(long MitarbeiterId)
+        {
+            return GetLetzteNachtpruefungFuerMitarbeiter((ulong)MitarbeiterId);
+        }
+
+        public static DateTimeOffset GetLetzteTagpruefungFuerMitarbeiter(long MitarbeiterId)
+        {
+            return GetLetzteTagpruefungFuerMitarbeiter((ulong)MitarbeiterId);
         }
 
         public static List<PausenabzugDefinition> ErmittleEinstellungAutoPausenabzuegeStandard(ulong kontextId, KontextTyp kontextTyp)

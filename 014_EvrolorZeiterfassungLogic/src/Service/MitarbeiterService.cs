@@ -1428,7 +1428,7 @@ namespace Evrolor.Zeiterfassung.Logic.Service
                                     isExtendByHoliday = GlobalCache.Instance.ZuschlagEinstellungen.IsTaxFree(referenzTagAnfang, zusClass);
                                     zuschlagWerte.AddTagValue(zusClass, splitDates[i].Date, dur, value, isExtendByHoliday);
                                 }
-                                else if (zb.zeittyp.Id == (int)ZeitTyp.ZEITTYP.Pause)
+                                else if (zb.zeittyp.Id == (int)ZeitTyp.ZEITTYP.Gleittag || zb.zeittyp.Id == (int)ZeitTyp.ZEITTYP.Pause)
                                 {
                                     double value = GlobalCache.Instance.ZuschlagEinstellungen.GetZuschlagValue(referenzTagAnfang, zusClass, DoubleHolidaySurchargeOnWeekend);
                                     zuschlagWerte.RemoveValue(zusClass, splitDates[i].Date, dur, value);

@@ -816,14 +816,14 @@ namespace Evrolor.Zeiterfassung.Logic.Service
             DateTimeOffset? tagStempelNachMaxArbeitzeitWennIstStempelImTagNach = null;
             if (isWholeMonth)
             {
-                endeDesTages = new DateTimeOffset(DateTimeUtil.GetEndOfDay(new DateTime(tag.Year, tag.Month, DateTime.DaysInMonth(tag.Year, tag.Month))).DateTime, lokalOffset);
+                endeDesTages = new DateTimeOffset(DateTimeUtil.GetEndOfDay(new DateTime(tag.Year, tag.Month, DateTime.DaysInMonth(tag.Year, tag.Month))), lokalOffset);
                 //Wir starten einen Tag früher, weil wir am 16.01. auch den Stempel des 15.01. benötigen
                 anfangDesTages = anfangDesTages.AddDays(-1);
                 endeDesTages = endeDesTages.AddDays(1);
             }
             else
             {
-                endeDesTages = new DateTimeOffset(DateTimeUtil.GetEndOfDay(tag).DateTime, lokalOffset);
+                endeDesTages = new DateTimeOffset(DateTimeUtil.GetEndOfDay(tag), lokalOffset);
             }
 
 

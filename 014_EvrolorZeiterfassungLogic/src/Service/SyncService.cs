@@ -27,12 +27,8 @@ namespace Evrolor.Zeiterfassung.Logic.Service
 
             foreach (User user in allUsers)
             {
-                // Without a start date of the time tracking (global or the user's) there is no day
-                // to check: the check would start at DateTimeOffset.MinValue.
-                if (!MitarbeiterService.GetMitarbeiterEinstellungen((ulong)user.ID).ZeiterfassungAktivSeit.HasValue)
-                    continue;
-                DateTimeOffset letzteTagpruefung = EinstellungenService.GetLetzteTagpruefungFuerMitarbeiter((ulong)user.ID);
-                AppLogManager.Info("Prüfung der Ereignisse für Mitarbeiter" + (user.Gender != EvroLor.UserManagement.Gender.male ? "in" : "") + " " + user.FullName + " zw. " + letzteTagpruefung.ToLocalTime().ToString() + " und " + zeitpunkt.ToLocalTime().ToString()
+                DateTimeOffset letzteTagpruefung = EinstellungenService.GetLetzteTagpruefungFuerMitarbeiter(user.ID);
+                AppLogManager.Info("Prüfung der Ereignisse für Mitarbeiter" + (user.Gender != Gender.Male ? "in" : "") + " " + user.FullName + " zw. " + letzteTagpruefung.ToLocalTime().ToString() + " und " + zeitpunkt.ToLocalTime().ToString()
                     );
 
                 var tableData = ArbeitstagService.GetWorkDayDataForTimeIntervalShortTerm(user, letzteTagpruefung, zeitpunkt, true);
@@ -62,7 +58,7 @@ namespace Evrolor.Zeiterfassung.Logic.Service
                 }
 
                 // Prüfung abgeschlossen: Speichere Tagesprüfung
-                EinstellungenService.LetzteTagpruefungSpeichern((ulong)user.ID, zeitpunkt);
+                EinstellungenService.LetzteTagpruefungSpeichern(user.ID, zeitpunkt);
             }
         }
 
@@ -76,10 +72,7 @@ namespace Evrolor.Zeiterfassung.Logic.Service
             List<User> allUsers = MitarbeiterService.GetVisibleUsers();
             foreach (User user in allUsers)
             {
-                // As in the short-term check: no start date of the time tracking, no day to check.
-                if (!MitarbeiterService.GetMitarbeiterEinstellungen((ulong)user.ID).ZeiterfassungAktivSeit.HasValue)
-                    continue;
-                DateTimeOffset letzteNachtpruefung = EinstellungenService.GetLetzteNachtpruefungFuerMitarbeiter((ulong)user.ID);
+                DateTimeOffset letzteNachtpruefung = EinstellungenService.GetLetzteNachtpruefungFuerMitarbeiter(user.ID);
                 bool isNachtpruefungNotwendig = false;
                 if (letzteNachtpruefung > DateTimeOffset.MinValue)
                 {
@@ -125,7 +118,7 @@ namespace Evrolor.Zeiterfassung.Logic.Service
                     }
 
                     // Prüfung abgeschlossen: Speichere Tagesprüfung
-                    EinstellungenService.LetzteNachtpruefungSpeichern((ulong)user.ID, tag);
+                    EinstellungenService.LetzteNachtpruefungSpeichern(user.ID, tag);
                 }
             }
         }

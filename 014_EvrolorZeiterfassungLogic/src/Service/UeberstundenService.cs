@@ -253,8 +253,8 @@ public class UeberstundenService
             if (buchungIndex == 0)
             {
               monatsabschluss.Hinweis = UeberstundenService.GetHinweis(monatsberichtTag, zeitbuchung);
-              monatsabschluss.AbwesenheitDetail = monatsberichtTag.AbwesenheitsdetailsKummuliert(null);
-              monatsabschluss.AnwesenheitDetail = monatsberichtTag.AnwesenheitsEntryDetailsKumuliert(null);
+              monatsabschluss.AbwesenheitDetail = monatsberichtTag.AbwesenheitsdetailsKummuliert();
+              monatsabschluss.AnwesenheitDetail = monatsberichtTag.AnwesenheitsEntryDetailsKumuliert();
               monatsabschluss.TotalAbgefeiert = monatsberichtTag.TotalAbgefeiert;
               monatsabschluss.TotalAusgezahlt = monatsberichtTag.TotalAusgezahlt;
               monatsabschluss.TotalGutschrift = monatsberichtTag.TotalGutschrift;
@@ -288,8 +288,8 @@ public class UeberstundenService
           ZeitbuchungMonatsabschluss monatsabschluss = new ZeitbuchungMonatsabschluss()
           {
             Hinweis = UeberstundenService.GetHinweis(monatsberichtTag, (Zeitbuchung) null),
-            AbwesenheitDetail = monatsberichtTag.AbwesenheitsdetailsKummuliert(null),
-            AnwesenheitDetail = monatsberichtTag.AnwesenheitsEntryDetailsKumuliert(null),
+            AbwesenheitDetail = monatsberichtTag.AbwesenheitsdetailsKummuliert(),
+            AnwesenheitDetail = monatsberichtTag.AnwesenheitsEntryDetailsKumuliert(),
             TotalAbgefeiert = monatsberichtTag.TotalAbgefeiert,
             TotalAusgezahlt = monatsberichtTag.TotalAusgezahlt,
             TotalGutschrift = monatsberichtTag.TotalGutschrift,

@@ -13,6 +13,14 @@ namespace Evrolor.Zeiterfassung.Logic.Service
 	public class ZeitTypService
 	{
         /// <summary>
+        /// As below, without a locale.
+        /// </summary>
+        public static ZeitTyp ErmittleZeittyp(int zeittypId)
+        {
+            return ErmittleZeittyp(zeittypId, null);
+        }
+
+        /// <summary>
         /// Serves from the global cache when the id is already there; otherwise loads with the
         /// given locale and caches the result.
         /// </summary>
@@ -54,9 +62,9 @@ namespace Evrolor.Zeiterfassung.Logic.Service
                 {
                     // Only types that are both assigned to the customer and bookable by the user
                     // are returned.
-                    if (zeitTypenUser.Exists(t => t.ID == artikel.ID))
+                    if (zeitTypenUser.Contains(artikel))
                     {
-                        zeitArten.Add(zeitTypenUser.Find(t => t.ID == artikel.ID));
+                        zeitArten.Add(artikel);
                     }
                 }
             }

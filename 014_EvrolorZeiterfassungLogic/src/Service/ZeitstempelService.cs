@@ -88,7 +88,7 @@ namespace Evrolor.Zeiterfassung.Logic.Service
                         //Zeitbuchungsobj.
                         Zeitbuchung zb = new Zeitbuchung();
 
-                        zb.zeittyp = ZeitTypService.ErmittleZeittyp(stempel.TimeTableTypeId, null);
+                        zb.zeittyp = ZeitTypService.ErmittleZeittyp(stempel.TimeTableTypeId);
                         zb.zeittypId = stempel.TimeTableTypeId;
                         zb.wawiIdArtikel = zb.zeittyp.WawiId;
 
@@ -251,7 +251,7 @@ namespace Evrolor.Zeiterfassung.Logic.Service
                 SenderParty = MessageParty.ForSystem(),
                 LinkedObject = MessageLinkedObject.ForIssueWithDay(issue, date),
                 RecipientParty = MessageParty.ForAllLeadersOfUser(user.ID),
-                UrgencyLevel = issue.GetIssueLevel() <= IssueLevel.BusinessWarning ? MessageUrgencyLevel.NORMAL : MessageUrgencyLevel.HIGH,
+                UrgencyLevel = issue.GetIssueLevel() <= TimeTableDayIssueLevel.WARNING ? MessageUrgencyLevel.NORMAL : MessageUrgencyLevel.HIGH,
                 CreationDate = GlobalService.GetCurrentSQLTime()
             };
         }
@@ -308,7 +308,7 @@ namespace Evrolor.Zeiterfassung.Logic.Service
                 SenderParty = MessageParty.ForSystem(),
                 LinkedObject = MessageLinkedObject.ForIssueWithStamp(issue,timeStamp.ID),
                 RecipientParty = MessageParty.ForAllLeadersOfUser(timeStamp.UserID),
-                UrgencyLevel = issue.GetIssueLevel() <= IssueLevel.BusinessWarning ? MessageUrgencyLevel.NORMAL : MessageUrgencyLevel.HIGH,
+                UrgencyLevel = issue.GetIssueLevel() <= TimeTableIssueLevel.WARNING ? MessageUrgencyLevel.NORMAL : MessageUrgencyLevel.HIGH,
                 CreationDate = GlobalService.GetCurrentSQLTime()
             };
         }
@@ -332,7 +332,7 @@ namespace Evrolor.Zeiterfassung.Logic.Service
                 return true;
             }
 
-            AbsenceUser targetUser = SingletoneUM4.Instance.am.GetUser(userId, false, false, true, false, false);
+            AbsenceUser targetUser = SingletoneUM4.Instance.am.GetUser(userId, false, false, true, false, false, Helpers.OrgUnitMemberTypes.MITGLIED);
             AbsenceOrganisationalUnit intendedOrgUnit = null;
 
             try
@@ -417,7 +417,7 @@ namespace Evrolor.Zeiterfassung.Logic.Service
                 else
                 {
                     //Fremdeintrag
-                    AbsenceUser targetUser = SingletoneUM4.Instance.am.GetUser(userId, false, false, true, false, false);
+                    AbsenceUser targetUser = SingletoneUM4.Instance.am.GetUser(userId, false, false, true, false, false, Helpers.OrgUnitMemberTypes.MITGLIED);
                     AbsenceOrganisationalUnit intendedOrgUnit = null;
 
                     try

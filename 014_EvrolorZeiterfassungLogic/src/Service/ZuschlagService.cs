@@ -373,7 +373,7 @@ namespace Evrolor.Zeiterfassung.Logic.Service
             DateTime lastDay = new DateTime(month.Year, month.Month, daysInMonth, 23, 59, 59);
 
             //Eintragstyp ermitteln
-            CalendarEntryTypeList calEntryTypeList = SingletoneUM4.Instance.am.GetCalendarEntryTypes();
+            CalendarEntryTypeList calEntryTypeList = CalendarEntryDB.GetCalendarEntryTypes();
             calEntryTypeList.Sort((e1, e2) => e1.ID.CompareTo(e2.ID)); // DB sends a list sorted by Name, we need it sorted by ID
             CalendarEntry calendarEntry = new CalendarEntry();
             calendarEntry.Type = new CalendarEntryType();
@@ -416,7 +416,7 @@ namespace Evrolor.Zeiterfassung.Logic.Service
             List<(ulong, DateTime, CalendarEntry)> deleteJobList2 = new List<(ulong, DateTime, CalendarEntry)>();
             
             //Eintragstyp ermitteln
-            CalendarEntryTypeList calEntryTypeList = SingletoneUM4.Instance.am.GetCalendarEntryTypes();
+            CalendarEntryTypeList calEntryTypeList = CalendarEntryDB.GetCalendarEntryTypes();
             calEntryTypeList.Sort((e1, e2) => e1.ID.CompareTo(e2.ID)); // DB sends a list sorted by Name, we need it sorted by ID
 
             foreach(var delJob in deleteJobList)

@@ -31,6 +31,14 @@ namespace Evrolor.Common.Core
         }
 
 
+        /// <summary>
+        /// As above, keeping the entries of types that count as ZeAbsenceDays.
+        /// </summary>
+        public CalendarEntrysTagesDaten(List<CalendarEntry> entries, UInt64 ohneCalendarEntryId)
+            : this(entries, ohneCalendarEntryId, false)
+        {
+        }
+
 
         public CalendarEntrysTagesDaten(DateTime monat, List<CalendarEntry> entries)
         {

@@ -8,8 +8,39 @@ namespace Evrolor.Zeiterfassung.Data
     /// </summary>
     public class Abteilung
     {
+        public Abteilung()
+        {
+        }
+
+        /// <summary>
+        /// The department of an org unit: its ID and name.
+        /// </summary>
+        public Abteilung(OrganisationalUnit orgUnit)
+        {
+            ID = orgUnit.ID;
+            Bezeichnung = orgUnit.Name;
+        }
+
+        /// <summary>
+        /// The department of a unit of the tree: its ID and name.
+        /// </summary>
+        public Abteilung(TreeOrganisationalUnit orgUnit)
+        {
+            ID = orgUnit.ID;
+            Bezeichnung = orgUnit.Name;
+        }
+
         public int ID { get; set; }
         public string Bezeichnung { get; set; }
+
+        /// <summary>
+        /// Another name for Bezeichnung.
+        /// </summary>
+        public string name
+        {
+            get { return Bezeichnung; }
+            set { Bezeichnung = value; }
+        }
         public string HierarchischeBezeichnung { get; set; }
         public ulong ParentId { get; set; }
         public int Level { get; set; }

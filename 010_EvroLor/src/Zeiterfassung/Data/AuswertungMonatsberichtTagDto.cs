@@ -344,6 +344,14 @@ namespace Evrolor.Zeiterfassung.Data
         }
 
         /// <summary>
+        /// The absence details as a template: the overtime times stay placeholders {0} to {3}.
+        /// </summary>
+        public string AbwesenheitsdetailsKummuliert()
+        {
+            return AbwesenheitsdetailsKummuliert(null);
+        }
+
+        /// <summary>
         /// The absence details with the times in hours and minutes.
         /// </summary>
         public string abwesenheitsdetailsKummuliert
@@ -373,6 +381,14 @@ namespace Evrolor.Zeiterfassung.Data
             }
         }
 
+
+        /// <summary>
+        /// The attendance details as a template: the overtime times stay placeholders {0} to {3}.
+        /// </summary>
+        public string AnwesenheitsEntryDetailsKumuliert()
+        {
+            return AnwesenheitsEntryDetailsKumuliert(null);
+        }
 
         /// <summary>
         /// The attendance details with the times in hours and minutes.

@@ -51,7 +51,7 @@ namespace Evrolor.Zeiterfassung.Data
             PersonnelNumber = absenceUser.PersonalNumber;
             Email = absenceUser.Email;
             LoginName = absenceUser.LoginName;
-            Gender = absenceUser.Gender;
+            Gender = (Gender)absenceUser.Gender;
             EntryDate = absenceUser.EntryDate;
             RetirementDate = absenceUser.RetirementDate;
             IsActive = absenceUser.IsActive;

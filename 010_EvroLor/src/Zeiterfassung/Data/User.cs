@@ -1,5 +1,4 @@
 using System;
-using EvroLor.UserManagement;
 
 namespace Evrolor.Zeiterfassung.Data
 {

@@ -12,12 +12,14 @@ namespace Evrolor.Zeiterfassung.Data
         public ulong WawiId { get; set; }
 
         /// <summary>
-        /// The reserved time type IDs: 0 is work (check-in/check-out), 1 a manual pause.
+        /// The reserved time type IDs: 0 is work (check-in/check-out), 1 a manual pause, 3 a
+        /// flexi day (Gleittag), taken from the flexitime account.
         /// </summary>
         public enum ZEITTYP
         {
             Arbeiten = 0,
-            Pause = 1
+            Pause = 1,
+            Gleittag = 3
         }
     }
 }

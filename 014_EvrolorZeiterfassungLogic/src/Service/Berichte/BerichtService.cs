@@ -882,7 +882,7 @@ namespace Evrolor.Zeiterfassung.Logic.Service.Berichte
             MitarbeiterEinstellungen mEinstellungen = MitarbeiterService.GetMitarbeiterEinstellungen(bOpt.MaAusgewaehlt.ID, false);
 
             StringHashMap resultMap = new StringHashMap();
-            AbsenceUser user = SingletoneUM4.Instance.am.GetUser(bOpt.MaAusgewaehlt.ID, false, true, false, false, false);
+            AbsenceUser user = SingletoneUM4.Instance.am.GetUser(bOpt.MaAusgewaehlt.ID, false, true, false, false, false, (int)EntryQueryMode.ALL_ENTRIES);
                         
             int ruestzeit = MitarbeiterService.GetRuestzeitDesMitarbeiters(bOpt.MaAusgewaehlt.ID);
             // Set-up time is given in minutes, e.g. 15 becomes 00:15:00.

@@ -37,6 +37,7 @@ namespace Evrolor.Common.Core.Zeiterfassung
         NichtGenehmigtenEintraegen = 10,
         // Names the callers use; one named here after an existing member is another name for its value.
         KritischeFehler = KritischerFehler,
+        KRITISCHER_FEHLER = KritischerFehler,
         KeineBerechtigung = AktuellerBenutzerNichtBerechtigt,
         MonatIstAbgeschlossen = MonatBereitsAbgeschlossen,
         Monat_bereits_abgeschlossen = MonatBereitsAbgeschlossen,
