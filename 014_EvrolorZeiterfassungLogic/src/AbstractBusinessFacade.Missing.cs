@@ -33,7 +33,8 @@ namespace Evrolor.Zeiterfassung.Logic
         }
 
         /// <summary>
-        /// The session is not needed for the check; the sync service passes none.
+        /// The checks cover every visible user, whoever is logged in: the session does not change
+        /// what is checked (the sync service passes none).
         /// </summary>
         public void CheckIssuesAndCreateMessages(LoginInfo session, DateTimeOffset tag)
         {
@@ -45,13 +46,29 @@ namespace Evrolor.Zeiterfassung.Logic
             CheckIssuesAndCreateMessagesShortTerm(zeitpunkt);
         }
 
+        private const string SQL_UPDATE_AKTION_QUELLE =
+@"UPDATE TimeTableActions SET sourceApplication = @APP WHERE timestampID = @VON_ID OR timestampID = @BIS_ID";
+
         /// <summary>
-        /// Application info and IP address are not stored with the booking: its actions take the
-        /// source details from GlobalCache.
+        /// The actions of the two stamps booked record appInfo as the application they came from.
+        /// ipData changes nothing stored: the actions' numeric source IP is always written as 0.
         /// </summary>
         public AutoWorktimeStatus InsertAutomaticWorktime4User(DateTime tag, long userId, string appInfo, long ipData, string AutoZeitbuchungKommentar = null)
         {
-            return InsertAutomaticWorktime4User(tag, userId, AutoZeitbuchungKommentar);
+            AutoWorktimeStatus status = InsertAutomaticWorktime4User(tag, userId, AutoZeitbuchungKommentar);
+            if (status.Zeitbuchung != null && !String.IsNullOrEmpty(appInfo))
+            {
+                using (var connection = new SqlConnection(SingletoneDBConnection.Instance.connectionString))
+                using (var command = new SqlCommand(SQL_UPDATE_AKTION_QUELLE, connection))
+                {
+                    command.Parameters.Add("@APP", SqlDbType.NVarChar, 255).Value = appInfo;
+                    command.Parameters.Add("@VON_ID", SqlDbType.BigInt).Value = (long)status.Zeitbuchung.vonId;
+                    command.Parameters.Add("@BIS_ID", SqlDbType.BigInt).Value = (long)status.Zeitbuchung.bisId;
+                    connection.Open();
+                    command.ExecuteNonQuery();
+                }
+            }
+            return status;
         }
 
         #endregion
@@ -79,13 +96,15 @@ namespace Evrolor.Zeiterfassung.Logic
         #region Zeitstempel
 
         /// <summary>
-        /// The descending list is not needed: the matching stamps are searched in the ascending
-        /// one. Without a first open day, an overlong pair is always rejected.
+        /// Checked against the first day the stamp's user has not closed yet. The matching stamps
+        /// are searched in the ascending list; the descending one holds the same stamps and adds
+        /// nothing.
         /// </summary>
         public IEnumerable<TimeTableIssue> VerifyTimeStamp(TimeTableEntry timestamp, List<ZeiterfassungZeitstempel> ZeitstempelsInPeriod_Desc, List<ZeiterfassungZeitstempel> ZeitstempelsInPeriod_Asc)
         {
             bool isMehrArbeitFehler = false;
-            return VerifyTimeStamp(timestamp, null, ref isMehrArbeitFehler, ZeitstempelsInPeriod_Asc);
+            DateTimeOffset ersterOffenerTag = FindeErstenNichtAbgeschlossenenMonatStandardkonto((ulong)timestamp.UserID);
+            return VerifyTimeStamp(timestamp, ersterOffenerTag, ref isMehrArbeitFehler, ZeitstempelsInPeriod_Asc);
         }
 
         #endregion
@@ -145,14 +164,14 @@ namespace Evrolor.Zeiterfassung.Logic
         }
 
         /// <summary>
-        /// Releases each month of the list with its comment. The flag is not needed: every entry
-        /// is released.
+        /// Releases each month of the list, with its comment when mitKommentar is set and without
+        /// one otherwise.
         /// </summary>
         public void MonatsfreigabeSpeichern(List<UeberstundenStandDesMitarbeiters> staende, bool mitKommentar)
         {
             foreach (UeberstundenStandDesMitarbeiters stand in staende)
             {
-                MonatsfreigabeSpeichern(stand.MitarbeiterId, stand.Monat, stand.Kommentar);
+                MonatsfreigabeSpeichern(stand.MitarbeiterId, stand.Monat, mitKommentar ? stand.Kommentar : null);
             }
         }
 

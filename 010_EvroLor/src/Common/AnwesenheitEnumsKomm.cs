@@ -23,7 +23,7 @@ namespace Evrolor.Common
         ArbeitNormal,               //Normal Gearbeitet.
         ArbeitMehrZeit_Offnen,      //Mehr Zeit gearbeitet und noch nicht genehmigt.
         ArbeitMehrZeit_Genehmigt,   //Mehr Zeit gearbeitet und genehmigt.
-        // Names the callers use; one named here after an existing member is another name for its value.
+        // Further names the callers use, each with a value of its own.
         keine,
         Green,
         Red,
@@ -33,7 +33,7 @@ namespace Evrolor.Common
         DayInMaxArbeitzeit,
         KommenIstNichtZulässig,
         GehenIstNichtZulässig,
-};
+    };
 
     public enum AbschlissenTyp
     {

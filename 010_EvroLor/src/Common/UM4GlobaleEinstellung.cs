@@ -399,12 +399,12 @@ namespace Evrolor.Common
         /// </summary>
         [Description("INFOBOARD_IST_AKTIV")]
         INFOBOARD_IST_AKTIV,
-        // Names the callers use; one named here after an existing member is another name for its value.
+        // Further names the callers use, each with a value of its own.
         Berichtspfad,
         DT_STARTWERT_BUCHUNGSTYP,
         GUELTIGKEITSBEREICH_EL_ABTEILUNGSLEITER,
         GUELTIGKEITSBEREICH_EL_SACHGEBIETSLEITER,
         GUELTIGKEITSBEREICH_KHM,
-}
+    }
     
 }

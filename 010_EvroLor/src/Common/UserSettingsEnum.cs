@@ -146,10 +146,10 @@ namespace Evrolor.Common
         /// order written.
         /// </summary>
         ZE_ExcelReportOnlySumRow,QuickNewGroupEntryDialogOpening,UserBild,
-        // Names the callers use; one named here after an existing member is another name for its value.
+        // Further names the callers use, each with a value of its own.
         LastSchattenArbeitszeitsaldoUpdate,
         MaxArbeitsZeit_Checked,
-}
+    }
     /// <summary>
     /// This list's order is independent of the UM4_SortBy... preference keys above.
     /// </summary>

@@ -821,8 +821,8 @@ namespace Evrolor.Zeiterfassung.Logic.Service
 		/// <returns>Returns a list of TimeTableDayIssue corresponding to the found issues. It is empty if there no issues. (In this case there is at least 1 closed kommen-gehen pair </returns>
 		public static IEnumerable<TimeTableDayIssue> VerifyDayData(TimeTableDay dayData, List<ZeiterfassungZeitstempel> ZeitstempelsInPeriod = null)
 		{
-			// The settings of the day's user (GetMitarbeiterEinstellungen caches them per user); the
-			// static field kept the first user's settings for every later user.
+			// The settings of the day's user, read for every day checked (GetMitarbeiterEinstellungen
+			// caches them per user).
 			mitarbeiterEinstellungen = MitarbeiterService.GetMitarbeiterEinstellungen((ulong)dayData.User.ID);
 
 			var issues = new List<TimeTableDayIssue>();

@@ -71,5 +71,5 @@ namespace Evrolor.Common.Core
         MonatsberichtAnwesenheitenAbwesenheiten = MonatlichAnwesenheitAbwesenheit,
         WOECHENTLICH_KLEINSTARBEITNEHMER = WochentlichKleinstarbeitnehmer,
         WochenberichtKleinstarbeitnehmer = WochentlichKleinstarbeitnehmer,
-}
+    }
 }

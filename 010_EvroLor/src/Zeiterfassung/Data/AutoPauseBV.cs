@@ -20,10 +20,10 @@ namespace Evrolor.Zeiterfassung.Data
         /// Vollständig
         /// </summary>
         Vollstaendig = 2,
-        // Names the callers use; one named here after an existing member is another name for its value.
+        // Further names the callers use, each with a value of its own.
         AlleStunden = 3,
         AlleStundenOhneAZ = 4,
-}
+    }
 
 
 }

@@ -17,6 +17,7 @@ namespace Evrolor.Zeiterfassung.Data
         KeineDayprofiltemplateGefunden = KeineDefinitionFuerTag,
         KEIN_TAGESPLAN = KeineDefinitionFuerTag,
         SONSTIGE_VERARBEITUNGSFEHLER = SonstigeFehler,
+        // Further names the callers use, each with a value of its own.
         ZeitbeginnKonnteNichtGesetztWerden = 4,
-}
+    }
 }

@@ -20,7 +20,7 @@ namespace Evrolor.Zeiterfassung.Data
         EVENT_TIME_MORNING = MorningEntry,
         AFTERNOON = AfternoonEntry,
         EVENT_TIME_AFTERNOON = AfternoonEntry,
-}
+    }
 
     /// <summary>
     /// Hundreds group absence, modifier, overtime, time-entry and absence-with-target-time classes.
@@ -44,6 +44,6 @@ namespace Evrolor.Zeiterfassung.Data
         ZE_MOD_ABSENCE_DAYS = ZeDays,
         ZE_MOD_ABSENCE_TIME = ZeTimeFromTo,
         SOLLZEIT_MOD_ABSENCE_TIME = AbsenceMitSollZeit,
-}
+    }
 
 }

@@ -28,5 +28,5 @@ namespace Evrolor.Zeiterfassung.Data
         Other = 6,
         // Names the callers use; one named here after an existing member is another name for its value.
         Error = BusinessError,
-}
+    }
 }

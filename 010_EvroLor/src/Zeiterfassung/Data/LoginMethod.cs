@@ -15,7 +15,7 @@ namespace Evrolor.Zeiterfassung.Data
         Manual = NamePasswort,
         UserAdmin = Admin,
         WindowsUser = ActiveDirectory,
-}
+    }
 
 
 }

@@ -44,8 +44,9 @@ namespace Evrolor.Zeiterfassung.Data
         BOOKING_ISSUE_FOUND = IssueEntry,
         ZE_MSG_ISSUE_REPORTED = IssueEntry,
         ZE_MSG_DAY_ISSUE_REPORTED = IssueDay,
+        // Further names the callers use, each with a value of its own.
         MessageToUsersShortterm = 411,
-}
+    }
 
     /// <summary>
     /// Bands: 1x information, 2x warnings, 11x requests, 21x critical; the last digit grades
@@ -81,8 +82,9 @@ namespace Evrolor.Zeiterfassung.Data
         ZE_MSG_URGENCY_IMMEDIATE = ImmediateWarning,
         ZE_MSG_URGENCY_CONFIRM = StandardRequest,
         ZE_MSG_URGENCY_WORKFLOW = PriorityRequest,
+        // Further names the callers use, each with a value of its own.
         ZE_MSG_URGENCY_WORKFLOW2 = 114,
-}
+    }
 
     /// <summary>
     /// Gaps separate single targets (1x), org units (2x) and leader lookups (11x).
@@ -99,7 +101,7 @@ namespace Evrolor.Zeiterfassung.Data
         LONGTERM_ALL_LEADERS = AllLeadersForUser,
         LONGTERM_ALL_FIRST_LEADERS = FirstLeaderForUser,
         LONGTERM_SELECTED_USERS = User,
-}
+    }
 
     /// <summary>
     /// Hundreds group the linked object: 1xx stamp or day records, 2xx month records.
@@ -120,6 +122,9 @@ namespace Evrolor.Zeiterfassung.Data
         TimeTableAction = StampAction,
         MessageFromStampAction = StampAction,
         MessageFromDayIssue = DayIssue,
+        // Further names the callers use, each with a value of its own.
         TimeStamp = 101,
-}
+
+
+    }
 }

@@ -66,6 +66,7 @@ namespace Evrolor.Zeiterfassung.Data
         // Names the callers use; one named here after an existing member is another name for its value.
         TAGE = Tage,
         ANZAHL_FEIERTAGE = AnzahlFeiertage,
+        // Further names the callers use, each with a value of its own.
         SOLLTAGESARBEITSZEIT = 101,
         TAGESARBEITSZEIT = 102,
         DIFFTAGESARBEITSZEIT = 103,
@@ -87,5 +88,7 @@ namespace Evrolor.Zeiterfassung.Data
         MonatssaldoTimespan = 119,
         StandardkontoVorjahr = 120,
         ZuschlagSummen = 121,
-}
+
+
+    }
 }

@@ -16,11 +16,12 @@ namespace Evrolor.Zeiterfassung.Data
         BisKorrektur = Bis,
         Start = Von,
         Stop = Bis,
+        // Further names the callers use, each with a value of its own.
         ERFASST = 3,
         NichtAngepasst = 4,
         NoMaxArbeitszeit = 5,
         NettoMaxArbeitszeitAdd = 6,
         NettoMaxArbeitszeitDef = 7,
         VorhergehendeZeitUmSekundeErhoet = 8,
-}
+    }
 }

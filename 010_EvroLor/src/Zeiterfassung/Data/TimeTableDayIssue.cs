@@ -41,6 +41,7 @@ namespace Evrolor.Zeiterfassung.Data
         ErrorEntriesOnWorkFreeDay = EntriesOnWorkFreeDay,
         ErrorMissingEnd = MissingCheckOut,
         OpenJustifications = IsPanding,
+        // Further names the callers use, each with a value of its own.
         MissingCheckIn = 412,
         ZuViel = 212,
         ZuWenig = 232,
@@ -49,5 +50,5 @@ namespace Evrolor.Zeiterfassung.Data
         AnzahlTage = 611,
         EinProjBewWeniger24Std = 621,
         MehrAnzahlProjBew = 622,
-}
+    }
 }

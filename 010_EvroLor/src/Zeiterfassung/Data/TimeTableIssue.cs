@@ -45,7 +45,8 @@ namespace Evrolor.Zeiterfassung.Data
         IsNotInWorkTime = OutsideOfWorkDay,
         WarningOutsideCoreTime = OutsideCoreTime,
         KernArbeitsZeit = OutsideCoreTime,
+        // Further names the callers use, each with a value of its own.
         ErrorInvalidProject = 433,
         ErrorInvalidCustomer = 434,
-}
+    }
 }

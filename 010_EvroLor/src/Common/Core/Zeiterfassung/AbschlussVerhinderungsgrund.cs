@@ -45,11 +45,12 @@ namespace Evrolor.Common.Core.Zeiterfassung
         Vormonat_offen = VormonatNichtAbgeschlossen,
         Monat_vor_Zeiterfassungseintritt = AbzuschliessenderMonatLiegtVorAktivierungDerZeiterfassung,
         ZeiterfassungWurdeSpaeterAktiviert = ZeitpunktDerAktivierungFalsch,
+        // Further names the callers use, each with a value of its own.
         ErsteNichtAbgeschlossenenMonat = 101,
         Mitarbeiter_im_Urlaub = 102,
         MehrEreignisseAm1_Tag = 103,
         FalscheAnzahlProjekt = 104,
         SonderkontoMax_ueberschritten = 105,
         SonderkontoMin_ueberschritten = 106,
-}
+    }
 }

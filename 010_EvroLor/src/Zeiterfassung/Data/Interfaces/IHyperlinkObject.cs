@@ -15,7 +15,7 @@ namespace Evrolor.Zeiterfassung.Data.Interfaces
         View = show,
         Thumb_Down = reject,
         App = accept,
-}
+    }
 
     public interface IHyperlinkObject
     {

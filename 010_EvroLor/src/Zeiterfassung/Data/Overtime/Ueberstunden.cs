@@ -31,6 +31,7 @@ namespace Evrolor.Zeiterfassung.Data.Overtime
         Entnahme = Abfeiern,
         Gezahlt = Auszahlen,
         Gutschrift = GutSchrift,
+        // Further names the callers use, each with a value of its own.
         Verfall = 9,
         Zuschlag = 10,
         ZuschlagGutschrift = 11,
@@ -38,7 +39,7 @@ namespace Evrolor.Zeiterfassung.Data.Overtime
         Zuschlagverfall = 13,
         HOLIDAY_BONUS = 14,
         HOLIDAY_BONUS_FREE = 15,
-}
+    }
 
     /// <summary>
     /// Sonstiges has no explicit value and therefore is 0.

@@ -17,6 +17,6 @@ namespace Evrolor.Zeiterfassung.Data.Overtime
         ZEGlobalDeaktiv = ZeiterfassungNichtAktiv,
         MitarbeiterBeginntErstNachZRGestartet = EintrittsdatumNachZeiterfassungAktivierung,
         AngemeldeterMitarbeiterDarfNichtUberstundenSpeichern = Berechtigungsproblem,
-}
+    }
 
 }

@@ -27,5 +27,5 @@ namespace Evrolor.Zeiterfassung.Data.Overtime
         Standardkonto = Standard,
         UeberstundenkontoTyp_Standard = Standard,
         FR_GELEISTETE_UEBERSTUNDEN = Standard,
-}
+    }
 }
