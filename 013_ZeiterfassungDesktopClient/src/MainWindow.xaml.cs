@@ -373,8 +373,7 @@ namespace Zeiterfassung.DesktopClient
         {
             SingletonBusinessFacade bf = SingletonBusinessFacade.Instance;
             Dictionary<DateTime, TimeSpan> saldenDerMonate = new Dictionary<DateTime, TimeSpan>();
-            bool cancel = false;
-            UserAccountStats stats = bf.GetCurrentUserAccountStats(loginInfo.LoggedUser, ref saldenDerMonate, ref cancel);
+            UserAccountStats stats = bf.GetCurrentUserAccountStats(loginInfo.LoggedUser, ref saldenDerMonate);
             panelMain.txtDaySum.Text = Figure("TxtDaySum", stats?.TodayActualWorkTime);
             panelMain.txtDayBalance.Text = Figure("TxtDayBalance", stats?.TodayWorkTimeBalance);
             panelMain.txtTimeAccount.Text = Figure("TxtTimeAccount", stats?.AccumulatedWorkTimeBalance);
