@@ -2701,7 +2701,7 @@ SET IDENTITY_INSERT [dbo].[OrganisationalUnit] OFF
 GO
 SET IDENTITY_INSERT [dbo].[User] ON
 GO
-INSERT INTO [dbo].[User] ([userID], [surname], [firstname], [loginName], [loginPassword], [entryDate], [retirementDate], [visible], [appVisible]) VALUES (0, N'Admin', N'Administrator', N'ADMIN', N'5iHWBcTq4WuT4+wxKAIuZ5W9F8P9WFc0', '1900-01-01', '2200-01-01', 1, 0)
+INSERT INTO [dbo].[User] ([userID], [surname], [firstname], [loginName], [loginPassword], [entryDate], [retirementDate], [visible], [appVisible]) VALUES (0, N'Admin', N'Administrator', N'ADMIN', N'H4vLEyqMWbqqCmq21tq84Nr7uP5A+DhB', '1900-01-01', '2200-01-01', 1, 0)
 GO
 SET IDENTITY_INSERT [dbo].[User] OFF
 GO
