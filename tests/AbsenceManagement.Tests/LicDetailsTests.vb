@@ -26,7 +26,9 @@ Public Class LicDetailsTests
 
     <Fact>
     Public Sub MainModuleTakesItsTaggedValuesInOrder()
-        Dim limit As New Date(2031, 6, 30)
+        ' Limits long passed and no permanent validity: a text the licence check would refuse.
+        Dim limit As New Date(2019, 6, 30)
+        Dim webLimit As New Date(2018, 3, 31)
         Dim text = String.Join(vbCrLf, {
             "=UrlaubsManager4=",
             "#OrgName#", "Beispiel GmbH",
@@ -38,7 +40,8 @@ Public Class LicDetailsTests
             "#UM4ValidityLimit#", limit.ToString("d", CultureInfo.CurrentCulture),
             "=Personnel=", "False",
             "=WebModule=", "True",
-            "#WebModuleValidityAlways#", "True",
+            "#WebModuleValidityAlways#", "False",
+            "#WebModuleValidityLimit#", webLimit.ToString("d", CultureInfo.CurrentCulture),
             "=Ende="})
 
         Dim details As New LicDetails(text)
@@ -59,7 +62,8 @@ Public Class LicDetailsTests
         Dim texts As New Resources.ResourceManager("EvroLor.AbsenceManagement.Resources", GetType(LicDetails).Assembly)
         Assert.Equal(texts.GetString("MOD_WebAccess"), web.Product)
         Assert.Equal(texts.GetString("MOD_AddOn"), web.LicenseType)
-        Assert.True(web.UM4ValidityAlways)
+        Assert.False(web.UM4ValidityAlways)
+        Assert.Equal(webLimit, web.UM4ValidityLimit)
     End Sub
 
     <Fact>

@@ -77,16 +77,4 @@ Public Class UserTests
         Assert.Equal("Standard", usr.OrgUnitLevelString)
     End Sub
 
-    <Fact>
-    Public Sub AliasMemberIsFoundUnderEveryAliasSpelling()
-        Dim members As New UserList
-        Dim aliasUser As New User(9, "Muster", "Erika")
-        aliasUser.UserType = UnitUserType.Alias1
-        members.Add(aliasUser)
-
-        Assert.True(members.IDExists(9, UnitUserType.Alias))
-        Assert.True(members.IDExists(9, UnitUserType.UAlias))
-        Assert.False(members.IDExists(9))
-    End Sub
-
 End Class

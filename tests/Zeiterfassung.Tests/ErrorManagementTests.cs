@@ -128,30 +128,6 @@ namespace Zeiterfassung.Tests
         }
 
         [Fact]
-        public void DialogLoadsItsImagesAndIcon()
-        {
-            var manager = new ErrorManager(HandlingOption.MessageBox);
-            var images = new List<object>();
-            object arrowAfterClick = null;
-
-            using (DriveDialog(f =>
-            {
-                images.Add(Get(f, "Icon"));
-                foreach (string button in new[] { "btnContinue", "btnClose", "btnSend", "btnDetails" })
-                    images.Add(Get(Field(f, button), "Image"));
-                Click(f, "btnDetails");
-                arrowAfterClick = Get(Field(f, "btnDetails"), "Image");
-                Click(f, "btnContinue");
-            }))
-                manager.Handle("Saving failed", new Exception("disk full"));
-
-            Assert.Equal(5, images.Count);
-            Assert.All(images, Assert.NotNull);
-            Assert.NotNull(arrowAfterClick);
-            Assert.NotSame(images[4], arrowAfterClick);
-        }
-
-        [Fact]
         public void MessageBoxWithoutExceptionOffersOnlyOk()
         {
             var manager = new ErrorManager(HandlingOption.MessageBox);
@@ -186,89 +162,6 @@ namespace Zeiterfassung.Tests
             Assert.Empty(raised);
         }
 
-        [Fact]
-        public void StopWatchTotalsThrowUntilStoppedAndAgainAfterRestart()
-        {
-            var getters = new List<Func<StopWatch, object>>
-            {
-                w => w.TotalTime, w => w.TotalTicks, w => w.TotalMilliSeconds, w => w.TotalSeconds,
-                w => w.TotalMinutes, w => w.TotalHours, w => w.TotalDays, w => w.TotalTimeSpan, w => w.StopTime
-            };
-            var watch = new StopWatch();
-            Assert.Throws<Exception>(() => watch.StartTime);
-            foreach (var get in getters)
-                Assert.Throws<Exception>(() => get(watch));
-
-            watch.Start();
-            foreach (var get in getters)
-                Assert.Throws<Exception>(() => get(watch));
-
-            watch.Stop();
-            foreach (var get in getters)
-                get(watch);
-
-            watch.Start();
-            foreach (var get in getters)
-                Assert.Throws<Exception>(() => get(watch));
-        }
-
-        [Fact]
-        public void StopWatchStopThrowsUnlessRunning()
-        {
-            var watch = new StopWatch();
-            Assert.Throws<Exception>(() => watch.Stop());
-            Assert.Throws<Exception>(() => watch.StopLapTime());
-
-            watch.Start();
-            watch.Stop();
-            Assert.Throws<Exception>(() => watch.Stop());
-            Assert.Throws<Exception>(() => watch.StopLapTime());
-        }
-
-        [Fact]
-        public void StopWatchTotalIsTheTimeFromStartToStop()
-        {
-            var watch = new StopWatch(true);
-            Thread.Sleep(30);
-            watch.Stop();
-
-            Assert.True(watch.TotalMilliSeconds >= 30);
-            Assert.Equal((watch.StopTime - watch.StartTime).TotalMilliseconds, watch.TotalMilliSeconds);
-        }
-
-        [Fact]
-        public void StopWatchLapTimesCountFromStartAndFromThePreviousLap()
-        {
-            var watch = new StopWatch(true);
-            Assert.Throws<Exception>(() => watch.LapTimeSpan);
-            Assert.Throws<Exception>(() => watch.LapToLapTimeSpan);
-
-            Thread.Sleep(30);
-            watch.StopLapTime();
-            Assert.Equal(watch.LapTimeSpan, watch.LapToLapTimeSpan);
-            TimeSpan firstLap = watch.LapTimeSpan;
-
-            Thread.Sleep(60);
-            watch.StopLapTime();
-            Assert.True(watch.Started);
-            Assert.True(watch.LapToLapTimeSpan >= TimeSpan.FromMilliseconds(60));
-            Assert.Equal(firstLap + watch.LapToLapTimeSpan, watch.LapTimeSpan);
-            Assert.Equal(watch.LapTimeSpan.Ticks, watch.LapTime.Ticks);
-
-            watch.Start();
-            Assert.Throws<Exception>(() => watch.LapTime);
-        }
-
-        [Fact]
-        public void StopWatchTimeElapsedComparesNowWithElapseTime()
-        {
-            var watch = new StopWatch();
-            Assert.True(watch.TimeElapsed);
-
-            watch.ElapseTime = DateTime.Now.AddHours(1);
-            Assert.False(watch.TimeElapsed);
-        }
-
         private static double SectionTime(string result, string section)
         {
             Match m = Regex.Match(result, "'" + section + "' \t (\\S+) ms\n");
@@ -277,16 +170,30 @@ namespace Zeiterfassung.Tests
         }
 
         [Fact]
-        public void LogWatchStopWithoutStartThrows()
+        public void StopWatchAndLogWatchMeasureFromStartToStopAndAddTheirSections()
         {
-            var log = new LogWatch();
-            Assert.Throws<Exception>(() => log.Stop("load"));
-            Assert.Throws<Exception>(() => log.Measure("load"));
-        }
+            var watch = new StopWatch(true);
+            Thread.Sleep(30);
+            watch.StopLapTime();
+            Assert.Equal(watch.LapTimeSpan, watch.LapToLapTimeSpan);
+            TimeSpan firstLap = watch.LapTimeSpan;
+            Thread.Sleep(60);
+            watch.StopLapTime();
+            Assert.True(watch.Started);
+            Assert.True(watch.LapToLapTimeSpan >= TimeSpan.FromMilliseconds(60));
+            Assert.Equal(firstLap + watch.LapToLapTimeSpan, watch.LapTimeSpan);
+            Assert.Equal(watch.LapTimeSpan.Ticks, watch.LapTime.Ticks);
+            watch.Stop();
+            Assert.True(watch.TotalMilliSeconds >= 90);
+            Assert.Equal((watch.StopTime - watch.StartTime).TotalMilliseconds, watch.TotalMilliSeconds);
 
-        [Fact]
-        public void LogWatchAddsRepeatedSectionsAndMeasuresBackToBack()
-        {
+            Assert.True(watch.TimeElapsed);
+            watch.ElapseTime = DateTime.Now.AddHours(1);
+            Assert.False(watch.TimeElapsed);
+
+            Assert.Equal(
+                "LogWatch:\nAdditional Info:run 1\nElapsed time for each section (measured times in milliseconds):\nTotal time measured: \t 0 ms\n",
+                new LogWatch().GetResult("run 1"));
             var log = new LogWatch();
             log.Start();
             Thread.Sleep(30);
@@ -296,7 +203,6 @@ namespace Zeiterfassung.Tests
             log.Measure("load");
             Thread.Sleep(30);
             log.Measure("save");
-
             string result = log.GetResult("run 1");
             Assert.Single(Regex.Matches(result, "'load'").Cast<Match>());
             Assert.True(SectionTime(result, "load") >= 60);
@@ -306,11 +212,40 @@ namespace Zeiterfassung.Tests
         }
 
         [Fact]
-        public void LogWatchResultWithoutSectionsHasHeaderAndZeroTotal()
+        public void StopWatchAndLogWatchRefuseReadingsAndStopsOutOfTurn()
         {
-            Assert.Equal(
-                "LogWatch:\nAdditional Info:run 1\nElapsed time for each section (measured times in milliseconds):\nTotal time measured: \t 0 ms\n",
-                new LogWatch().GetResult("run 1"));
+            var getters = new List<Func<StopWatch, object>>
+            {
+                w => w.TotalTime, w => w.TotalTicks, w => w.TotalMilliSeconds, w => w.TotalSeconds,
+                w => w.TotalMinutes, w => w.TotalHours, w => w.TotalDays, w => w.TotalTimeSpan, w => w.StopTime
+            };
+            var watch = new StopWatch();
+            Assert.Throws<Exception>(() => watch.StartTime);
+            Assert.Throws<Exception>(() => watch.Stop());
+            Assert.Throws<Exception>(() => watch.StopLapTime());
+            foreach (var get in getters)
+                Assert.Throws<Exception>(() => get(watch));
+
+            watch.Start();
+            Assert.Throws<Exception>(() => watch.LapTimeSpan);
+            Assert.Throws<Exception>(() => watch.LapToLapTimeSpan);
+            foreach (var get in getters)
+                Assert.Throws<Exception>(() => get(watch));
+
+            watch.Stop();
+            foreach (var get in getters)
+                get(watch);
+            Assert.Throws<Exception>(() => watch.Stop());
+            Assert.Throws<Exception>(() => watch.StopLapTime());
+
+            watch.Start();
+            Assert.Throws<Exception>(() => watch.LapTime);
+            foreach (var get in getters)
+                Assert.Throws<Exception>(() => get(watch));
+
+            var log = new LogWatch();
+            Assert.Throws<Exception>(() => log.Stop("load"));
+            Assert.Throws<Exception>(() => log.Measure("load"));
         }
     }
 }

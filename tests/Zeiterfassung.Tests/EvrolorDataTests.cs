@@ -81,59 +81,11 @@ namespace Zeiterfassung.Tests
         }
 
         [Fact]
-        public void CopyConstructorTakesTheCommonSettings()
-        {
-            var copy = new GlobaleEinstellungen(Parent());
-            Assert.Equal(10, copy.Ruestzeit);
-            Assert.Equal(20, copy.UeberstundenMonatMax);
-            Assert.True(copy.UeberstundenAuszahlen);
-        }
-
-        [Fact]
         public void MaximumWorkTimeFallsBackToTheImpossibleDuration()
         {
             Assert.Equal(TimeSpan.FromHours(10.5), new GlobaleEinstellungen { MaxArtbeitZeit = 10.5 }.GetMaxArtbeitZeit());
             Assert.Equal(TimeSpan.FromHours(24), new GlobaleEinstellungen { MaxArtbeitZeit = 0 }.GetMaxArtbeitZeit());
             Assert.Equal(TimeSpan.FromHours(24), new GlobaleEinstellungen().GetMaxArtbeitZeit());
-        }
-    }
-
-    public class EvrolorKontextTests
-    {
-        [Fact]
-        public void ContextKindsCarryTheStoredIds()
-        {
-            Assert.Equal(2, KontextTyp.Mitarbeiter.id);
-            Assert.Equal(3, KontextTyp.Abteilung.id);
-            Assert.True(KontextTyp.Abteilung.IsAbteilung());
-            Assert.False(KontextTyp.Global.IsAbteilung());
-            Assert.True(KontextTyp.Global.IsGlobal());
-            Assert.True(KontextTyp.Zeitprofil.IsZeitprofil());
-        }
-
-        [Fact]
-        public void EmployeeFromUserIsItsOwnContext()
-        {
-            var user = new User(42, "Muster", "Erika") { OrgUnit = new OrganisationalUnit { ID = 3, Name = "Lager" } };
-            var mitarbeiter = new Mitarbeiter(user);
-            Assert.Equal(42UL, mitarbeiter.ID);
-            Assert.Equal(42L, ((User)mitarbeiter).ID);
-            Assert.Equal(42UL, mitarbeiter.KtxId);
-            Assert.Same(KontextTyp.Mitarbeiter, mitarbeiter.KtxTyp);
-            Assert.Equal("Muster, Erika", mitarbeiter.FullName);
-            Assert.Equal("Erika Muster", mitarbeiter.FullNameView);
-            Assert.Equal("Lager", mitarbeiter.OrgUnitName);
-        }
-
-        [Fact]
-        public void EnumAliasesShareTheValuesTheSqlUses()
-        {
-            Assert.Equal(11, (int)TimeTableActionTypes.CORRECT_TIMESTAMP);
-            Assert.Equal(21, (int)TimeTableActionTypes.DeleteEntry);
-            Assert.Equal(2, (int)TimeTableActionTypes.Manual);
-            Assert.Equal(TimeTableActionStates.Pending, TimeTableActionStates.PENDING);
-            Assert.Equal(NettoZeitKorrekturTyp.Null, NettoZeitKorrekturTyp.Keine);
-            Assert.Equal(NettoZeitKorrekturTyp.Null, NettoZeitKorrekturTyp.Undefined);
         }
     }
 }

@@ -6,6 +6,7 @@ using System.Net;
 using System.Net.Sockets;
 using System.Text;
 using System.Threading;
+using System.Xml.Linq;
 
 namespace Zeiterfassung.Tests
 {
@@ -19,6 +20,13 @@ namespace Zeiterfassung.Tests
                 if (File.Exists(Path.Combine(dir.FullName, "Zeiterfassung.sln")))
                     return dir.FullName;
             throw new InvalidOperationException("Zeiterfassung.sln not found above " + AppDomain.CurrentDomain.BaseDirectory);
+        }
+
+        /// <summary>A text of the web module's resources (or of the resx given), HTML-encoded as a page shows it.</summary>
+        public static string WebText(string name, string resx = "011_UMWebModul/src/Resources/Resource.resx")
+        {
+            resx = Path.Combine(RepositoryRoot(), resx);
+            return WebUtility.HtmlEncode(XDocument.Load(resx).Root.Elements("data").Single(d => (string)d.Attribute("name") == name).Element("value").Value);
         }
 
         public static int FreePort()

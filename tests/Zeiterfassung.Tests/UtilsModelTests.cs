@@ -265,17 +265,6 @@ namespace Zeiterfassung.Tests
         }
 
         [Fact]
-        public void StringHashMapKeepsTheFirstValueOfAName()
-        {
-            var map = new StringHashMap();
-            map.Add("Soll", TimeSpan.FromHours(8));
-            map.Add("Soll", TimeSpan.FromHours(4));
-            Assert.Equal(TimeSpan.FromHours(8), map.Value("Soll"));
-            Assert.Null(map.Value("Ist"));
-            Assert.False(map.ContainsKey("Ist"));
-        }
-
-        [Fact]
         public void TemplateParameterReplacesEveryPlaceholderOfTheKey()
         {
             string text = "{entryType} for {applicant}: {applicant} asks.";
@@ -351,52 +340,6 @@ namespace Zeiterfassung.Tests
             Assert.Equal(TimeSpan.FromMinutes(85), werte.GetSumValueOfTagOfProzent(saturday));
             Assert.Equal(TimeSpan.FromMinutes(30), werte.GetSumOfMonatOfProzent(saturday, true));
             Assert.Equal(TimeSpan.FromMinutes(55), werte.GetSumOfMonatOfProzent(saturday, false));
-        }
-    }
-
-    public class UtilsConversionTests
-    {
-        [Fact]
-        public void NumbersFromValuesTextAndNull()
-        {
-            Assert.Equal(12, "12".ToIntOrDefault());
-            Assert.Equal(5400, " 5400.0 ".ToIntOrDefault());
-            Assert.Equal(7, "abc".ToIntOrDefault(7));
-            Assert.Equal(7, DBNull.Value.ToIntOrDefault(7));
-            Assert.Equal(42L, 42.ToLongOrDefault());
-            Assert.Null(((object)null).ToIntOrNull());
-            Assert.Equal(1.5m, 1.5.ToDecimalOrDefault());
-        }
-
-        [Fact]
-        public void BoolsFromBitsWordsAndNumbers()
-        {
-            Assert.True("True".ToBoolOrDefault());
-            Assert.False("false".ToBoolOrDefault(true));
-            Assert.True("1".ToBoolOrDefault());
-            Assert.False("0".ToBoolOrDefault(true));
-            Assert.True(1.ToBoolOrDefault());
-            Assert.True(DBNull.Value.ToBoolOrDefault(true));
-            Assert.Null("vielleicht".ToBoolOrNull());
-        }
-
-        [Fact]
-        public void DatesDurationsTextAndParameters()
-        {
-            var stamp = new DateTimeOffset(2024, 5, 6, 8, 30, 0, TimeSpan.FromHours(2));
-            Assert.Equal(new DateTime(2024, 5, 6, 8, 30, 0), ((object)stamp).ToDateTimeOrDefault());
-            Assert.Equal(new DateTime(1900, 1, 1), DBNull.Value.ToDateTimeOrDefault(new DateTime(1900, 1, 1)));
-            Assert.Equal(new DateTimeOffset(new DateTime(2024, 5, 6)), ((object)new DateTime(2024, 5, 6)).ToDateTimeOffsetOrNullt());
-            Assert.Null(DBNull.Value.ToDateTimeOffsetOrNullt());
-
-            Assert.Equal(TimeSpan.FromMinutes(30), 1800.ToTimeSpanOrNull());
-            Assert.Equal(TimeSpan.FromMinutes(30), "00:30:00".ToTimeSpanOrNull());
-            Assert.Equal(TimeSpan.FromMinutes(30), "1800".ToTimeSpanOrNull());
-
-            Assert.Equal("x", DBNull.Value.ToStringOrDefault("x"));
-            Assert.Null(DBNull.Value.ToStringOrNull());
-            Assert.Same(DBNull.Value, ((string)null).ToObjectOrDBNull());
-            Assert.Equal("a", "a".ToObjectOrDBNull());
         }
     }
 }

@@ -5,7 +5,6 @@ using System.Net;
 using System.Reflection;
 using System.Text;
 using System.Text.RegularExpressions;
-using System.Xml.Linq;
 using EvroLor.UserManagement;
 using EvroLor.Utils;
 using Xunit;
@@ -218,13 +217,6 @@ namespace Zeiterfassung.Tests
             _db = db;
         }
 
-        /// <summary>A text of the web module's resources (or of the resx given), as the page shows it.</summary>
-        private static string Text(string name, string resx = "011_UMWebModul/src/Resources/Resource.resx")
-        {
-            resx = Path.Combine(TestEnvironment.RepositoryRoot(), resx);
-            return WebUtility.HtmlEncode(XDocument.Load(resx).Root.Elements("data").Single(d => (string)d.Attribute("name") == name).Element("value").Value);
-        }
-
         /// <summary>Monday of the given week of next year.</summary>
         private static DateTime Monday(int week)
         {
@@ -316,7 +308,7 @@ namespace Zeiterfassung.Tests
             Assert.Equal("/Account/Login", browser.Get("/Application").Location);
             var login = browser.Get("/Account/Login");
             Assert.Equal(HttpStatusCode.OK, login.Status);
-            Assert.Contains(Text("TXT_LOG_IN_INFO"), login.Body);
+            Assert.Contains(TestEnvironment.WebText("TXT_LOG_IN_INFO"), login.Body);
         }
 
         // W2
@@ -326,8 +318,8 @@ namespace Zeiterfassung.Tests
             WebBrowser member = LoggedIn(_db.Team.Member);
             var form = member.Get("/Application");
             Assert.Equal(HttpStatusCode.OK, form.Status);
-            Assert.Contains(Text("TXT_HELLO") + " Erika Muster", form.Body);
-            Assert.Contains(Text("BTN_LOG_OUT"), form.Body);
+            Assert.Contains(TestEnvironment.WebText("TXT_HELLO") + " Erika Muster", form.Body);
+            Assert.Contains(TestEnvironment.WebText("BTN_LOG_OUT"), form.Body);
 
             Assert.Equal("/Account/Login", member.Get("/Account/LogOff").Location);
             Assert.Equal("/Account/Login", member.Get("/Application").Location);
@@ -340,7 +332,7 @@ namespace Zeiterfassung.Tests
             WebBrowser member = LoggedIn(_db.Team.Member);
             ulong id = Submit(member, 10);
 
-            Assert.Equal(Text("STATE_APPLICATION"), Status(member, id));
+            Assert.Equal(TestEnvironment.WebText("STATE_APPLICATION"), Status(member, id));
             string details = member.Get("/Entry/Details/" + id).Body;
             Assert.Contains("<td>Urlaub</td>", details);
             Assert.Contains("<td>" + D(Monday(10)) + "</td>", details);
@@ -354,7 +346,7 @@ namespace Zeiterfassung.Tests
             string link = "href=\"/Entry/Details/" + id + "\"";
 
             WebBrowser leader = LoggedIn(_db.Team.Leader);
-            Assert.Matches("<td>\\s*" + Text("STATE_APPLICATION") + "\\s*</td>\\s*<td><a " + link, leader.Get("/Entry/Index").Body);
+            Assert.Matches("<td>\\s*" + TestEnvironment.WebText("STATE_APPLICATION") + "\\s*</td>\\s*<td><a " + link, leader.Get("/Entry/Index").Body);
             Assert.Contains(link, leader.Get("/Entry/All").Body);
             Assert.Contains(link, LoggedIn(_db.Team.Member).Get("/Entry/Index").Body);
         }
@@ -368,7 +360,7 @@ namespace Zeiterfassung.Tests
             Assert.Contains("name=\"btnGenehmigen\"", leader.Get("/Entry/Details/" + id).Body);
 
             Assert.Equal("/Entry", leader.Post("/Entry/Details/" + id, "btnGenehmigen=x").Location);
-            Assert.Equal(Text("STATE_APPROVAL"), Status(leader, id));
+            Assert.Equal(TestEnvironment.WebText("STATE_APPROVAL"), Status(leader, id));
             // Decided: no longer pending, still among all requests.
             string link = "href=\"/Entry/Details/" + id + "\"";
             Assert.DoesNotContain(link, leader.Get("/Entry/Index").Body);
@@ -414,7 +406,7 @@ namespace Zeiterfassung.Tests
             Assert.Equal("/Report", leader.Post("/Report/Index", "datepickerStart=" + D(day),
                 "startDayDP=31", "startMonthDP=12", "startYearDP=" + day.Year, "UnitSelect=" + _db.Team.Unit.ID).Location);
             string report = leader.Get("/Report").Body;
-            Assert.Contains(Text("TXT_REPORT_HEADER"), report);
+            Assert.Contains(TestEnvironment.WebText("TXT_REPORT_HEADER"), report);
             Assert.Contains("value=\"" + D(day) + "\"", report);
             foreach (string name in new[] { "Erika Muster", "Lena Leiter" })
                 Assert.Matches("<td>" + name + "</td>(\\s*<td>-?[0-9]+(,[0-9]+)?</td>){10}", report);
@@ -431,13 +423,13 @@ namespace Zeiterfassung.Tests
             // The check names the entry already there (an error); its OK replaces it.
             member.Post("/Application/Index", fields.Concat(new[] { "btnProof=x" }).ToArray());
             string checkedForm = member.Get("/Application/Index").Body;
-            Assert.Contains(string.Format(WebUtility.HtmlDecode(Text("MSG_GleichTypInGleichPeriod")), "Urlaub", D(Monday(18)), D(Monday(18).AddDays(2))), checkedForm);
+            Assert.Contains(string.Format(WebUtility.HtmlDecode(TestEnvironment.WebText("MSG_GleichTypInGleichPeriod")), "Urlaub", D(Monday(18)), D(Monday(18).AddDays(2))), checkedForm);
             Assert.Contains("name=\"btnOkApprove\"", checkedForm);
             Assert.Equal("/Application", member.Post("/Application/Index", fields.Concat(new[] { "btnOkApprove=x" }).ToArray()).Location);
 
             ulong id = EntryId(member, first, last);
             Assert.NotEqual(old, id);
-            Assert.Equal(Text("STATE_APPLICATION"), Status(member, id));
+            Assert.Equal(TestEnvironment.WebText("STATE_APPLICATION"), Status(member, id));
             Assert.Equal("CANCELATION", Status(member, old));
         }
 
@@ -459,7 +451,7 @@ namespace Zeiterfassung.Tests
             WebBrowser leader = LoggedIn(_db.Team.Leader);
             Assert.Equal("DEPUTYAPPROVAL", Status(leader, id));
             Assert.Equal("/Entry", leader.Post("/Entry/Details/" + id, "btnGenehmigen=x").Location);
-            Assert.Equal(Text("STATE_APPROVAL"), Status(leader, id));
+            Assert.Equal(TestEnvironment.WebText("STATE_APPROVAL"), Status(leader, id));
         }
 
         // Error paths: a wrong password shows the manager's message; an empty start date fails as the form's date lines do.
@@ -468,7 +460,7 @@ namespace Zeiterfassung.Tests
         {
             var wrong = _db.Browser().LogIn("erika.muster", "falsch");
             Assert.Equal(HttpStatusCode.OK, wrong.Status);
-            Assert.Contains(Text("MSG_WrongPassword", "001_EvroLorAbsenceManagement/src/My/Resources/Resources.resx"), wrong.Body);
+            Assert.Contains(TestEnvironment.WebText("MSG_WrongPassword", "001_EvroLorAbsenceManagement/src/My/Resources/Resources.resx"), wrong.Body);
 
             WebBrowser member = LoggedIn(_db.Team.Member);
             string[] fields = RequestFields(member.Get("/Application/Index").Body, "", "");

@@ -3,7 +3,6 @@ using System.Diagnostics;
 using System.IO;
 using System.Linq;
 using System.Net;
-using System.Xml.Linq;
 using Xunit;
 
 namespace Zeiterfassung.Tests
@@ -95,17 +94,11 @@ namespace Zeiterfassung.Tests
             _web = web;
         }
 
-        private static string ResourceText(string name)
-        {
-            string resx = Path.Combine(TestEnvironment.RepositoryRoot(), "011_UMWebModul", "src", "Resources", "Resource.resx");
-            return XDocument.Load(resx).Root.Elements("data").Single(d => (string)d.Attribute("name") == name).Element("value").Value;
-        }
-
         // Without a running session (no AbsenceManager in the session) the start page shows the connection error.
         [Fact]
         public void StartPageShowsTheConnectionErrorWithoutSessionAboutAndContactShowTheirTexts()
         {
-            string connectionError = WebUtility.HtmlEncode(ResourceText("TXT_DB_CONNECTION_ERROR"));
+            string connectionError = TestEnvironment.WebText("TXT_DB_CONNECTION_ERROR");
             var pages = new[]
             {
                 ("/", "Start", connectionError),
