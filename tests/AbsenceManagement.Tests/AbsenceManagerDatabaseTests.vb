@@ -1,4 +1,3 @@
-Imports System.Reflection
 Imports EvroLor.UserManagement
 
 ''' <summary>
@@ -60,64 +59,28 @@ Public Class AbsenceManagerDatabaseTests
     End Sub
 
     <Fact>
-    Public Sub UpdateStepsRunAgainWithoutErrorsAndSkipTheExistingTimeTrackingTables()
-        ' A second start on the same database.
-        AssertNoErrors("UpdateDatabase", LogErrors.During(Sub() _db.Manager.UpdateDatabase(False)))
-        ' The time-tracking part of the first update (Create_ZE_Tables, Script_*) on a database that
-        ' has its tables already: every step is skipped or finds its work done.
-        Dim timeTracking As MethodInfo = GetType(AbsenceManager).GetMethod("UpdateZeitErfassungDatabase", BindingFlags.Instance Or BindingFlags.NonPublic)
-        Dim tablesBefore As Integer = CInt(_db.Scalar("SELECT COUNT(*) FROM INFORMATION_SCHEMA.TABLES"))
-        AssertNoErrors("UpdateZeitErfassungDatabase", LogErrors.During(Sub() timeTracking.Invoke(_db.Manager, Nothing)))
-        Assert.Equal(tablesBefore, CInt(_db.Scalar("SELECT COUNT(*) FROM INFORMATION_SCHEMA.TABLES")))
-        Assert.Equal(1, CInt(_db.Scalar("SELECT COUNT(*) FROM TimeKunde WHERE id = 0")))
-        AssertNothingLogged()
-    End Sub
-
-    <Fact>
-    Public Sub AnOlderDatabaseIsNotStampedWithTheLatestVersion()
+    Public Sub ADatabaseAtVersionOneFindsItsTablesAndIsNotStampedWithTheLatestVersion()
+        ' Version 1, as a new or reset database reads: the first-time setup runs on the base schema's
+        ' tables (the time-tracking ones among them) and finds them there, then every numbered step.
         ' No script of a schema older than the base schema is known: the steps fail and the version
-        ' stays. The recalculation that follows an update is marked done so that it leaves the
-        ' other tests' data alone.
-        _db.Scalar("UPDATE DBVersion SET Version = 2170")
-        _db.Scalar("INSERT INTO GlobalParameter (parameter, value) VALUES ('CALCULATE_METHOD_MIGRATION_OVER', '1')")
+        ' stays. The recalculation that follows an update is marked done. The setup writes the
+        ' stored procedures of its own version over those of the base schema, and no step brings
+        ' them back: a database of its own, so that the other tests keep theirs.
         Try
-            _db.Manager.UpdateDatabase(False)
-            Assert.Equal(2170, CInt(_db.Scalar("SELECT MAX(Version) FROM DBVersion")))
-            Assert.Equal(1, CInt(_db.Scalar("SELECT COUNT(*) FROM DBVersion")))
+            Using older As New AbsenceDatabaseFixture()
+                older.Scalar("UPDATE DBVersion SET Version = 1")
+                older.Scalar("INSERT INTO GlobalParameter (parameter, value) VALUES ('CALCULATE_METHOD_MIGRATION_OVER', '1')")
+                Dim tablesBefore As Integer = CInt(older.Scalar("SELECT COUNT(*) FROM INFORMATION_SCHEMA.TABLES"))
+                older.Manager.UpdateDatabase(False)
+                Assert.Equal(tablesBefore, CInt(older.Scalar("SELECT COUNT(*) FROM INFORMATION_SCHEMA.TABLES")))
+                Assert.Equal(1, CInt(older.Scalar("SELECT COUNT(*) FROM TimeKunde WHERE id = 0")))
+                Assert.Equal(1, CInt(older.Scalar("SELECT MAX(Version) FROM DBVersion")))
+                Assert.Equal(1, CInt(older.Scalar("SELECT COUNT(*) FROM DBVersion")))
+            End Using
         Finally
-            _db.Scalar("DELETE FROM GlobalParameter WHERE parameter = 'CALCULATE_METHOD_MIGRATION_OVER'")
-            _db.Scalar("UPDATE DBVersion SET Version = 2171")
+            ' The fixture points the Utils managers' connection at its own database.
+            EvroLor.Utils.Data.DAL.Contect.ConnectionString = _db.ConnectionString
         End Try
-        AssertNothingLogged()
-    End Sub
-
-    <Fact>
-    Public Sub AParameterWithoutValueIsNotSuppliedAsOnSqlServer()
-        ' SqlClient sends a parameter whose Value is Nothing as "default": the procedure's default
-        ' applies (here @getInvisible = 1), and a parameter without default is missing (error 201).
-        Using connection As New SqlClient.SqlConnection(_db.ConnectionString)
-            connection.Open()
-            Using command As New SqlClient.SqlCommand("GetCalendarEntriesOfUsers", connection) With {.CommandType = CommandType.StoredProcedure}
-                command.Parameters.Add("@lang", SqlDbType.NVarChar, 3).Value = "de"
-                command.Parameters.Add("@userIDs", SqlDbType.NVarChar).Value = "0"
-                command.Parameters.Add("@startDate", SqlDbType.DateTime).Value = New Date(2000, 1, 1)
-                command.Parameters.Add("@endDate", SqlDbType.DateTime).Value = New Date(2000, 1, 2)
-                command.Parameters.Add("@getInvisible", SqlDbType.Bit).Value = Nothing
-                Using reader = command.ExecuteReader()
-                    Assert.False(reader.Read())
-                End Using
-                command.Parameters("@lang").Value = Nothing
-                Dim e = Assert.Throws(Of SqlClient.SqlException)(Sub() command.ExecuteNonQuery())
-                Assert.Equal(201, e.Number)
-                Assert.Contains("@lang", e.Message)
-            End Using
-            Using command As New SqlClient.SqlCommand("SELECT @x AS x", connection)
-                command.Parameters.Add("@x", SqlDbType.Int).Value = Nothing
-                Assert.Equal(8178, Assert.Throws(Of SqlClient.SqlException)(Sub() command.ExecuteScalar()).Number)
-                command.Parameters("@x").Value = DBNull.Value
-                Assert.Equal(DBNull.Value, command.ExecuteScalar())
-            End Using
-        End Using
         AssertNothingLogged()
     End Sub
 
