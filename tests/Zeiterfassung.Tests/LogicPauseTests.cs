@@ -1,6 +1,7 @@
 using System;
-using System.Reflection;
+using EvroLor.Utils;
 using Evrolor.Zeiterfassung.Data;
+using Evrolor.Zeiterfassung.Logic;
 using Evrolor.Zeiterfassung.Logic.Service;
 using Xunit;
 
@@ -8,11 +9,20 @@ namespace Zeiterfassung.Tests
 {
     /// <summary>
     /// The two automatic pause-deduction methods that the day check, the month report and the
-    /// automatic work time (D3/S3, D7) choose between. ArbeitstagService.getPausendauer picks one from
-    /// the settings (which needs the database); the methods themselves compute from their arguments.
+    /// automatic work time (D3/S3, D7) choose between, through ArbeitstagService.getPausendauer as
+    /// they call it: it picks the method from the employee's own settings, which the administrator
+    /// sets for each test; any other method leaves the pause as it is.
     /// </summary>
+    [Collection("Facade")]
     public class LogicPauseTests
     {
+        private readonly FacadeFixture _fixture;
+
+        public LogicPauseTests(FacadeFixture fixture)
+        {
+            _fixture = fixture;
+        }
+
         private sealed class Outcome
         {
             public TimeSpan Pause;
@@ -26,25 +36,37 @@ namespace Zeiterfassung.Tests
             return new PausenabzugDefinition { pausenabzugStufeVorher = 0.5, pausenabzug = 0.75, azVon = azVon };
         }
 
-        private static Outcome Run(string method, TimeSpan stampedPause, TimeSpan work, PausenabzugDefinition tiers)
+        /// <summary>A new employee whose own pause settings choose the method, saved as the administration saves them.</summary>
+        private ulong Employee(AutoPauseBV method)
         {
-            MethodInfo m = typeof(ArbeitstagService).GetMethod(method, BindingFlags.NonPublic | BindingFlags.Static);
-            Assert.NotNull(m);
-            object[] args = { null, stampedPause, stampedPause, tiers, work, 0.0 };
-            var pause = (TimeSpan)m.Invoke(null, args);
-            return new Outcome { Pause = pause, Deducted = (TimeSpan?)args[0], AutoHours = (double)args[5] };
+            AbsenceUser user = _fixture.NewEmployee("Pause", method.ToString());
+            SingletonBusinessFacade facade = _fixture.Facade;
+            var settings = facade.ErmittleMitarbeiterEinstellungenFuerAdministrierung(user.ID);
+            settings.PauseSettingsParent = false;
+            settings.BerechnungsverfAutomPausenabzug = (int)method;
+            Assert.True(facade.MitarbeiterEinstellungenSpeichern(settings, facade.GetMitarbeiter(user.ID)));
+            ZEDesktopInstanceManager.LogOff();
+            return user.ID;
         }
 
-        private static Outcome Full(int pauseMinutes, double workHours) =>
-            Run("getPausendauerVollstaendig", TimeSpan.FromMinutes(pauseMinutes), TimeSpan.FromHours(workHours), Tiers(9));
+        private static Outcome Run(ulong employee, TimeSpan stampedPause, TimeSpan work, PausenabzugDefinition tiers)
+        {
+            TimeSpan? deducted = null;
+            double autoHours = 0;
+            TimeSpan pause = ArbeitstagService.getPausendauer(ref deducted, stampedPause, stampedPause, tiers, work, ref autoHours, employee);
+            return new Outcome { Pause = pause, Deducted = deducted, AutoHours = autoHours };
+        }
 
-        private static Outcome Beyond(int pauseMinutes, double workHours, double? azVon = 6) =>
-            Run("getPausenOhneArbeitsZeit", TimeSpan.FromMinutes(pauseMinutes), TimeSpan.FromHours(workHours), Tiers(azVon));
+        private static Outcome Full(ulong employee, int pauseMinutes, double workHours) =>
+            Run(employee, TimeSpan.FromMinutes(pauseMinutes), TimeSpan.FromHours(workHours), Tiers(9));
+
+        private static Outcome Beyond(ulong employee, int pauseMinutes, double workHours, double? azVon = 6) =>
+            Run(employee, TimeSpan.FromMinutes(pauseMinutes), TimeSpan.FromHours(workHours), Tiers(azVon));
 
         [Fact]
         public void FullTiersRaiseAShortPauseToTheLowerTier()
         {
-            var r = Full(10, 8);
+            var r = Full(Employee(AutoPauseBV.AlleStunden), 10, 8);
             Assert.Equal(TimeSpan.FromMinutes(30), r.Pause);
             Assert.Equal(TimeSpan.FromMinutes(20), r.Deducted);
         }
@@ -52,14 +74,15 @@ namespace Zeiterfassung.Tests
         [Fact]
         public void FullTiersRaiseToTheFullTierOnlyWhenWorkAfterTheLowerDeductionPassesAzVon()
         {
+            ulong employee = Employee(AutoPauseBV.AlleStunden);
             // 9:30 work, 10 min stamped: 9:10 after the 20 min lower deduction is past 9 h.
-            var above = Full(10, 9.5);
+            var above = Full(employee, 10, 9.5);
             Assert.Equal(TimeSpan.FromMinutes(45), above.Pause);
             Assert.Equal(TimeSpan.FromMinutes(35), above.Deducted);
             Assert.Equal(35 / 60.0, above.AutoHours, 6);
 
             // 9:20 work, no pause stamped: 8:50 after the 30 min lower deduction stays below 9 h.
-            var below = Full(0, 9 + 20 / 60.0);
+            var below = Full(employee, 0, 9 + 20 / 60.0);
             Assert.Equal(TimeSpan.FromMinutes(30), below.Pause);
             Assert.Equal(TimeSpan.FromMinutes(30), below.Deducted);
         }
@@ -72,7 +95,7 @@ namespace Zeiterfassung.Tests
         [Fact]
         public void FullTiersCountOnlyWhatWasDeductedAsAutomaticPause()
         {
-            var r = Full(35, 10);
+            var r = Full(Employee(AutoPauseBV.AlleStunden), 35, 10);
             Assert.Equal(TimeSpan.FromMinutes(45), r.Pause);
             Assert.Equal(TimeSpan.FromMinutes(10), r.Deducted);
             Assert.Equal(10 / 60.0, r.AutoHours, 6);
@@ -81,7 +104,7 @@ namespace Zeiterfassung.Tests
         [Fact]
         public void FullTiersLeaveAPauseAlreadyAtTheFullTier()
         {
-            var r = Full(50, 10);
+            var r = Full(Employee(AutoPauseBV.AlleStunden), 50, 10);
             Assert.Equal(TimeSpan.FromMinutes(50), r.Pause);
             Assert.Null(r.Deducted);
         }
@@ -89,25 +112,36 @@ namespace Zeiterfassung.Tests
         [Fact]
         public void BeyondAzVonDeductsTheWorkPastAzVonBetweenBothTierRemainders()
         {
+            ulong employee = Employee(AutoPauseBV.AlleStundenOhneAZ);
             // 15 min stamped: the deduction lies between 15 min (lower remainder) and 30 min (full remainder).
-            var inside = Beyond(15, 6 + 20 / 60.0);
+            var inside = Beyond(employee, 15, 6 + 20 / 60.0);
             Assert.Equal(TimeSpan.FromMinutes(20), inside.Deducted);
             Assert.Equal(TimeSpan.FromMinutes(35), inside.Pause);
 
-            Assert.Equal(TimeSpan.FromMinutes(15), Beyond(15, 6 + 5 / 60.0).Deducted);
-            Assert.Equal(TimeSpan.FromMinutes(30), Beyond(15, 8).Deducted);
-            Assert.Equal(TimeSpan.FromMinutes(45), Beyond(15, 8).Pause);
+            Assert.Equal(TimeSpan.FromMinutes(15), Beyond(employee, 15, 6 + 5 / 60.0).Deducted);
+            Assert.Equal(TimeSpan.FromMinutes(30), Beyond(employee, 15, 8).Deducted);
+            Assert.Equal(TimeSpan.FromMinutes(45), Beyond(employee, 15, 8).Pause);
         }
 
         [Fact]
         public void BeyondAzVonDeductsNothingWhenThePauseCoversTheFullTier()
         {
-            var r = Beyond(50, 10);
+            ulong employee = Employee(AutoPauseBV.AlleStundenOhneAZ);
+            var r = Beyond(employee, 50, 10);
             Assert.Null(r.Deducted);
             Assert.Equal(TimeSpan.FromMinutes(50), r.Pause);
 
             // Without azVon all work counts as past it.
-            Assert.Equal(TimeSpan.FromMinutes(30), Beyond(15, 4, null).Deducted);
+            Assert.Equal(TimeSpan.FromMinutes(30), Beyond(employee, 15, 4, null).Deducted);
+        }
+
+        [Fact]
+        public void AnotherMethodLeavesThePauseAsStamped()
+        {
+            var r = Full(Employee(AutoPauseBV.Anteilig), 10, 8);
+            Assert.Equal(TimeSpan.FromMinutes(10), r.Pause);
+            Assert.Null(r.Deducted);
+            Assert.Equal(0.0, r.AutoHours);
         }
     }
 }
