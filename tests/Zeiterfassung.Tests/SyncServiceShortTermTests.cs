@@ -1,6 +1,7 @@
 using System;
 using System.IO;
 using System.Linq;
+using EvroLor.UserManagement;
 using Evrolor.Zeiterfassung.Data;
 using Evrolor.Zeiterfassung.Data.Einstellungen;
 using Evrolor.Zeiterfassung.Logic;
@@ -25,8 +26,7 @@ namespace Zeiterfassung.Tests
         {
             // A user who works every day, never checked before. The administrator switches her time tracking on
             // since yesterday (her own general settings; an employee's time tracking is off until then).
-            long user = _fixture.InsertUser("Neu", "Nora", "female", "nora.neu@example.com", 0);
-            _fixture.InsertWorkDays(user);
+            long user = _fixture.NewUser("Neu", "Nora", Gender.female, "nora.neu@example.com");
             DateTime yesterday = DateTime.Today.AddDays(-1);
             SingletonBusinessFacade facade = SingletonBusinessFacade.Instance;
             MitarbeiterEinstellungen settings = facade.ErmittleMitarbeiterEinstellungenFuerAdministrierung((ulong)user);

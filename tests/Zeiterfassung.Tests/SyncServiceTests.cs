@@ -5,6 +5,8 @@ using System.IO;
 using System.Linq;
 using System.Text;
 using System.Text.RegularExpressions;
+using EvroLor.UserManagement;
+using EvroLor.Utils;
 using Evrolor.Common;
 using Xunit;
 using Zeiterfassung.SyncService;
@@ -16,8 +18,9 @@ namespace Zeiterfassung.Tests
     /// What the sync service needs, on free loopback ports in one temporary folder: the SQL Server stand-in with a
     /// fresh time-tracking database (UM4, from the base schema) and the ERP database (WAWI, from
     /// stubs/ErpDatabase), the SMTP sink (stubs/SmtpSink) storing the mails, an import folder, and the settings file
-    /// written through the service's Settings. Two users in the root unit: an employee and his leader, both with a
-    /// mail address. The service's start (AppStart) has run against UM4.
+    /// written through the service's Settings. The service's start (AppStart) has run against UM4; its manager (logged
+    /// in as the administrator) has made a unit below the root with two users: an employee and her leader, both with a
+    /// mail address.
     /// </summary>
     public class SyncServiceFixture : SqlServerFixture, IDisposable
     {
@@ -26,6 +29,7 @@ namespace Zeiterfassung.Tests
         public const string LeaderMail = "leo.leiter@example.com";
 
         private readonly Process _sink;
+        private readonly AbsenceOrganisationalUnit _unit;
 
         public string Temp { get; } = Path.Combine(Path.GetTempPath(), "SyncServiceFixture-" + Guid.NewGuid().ToString("N"));
         public string MailDir => Path.Combine(Temp, "mails");
@@ -56,9 +60,6 @@ namespace Zeiterfassung.Tests
                 Dispose();
                 throw new InvalidOperationException("The SMTP sink did not start.");
             }
-
-            EmployeeId = InsertUser("Muster", "Erika", "female", EmployeeMail, 0);
-            LeaderId = InsertUser("Leiter", "Leo", "male", LeaderMail, 2);
 
             RemoteSettingsPath.Instance.path = SettingsFile;
             Settings settings = Settings.Instance;
@@ -96,6 +97,13 @@ namespace Zeiterfassung.Tests
             global.ZeiterfassungAktivSeit = new DateTimeOffset(DateTime.Today.AddDays(-10));
             if (!facade.GlobaleEinstellungenSpeichern(global))
                 throw new InvalidOperationException("The global time-tracking settings were not saved.");
+
+            _unit = new AbsenceOrganisationalUnit(-1, "Test department") { Parent = facade.UM4Manager.GetOrganisationalUnitByID(0) };
+            _unit.ID = facade.UM4Manager.SetOrganisationalUnit(_unit);
+            if (_unit.ID <= 0)
+                throw new InvalidOperationException("SetOrganisationalUnit gave " + _unit.ID);
+            EmployeeId = NewUser("Muster", "Erika", Gender.female, EmployeeMail);
+            LeaderId = NewUser("Leiter", "Leo", Gender.male, LeaderMail, EvroLor.UserManagement.User.LVL_LEADER);
         }
 
         public static string RepositoryFile(params string[] parts)
@@ -103,23 +111,32 @@ namespace Zeiterfassung.Tests
             return Path.Combine(new[] { TestEnvironment.RepositoryRoot() }.Concat(parts).ToArray());
         }
 
-        /// <summary>A user in the root unit (0) at the given level (0 member, 2 leader).</summary>
-        public long InsertUser(string surname, string firstname, string gender, string email, int level)
+        /// <summary>
+        /// A user of the fixture's unit at the given level, made by the administrator through the manager as the
+        /// administration does (SetUser, SetUserOrganisationalUnit, SetUserWorkDays), working every day of the week
+        /// eight hours.
+        /// </summary>
+        public long NewUser(string surname, string firstname, Gender gender, string email, int level = EvroLor.UserManagement.User.LVL_STANDARD)
         {
-            long id = Convert.ToInt64(Scalar("UM4",
-                "INSERT INTO [User] (surname, firstname, email, loginName, genderValue, entryDate, retirementDate, visible, appVisible) "
-                + "VALUES (@SURNAME, @FIRSTNAME, @EMAIL, @LOGIN, @GENDER, '2000-01-01', '2200-01-01', 1, 1); SELECT SCOPE_IDENTITY()",
-                ("@SURNAME", surname), ("@FIRSTNAME", firstname), ("@EMAIL", email), ("@GENDER", gender), ("@LOGIN", (firstname + "." + surname).ToUpperInvariant())));
-            Scalar("UM4", "INSERT INTO OrganisationalUnit_has_User (organisationalUnitID, userID, unitUserLevelID) VALUES (0, @ID, @LEVEL)",
-                ("@ID", id), ("@LEVEL", level));
-            return id;
-        }
-
-        /// <summary>Working days of the user: every day of the week (1 Monday ... 7 Sunday), eight hours.</summary>
-        public void InsertWorkDays(long userId)
-        {
-            for (int weekDay = 1; weekDay <= 7; weekDay++)
-                Scalar("UM4", "EXEC SetUserWorkDay @USER, @DAY, 480", ("@USER", userId), ("@DAY", weekDay));
+            var manager = Evrolor.Zeiterfassung.Logic.SingletonBusinessFacade.Instance.UM4Manager;
+            var user = new AbsenceUser(0UL, surname, firstname)
+            {
+                LoginName = (firstname + "." + surname).ToUpperInvariant(),
+                Email = email,
+                Gender = gender,
+                OrgUnit = _unit,
+                EntryDate = new DateTime(2000, 1, 1),
+                RetirementDate = new DateTime(2200, 1, 1),
+            };
+            user.ID = manager.SetUser(user, "");
+            if (user.ID == 0UL)
+                throw new InvalidOperationException("SetUser gave 0 for " + user.LoginName);
+            user.OrgUnitLevel = level;
+            foreach (WorkWeekDay day in Enum.GetValues(typeof(WorkWeekDay)))
+                user.WorkDays.Add(new WorkDay(day, 480));
+            if (!manager.SetUserOrganisationalUnit(user, _unit) || !manager.SetUserWorkDays(user))
+                throw new InvalidOperationException("The unit or the working days of " + user.LoginName + " were not saved.");
+            return (long)user.ID;
         }
 
         public object Scalar(string database, string sql, params (string Name, object Value)[] parameters)
