@@ -4,6 +4,7 @@ using System.Linq;
 using EvroLor.UserManagement;
 using EvroLor.Utils;
 using Evrolor.Zeiterfassung.Data;
+using Evrolor.Zeiterfassung.Data.Einstellungen;
 using Evrolor.Zeiterfassung.Data.Exceptions;
 using Evrolor.Zeiterfassung.Logic;
 using Xunit;
@@ -52,8 +53,11 @@ namespace Zeiterfassung.Tests
 
         public SingletonBusinessFacade Facade => SingletonBusinessFacade.Instance;
 
-        /// <summary>A new employee in the root unit with a password, made by the administrator (a leader with LVL_LEADER).</summary>
-        public AbsenceUser NewEmployee(string surname, string firstname, int level = EvroLor.UserManagement.User.LVL_STANDARD)
+        /// <summary>
+        /// A new employee in the root unit with a password, made by the administrator (a leader with LVL_LEADER);
+        /// settings, when given, sets more of his own settings before they are saved.
+        /// </summary>
+        public AbsenceUser NewEmployee(string surname, string firstname, int level = EvroLor.UserManagement.User.LVL_STANDARD, Action<MitarbeiterEinstellungen> settings = null)
         {
             Facade.LoginManual(new ManualLoginCredentials { Name = "ADMIN", Password = AdminPassword });
             var manager = Facade.UM4Manager;
@@ -74,11 +78,12 @@ namespace Zeiterfassung.Tests
                 user.WorkDays.Add(new WorkDay(day, 480));
             Assert.True(manager.SetUserWorkDays(user));
             // His own general settings: time tracking on since the global start (an employee's is off until then).
-            var settings = Facade.ErmittleMitarbeiterEinstellungenFuerAdministrierung(user.ID);
-            settings.SwitchAlgemeinEinstellungen = false;
-            settings.ZeiterfassungAktiv = true;
-            settings.ZeiterfassungAktivSeit = ActiveSince;
-            Assert.True(Facade.MitarbeiterEinstellungenSpeichern(settings, Facade.GetMitarbeiter(user.ID)));
+            var own = Facade.ErmittleMitarbeiterEinstellungenFuerAdministrierung(user.ID);
+            own.SwitchAlgemeinEinstellungen = false;
+            own.ZeiterfassungAktiv = true;
+            own.ZeiterfassungAktivSeit = ActiveSince;
+            settings?.Invoke(own);
+            Assert.True(Facade.MitarbeiterEinstellungenSpeichern(own, Facade.GetMitarbeiter(user.ID)));
             // Logged off as the desktop does: the caches (units with their members, settings) are read anew.
             ZEDesktopInstanceManager.LogOff();
             return user;

@@ -1,7 +1,5 @@
 using System;
-using EvroLor.Utils;
 using Evrolor.Zeiterfassung.Data;
-using Evrolor.Zeiterfassung.Logic;
 using Evrolor.Zeiterfassung.Logic.Service;
 using Xunit;
 
@@ -39,14 +37,11 @@ namespace Zeiterfassung.Tests
         /// <summary>A new employee whose own pause settings choose the method, saved as the administration saves them.</summary>
         private ulong Employee(AutoPauseBV method)
         {
-            AbsenceUser user = _fixture.NewEmployee("Pause", method.ToString());
-            SingletonBusinessFacade facade = _fixture.Facade;
-            var settings = facade.ErmittleMitarbeiterEinstellungenFuerAdministrierung(user.ID);
-            settings.PauseSettingsParent = false;
-            settings.BerechnungsverfAutomPausenabzug = (int)method;
-            Assert.True(facade.MitarbeiterEinstellungenSpeichern(settings, facade.GetMitarbeiter(user.ID)));
-            ZEDesktopInstanceManager.LogOff();
-            return user.ID;
+            return _fixture.NewEmployee("Pause", method.ToString(), settings: s =>
+            {
+                s.PauseSettingsParent = false;
+                s.BerechnungsverfAutomPausenabzug = (int)method;
+            }).ID;
         }
 
         private static Outcome Run(ulong employee, TimeSpan stampedPause, TimeSpan work, PausenabzugDefinition tiers)
