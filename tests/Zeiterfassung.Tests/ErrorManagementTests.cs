@@ -172,12 +172,14 @@ namespace Zeiterfassung.Tests
         [Fact]
         public void StopWatchAndLogWatchMeasureFromStartToStopAndAddTheirSections()
         {
+            // Mono's Thread.Sleep counts whole milliseconds of another clock than DateTime.Now, so it may end up to
+            // 1 ms early by the watches' clock: each sleep is 1 ms longer than the least time checked for it.
             var watch = new StopWatch(true);
-            Thread.Sleep(30);
+            Thread.Sleep(31);
             watch.StopLapTime();
             Assert.Equal(watch.LapTimeSpan, watch.LapToLapTimeSpan);
             TimeSpan firstLap = watch.LapTimeSpan;
-            Thread.Sleep(60);
+            Thread.Sleep(61);
             watch.StopLapTime();
             Assert.True(watch.Started);
             Assert.True(watch.LapToLapTimeSpan >= TimeSpan.FromMilliseconds(60));
@@ -196,12 +198,12 @@ namespace Zeiterfassung.Tests
                 new LogWatch().GetResult("run 1"));
             var log = new LogWatch();
             log.Start();
-            Thread.Sleep(30);
+            Thread.Sleep(31);
             log.Stop("load");
             log.Start();
-            Thread.Sleep(30);
+            Thread.Sleep(31);
             log.Measure("load");
-            Thread.Sleep(30);
+            Thread.Sleep(31);
             log.Measure("save");
             string result = log.GetResult("run 1");
             Assert.Single(Regex.Matches(result, "'load'").Cast<Match>());
