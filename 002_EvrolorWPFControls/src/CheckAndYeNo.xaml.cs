@@ -42,26 +42,28 @@ namespace Evrolor.WPF.Controls
         public event SelectionChangedEventHandler ValueChanged;
 
         /// <summary>
-        /// Writing the same value back does not call this callback again. Only the CLR Value setter
-        /// redraws and raises ValueChanged, so a value that arrives through a binding or SetValue
-        /// does neither.
+        /// Redraws and raises ValueChanged for every change of Value, whether it arrives through
+        /// the CLR setter, a binding or SetValue.
         /// </summary>
         public static void OnValueChanged(DependencyObject sender, DependencyPropertyChangedEventArgs e)
         {
             CheckAndYeNo checkAndYeNo = sender as CheckAndYeNo;
             if (checkAndYeNo != null)
-                checkAndYeNo.SetValue(ValueProperty, (bool?)e.NewValue);
+            {
+                checkAndYeNo.ValueChanged?.Invoke(checkAndYeNo, null);
+                checkAndYeNo.ChangeValue();
+            }
         }
 
         /// <summary>
-        /// Lets a CheckText set through a binding or style reach chcText via the CLR setter. The
-        /// nested SetValue has an equal value, so it does not recurse.
+        /// Lets a CheckText set through a binding or style reach chcText. The label is written
+        /// directly, so no local value replaces the binding.
         /// </summary>
         public static void OnCheckTextChanged(DependencyObject sender, DependencyPropertyChangedEventArgs e)
         {
             CheckAndYeNo checkAndYeNo = sender as CheckAndYeNo;
             if (checkAndYeNo != null)
-                checkAndYeNo.CheckText = (string)e.NewValue;
+                checkAndYeNo.chcText.Content = (string)e.NewValue;
         }
         public CheckAndYeNo()
         {
@@ -78,9 +80,10 @@ namespace Evrolor.WPF.Controls
             colorLeftEmpty = (Color)this.FindResource("Ja_NeinControlBackgroundLeftEmpty");
             colorRightEmpty = (Color)this.FindResource("Ja_NeinControlBackgroundRightEmpty");
             
-            // Bindings inside the control's XAML resolve against its own properties. Any
-            // DataContext that would otherwise be inherited is replaced.
-            this.DataContext = this;
+            // Bindings inside the control's XAML resolve against its own properties. The control
+            // itself keeps the DataContext inherited from its parent.
+            if (this.Content is FrameworkElement root)
+                root.DataContext = this;
 
         }
         
@@ -163,9 +166,9 @@ namespace Evrolor.WPF.Controls
             }
         }
         /// <summary>
-        /// False maps Value to null, not to false, so IsChecked and Value can disagree. One
-        /// assignment raises ValueChanged twice and redraws twice, once inside the Value setter and
-        /// once here.
+        /// False maps Value to null, not to false, so IsChecked and Value can disagree. An
+        /// assignment that changes Value raises ValueChanged twice and redraws twice, once in
+        /// OnValueChanged and once here.
         /// </summary>
         public bool IsChecked
         {
@@ -196,8 +199,6 @@ namespace Evrolor.WPF.Controls
             set
             {
                 SetValue(ValueProperty, value);
-                ValueChanged?.Invoke(this, null);
-                ChangeValue();
             }
         }
 
@@ -375,11 +376,12 @@ namespace Evrolor.WPF.Controls
         }
 
         /// <summary>
-        /// A click flips true and false. A null value stays null, so a click never produces a first
-        /// answer.
+        /// A click flips true and false unless IsCanChangeValue is false. A null value stays null,
+        /// so a click never produces a first answer.
         /// </summary>
         private void Grid_MouseDown(object sender, MouseButtonEventArgs e)
         {         
+            if (!isCanChangeValue) return;
             if (Value == null)
             {
                 Value = null;
