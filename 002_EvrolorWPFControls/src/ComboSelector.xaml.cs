@@ -25,35 +25,30 @@ namespace Evrolor.WPF.Controls
 
         public static readonly DependencyProperty FirstSkipProperty =
             DependencyProperty.Register("FirstSkip", typeof(Boolean), typeof(ComboSelector),
-            new UIPropertyMetadata(FirstSkipChanged));
+            new UIPropertyMetadata());
         #endregion
 
         public event PropertyChangedEventHandler PropertyChanged;
         public event EventHandler ValueChanged;
 
         /// <summary>
-        /// DataContext is the control itself, so the XAML bindings to MyItems and SelectedIndex
-        /// resolve against these properties. It is set before InitializeComponent so the bindings
-        /// find it when they are created.
+        /// The root element's DataContext is the control itself, so the XAML bindings to MyItems
+        /// and SelectedIndex resolve against these properties. The control itself keeps the
+        /// DataContext inherited from its parent.
         /// </summary>
         public ComboSelector()
         {
-            DataContext = this;
             InitializeComponent();
+            if (this.Content is FrameworkElement root)
+                root.DataContext = this;
         }
 
         private static void MyItemsChanged(DependencyObject property, DependencyPropertyChangedEventArgs eventArgs)
         {
             var m = property as ComboSelector;
-            // The new value must be a List<object>. Any other IEnumerable<object> fails this cast
-            // with an InvalidCastException.
-            m.MyItems = (List<Object>)eventArgs.NewValue;
-        }
-
-        private static void FirstSkipChanged(DependencyObject property, DependencyPropertyChangedEventArgs eventArgs)
-        {
-            var m = property as ComboSelector;
-            m.FirstSkip = (bool)eventArgs.NewValue;
+            // Raises what the setter raises, so a list that arrives through a binding or style is
+            // announced too.
+            m.PropertyChanged?.Invoke(m, new PropertyChangedEventArgs("MyItems"));
         }
 
         /// <summary>
@@ -121,7 +116,7 @@ namespace Evrolor.WPF.Controls
         {
             // ToList builds a new list on every read, so changes to the returned list do not reach
             // the stored items.
-            get { return ((IEnumerable<object>)GetValue(MyItemsProperty)).ToList(); }
+            get { return ((IEnumerable<object>)GetValue(MyItemsProperty) ?? Enumerable.Empty<object>()).ToList(); }
             set
             {
                 SetValue(MyItemsProperty, value);
@@ -158,7 +153,7 @@ namespace Evrolor.WPF.Controls
                 // The index must be -1 or within MyItems before the indexer below runs.
                 // SelectedItem is kept in step with every index change.
                 SetValue(SelectedIndexProperty, value);
-                if (value == -1)
+                if (value == -1 || value >= MyItems.Count)
                     SelectedItem = null;
                 else
                     SelectedItem = MyItems[value];
