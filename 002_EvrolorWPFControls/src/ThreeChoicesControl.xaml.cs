@@ -43,10 +43,9 @@ namespace Evrolor.WPF.Controls
             // The cast uses "as", so the callback assumes it is only ever registered on a
             // ThreeChoicesControl; any other owner gives a null reference here.
             ThreeChoicesControl myUserControl = property as ThreeChoicesControl;
-            // Setting Value again with the same value does not raise a second property change, so
-            // this re-entry only runs ChangeValue and ends the chain; it is what repaints the
-            // control when the value comes from a binding or style rather than from the setter.
-            myUserControl.Value = (bool?)args.NewValue;
+            // ChangeValue is what repaints the control when the value comes from a binding or
+            // style rather than from the setter.
+            myUserControl.ChangeValue();
             // ValueChanged is raised here and not in the setter, so it fires once per real change
             // and not when a click picks the value already selected; the arguments are always
             // null.
@@ -89,9 +88,9 @@ namespace Evrolor.WPF.Controls
         private static void TrueTextChangedCallBack(DependencyObject property, DependencyPropertyChangedEventArgs args)
         {
             ThreeChoicesControl myUserControl = property as ThreeChoicesControl;
-            // Re-entering the setter copies the new text into the label, so a bound or styled
-            // label text also reaches the TextBlock.
-            myUserControl.TrueText = (string)args.NewValue;
+            // Copying the new text into the label lets a bound or styled label text also reach
+            // the TextBlock.
+            myUserControl.lblTrue.Text = (string)args.NewValue;
         }
 
         /// <summary>
@@ -129,8 +128,8 @@ namespace Evrolor.WPF.Controls
         private static void NullTextChangedCallBack(DependencyObject property, DependencyPropertyChangedEventArgs args)
         {
             ThreeChoicesControl myUserControl = property as ThreeChoicesControl;
-            // Re-entering the setter keeps lblNull in step when the value arrives through binding.
-            myUserControl.NullText = (string)args.NewValue;
+            // Writing the label keeps lblNull in step when the value arrives through binding.
+            myUserControl.lblNull.Text = (string)args.NewValue;
         }
 
         /// <summary>
@@ -167,9 +166,9 @@ namespace Evrolor.WPF.Controls
         private static void FalseTextChangedCallBack(DependencyObject property, DependencyPropertyChangedEventArgs args)
         {
             ThreeChoicesControl myUserControl = property as ThreeChoicesControl;
-            // Re-entering the setter keeps lblFalse in step when the value arrives through
+            // Writing the label keeps lblFalse in step when the value arrives through
             // binding.
-            myUserControl.FalseText = (string)args.NewValue;
+            myUserControl.lblFalse.Text = (string)args.NewValue;
         }
 
         /// <summary>
