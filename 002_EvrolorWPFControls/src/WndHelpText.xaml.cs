@@ -74,5 +74,15 @@ namespace Evrolor.WPF.Controls
         {
             this.Close();
         }
+
+        /// <summary>
+        /// Stops the timer however the window is closed
+        /// </summary>
+        /// <param name="e">Event args</param>
+        protected override void OnClosed(EventArgs e)
+        {
+            this.timer.Stop();
+            base.OnClosed(e);
+        }
     }
 }
