@@ -335,7 +335,7 @@ namespace UMWebConfig
 
         void bgSearchSqlServer_RunWorkerCompleted(object sender, RunWorkerCompletedEventArgs e)
         {
-            if (e.Result != null)
+            if (e.Error == null && e.Result != null)
             {
                 // The result must be a string[] for this cast.
                 comboSelectSQL.Items.AddRange((string[])e.Result);
@@ -392,9 +392,21 @@ namespace UMWebConfig
             }
 
             // This returns one row per database, with the name in the "database_name" column.
-            DataTable schemaTable = conn.GetSchema("Databases");
-
-            conn.Close();
+            DataTable schemaTable;
+            try
+            {
+                schemaTable = conn.GetSchema("Databases");
+            }
+            catch (Exception)
+            {
+                this.Cursor = Cursors.Default;
+                MessageBox.Show("Verbindung zum Server konnte nicht hergestellt werden");
+                return;
+            }
+            finally
+            {
+                conn.Close();
+            }
             
             this.comboSelectDB.Items.Clear();
 
