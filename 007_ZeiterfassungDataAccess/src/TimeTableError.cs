@@ -89,7 +89,6 @@ namespace Zeiterfassung.DataAccess
             try
             {
                 string queryString = string.Format("select * from TimeTableErrorSettingsEx WHERE UserID = {0}", userId);
-                _cacheList = new List<TimeTableErrorSettings>();
                 var reader = DAL.Contect.OpenCommand(queryString).CreateDataReader();
                 if (reader.HasRows)
                 {
@@ -275,7 +274,7 @@ namespace Zeiterfassung.DataAccess
                 GetList(true); // aktualisiert die CachedList
             }
 
-            TimeTableErrorSettings result = _cacheList.Find(x => x.UserID == userId);
+            TimeTableErrorSettings result = _cacheList == null ? null : _cacheList.Find(x => x.UserID == userId);
 
             if (result == null)
             { 
@@ -285,8 +284,12 @@ namespace Zeiterfassung.DataAccess
                 result.EndDate = new DateTime(1900, 01, 01);
                 result.LastDate = new DateTime(1900, 01, 01);
                 // Save reloads the cache and adds this object, so the next lookup finds this same
-                // instance.
-                Save(result);
+                // instance. Skipped when the cache could not be loaded, so a stored row is not
+                // overwritten.
+                if (_cacheList != null)
+                {
+                    Save(result);
+                }
             }
 
             return result;
@@ -303,12 +306,12 @@ namespace Zeiterfassung.DataAccess
                 GetList(true); // aktualisiert die CachedList
             }
 
-            return _cacheList.Find(x => x.UserID == userId);
+            return _cacheList == null ? null : _cacheList.Find(x => x.UserID == userId);
         }
 
         /// <summary>
-        /// Only clears the cache. Callers such as GetItem and RemoveItem need a GetList call first,
-        /// or they dereference a null list.
+        /// Only clears the cache. Callers such as RemoveItem need a GetList call first, or they
+        /// dereference a null list; GetItem then returns null.
         /// </summary>
         public static void Refresh()
         {
@@ -372,7 +375,8 @@ namespace Zeiterfassung.DataAccess
 
         /// <summary>
         /// Loads all booking errors ordered by Timestamp and caches them until refresh or Refresh.
-        /// Only SqlException is handled here; other reader failures propagate to the caller.
+        /// On a SqlException it logs, clears the cache and returns null; other reader failures
+        /// propagate to the caller.
         /// </summary>
         public static List<TimeTableError> GetList(bool refresh = false)
         {
@@ -422,7 +426,7 @@ namespace Zeiterfassung.DataAccess
                 catch (SqlException sqlEx)
                 {
                     AppLogManager.Error(sqlEx);
-                    _cacheList = GetList(true);
+                    _cacheList = null;
                 }
             }
 
@@ -594,6 +598,7 @@ namespace Zeiterfassung.DataAccess
             catch (SqlException sqlEx)
             {
                 AppLogManager.Error(sqlEx);
+                return false;
             }
             catch (Exception ex)
             {
