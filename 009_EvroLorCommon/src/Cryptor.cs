@@ -76,8 +76,9 @@ namespace EvroLor.Common
                 }
 
                 // When processing reaches this line, the only errors in the certificate chain are 
-                // untrusted root errors for self-signed certificates, so return true.
-                return true;
+                // untrusted root errors for self-signed certificates, so return true unless the
+                // certificate name does not match.
+                return (sslPolicyErrors & System.Net.Security.SslPolicyErrors.RemoteCertificateNameMismatch) == 0;
             }
             else
             {
