@@ -24,9 +24,9 @@ namespace Evrolor.Common.Core.Zeiterfassung
             StringBuilder xml = new StringBuilder();
             xml.Append("<row>");
             xml.Append("<columns>");
-            // Stops at Length-1, so the last column is not written; an empty Names array yields no
+            // Writes every column; an empty Names array yields no
             // columns. Values[c] must be non-null, as ToString is called on it.
-            for (int c = 0; c < Names.Length-1; c++)
+            for (int c = 0; c < Names.Length; c++)
             {
                 xml.Append("<column>");
                     xml.Append("<name>");
