@@ -166,7 +166,7 @@ namespace Evrolor.Common
             // The flag is derived from the amount rather than read from storage.
             IstVerfall_KontoMax = Verfall_KontoMax > 0;
 
-            NachEntnahme = DiffArbeitszeitInMinuten - Gekappt - Verfallen;
+            NachEntnahme = DiffArbeitszeit.TotalHours + UeEntnommenArbeitszeit - Gekappt - Verfallen;
             // "kontostand" must hold a boxed TimeSpan, or the cast throws.
             var kontostand = (TimeSpan)verfallenDaten.Value("kontostand");
             StandardkontoAktuell = kontostand.TotalHours;
