@@ -403,7 +403,7 @@ namespace EvroLor.Common
                 if (this.checkBoxIsVisibility != value)
                 {
                     this.checkBoxIsVisibility = value;
-                    NotifyPropertyChanged("checkBoxIsVisibility");
+                    NotifyPropertyChanged("CheckBoxIsVisibility");
                 }
             }
         }
@@ -790,11 +790,11 @@ namespace EvroLor.Common
         public static OrgUnitVM FindNameWithContainsName(string name, OrgUnitVM unitVM)
         {
             OrgUnitVM org = null;
-            if (!unitVM.UnitName.Contains(name))
+            if (unitVM.UnitName == null || !unitVM.UnitName.Contains(name))
             {
                 foreach (OrgUnitVM childUnitVM in unitVM.vmOrgUnits)
                 {
-                    if (childUnitVM.UnitName.Contains(name))
+                    if (childUnitVM.UnitName != null && childUnitVM.UnitName.Contains(name))
                     {
                         org = childUnitVM;
                         break;
