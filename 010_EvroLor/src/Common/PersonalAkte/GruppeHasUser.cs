@@ -6,9 +6,9 @@ namespace Evrolor.Common.PersonalAkte
     {
         public GruppeHasUser(int sicherGruppeId, UInt64 userId, string sqlGuid)
         {
-            // Runs before the properties are set, so GetGuid sees 0 and 0. A mismatch returns
+            // Checks the stored guid against the passed ids. A mismatch returns
             // early and leaves both ids at 0.
-            this.IsCorrupted = sqlGuid != this.GetGuid();
+            this.IsCorrupted = sqlGuid != GetGuid(sicherGruppeId, userId);
 
             if (this.IsCorrupted) return;
             this.SicherGruppeId = sicherGruppeId;
