@@ -54,9 +54,10 @@ namespace Evrolor.Common.PersonalAkte
             {
                 bool tempValue = false;
 
-                // The first matching row wins, and an Ohne row matches every right, so row order
-                // in allBerechtigungen matters.
-                BerechtigungenTemp temp = allBerechtigungen.Find(b => b.SicherGruppeId == sicherGruppeId && b.Property == property && b.KontextId == 0 && (b.Berechtigung == Berechtigungen.Ohne || b.Berechtigung == berechtigungen));
+                // A row for the right itself wins. An Ohne row applies only when no such row
+                // exists.
+                BerechtigungenTemp temp = allBerechtigungen.Find(b => b.SicherGruppeId == sicherGruppeId && b.Property == property && b.KontextId == 0 && b.Berechtigung == berechtigungen)
+                    ?? allBerechtigungen.Find(b => b.SicherGruppeId == sicherGruppeId && b.Property == property && b.KontextId == 0 && b.Berechtigung == Berechtigungen.Ohne);
                 if (temp != null)
                 {
                     tempValue = temp.Value;
@@ -110,7 +111,9 @@ namespace Evrolor.Common.PersonalAkte
             {
                 bool tempValue = false;
 
-                BerechtigungenTemp temp = allBerechtigungen.Find(b => b.SicherGruppeId == sicherGruppeId && b.Property == SicherProperty.Folders && (b.KontextId == 0 || b.KontextId == folder.FolderId) && (b.Berechtigung == Berechtigungen.Ohne || b.Berechtigung == berechtigungen));
+                // A row for the right itself wins. An Ohne row applies only when no such row exists.
+                BerechtigungenTemp temp = allBerechtigungen.Find(b => b.SicherGruppeId == sicherGruppeId && b.Property == SicherProperty.Folders && (b.KontextId == 0 || b.KontextId == folder.FolderId) && b.Berechtigung == berechtigungen)
+                    ?? allBerechtigungen.Find(b => b.SicherGruppeId == sicherGruppeId && b.Property == SicherProperty.Folders && (b.KontextId == 0 || b.KontextId == folder.FolderId) && b.Berechtigung == Berechtigungen.Ohne);
                 if (temp != null)
                 {
                     tempValue = temp.Value;
@@ -159,7 +162,9 @@ namespace Evrolor.Common.PersonalAkte
             foreach (Berechtigungen berechtigungen in ((Berechtigungen[])Enum.GetValues(typeof(Berechtigungen))).Select(c => c).ToList().OrderByDescending(d => d).ToList())
             {
                 bool tempValue = false;
-                BerechtigungenTemp temp = allBerechtigungen.Find(b => b.SicherGruppeId == sicherGruppeId && b.Property == SicherProperty.Propertys && (b.KontextId == 0 || b.KontextId == property.PropertyId) && (b.Berechtigung == Berechtigungen.Ohne || b.Berechtigung == berechtigungen));
+                // A row for the right itself wins. An Ohne row applies only when no such row exists.
+                BerechtigungenTemp temp = allBerechtigungen.Find(b => b.SicherGruppeId == sicherGruppeId && b.Property == SicherProperty.Propertys && (b.KontextId == 0 || b.KontextId == property.PropertyId) && b.Berechtigung == berechtigungen)
+                    ?? allBerechtigungen.Find(b => b.SicherGruppeId == sicherGruppeId && b.Property == SicherProperty.Propertys && (b.KontextId == 0 || b.KontextId == property.PropertyId) && b.Berechtigung == Berechtigungen.Ohne);
                 if (temp != null)
                 {
                     tempValue = temp.Value;
@@ -209,7 +214,9 @@ namespace Evrolor.Common.PersonalAkte
             foreach (Berechtigungen berechtigungen in ((Berechtigungen[])Enum.GetValues(typeof(Berechtigungen))).Select(c => c).ToList().OrderByDescending(d => d).ToList())
             {
                 bool tempValue = false;
-                BerechtigungenTemp temp = allBerechtigungen.Find(b => b.SicherGruppeId == sicherGruppeId && b.Property == SicherProperty.DokumentTyps && (b.KontextId == 0 || b.KontextId == werte.PropertyWerteId) && (b.Berechtigung == Berechtigungen.Ohne || b.Berechtigung == berechtigungen));
+                // A row for the right itself wins. An Ohne row applies only when no such row exists.
+                BerechtigungenTemp temp = allBerechtigungen.Find(b => b.SicherGruppeId == sicherGruppeId && b.Property == SicherProperty.DokumentTyps && (b.KontextId == 0 || b.KontextId == werte.PropertyWerteId) && b.Berechtigung == berechtigungen)
+                    ?? allBerechtigungen.Find(b => b.SicherGruppeId == sicherGruppeId && b.Property == SicherProperty.DokumentTyps && (b.KontextId == 0 || b.KontextId == werte.PropertyWerteId) && b.Berechtigung == Berechtigungen.Ohne);
                 if (temp != null)
                 {
                     tempValue = temp.Value;
