@@ -50,8 +50,8 @@ namespace Evrolor.Common
         }
 
         /// <summary>
-        /// Chooses by OS version, not by bitness: any Windows with major version 6 or higher gets
-        /// "Wow6432Node", older ones get an empty string. Callers test for length 0 to mean no
+        /// Chooses by OS version and bitness: a 64-bit Windows with major version 6 or higher gets
+        /// "Wow6432Node", all others get an empty string. Callers test for length 0 to mean no
         /// redirect node.
         /// </summary>
         public static string GetOSVersionDependentPath()
@@ -59,7 +59,7 @@ namespace Evrolor.Common
             string key = "";
 
             // Check OS Windows version
-            if (System.Environment.OSVersion.Version.Major >= 6)
+            if (System.Environment.OSVersion.Version.Major >= 6 && System.Environment.Is64BitOperatingSystem)
             {
                 key = @"Wow6432Node";
             }
@@ -76,7 +76,7 @@ namespace Evrolor.Common
             string key = "";
 
             // Check OS Windows version
-            if (System.Environment.OSVersion.Version.Major >= 6)
+            if (System.Environment.OSVersion.Version.Major >= 6 && System.Environment.Is64BitOperatingSystem)
             {
                 key = @"\Wow6432Node";
             }
@@ -108,15 +108,15 @@ namespace Evrolor.Common
             RegistryKey registrySubKey = registryBase.OpenSubKey(SubKeyName);
             RegistryKey registrySubKeyWow = registryBase.OpenSubKey(SubKeyWow);
 
-            if (registrySubKey != null && SubKeyWow == null)
+            if (registrySubKey != null && registrySubKeyWow == null)
             {
                 productKey = registrySubKey;
             }
-            else if (registrySubKey == null && SubKeyWow != null)
+            else if (registrySubKey == null && registrySubKeyWow != null)
             {
                 productKey = registrySubKeyWow;
             }
-            else if (registrySubKey != null && SubKeyWow != null)
+            else if (registrySubKey != null && registrySubKeyWow != null)
             {
                 // Windows 7 has Version as "6.1.760.."
                 // That it odd as Vista has Version "6.0.60.."
@@ -331,7 +331,7 @@ namespace Evrolor.Common
             string path = null;
             try
             {
-                // The redirect node depends on the OS version; see GetOSVersionDependentPath.
+                // The redirect node depends on the OS version and bitness; see GetOSVersionDependentPath.
                 string os64or32 = GetOSVersionDependentPath();
                 if (os64or32.Length == 0)
                 {
