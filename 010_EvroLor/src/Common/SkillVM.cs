@@ -165,6 +165,7 @@ namespace Evrolor.Common
             noCategory.Category = new SkillCategory { Name = "nNoCategory1", ID = 0 };
             noCategory.NodeType = NodeTypeSkill.SkillCategory;
             noCategory.Active = true;
+            noCategory.cboYesNo = new List<string> { "Yes", "No" };
             IsVisibiliti = Visibility.Visible;
             noCategory.IsExpanded = true;
             _skills.Add(noCategory);
