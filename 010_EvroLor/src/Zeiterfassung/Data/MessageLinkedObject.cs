@@ -29,8 +29,8 @@ namespace Evrolor.Zeiterfassung.Data
         public long? StampActionID { get; set; }
 
         /// <summary>
-        /// Id written to the database for this link. User and DayIssue both store UserID, the two
-        /// stamp types both store StampActionID, and None stores null.
+        /// Id written to the database for this link. User and DayIssue both store UserID,
+        /// StampAction stores StampActionID, StampIssue stores TimeStampID, and None stores null.
         /// </summary>
         public long? DBID
         {
@@ -45,7 +45,7 @@ namespace Evrolor.Zeiterfassung.Data
                     case MessageLinkedObjectType.StampAction:
                         return StampActionID;
                     case MessageLinkedObjectType.StampIssue:
-                        return StampActionID;
+                        return TimeStampID;
                     default:
                         return null;
                 }
