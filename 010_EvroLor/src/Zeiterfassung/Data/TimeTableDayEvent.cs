@@ -33,11 +33,13 @@ namespace Evrolor.Zeiterfassung.Data {
 		/// <summary>
 		/// Die Klasse für diesen Termin
 		/// </summary>
+		[DataMember]
 		public EventClass Class { get; set; }
 
 		/// <summary>
 		/// Die Soll Zeit für die Absenz, z.B. bei "halber Tag Urlaub"
 		/// </summary>
+		[DataMember]
 		public TimeSpan? SollZeit { get; set; }
 
 		/// <summary>
