@@ -62,7 +62,7 @@ namespace Evrolor.Zeiterfassung.Data
 		/// true, wenn diese Nachricht versandt wurde
 		/// </summary>
 		[DataMember]
-		public bool IsSent => SentDate != null;
+		public bool IsSent { get => SentDate != null; private set { } }
 		/// <summary>
 		/// Datum, wenn diese Nachricht versandt wurde
 		/// </summary>
@@ -72,7 +72,7 @@ namespace Evrolor.Zeiterfassung.Data
 		/// true, wenn diese Nachricht gelesen wurde
 		/// </summary>
 		[DataMember]
-		public bool IsRead => ReadDate != null;
+		public bool IsRead { get => ReadDate != null; private set { } }
 		/// <summary>
 		/// Datum, wenn diese Nachricht gelesen wurde
 		/// </summary>
@@ -82,7 +82,7 @@ namespace Evrolor.Zeiterfassung.Data
 		/// true, wenn diese Nachricht bearbeitet wurde
 		/// </summary>
 		[DataMember]
-		public bool IsActedOn => ActedOnDate != null;
+		public bool IsActedOn { get => ActedOnDate != null; private set { } }
 		/// <summary>
 		/// Datum, wenn diese Nachricht bearbeitet wurde
 		/// </summary>
@@ -92,7 +92,7 @@ namespace Evrolor.Zeiterfassung.Data
 		/// true, wenn diese Nachricht "überholt" wurde
 		/// </summary>
 		[DataMember]
-		public bool IsObsolete => ObsoletionDate != null;
+		public bool IsObsolete { get => ObsoletionDate != null; private set { } }
 		/// <summary>
 		/// Datum, wenn diese Nachricht "überholt" wurde
 		/// </summary>
