@@ -20,9 +20,17 @@ namespace UMWebModul.Controllers
     {
         #region Fields (2)
 
-        private static bool isOKClicked;
+        private bool isOKClicked
+        {
+            get { return Session["isOKClicked"] != null && (bool)Session["isOKClicked"]; }
+            set { Session["isOKClicked"] = value; }
+        }
 
-        private static bool isStellenClicked;
+        private bool isStellenClicked
+        {
+            get { return Session["isStellenClicked"] != null && (bool)Session["isStellenClicked"]; }
+            set { Session["isStellenClicked"] = value; }
+        }
 
         #endregion Fields
 
@@ -1784,7 +1792,7 @@ namespace UMWebModul.Controllers
             if (!mgr.CheckCalendarEntryAction(entry, (string)TempData["entryState"], false, ref resultText, false, false))
             {
                 TempData["msg"] += Resource.MESSAGE_ERROR + "<br/>" + Resource.MESSAGE_NoRightsForThisAction + "<br/>";
-                return true;
+                return false;
             }
 
             EntryCreationWarningLevel wLevel = mgr.TestEntryCreateRights(entry, entry.User, affUsers);
