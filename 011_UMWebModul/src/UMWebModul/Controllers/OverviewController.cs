@@ -65,7 +65,8 @@ namespace UMWebModul.Controllers
                 ViewData["UserList"] = userList.OrderBy(x => x.UserFullName).ToList();
                 // The view starts at the Monday of the current calendar week, for example a
                 // Thursday the 14th gives Monday the 11th.
-                DateTime today = DateTimeUtil.GetMondayDateOfWeek(DateTimeUtil.GetCalendarWeek(DateTime.Now), DateTime.Now.Year);
+                DateTime now = DateTime.Now;
+                DateTime today = DateTimeUtil.GetMondayDateOfWeek(DateTimeUtil.GetCalendarWeek(now), now.AddDays(3 - ((int)now.DayOfWeek + 6) % 7).Year);
 
                 ViewBag.Day = today.Day;
                 ViewBag.Month = today.Month;
@@ -227,7 +228,9 @@ namespace UMWebModul.Controllers
 
                 // Week steps go through the calendar week number and its Monday, so the result is
                 // always a Monday even if the posted day was not.
-                int calendarWeek = DateTimeUtil.GetCalendarWeek(new DateTime(Year, Month, Day)) + 1;
+                DateTime shownDate = new DateTime(Year, Month, Day);
+                Year = shownDate.AddDays(3 - ((int)shownDate.DayOfWeek + 6) % 7).Year;
+                int calendarWeek = DateTimeUtil.GetCalendarWeek(shownDate) + 1;
 
                 // After week 53 the count restarts at week 1 of the next year. If that Monday
                 // still falls in the old year, the week counter moves to week 2.
@@ -270,13 +273,15 @@ namespace UMWebModul.Controllers
                 int Month = Convert.ToInt32(collection["monthID"]);
                 int Year = Convert.ToInt32(collection["yearID"]);
 
-                int calendarWeek = DateTimeUtil.GetCalendarWeek(new DateTime(Year, Month, Day)) - 1;
+                DateTime shownDate = new DateTime(Year, Month, Day);
+                Year = shownDate.AddDays(3 - ((int)shownDate.DayOfWeek + 6) % 7).Year;
+                int calendarWeek = DateTimeUtil.GetCalendarWeek(shownDate) - 1;
 
-                // Going back from week 1 continues with week 52 of the previous year.
+                // Going back from week 1 continues with the last week of the previous year.
                 if (calendarWeek < 1)
                 {
-                    calendarWeek = 52;
                     Year -= 1;
+                    calendarWeek = DateTimeUtil.GetCalendarWeek(new DateTime(Year, 12, 28));
                 }
 
                 DateTime nextWeek = DateTimeUtil.GetMondayDateOfWeek(calendarWeek, Year);
