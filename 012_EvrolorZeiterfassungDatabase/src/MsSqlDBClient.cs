@@ -932,7 +932,7 @@ WHERE
 ([TimeTable].[timeStamp] BETWEEN ((
     SELECT TOP (1) [fse].[timeStamp]
     FROM [TimeTable] AS [fse]
-    WHERE ([fse].[timeStamp] >= @startTime) AND ([fse].[isStart] = 1) AND ([fse].[timeTableTypeID] = 0) AND ([fse].[isDeleted] = 0)
+    WHERE ([fse].[timeStamp] >= @startTime) AND ([fse].[isStart] = 1) AND ([fse].[timeTableTypeID] = 0) AND ([fse].[isDeleted] = 0) AND ([fse].[userID] = @userID)
     ORDER BY [fse].[timeStamp]
     )) AND ((
     SELECT TOP (1) [lee].[timeStamp]
@@ -940,9 +940,9 @@ WHERE
     WHERE (((
         SELECT TOP (1) [cse].[timeStamp]
         FROM [TimeTable] AS [cse]
-        WHERE ([cse].[timeStamp] <= [lee].[timeStamp]) AND ([cse].[isStart] = 1) AND ([cse].[timeTableTypeID] = 0) AND ([cse].[isDeleted] = 0)
+        WHERE ([cse].[timeStamp] <= [lee].[timeStamp]) AND ([cse].[isStart] = 1) AND ([cse].[timeTableTypeID] = 0) AND ([cse].[isDeleted] = 0) AND ([cse].[userID] = @userID)
         ORDER BY [cse].[timeStamp] DESC
-        )) <= @endTime) AND ([lee].[isStart] = 0) AND ([lee].[timeTableTypeID] = 0) AND ([lee].[isDeleted] = 0)
+        )) <= @endTime) AND ([lee].[isStart] = 0) AND ([lee].[timeTableTypeID] = 0) AND ([lee].[isDeleted] = 0) AND ([lee].[userID] = @userID)
     ORDER BY [lee].[timeStamp] DESC
     ))) AND  ([TimeTable].[isDeleted] = 0) AND userID = @userID ORDER BY timeStamp";
 
@@ -1125,10 +1125,9 @@ WHERE
                 command.Parameters.Add(new SqlParameter("isVisible", SqlDbType.Bit) { Value = timeStampType.IsVisible });
                 command.Parameters.Add(new SqlParameter("isCustom", SqlDbType.Bit) { Value = timeStampType.IsCustom });
                 command.Parameters.Add(new SqlParameter("timeTableType", SqlDbType.NVarChar, 100) { Value = timeStampType.Name });
-                // Both colours must have a value. A null Value is not sent as NULL, and SqlClient
-                // then reports the parameter as not supplied.
-                command.Parameters.Add(new SqlParameter("foreColor", SqlDbType.Int) { Value = timeStampType.ForeColor });
-                command.Parameters.Add(new SqlParameter("backColor", SqlDbType.Int) { Value = timeStampType.BackColor });
+                // A null colour goes through SqlUtil.ConvertToDbNull and is stored as NULL.
+                command.Parameters.Add(new SqlParameter("foreColor", SqlDbType.Int) { Value = SqlUtil.ConvertToDbNull(timeStampType.ForeColor) });
+                command.Parameters.Add(new SqlParameter("backColor", SqlDbType.Int) { Value = SqlUtil.ConvertToDbNull(timeStampType.BackColor) });
                 command.Prepare();
 
                 try
@@ -1168,8 +1167,8 @@ WHERE
                 command.Parameters.Add(new SqlParameter("isVisible", SqlDbType.Bit) { Value = timeStampType.IsVisible });
                 command.Parameters.Add(new SqlParameter("isCustom", SqlDbType.Bit) { Value = timeStampType.IsCustom });
                 command.Parameters.Add(new SqlParameter("timeTableType", SqlDbType.NVarChar, 100) { Value = timeStampType.Name });
-                command.Parameters.Add(new SqlParameter("foreColor", SqlDbType.Int) { Value = timeStampType.ForeColor });
-                command.Parameters.Add(new SqlParameter("backColor", SqlDbType.Int) { Value = timeStampType.BackColor });
+                command.Parameters.Add(new SqlParameter("foreColor", SqlDbType.Int) { Value = SqlUtil.ConvertToDbNull(timeStampType.ForeColor) });
+                command.Parameters.Add(new SqlParameter("backColor", SqlDbType.Int) { Value = SqlUtil.ConvertToDbNull(timeStampType.BackColor) });
                 command.Parameters.Add(new SqlParameter("typeID", SqlDbType.Int) { Value = timeStampType.ID });
                 command.Prepare();
 
@@ -1253,15 +1252,15 @@ WHERE
                 SqlCommand command = new SqlCommand(query, conn);
                 command.CommandTimeout = MyCommandTimeout;
                 // For projects, isAbsence, isOutOfOffice and isCustom are nullable and go through
-                // SqlUtil.ConvertToDbNull. The colours must have a value, as in InsertTimeType.
+                // SqlUtil.ConvertToDbNull, as do the colours.
                 command.Parameters.Add(new SqlParameter("isAbsence", SqlDbType.Bit) { Value = SqlUtil.ConvertToDbNull(timeStampProject.IsAbsence) });
                 command.Parameters.Add(new SqlParameter("isOutOfOffice", SqlDbType.Bit) { Value = SqlUtil.ConvertToDbNull(timeStampProject.IsOutOfOffice) });
                 command.Parameters.Add(new SqlParameter("isEnabled", SqlDbType.Bit) { Value = timeStampProject.IsEnabled });
                 command.Parameters.Add(new SqlParameter("isVisible", SqlDbType.Bit) { Value = timeStampProject.IsVisible });
                 command.Parameters.Add(new SqlParameter("isCustom", SqlDbType.Bit) { Value = SqlUtil.ConvertToDbNull(timeStampProject.IsCustom) });
                 command.Parameters.Add(new SqlParameter("timeTableProject", SqlDbType.NVarChar, 100) { Value = timeStampProject.Name });
-                command.Parameters.Add(new SqlParameter("foreColor", SqlDbType.Int) { Value = timeStampProject.ForeColor });
-                command.Parameters.Add(new SqlParameter("backColor", SqlDbType.Int) { Value = timeStampProject.BackColor });
+                command.Parameters.Add(new SqlParameter("foreColor", SqlDbType.Int) { Value = SqlUtil.ConvertToDbNull(timeStampProject.ForeColor) });
+                command.Parameters.Add(new SqlParameter("backColor", SqlDbType.Int) { Value = SqlUtil.ConvertToDbNull(timeStampProject.BackColor) });
                 command.Prepare();
 
                 try
@@ -1301,8 +1300,8 @@ WHERE
                 command.Parameters.Add(new SqlParameter("isVisible", SqlDbType.Bit) { Value = timeStampProject.IsVisible });
                 command.Parameters.Add(new SqlParameter("isCustom", SqlDbType.Bit) { Value = SqlUtil.ConvertToDbNull(timeStampProject.IsCustom) });
                 command.Parameters.Add(new SqlParameter("timeTableProject", SqlDbType.NVarChar, 100) { Value = timeStampProject.Name });
-                command.Parameters.Add(new SqlParameter("foreColor", SqlDbType.Int) { Value = timeStampProject.ForeColor });
-                command.Parameters.Add(new SqlParameter("backColor", SqlDbType.Int) { Value = timeStampProject.BackColor });
+                command.Parameters.Add(new SqlParameter("foreColor", SqlDbType.Int) { Value = SqlUtil.ConvertToDbNull(timeStampProject.ForeColor) });
+                command.Parameters.Add(new SqlParameter("backColor", SqlDbType.Int) { Value = SqlUtil.ConvertToDbNull(timeStampProject.BackColor) });
                 command.Parameters.Add(new SqlParameter("projectID", SqlDbType.Int) { Value = timeStampProject.ID });
                 command.Prepare();
 
@@ -1428,13 +1427,14 @@ WHERE
                 {
                     conn.Open();
 
-                    // The query and its parameters are identical to those of
-                    // GetLastStartProjektStamp, so both methods return the same ID for a user.
-                    const string query = @"SELECT TOP 1 TimeTable.timestampID FROM TimeTable INNER JOIN TimeTableUserState AS ttt ON TimeTable.projectID = ttt.runningProject AND ttt.userID = TimeTable.userID WHERE TimeTable.isDeleted = 0 AND TimeTable.userID = @userID ORDER BY timeStamp DESC";
+                    // The query is that of GetLastStartProjektStamp, limited to stamps at or
+                    // before the given time.
+                    const string query = @"SELECT TOP 1 TimeTable.timestampID FROM TimeTable INNER JOIN TimeTableUserState AS ttt ON TimeTable.projectID = ttt.runningProject AND ttt.userID = TimeTable.userID WHERE TimeTable.isDeleted = 0 AND TimeTable.userID = @userID AND TimeTable.timeStamp <= @datetime ORDER BY timeStamp DESC";
 
                     SqlCommand command = new SqlCommand(query, conn);
                     command.CommandTimeout = MyCommandTimeout;
                     command.Parameters.Add(new SqlParameter("userID", SqlDbType.BigInt) { Value = userId });
+                    command.Parameters.Add(new SqlParameter("datetime", SqlDbType.DateTimeOffset, 7) { Value = new DateTimeOffset(datetime) });
 
                     SqlDataReader dr = command.ExecuteReader();
                     if (dr.Read())
