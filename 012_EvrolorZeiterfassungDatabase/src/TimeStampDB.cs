@@ -491,8 +491,8 @@ INNER JOIN [TimeTableProject] AS ttp ON [TimeTable].[projectID] = ttp.[timeTable
                             ActionDecidedDateTime = dr["actionDecidedDateTime"] as DateTimeOffset?,
                             TimeTableEntryID = (long)dr["timestampID"],
                             TargetUserID = (long)dr["targetUserID"],
-                            OldEntryValue = dr["actionDateTime"] as DateTimeOffset?,
-                            NewEntryValue = dr["actionDateTime"] as DateTimeOffset?,
+                            OldEntryValue = dr["timestampOldValue"] as DateTimeOffset?,
+                            NewEntryValue = dr["timestampNewValue"] as DateTimeOffset?,
                             SourceApplicationInfo = (dr["sourceApplication"] != DBNull.Value) ? (string)dr["sourceApplication"] : null,
                             SourceIpaddress = (dr["sourceIpAddress"] != DBNull.Value) ? (string)dr["sourceIpAddress"] : null,
                             SourceDeviceName = (dr["sourceDeviceName"] != DBNull.Value) ? (string)dr["sourceDeviceName"] : null,
@@ -695,12 +695,12 @@ INNER JOIN [TimeTableProject] AS ttp ON [TimeTable].[projectID] = ttp.[timeTable
                 // A null old or new value is stored as NULL through ConvertToDbNull.
                 cmd.Parameters.Add(new SqlParameter("oldValue", System.Data.SqlDbType.DateTimeOffset, 7) { Value = SqlUtil.ConvertToDbNull(timeTableAction.OldEntryValue) });
                 cmd.Parameters.Add(new SqlParameter("newValue", System.Data.SqlDbType.DateTimeOffset, 7) { Value = SqlUtil.ConvertToDbNull(timeTableAction.NewEntryValue) });
-                cmd.Parameters.Add(new SqlParameter("sourceApplication", System.Data.SqlDbType.NVarChar, 256) { Value = timeTableAction.SourceApplicationInfo });
+                cmd.Parameters.Add(new SqlParameter("sourceApplication", System.Data.SqlDbType.NVarChar, 256) { Value = (object)timeTableAction.SourceApplicationInfo ?? DBNull.Value });
                 // The numeric source IP is always written as 0; the address itself goes into
                 // sourceIpAddress.
                 cmd.Parameters.Add(new SqlParameter("sourceIp", System.Data.SqlDbType.BigInt) { Value = 0 });
-                cmd.Parameters.Add(new SqlParameter("sourceIpAddress", System.Data.SqlDbType.NVarChar) { Value = timeTableAction.SourceIpaddress });
-                cmd.Parameters.Add(new SqlParameter("sourceDeviceName", System.Data.SqlDbType.NVarChar) { Value = timeTableAction.SourceDeviceName });
+                cmd.Parameters.Add(new SqlParameter("sourceIpAddress", System.Data.SqlDbType.NVarChar) { Value = (object)timeTableAction.SourceIpaddress ?? DBNull.Value });
+                cmd.Parameters.Add(new SqlParameter("sourceDeviceName", System.Data.SqlDbType.NVarChar) { Value = (object)timeTableAction.SourceDeviceName ?? DBNull.Value });
                 // The device type is stored as its enum name, not its number.
                 cmd.Parameters.Add(new SqlParameter("sourceGeretTyp", System.Data.SqlDbType.NVarChar) { Value = timeTableAction.SourceGeretTyp.ToString() });
                 cmd.Parameters.Add(new SqlParameter("comment", System.Data.SqlDbType.NVarChar, 1024) { Value = timeTableAction.Comment ?? string.Empty });
