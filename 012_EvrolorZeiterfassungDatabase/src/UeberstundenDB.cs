@@ -2869,8 +2869,8 @@ ORDER BY [date] ASC";
                 long t = stand.Ticks;
                 command.Parameters.Add("@KONTOSTAND", SqlDbType.BigInt).Value = t;
                 command.Parameters.Add("@ID", SqlDbType.BigInt).Value = kontostandId;
-                // A null comment is passed as a null parameter value, not as DBNull.
-                command.Parameters.Add("@KOMMENTAR", SqlDbType.NVarChar).Value = kommentar;
+                // A null comment is stored as an empty string; the column does not allow NULL.
+                command.Parameters.Add("@KOMMENTAR", SqlDbType.NVarChar).Value = kommentar ?? "";
                 // Tracking Zwai für Update
                 AddTrackingDataUpdate(command);
 
@@ -2913,7 +2913,7 @@ ORDER BY [date] ASC";
                 TimeSpan stand = TimeSpan.FromHours(newStand);
                 long t = stand.Ticks;
                 command.Parameters.Add("@KONTOSTAND", SqlDbType.BigInt).Value = t;
-                command.Parameters.Add("@KOMMENTAR", SqlDbType.NVarChar).Value = kommentar;
+                command.Parameters.Add("@KOMMENTAR", SqlDbType.NVarChar).Value = kommentar ?? "";
                 // Tracking Zwai für Insert
                 AddTrackingDataInsert(command, null);
 
@@ -2991,7 +2991,7 @@ ORDER BY [date] ASC";
             // One user lookup per row. For lists over all employees this repeats for every entry
             // of the same user.
             entry.User = MitarbeiterDB.GetUser(entry.UserID, false, false, false, false);
-            entry.Comment = (string)reader["comment"];
+            entry.Comment = reader["comment"] as string;
 
             entry.IstOverTimeCustom = (bool)reader["isOverTimeCustom"];
 
