@@ -158,17 +158,18 @@ namespace Evrolor.Zeiterfassung.Database
                         }
                         else if (name_DE != null)
                         {
-                            zeittyp.Bezeichnung = name_DE;
+                            zeittyp.Bezeichnung = name_EN;
                         }
                         else
                         {
                             zeittyp.Bezeichnung = name_EN;
                         }
 
-                        // wawiID is read for every row, so a NULL makes the cast throw. The
+                        // wawiID is read only when it is not NULL; otherwise it keeps its default. The
                         // unchecked conversion maps a negative value such as -1 to
                         // 18446744073709551615.
-                        zeittyp.WawiId = (ulong)(long)reader["wawiID"];
+                        if (reader["wawiID"] != DBNull.Value)
+                            zeittyp.WawiId = (ulong)(long)reader["wawiID"];
                     }
                 }
                 else
