@@ -457,8 +457,8 @@ namespace Evrolor.Zeiterfassung.Database
         }
 
         /// <summary>
-        /// Inserts the booking and commits it first. The APPROVAL change row is written afterwards
-        /// on a separate connection, outside the transaction. Until that row exists, the select
+        /// Inserts the booking and its APPROVAL change row in one transaction and commits both
+        /// together. Until that row exists, the select
         /// statement cannot find the booking.
         /// </summary>
         public static void CreateZuschlagSaldoUMEntry(CalendarEntry entry)
@@ -488,11 +488,18 @@ namespace Evrolor.Zeiterfassung.Database
                             // ExecuteScalar returns the SCOPE_IDENTITY value as a decimal, which
                             // is converted to Int64 here.
                             entryID = Convert.ToInt64(cmd.ExecuteScalar());
-                            trans.Commit();
 
-                            // This call runs after Commit. If it throws, the catch below reaches
-                            // Rollback on a transaction that has already been committed.
-                            CreateCalendarEntryChangeSaldoEntry(entryID);
+                            // The APPROVAL change row is written in the same transaction, so the
+                            // booking and its change row are committed or rolled back together.
+                            cmd.Parameters.Clear();
+                            cmd.CommandText = SQL_INSERT_ZUSCHLAG_SALDO_UM_ENTRY_CHANGETABLE;
+                            cmd.Parameters.Add("@CALENDAR_ENTRY_ID", SqlDbType.BigInt).Value = entryID;
+                            cmd.Parameters.Add("@CHANGE_DATE_TIME", SqlDbType.DateTime).Value = DateTime.Now;
+                            cmd.Parameters.Add("@CALENDAR_ENTRY_CHANGE_TYPE_ID", SqlDbType.VarChar).Value = "APPROVAL"; // CalendarEntryChangeType ENUM('REQUEST','CANCELATION','APPROVAL')
+                            cmd.Parameters.Add("@CHANGE_GUID", SqlDbType.NVarChar).Value = "System: automatische Umbuchung v. Zuschlaegen";
+                            cmd.ExecuteNonQuery();
+
+                            trans.Commit();
                         }
                         catch (Exception exc) {
                             trans.Rollback();
