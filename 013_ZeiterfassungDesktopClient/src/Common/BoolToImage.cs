@@ -18,9 +18,27 @@ namespace Zeiterfassung.DesktopClient.Common
                 return null;
 
             if ((bool)value)
-                return TrueImage;
+                return ToImageSource(TrueImage);
             else
-                return FalseImage;
+                return ToImageSource(FalseImage);
+        }
+
+        private static ImageSource ToImageSource(System.Drawing.Image image)
+        {
+            if (image == null)
+                return null;
+            using (var stream = new System.IO.MemoryStream())
+            {
+                image.Save(stream, System.Drawing.Imaging.ImageFormat.Png);
+                stream.Position = 0;
+                var bitmap = new System.Windows.Media.Imaging.BitmapImage();
+                bitmap.BeginInit();
+                bitmap.CacheOption = System.Windows.Media.Imaging.BitmapCacheOption.OnLoad;
+                bitmap.StreamSource = stream;
+                bitmap.EndInit();
+                bitmap.Freeze();
+                return bitmap;
+            }
         }
 
 
