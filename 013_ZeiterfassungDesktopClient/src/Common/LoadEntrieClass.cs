@@ -138,7 +138,7 @@ namespace Zeiterfassung.DesktopClient.Common
       // The cached error range must never begin before the employee's effective activation date.
       // Only the in-memory settings are changed here; they are saved further down only when the
       // range grows.
-      if (_Settings.StartDate < mitarebeitefirstDateTo)
+      if (_Settings.StartDate.Year != 1900 && _Settings.StartDate < mitarebeitefirstDateTo)
       {
         _Settings.StartDate = mitarebeitefirstDateTo.Date;
       }
