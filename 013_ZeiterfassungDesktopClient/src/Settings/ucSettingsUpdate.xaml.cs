@@ -85,12 +85,12 @@ namespace Zeiterfassung.DesktopClient.Settings
 
                 if (System.IO.File.Exists(setupPath))
                 {
-                    // The Version constructor throws if ProductVersion is null or not a dotted
-                    // number, and nothing here catches it, so an unusual installer in the share
-                    // stops the rest of this handler.
-                    Version version = new Version(System.Diagnostics.FileVersionInfo.GetVersionInfo(setupPath).ProductVersion);
+                    // If ProductVersion is null or not a dotted number, no network version is
+                    // shown and the rest of this handler still runs.
+                    Version version;
 
-                    this.txtNetworkVersion.Text = version.ToString() + ".0";
+                    if (Version.TryParse(System.Diagnostics.FileVersionInfo.GetVersionInfo(setupPath).ProductVersion, out version))
+                        this.txtNetworkVersion.Text = version.ToString() + ".0";
                 }
             }
 
