@@ -185,5 +185,12 @@ namespace Zeiterfassung.DesktopClient
         {
             this.Close();
         }
+
+        protected override void OnClosed(EventArgs e)
+        {
+            timer.Stop();
+            App.Current.MainWindow.Closing -= MainWindow_Closing;
+            base.OnClosed(e);
+        }
     }
 }
