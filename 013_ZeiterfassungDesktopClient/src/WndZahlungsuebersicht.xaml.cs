@@ -110,8 +110,10 @@ namespace Zeiterfassung.DesktopClient
             btnNewOvertimeEntry.IsEnabled = true;
 
 
-            // This reads AusgewaehlterMitarbeiter.ID, so an employee must be selected. From the
-            // selection handler, an exception here is only logged.
+            // Without a selected employee the edit right is not read and the buttons keep the
+            // states set above. From the selection handler, an exception here is only logged.
+            if (this.AusgewaehlterMitarbeiter == null)
+                return;
             this.loggedUserMayEditUserZahlungs = SingletonBusinessFacade.Instance.LoggedUserMayEditUserZahlungs(this.AusgewaehlterMitarbeiter.ID);
             this.btnNewOvertimeEntry.IsEnabled = this.loggedUserMayEditUserZahlungs;
 
@@ -203,7 +205,7 @@ namespace Zeiterfassung.DesktopClient
         }
 
         /// <summary>
-        /// SetButtons runs first and needs a selected employee; it also unchecks both filter boxes.
+        /// SetButtons runs first; it also unchecks both filter boxes.
         /// </summary>
         private void ResetSearch()
         {
@@ -318,8 +320,8 @@ namespace Zeiterfassung.DesktopClient
                 // The old arrow is removed from the previous header before the sort is replaced.
                 // Otherwise adorners pile up on earlier columns.
                 AdornerLayer.GetAdornerLayer(listViewSortCol).Remove(listViewSortAdorner);
-                lstGezahltUndAbgefeiert.Items.SortDescriptions.Clear();
             }
+            lstGezahltUndAbgefeiert.Items.SortDescriptions.Clear();
 
             ListSortDirection newDir = ListSortDirection.Ascending;
             // Clicking the same header again flips ascending to descending and back. A different
