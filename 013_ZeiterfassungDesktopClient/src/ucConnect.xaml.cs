@@ -172,7 +172,9 @@ namespace Zeiterfassung.DesktopClient
 
         private void bgSearchSqlServer_RunWorkerCompleted(object sender, RunWorkerCompletedEventArgs e)
         {
-            if (e.Result != null)
+            if (e.Error != null)
+                AppLogManager.Error(e.Error);
+            else if (e.Result != null)
                 comboSqlServer.ItemsSource = (string[])e.Result;
             // Clears the wait cursor set in comboSqlServer_PreviewMouseLeftButtonDown. The
             // dropdown opens even when no result came back.
@@ -230,9 +232,21 @@ namespace Zeiterfassung.DesktopClient
 
             // The Databases schema collection lists every catalog that these credentials can see.
             // The connection is needed only for this call.
-            DataTable dtDbTable = conn.GetSchema("Databases");
-
-            conn.Close();
+            DataTable dtDbTable;
+            try
+            {
+                dtDbTable = conn.GetSchema("Databases");
+            }
+            catch (Exception)
+            {
+                Mouse.OverrideCursor = null;
+                MessageBox.Show(mainWindow.GetResourceString("MsgConnectionFail"));
+                return;
+            }
+            finally
+            {
+                conn.Close();
+            }
 
             List<string> dbNames = new List<string>();
 
