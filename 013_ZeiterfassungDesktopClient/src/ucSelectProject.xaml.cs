@@ -55,8 +55,8 @@ namespace Zeiterfassung.DesktopClient
                 }
             }
 
-            // If both queries threw, projects is still null here and this call throws.
-            projects = projects.OrderBy(p => p.Name).ToList();
+            // If both queries threw, projects is still null here and an empty list is shown.
+            projects = (projects ?? new List<TimeTableProject>()).OrderBy(p => p.Name).ToList();
 
             foreach (TimeTableProject project in projects)
             {
@@ -112,6 +112,7 @@ namespace Zeiterfassung.DesktopClient
         private void btnSkip_Click(object sender, RoutedEventArgs e)
         {
             // Skip
+            mainWindow.panelSelectType.currentCustomer = currentCustomer;
             mainWindow.panelSelectType.currentProject = null;
             mainWindow.ShowPanel(mainWindow.panelSelectType);
         }
