@@ -65,8 +65,8 @@ namespace Zeiterfassung.DesktopClient
                 }
             }
 
-            // If both queries threw, types is still null here and this call throws.
-            types = types.OrderBy(t => t.Name).ToList();
+            // If both queries threw, types is still null here and is treated as an empty list.
+            types = (types ?? new List<TimeTableType>()).OrderBy(t => t.Name).ToList();
 
             foreach (TimeTableType type in types)
             {
