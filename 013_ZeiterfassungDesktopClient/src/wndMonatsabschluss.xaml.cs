@@ -303,9 +303,9 @@ namespace Zeiterfassung.DesktopClient
                 tbheader.Margin = new Thickness(10, 0, 0, 5);
                 pan.Children.Add(tb);
                 TimePicker tp = new TimePicker();
-                // The picker is loaded with TotalMinutes, but GetZuschlag converts its value back
+                // The picker is loaded with TotalHours, and GetZuschlag converts its value back
                 // with TimeSpan.FromHours.
-                tp.Value = item.Value.TotalMinutes;
+                tp.Value = item.Value.TotalHours;
                 tp.isDaysControl = false;
                 tp.Tag = item.Key;
                 tp.Height = 18;
