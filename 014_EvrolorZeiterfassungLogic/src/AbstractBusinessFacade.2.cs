@@ -336,17 +336,16 @@ namespace Evrolor.Zeiterfassung.Logic
 
         /// <summary>
         /// Records check-in at the SQL server time, then applies the net-time start correction, or
-        /// refuses check-ins after the net-time end. The stamp is inserted before the check, so a
-        /// refused check-in has already written its record when the exception is thrown.
+        /// refuses check-ins after the net-time end. The check runs before the stamp is inserted,
+        /// so a refused check-in writes no record.
         /// </summary>
         public void StartWorkDay(LoginInfo session)
         {
             DateTimeOffset TimeStamp = GetCurrentSQLTime();
 
-            long? createdID = SetCheckInTimeStamp(session, TimeStamp);
-
             if (NettoZeitKorrektur.IstTimeStampNachNettoZeit(session.LoggedUser, TimeStamp) == false)
             {
+                long? createdID = SetCheckInTimeStamp(session, TimeStamp);
                 NettoZeitKorrektur.IsCalculateToNettoZeit(session, NettoZeitKorrekturTyp.Start, createdID);
             }
             else
@@ -500,8 +499,12 @@ namespace Evrolor.Zeiterfassung.Logic
             //Tag ermitteln
             WorkWeekDay workWeekDay = ArbeitszeitDefinition.TransformToWorkWeekDay(TimeTableEntryStart.TimeStamp.DayOfWeek);
 
-            // If the weekday has no entry, Find returns a default pair with value 0, so any work
-            // then exceeds the limit.
+            // If the weekday has no entry, there is no limit for that day and nothing is checked.
+            if (!MaxArbeitsZeitKeyPair.Any(m => m.Key == workWeekDay))
+            {
+                return;
+            }
+
             KeyValuePair<WorkWeekDay, double> DayValuePair = MaxArbeitsZeitKeyPair.Find(m => m.Key == workWeekDay);
 
             TimeSpan MaxTimeSpanDay = TimeSpan.FromHours(DayValuePair.Value);
