@@ -142,11 +142,14 @@ namespace Evrolor.Zeiterfassung.Logic
 				if (nettoZeitVonBisZeitVerfuegbar == false)
 					return timeStamp;
 
-				// A night shift, for example start 22.0 and end 6.0, moves the end to 06:00 on the
-				// next day, so the window runs from today 22:00 to tomorrow 06:00.
+				// A night shift, for example start 22.0 and end 6.0, runs from 22:00 to 06:00 on the
+				// next day; a booking before 06:00 belongs to the shift begun the previous evening.
 				if (temneVon > temneBis)
 				{
-					dtBis = dtBis.AddDays(1);
+					if (timeStamp < dtBis)
+						dtVon = dtVon.AddDays(-1);
+					else
+						dtBis = dtBis.AddDays(1);
 				}
 				// A booking before the window start is dropped completely. The most recent project
 				// start stamp is removed as a net-time correction, and null is returned so the
@@ -276,7 +279,7 @@ namespace Evrolor.Zeiterfassung.Logic
         }
         /// <summary>
         /// Builds the same window as GetNettoZeit_VonBis, night-shift shift included, and reports
-        /// true only when the stamp is both after the window end and before the window start.
+        /// true only when the stamp is after the window end.
         /// </summary>
         public static bool IstTimeStampNachNettoZeit(User user, DateTimeOffset timeStamp)
         {
@@ -397,7 +400,7 @@ namespace Evrolor.Zeiterfassung.Logic
 					{
 						dtBis = dtBis.AddDays(1);
 					}
-					if (timeStamp > dtBis && timeStamp < dtVon)
+					if (timeStamp > dtBis)
 						returnValue = true;
 				}
 			}
@@ -752,9 +755,12 @@ namespace Evrolor.Zeiterfassung.Logic
                         // Special case für nachtschichten
                         if (temneVon > temneBis)
                         {
-                            // Without moving the end to the next day, every stamp after midnight
-                            // would count as later than the end and be rejected.
-                            dtBis = dtBis.AddDays(1);
+                            // A stamp before the end belongs to the shift begun the previous
+                            // evening; otherwise the end moves to the next day.
+                            if (stamp.TimeStamp < dtBis)
+                                dtVon = dtVon.AddDays(-1);
+                            else
+                                dtBis = dtBis.AddDays(1);
 
                             returnValue = true;
                         }
@@ -853,7 +859,9 @@ namespace Evrolor.Zeiterfassung.Logic
                         {
                             stats.TodayActualWorkTime = TimeSpan.Zero;
                         }
-                        else
+                        // Only a running check-in counts on after the window end; after a
+                        // check-out nothing is removed.
+                        else if (lastTimeStamp.IsStart)
                         {
                             // The last stamp came before the window end, so only the time after
                             // the end is removed. For example, with the end at 16:00 and now
@@ -1035,6 +1043,15 @@ namespace Evrolor.Zeiterfassung.Logic
                         }
                         else if (actionTyp == NettoZeitKorrekturTyp.BisKorrektur)
                         {
+                            // A night shift runs from the start to the end on the next day; a
+                            // stamp before the end belongs to the shift begun the previous evening.
+                            if (temneVon > temneBis)
+                            {
+                                if (locStamp.TimeStamp < dtBis)
+                                    dtVon = dtVon.AddDays(-1);
+                                else
+                                    dtBis = dtBis.AddDays(1);
+                            }
                             // A clock-out after the window end is moved back to the end if the
                             // matching clock-in came before the end. If the clock-in was also
                             // after the end, the whole pair lay outside the window and both stamps
