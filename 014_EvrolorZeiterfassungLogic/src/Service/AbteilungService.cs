@@ -136,7 +136,7 @@ namespace Evrolor.Zeiterfassung.Logic.Service
             result.Add(abtRoot);
 
             // Children are found through DirectChildren; orgUnitsTree is only passed along.
-            return AddKinderabteilungen2List(result, abtRoot.HierarchischeBezeichnung, outree, orgUnitsTree);
+            return AddKinderabteilungen2List(result, abtRoot.HierarchischeBezeichnung, outree, orgUnitsTree, appVisible);
         }
 
        
@@ -155,7 +155,7 @@ namespace Evrolor.Zeiterfassung.Logic.Service
         /// Adds the same list it is given in pre-order and returns it. Names are built with ':',
         /// for example "Root:Sales:North".
         /// </summary>
-        private static List<Data.Abteilung> AddKinderabteilungen2List(List<Data.Abteilung> result, string parentHierarchischebezeichnung, Data.TreeOrganisationalUnit abtTree, List<Data.TreeOrganisationalUnit> orgUnitsTree)
+        private static List<Data.Abteilung> AddKinderabteilungen2List(List<Data.Abteilung> result, string parentHierarchischebezeichnung, Data.TreeOrganisationalUnit abtTree, List<Data.TreeOrganisationalUnit> orgUnitsTree, int appVisible)
         {
             // Kinderabteilungen
             foreach (Data.TreeOrganisationalUnit orgUnitCh in abtTree.DirectChildren)
@@ -170,12 +170,12 @@ namespace Evrolor.Zeiterfassung.Logic.Service
                 abtChild.HierarchischeBezeichnung = parentHierarchischebezeichnung + ":" + abtChild.Bezeichnung;
 
                 //Mitarbeiter 
-                MitarbeiterService.MitarbeiterNachladen(abtChild, true);
+                MitarbeiterService.MitarbeiterNachladen(abtChild, true, appVisible);
 
                 // Einfügen
                 result.Add(abtChild);
 
-                result = AddKinderabteilungen2List(result, abtChild.HierarchischeBezeichnung, orgUnitCh, orgUnitsTree);
+                result = AddKinderabteilungen2List(result, abtChild.HierarchischeBezeichnung, orgUnitCh, orgUnitsTree, appVisible);
             }
 
             return result;
