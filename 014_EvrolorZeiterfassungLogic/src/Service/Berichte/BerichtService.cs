@@ -490,9 +490,8 @@ namespace Evrolor.Zeiterfassung.Logic.Service.Berichte
                         }
                     }
 
-                    // Each slot of the arrays matches one selected element. x advances only when a
-                    // slot is filled, so slots of unmatched elements end up null at the end of the
-                    // arrays.
+                    // Each slot of the arrays matches one selected element. x advances for every
+                    // element, so slots of unmatched elements stay null at their own position.
                     int size = bOpt.AnAbwesenheiten.Count;
                     bAAData.Names = new string[size];
                     bAAData.Types = new string[size];
@@ -536,9 +535,12 @@ namespace Evrolor.Zeiterfassung.Logic.Service.Berichte
                             x++;
                             
                         } else {
+                            // The heading is the element's name, also where this row leaves the
+                            // slot unfilled.
+                            bAAData.Names[x] = element.Name;
                             // Every calendar entry type whose AbsName equals the element name
-                            // takes its own slot and adds to the same month total. Two types
-                            // sharing one name therefore use two slots.
+                            // adds to the element's slot and to the same month total. Two types
+                            // sharing one name therefore share one slot.
                             if (element.IsAnwAbwType) {
                                 decimal addDec = decimal.Zero;
                                 foreach (CalendarEntryType entryType in entryTypeList.ToList()) {
@@ -555,7 +557,7 @@ namespace Evrolor.Zeiterfassung.Logic.Service.Berichte
                                             bAAData.Types[x] = "System.Decimal";
 
                                             if (mayViewEntries) {
-                                                bAAData.Values[x] = absenceCount;
+                                                bAAData.Values[x] = (bAAData.Values[x] == null ? decimal.Zero : (decimal)bAAData.Values[x]) + absenceCount;
                                                 addDec += absenceCount;
                                             } else {
                                                 // A hidden employee shows zero and adds nothing to
@@ -567,7 +569,6 @@ namespace Evrolor.Zeiterfassung.Logic.Service.Berichte
                                         // The total is written back even without permission. It
                                         // then keeps the earlier sum unchanged.
                                         dataSummenDic[element.Name] = addDec;
-                                        x++;
                                     }
                                 }
                             } else if (element.IsCustomAttribute) {
@@ -599,7 +600,6 @@ namespace Evrolor.Zeiterfassung.Logic.Service.Berichte
                                                     bAAData.Values[x] = "";
                                                 }
 
-                                                x++;
                                                 attrOfUserFound = true;
                                                 break;
                                             }
@@ -610,6 +610,7 @@ namespace Evrolor.Zeiterfassung.Logic.Service.Berichte
                                     }
                                 }
                             }
+                            x++;
                         }
                     }
                     
@@ -627,8 +628,7 @@ namespace Evrolor.Zeiterfassung.Logic.Service.Berichte
 
                 int y = 0;
                 // y advances for every element, so a total lands at the element's position in the
-                // selection. For an employee row, x skips elements it could not fill, so the two
-                // can differ.
+                // selection, as x does for an employee row.
                 foreach (EvrolorAnAbwesenheitPresentationElement element in bOpt.AnAbwesenheiten) {
                     if (element.IsAnwAbwType) {                       
                         bAAMonatSumme.Names[y] = element.Name;
@@ -959,9 +959,9 @@ namespace Evrolor.Zeiterfassung.Logic.Service.Berichte
             rowData["feiertag"] = tag.IsFeiertag;
             rowData["anwesenheit"] = tag.anwesenheit;
             rowData["abwesenheit"] = tag.abwesenheit;
-            // The unused permission flag has no effect here. The details come from the day object
+            // Without permission the details stay empty. Otherwise they come from the day object
             // in the given time mode.
-            rowData["abwesenheitDetail"] = tag.AbwesenheitsdetailsKummuliert(isIndustrieZeit);
+            rowData["abwesenheitDetail"] = abwesenheitenSehen ? tag.AbwesenheitsdetailsKummuliert(isIndustrieZeit) : "";
             rowData["dauer"] = new TimeSpan();
             // A missing automatic break becomes a zero duration, so the column is never DBNull.
             if (tag.DauerAutomatischerPausenabzug.HasValue) {
