@@ -50,7 +50,7 @@ namespace Evrolor.Zeiterfassung.Logic.Service
                     {
                         // LoadNachInstance runs inside the lock, so other threads never see the
                         // instance before zeAktiv and zeAktivierung are set.
-                        if (instance == null) { instance = new GlobalCache(); instance.LoadNachInstance(); }
+                        if (instance == null) { var neu = new GlobalCache(); neu.LoadNachInstance(); instance = neu; }
 
                     }
                 }
@@ -61,16 +61,16 @@ namespace Evrolor.Zeiterfassung.Logic.Service
 
         }
         /// <summary>
-        /// Writes through the static instance field, which at this point refers to this object.
+        /// Writes to this object, before it is published through the static instance field.
         /// </summary>
         private void LoadNachInstance()
         {
-            instance.globaleEinstellungen = (GlobaleEinstellungen)EinstellungenService
+            this.globaleEinstellungen = (GlobaleEinstellungen)EinstellungenService
                 .ErmittleEinstellungen(0, KontextTyp.Global);
 
 
-            var zeAktiv = instance.GlobaleEinstellungen.ZeiterfassungAktiv;
-            DateTimeOffset? zeAktivierung = instance.GlobaleEinstellungen.ZeiterfassungAktivSeit;
+            var zeAktiv = this.GlobaleEinstellungen.ZeiterfassungAktiv;
+            DateTimeOffset? zeAktivierung = this.GlobaleEinstellungen.ZeiterfassungAktivSeit;
             // When no activation date is stored, the time of loading is used, so zeAktivierung is
             // never null.
             var zeAktivierungTemp = DateTimeOffset.Now;
@@ -80,8 +80,8 @@ namespace Evrolor.Zeiterfassung.Logic.Service
                 zeAktivierungTemp = (DateTimeOffset)zeAktivierung;
             }
 
-            instance.zeAktiv = zeAktiv;
-            instance.zeAktivierung = zeAktivierungTemp;
+            this.zeAktiv = zeAktiv;
+            this.zeAktivierung = zeAktivierungTemp;
         }
 
         public bool zeAktiv { get; set; }
