@@ -1259,7 +1259,7 @@ namespace Evrolor.Zeiterfassung.Logic.Service
 
                         // A booking that crosses midnight is also split at midnight, so each part
                         // is checked against its own day's holiday status.
-                        if (zb.bis.Hour < zb.von.Hour)
+                        if (zb.von < referenzTagAnfang.AddDays(1) && zb.bis > referenzTagAnfang.AddDays(1))
                         {
                             if (!splitDates.Any(z => z == referenzTagAnfang.AddDays(1)))
                             {
