@@ -663,8 +663,9 @@ namespace Evrolor.Zeiterfassung.Logic.Service
             // assigned above.
             retWerte.VerfallenDatenBerechnung(istMonatAbgeschlossen);
 
-            // Closed months never recurse and never save.
-            if (istMonatAbgeschlossen)
+            // Closed months never recurse and never save. A cancelled run has partial totals and
+            // does not save either.
+            if (istMonatAbgeschlossen || isWorkerCancel)
             {
                 return retWerte;
             }
@@ -706,6 +707,10 @@ namespace Evrolor.Zeiterfassung.Logic.Service
             // previous month is expected to end with. Each open month adds one level, until a
             // closed or first month is reached.
             MonatsAllWerte vormonatBerechnet = getMonatsberichtTageEinzeln(mitarbeiter, vormonat, isNurAbschlussdatum, false, ref isWorkerCancel, ref isHatNeueWerte, false, retWerte.UeberstundenUebertrag);
+            if (isWorkerCancel)
+            {
+                return retWerte;
+            }
 
             //bugfix 3585  wir muessen alway danach aktualiesieren wenn hatten save gemacht, ansonst rattert er ewig
             if (standardkontoAktuellFurTest != null)
@@ -1702,7 +1707,7 @@ namespace Evrolor.Zeiterfassung.Logic.Service
             rowInfo[MOB_METADATEN_SOLL_MINUTEN] = monatsbericht.SollMinuten;
             rowInfo[MOB_METADATEN_SOLL_SEKUNDEN] = monatsbericht.SollSekunden;
             rowInfo[MOB_METADATEN_DIFFAZ] = monatsbericht.DiffArbeitszeit;
-            rowInfo[MOB_METADATEN_DIFF_STUNDEN] = monatsbericht.DiffSekunden;
+            rowInfo[MOB_METADATEN_DIFF_STUNDEN] = monatsbericht.DiffStunden;
             rowInfo[MOB_METADATEN_DIFF_MINUTEN] = monatsbericht.DiffMinuten;
             rowInfo[MOB_METADATEN_DIFF_SEKUNDEN] = monatsbericht.DiffSekunden;
 
@@ -1730,7 +1735,7 @@ namespace Evrolor.Zeiterfassung.Logic.Service
             rowInfo[MOB_METADATEN_UEBERSTUNDEN_VERFALL] = monatsbericht.UeberstundenVerfall;
             if (monatsbericht.UeberstundenMax != null)
             {
-                rowInfo[MOB_METADATEN_UEBERSTUNDEN_MAX] = monatsbericht.Gekappt;
+                rowInfo[MOB_METADATEN_UEBERSTUNDEN_MAX] = monatsbericht.UeberstundenMax.Value;
             }
             else
             {
