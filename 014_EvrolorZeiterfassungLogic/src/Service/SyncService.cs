@@ -96,10 +96,10 @@ namespace Evrolor.Zeiterfassung.Logic.Service
                         AppLogText.Append(" statt am '" + letzteNachtpruefung + "'.");
                     AppLogManager.Info(AppLogText.ToString());
 
-                    // Only the given day is read after a previous check; any days between the last
-                    // check and this day are not covered here.
+                    // After a previous check, every day from the day after the last check up to
+                    // the given day is read.
                     if (letzteNachtpruefung > DateTimeOffset.MinValue)
-                        tableData = ArbeitstagService.GetWorkDayDataForTimeInterval(user, tag.GetStartOfDateWithOffset(), tag.GetEndOfDateWithOffset(), true);
+                        tableData = ArbeitstagService.GetWorkDayDataForTimeInterval(user, letzteNachtpruefung.ToLocalTime().AddDays(1).GetStartOfDateWithOffset(), tag.GetEndOfDateWithOffset(), true);
                     // Seit Beginn des Projektes bis heute - wenn Nachtprüfung noch nie stattgefunden hat
                     else
                         tableData = ArbeitstagService.GetWorkDayDataForTimeInterval(user, DateTimeOffset.MinValue.AddDays(1).GetStartOfDateWithOffset(), tag.GetEndOfDateWithOffset(), true);
