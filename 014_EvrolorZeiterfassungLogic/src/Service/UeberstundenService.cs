@@ -134,9 +134,9 @@ public class UeberstundenService
     System.DateTime endOfMonth = DateTimeUtil.GetEndOfMonth(monat);
     DateTimeOffset dateTimeOffset = new DateTimeOffset(endOfMonth);
     bool vorGlobalerAktivierung = dateTimeOffset < ge.ZeiterfassungAktivSeit.Value;
-    // The month counts as before activation only when its end lies before both the global and the
-    // employee's activation time, so an end before only one of the two does not block closing.
-    bool vorAktivierung = vorGlobalerAktivierung && dateTimeOffset < mitarbeiterEinstellungen.ZeiterfassungAktivSeit.Value;
+    // The month counts as before activation when its end lies before either the global or the
+    // employee's activation time, so an end before either one blocks closing.
+    bool vorAktivierung = vorGlobalerAktivierung || dateTimeOffset < mitarbeiterEinstellungen.ZeiterfassungAktivSeit.Value;
     bool vormonatAbgeschlossen = UeberstundenService.IsMonatAbgeschlossen(mitarbeiterid, monat.AddMonths(-1));
     System.DateTime monatAnfang = DateTimeUtil.GetStartOfMonth(monat);
     System.DateTime monatEnde = DateTimeUtil.GetEndOfMonth(monat);
