@@ -144,8 +144,8 @@ namespace Evrolor.Zeiterfassung.Logic.Service
             // before Compile and Render.
             designReport.Report.Dictionary.Synchronize();
 
-            // The file name is fixed, so every export overwrites the same temp file. A copy still
-            // open elsewhere would block the export.
+            // The file name is fixed, so every export overwrites the same temp file. If a copy is
+            // still open elsewhere, the export goes to a uniquely named temp file instead.
             string tempPath = Path.Combine(Path.GetTempPath(), "TmpZahlungsuebersicht.pdf");
             designReport.Report.Compile();
             designReport.Report.Render();
@@ -155,7 +155,10 @@ namespace Evrolor.Zeiterfassung.Logic.Service
             pdfExportSettings.PdfComplianceMode = StiPdfComplianceMode.PdfA3;
 
             //Datei darf nicht schon geöffnet sein
-            FileUtil.IsFileInUse(tempPath);
+            if (FileUtil.IsFileInUse(tempPath))
+            {
+                tempPath = Path.Combine(Path.GetTempPath(), "TmpZahlungsuebersicht_" + Guid.NewGuid().ToString("N") + ".pdf");
+            }
 
             designReport.Report.ExportDocument(StiExportFormat.Pdf,
                 tempPath,
