@@ -19,8 +19,8 @@ namespace Evrolor.Zeiterfassung.Logic.Service
         public static void SaveZuschlagEinstellungen(Zuschlag zuschlag)
         {
             DateTime? oldDate = null;
-            // The ValidFrom date is only taken for settings that already exist (id > 0); the
-            // recalculation starts from that month.
+            // The recalculation starts from the month of ValidFrom, for new and existing settings
+            // alike.
             if (zuschlag.id > 0)
             {
                 oldDate = zuschlag.ValidFrom;
@@ -29,7 +29,7 @@ namespace Evrolor.Zeiterfassung.Logic.Service
             // Clearing the cached settings makes the next read load the saved values.
             GlobalCache.Instance.ZuschlagEinstellungen = null;
 
-            ZuschlagBerechnung(oldDate.Value);
+            ZuschlagBerechnung(oldDate ?? zuschlag.ValidFrom);
         }
 
         public static ZuschlagEinstellungen GetZuschlagEinstellungen()
@@ -144,6 +144,7 @@ namespace Evrolor.Zeiterfassung.Logic.Service
                 startDate = ersteNichtAbgeschlossenenMonat;
             }
 
+            startDate = new DateTime(startDate.Year, startDate.Month, 1);
             DateTime startDateTmp = startDate;
             // The end is the first of the current month, so the month in progress is included.
             DateTime endDateTmp = new DateTime(DateTime.Now.Year, DateTime.Now.Month, 1);
@@ -293,6 +294,7 @@ namespace Evrolor.Zeiterfassung.Logic.Service
                     startDate = ersteNichtAbgeschlossenenMonat;
                 }
 
+                startDate = new DateTime(startDate.Year, startDate.Month, 1);
                 DateTime startDateTmp = startDate;
                 DateTime endDateTmp = new DateTime(DateTime.Now.Year, DateTime.Now.Month, 1);
 
