@@ -96,6 +96,7 @@ namespace Evrolor.Zeiterfassung.Logic
             }
             catch
             {
+                connString = null;
                 EvroLor.Utils.Data.DAL.Contect.ConnectionString = null;
                 SingletonBusinessFacade.Instance.ConnectionString = null;
                 SingletoneDBConnection.Instance.connectionString = null;
