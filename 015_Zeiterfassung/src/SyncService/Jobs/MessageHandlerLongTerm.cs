@@ -156,10 +156,10 @@ namespace Zeiterfassung.SyncService.Jobs
                             else
                             {
                                 Log.Warn(" Achtung! Entwicklungsdefizit - sonstige RecipientParty-Typen (" + message.RecipientParty.Type + ") sind noch nicht implementiert.");
-                                // This return leaves the whole method, not just this message:
-                                // later pending messages are not sent in this run and the
-                                // unknown-type message stays pending.
-                                return;
+                                // Only this message is skipped: later pending messages are
+                                // still sent in this run and the unknown-type message stays
+                                // pending.
+                                continue;
                             }
 
                             // Only reached after the handler returned without throwing; a failing
