@@ -145,7 +145,7 @@ namespace Zeiterfassung.SyncServiceConfig
 
         private void bgSearchSqlServer_RunWorkerCompleted(object sender, RunWorkerCompletedEventArgs e)
         {
-            if ((string[])e.Result != null)
+            if (e.Error == null && (string[])e.Result != null)
                 comboSqlServer.ItemsSource = (string[])e.Result;
             // The wait cursor set when the search started is cleared here. The list opens even if
             // the search came back empty.
@@ -221,7 +221,17 @@ namespace Zeiterfassung.SyncServiceConfig
                     MessageBox.Show(mainWindow.GetResourceString("MsgConnectionFail"));
                     return;
                 }
-                var dt = cnn.GetSchema("Databases");
+                DataTable dt;
+                try
+                {
+                    dt = cnn.GetSchema("Databases");
+                }
+                catch (Exception)
+                {
+                    Mouse.OverrideCursor = null;
+                    MessageBox.Show(mainWindow.GetResourceString("MsgConnectionFail"));
+                    return;
+                }
                 cnn.Close();
 
                 List<string> databases = new List<string>();
