@@ -164,7 +164,7 @@ namespace Zeiterfassung.SyncServiceConfig
         void bgSearchSqlServer_RunWorkerCompleted(object sender, RunWorkerCompletedEventArgs e)
         {
 
-            if (e.Result != null)
+            if (e.Error == null && !e.Cancelled && e.Result != null)
                 this.comboSqlServerWawi.ItemsSource = (string[])e.Result;
 
 
@@ -253,8 +253,22 @@ namespace Zeiterfassung.SyncServiceConfig
                 MessageBox.Show(mainWindow.GetResourceString("MsgConnectionFail"));
                 return;
             }
-            DataTable databases = conn.GetSchema("Databases");
-            conn.Close();
+            DataTable databases;
+            try
+            {
+                databases = conn.GetSchema("Databases");
+            }
+            catch (Exception)
+            {
+                Mouse.OverrideCursor = null;
+                MessageBox.Show(mainWindow.GetResourceString("MsgConnectionFail"));
+                return;
+            }
+            finally
+            {
+                conn.Close();
+                conn.Dispose();
+            }
             List<string> list = new List<string>();
             foreach (DataRow row in databases.Rows)
             {
