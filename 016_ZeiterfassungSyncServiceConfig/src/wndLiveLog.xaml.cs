@@ -26,6 +26,8 @@ namespace Zeiterfassung.SyncServiceConfig
             bgLogReader = new BackgroundWorker();
             bgLogReader.DoWork += bgLogReader_DoWork;
             bgLogReader.RunWorkerCompleted += bgLogReader_RunWorkerCompleted;
+            bgLogReader.WorkerSupportsCancellation = true;
+            this.Closed += (s, args) => bgLogReader.CancelAsync();
         }
 
         private void bgLogReader_DoWork(object sender, DoWorkEventArgs e)
@@ -51,7 +53,7 @@ namespace Zeiterfassung.SyncServiceConfig
                 long lastMaxOffset = reader.BaseStream.Length;
 
 
-                while (true)
+                while (!bgLogReader.CancellationPending)
                 {
                     // Poll for growth every 100 ms.
                     Thread.Sleep(100);
@@ -85,7 +87,7 @@ namespace Zeiterfassung.SyncServiceConfig
 
         private void bgLogReader_RunWorkerCompleted(object sender, RunWorkerCompletedEventArgs e)
         {
-            var status = e.Result as SyncServiceStatus;
+            var status = e.Error == null ? e.Result as SyncServiceStatus : null;
         
         }
 
