@@ -1846,7 +1846,10 @@ namespace Evrolor.Zeiterfassung.Logic.Service
 
             printSettings.PdfComplianceMode = StiPdfComplianceMode.PdfA3;
 
-            global::Evrolor.Common.FileUtil.IsFileInUse(retPath);
+            if (global::Evrolor.Common.FileUtil.IsFileInUse(retPath))
+            {
+                retPath = Path.Combine(Path.GetTempPath(), "TmpMonatsbericht_" + Guid.NewGuid().ToString("N") + ".pdf");
+            }
 
             report.Report.ExportDocument(StiExportFormat.Pdf, retPath, printSettings);
 
@@ -2191,7 +2194,10 @@ namespace Evrolor.Zeiterfassung.Logic.Service
 
             StiPdfExportSettings printSettings = new StiPdfExportSettings();
 
-            global::Evrolor.Common.FileUtil.IsFileInUse(retPath);
+            if (global::Evrolor.Common.FileUtil.IsFileInUse(retPath))
+            {
+                retPath = Path.Combine(Path.GetTempPath(), "TmpMonatsbericht_" + Guid.NewGuid().ToString("N") + ".pdf");
+            }
 
 
             report.Report.ExportDocument(StiExportFormat.Pdf, retPath, printSettings);
@@ -2307,7 +2313,10 @@ namespace Evrolor.Zeiterfassung.Logic.Service
 
             StiPdfExportSettings printSettings = new StiPdfExportSettings();
 
-            global::Evrolor.Common.FileUtil.IsFileInUse(retPath);
+            if (global::Evrolor.Common.FileUtil.IsFileInUse(retPath))
+            {
+                retPath = Path.Combine(Path.GetTempPath(), "TmpMonatsbericht_" + Guid.NewGuid().ToString("N") + ".pdf");
+            }
 
             report.Report.ExportDocument(StiExportFormat.Pdf, retPath, printSettings);
 
