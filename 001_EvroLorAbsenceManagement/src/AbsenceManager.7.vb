@@ -302,6 +302,8 @@ Partial Public Class AbsenceManager
     ''' </summary>
     Public Sub UpdateErrorSettings()
         Dim list = TimeTableErrorSettingsManager.GetList(False)
+        ' A failed load gives Nothing; then there is nothing to shorten.
+        If list Is Nothing Then Exit Sub
         For Each entry In list
             ' Year 1900 marks an open end date and is left alone. AddMonths clamps the day, so an
             ' end on the 31st moves to the last day of the shorter previous month.
