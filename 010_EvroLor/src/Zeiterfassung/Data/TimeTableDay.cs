@@ -57,6 +57,7 @@ namespace Evrolor.Zeiterfassung.Data
 			// With no holidays the factor is 1; with several, the smallest multiplier wins, e.g.
 			// 8h with holidays at 0.5 and 0 gives 0.
 			get { return TimeSpan.FromSeconds(this.WeekRuleWorkTime.TotalSeconds * this.Holidays.Select(hd => hd.Multiplier).DefaultIfEmpty(1).Min()); }
+			private set { }
 		}
 		/// <summary>
 		/// true, wenn laut kumpulierter Wochenregel & Feiertagsregel eigentlich Arbeit vorgenommen werden sollen (sollte das missachtet werden, kommt ein arbeitstagsloser Tag raus)
@@ -72,6 +73,7 @@ namespace Evrolor.Zeiterfassung.Data
 		public TimeSpan AccountPlannedWorkTime
 		{
 			get { return this.CalculatePlannedWorkTime(true); }
+			private set { }
 		}
 		/// <summary>
 		/// Die Arbeitszeit-Plandauer für den Tag um ggf vorhandene ZE Tage angepasst (z.B. 1 ZE => 0 Min Plannedworktime); AG möchte ZE Tage als Überstunden sehen
@@ -80,6 +82,7 @@ namespace Evrolor.Zeiterfassung.Data
 		public TimeSpan UserDisplayPlannedWorkTime
 		{
 			get { return this.CalculatePlannedWorkTime(false); }
+			private set { }
 		}
 		/// <summary>
 		/// Berechnet die Plan-Arbeitszeit, ggf. mit ignorieren von ZE Tagen
