@@ -90,6 +90,7 @@ namespace Zeiterfassung.DesktopClient
             else
             {
                 mainWindow.panelSelectType.currentCustomer = kunde;
+                mainWindow.panelSelectType.currentProject = null;
                 mainWindow.ShowPanel(mainWindow.panelSelectType);
             }
         }
@@ -111,6 +112,7 @@ namespace Zeiterfassung.DesktopClient
             else
             {
                 mainWindow.panelSelectType.currentCustomer = null;
+                mainWindow.panelSelectType.currentProject = null;
                 mainWindow.ShowPanel(mainWindow.panelSelectType);
             }
         }
