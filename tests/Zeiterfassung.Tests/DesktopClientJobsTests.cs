@@ -164,6 +164,20 @@ namespace Zeiterfassung.Tests
         }
 
         [Fact]
+        public void ABalanceSetWithoutACommentIsStoredAndSetAgain()
+        {
+            AbsenceUser employee = _fixture.NewEmployee("Saldo", "Sina");
+            LoginAdmin();
+            DateTime month = _fixture.ActiveSince.Date;
+            // The first for a month without a balance, the second over it.
+            foreach (double hours in new[] { 2.0, 4.5 })
+            {
+                Facade.SetKontostandUeberstunden(employee.ID, month, hours, null);
+                Assert.Equal((decimal)hours, Facade.GetKontostandUeberstundenStandardkonto((long)employee.ID, month));
+            }
+        }
+
+        [Fact]
         public void TheAdministratorAddsAProjectAndAnActivityInTheSettings()
         {
             AbsenceUser employee = _fixture.NewEmployee("Rechte", "Rita");
@@ -179,8 +193,22 @@ namespace Zeiterfassung.Tests
             project.Name = name + " Nord";
             Facade.UpdateTimeProject(project);
             Assert.Equal(name + " Nord", Facade.GetTimeProjects().Single(p => p.ID == project.ID).Name);
-            Facade.InsertTimeType(new TimeTableType { Name = name, IsAbsence = false, IsOutOfOffice = true, IsEnabled = true, IsVisible = true, IsCustom = true, ForeColor = -16777216, BackColor = -1 });
-            Assert.True(Facade.GetTimeTypes().Single(t => t.Name == name).IsOutOfOffice);
+            // An activity without colours keeps none.
+            Facade.InsertTimeType(new TimeTableType { Name = name, IsAbsence = false, IsOutOfOffice = true, IsEnabled = true, IsVisible = true, IsCustom = true });
+            TimeTableType type = Facade.GetTimeTypes().Single(t => t.Name == name);
+            Assert.True(type.IsOutOfOffice);
+            Assert.Null(type.ForeColor);
+            Assert.Null(type.BackColor);
+        }
+
+        [Fact]
+        public void TheAdministratorAddsSurchargeSettings()
+        {
+            LoginAdmin();
+            // A new rule (id 0), valid from next month.
+            DateTime from = new DateTime(DateTime.Today.Year, DateTime.Today.Month, 1).AddMonths(1);
+            Facade.SaveZuschlagEinstellungen(new Zuschlag { ValidFrom = from, Typ = ZuschlagTyp.Standardzuschlag, SamtagsArbeit = true, SamtagZuschlag = 25, NachtarbeitVon = 22, NachtarbeitBis = 6 });
+            Assert.Contains(Facade.GetZuschlagEinstellungen().Zuschlagen, z => z.ValidFrom == from && z.SamtagZuschlag == 25);
         }
     }
 }

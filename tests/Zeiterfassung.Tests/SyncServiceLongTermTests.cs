@@ -1,11 +1,15 @@
 using System;
 using System.IO;
+using EvroLor.UserManagement;
+using Evrolor.Zeiterfassung.Data;
+using Evrolor.Zeiterfassung.Data.Einstellungen;
+using Evrolor.Zeiterfassung.Logic;
 using Xunit;
 using Zeiterfassung.SyncService.Jobs;
 
 namespace Zeiterfassung.Tests
 {
-    /// <summary>S3: the long-term job imports the stamp files of ImportDir and books them.</summary>
+    /// <summary>S3: the long-term job imports the stamp files of ImportDir and books them, and checks the days since the last night check.</summary>
     [Collection("SyncService")]
     public class SyncServiceLongTermTests
     {
@@ -33,6 +37,32 @@ namespace Zeiterfassung.Tests
             Assert.Equal(1, Stamps(day.AddHours(16.5), false));
             Assert.False(File.Exists(file));
             Assert.Single(Directory.GetFiles(_fixture.ImportDir, Path.GetFileName(file) + ".*.done"));
+        }
+
+        [Fact]
+        public void TheNightCheckLooksAtEveryDaySinceTheLastOne()
+        {
+            // A user whose time tracking is on since five days ago, checked last four days ago.
+            long user = _fixture.NewUser("Luecke", "Lisa", Gender.female, "lisa.luecke@example.com");
+            SingletonBusinessFacade facade = SingletonBusinessFacade.Instance;
+            MitarbeiterEinstellungen settings = facade.ErmittleMitarbeiterEinstellungenFuerAdministrierung((ulong)user);
+            settings.SwitchAlgemeinEinstellungen = false;
+            settings.ZeiterfassungAktiv = true;
+            settings.ZeiterfassungAktivSeit = new DateTimeOffset(DateTime.Today.AddDays(-5));
+            Assert.True(facade.MitarbeiterEinstellungenSpeichern(settings, facade.GetMitarbeiter((ulong)user)));
+            Assert.True(facade.LetzteNachtpruefungSpeichern((ulong)user, new DateTimeOffset(DateTime.Today.AddDays(-4))));
+
+            // A terminal booked her check-in two days ago, and no check-out.
+            DateTime day = DateTime.Today.AddDays(-2);
+            LoginInfo terminal = new LoginInfo { LoggedUser = facade.GetUserByID(user), fromOffLine = true };
+            Assert.NotNull(facade.SetManualTimeStamp(terminal, new TimeTableEntryRequest
+            {
+                UserID = user, TypeID = 0, IsStart = true, TimeStamp = new DateTimeOffset(day.AddHours(8)), isFingerEntry = true,
+            }, "terminal"));
+
+            // The job checks up to yesterday, from the day after the last check.
+            new MessageHandlerLongTerm().Execute(null);
+            Assert.Contains(facade.GetMessagesRelatedToDayIssues(user), m => m.LinkedObject.LinkedDate.Value.Date == day);
         }
 
         /// <summary>

@@ -105,6 +105,8 @@ namespace Zeiterfassung.Tests
 
             var entry = new CalendarEntry { User = new AbsenceUser(4711, "Berg", "Anna"), EntryStart = new DateTime(2024, 5, 10), EntryEnd = new DateTime(2024, 5, 12) };
             Assert.True(TimeTableErrorSettingsManager.Save(entry));
+            // The time table's lookup of the settings leaves the stored period as it is.
+            TimeTableErrorSettingsManager.GetItemFirst(4711);
             TimeTableErrorSettings stored = TimeTableErrorSettingsManager.GetListFromSQL(4711);
             Assert.Equal(new DateTime(2024, 5, 1), stored.StartDate);
             Assert.Equal(new DateTime(2024, 5, 9), stored.EndDate);
