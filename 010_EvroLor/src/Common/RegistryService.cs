@@ -157,19 +157,19 @@ namespace Evrolor.Common
             {
                 standardwert = "de-DE";
             }
-            object hb = Registry.GetValue(keyName, "Culture", standardwert);
-            string hb1; ;
-            if (hb == null)
+            object storedCulture = Registry.GetValue(keyName, "Culture", standardwert);
+            string culture;
+            if (storedCulture == null)
             {
                 Registry.SetValue(keyName, "Culture", standardwert);
-                hb1 = standardwert;
+                culture = standardwert;
             }
             else
             {
                 // A stored value that is not a string makes this cast throw.
-                hb1 = (string)hb;
+                culture = (string)storedCulture;
             }
-            return hb1;
+            return culture;
         }
 
         public static string getCultureName()

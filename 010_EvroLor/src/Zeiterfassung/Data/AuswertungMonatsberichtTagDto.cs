@@ -549,15 +549,15 @@ namespace Evrolor.Zeiterfassung.Data
                 }
             }
 
-            var uuu = rueckgabe.ToString();
+            var text = rueckgabe.ToString();
 
-            if (uuu.Length > 0)
+            if (text.Length > 0)
             {
                 // Only the first character is uppercased, using the current culture.
-                uuu = uuu.Substring(0, 1).ToString().ToUpper() + uuu.Substring(1);
+                text = text.Substring(0, 1).ToUpper() + text.Substring(1);
             }
 
-            return uuu;
+            return text;
         }
 
         #region Felder

@@ -190,18 +190,18 @@ namespace UMWebModul.Controllers
                 string topMessage = string.Empty;
                 ((AbsenceManager)Session["_mgr"]).SetCalendarEntry(cal, "DISAPPROVAL", false, ref topMessage, false, "DEPUTYDISAPPROVAL");
             }
-            string ddd = string.Empty;
+            string cancelStatus = string.Empty;
             if (collection["btnCancelEntryAntrag"] != null)
                 if (((AbsenceManager)Session["_mgr"]).CheckIfCancelOrCancelApplication(cal) == "CANCELAPPLICATION")
-                    ddd = "CANCELAPPLICATION";
+                    cancelStatus = "CANCELAPPLICATION";
             if (collection["btnCancelEntry"] != null)
                 if (((AbsenceManager)Session["_mgr"]).CheckIfCancelOrCancelApplication(cal) == "CANCELATION")               
-                    ddd = "CANCELATION";                
+                    cancelStatus = "CANCELATION";                
             if (collection["btnStornierenBeantragen"] != null)//Canceling request "Stornieren beantragen" yellow button
             {
                 var storno = ((AbsenceManager)Session["_mgr"]).CheckIfCancelOrCancelApplication(cal);
                 if (storno == "CANCELATION" || storno == "CANCELAPPLICATION")  //normaler Antrag 
-                    ddd = "CANCELAPPLICATION";                              //and PLAN
+                    cancelStatus = "CANCELAPPLICATION";                              //and PLAN
             }
             if (collection["btnStellvertretungAnnehmen"] != null)
             {
@@ -265,10 +265,10 @@ namespace UMWebModul.Controllers
 
                 SingletonBusinessFacade.Instance.SchattenArbeitszeitsaldoNachCalEntry(cal);
             }
-            if (ddd.Length > 0)
+            if (cancelStatus.Length > 0)
             {
                 string topMessage = string.Empty;
-                if (((AbsenceManager)Session["_mgr"]).CheckIfCancelOrCancelApplication(cal) == ddd)
+                if (((AbsenceManager)Session["_mgr"]).CheckIfCancelOrCancelApplication(cal) == cancelStatus)
                 {
                     if (EvrolorController.ZEIsActive())//beim abschliessen der letzten Kalenderperiode                   
                     {
@@ -284,18 +284,18 @@ namespace UMWebModul.Controllers
                             }
                             else
                             {
-                                ((AbsenceManager)Session["_mgr"]).SetCalendarEntry(cal, ddd, false, ref topMessage);
+                                ((AbsenceManager)Session["_mgr"]).SetCalendarEntry(cal, cancelStatus, false, ref topMessage);
                                 SingletonBusinessFacade.Instance.SchattenArbeitszeitsaldoNachCalEntry(cal);                                
                             }
                         }
                         else
                         {
-                            ((AbsenceManager)Session["_mgr"]).SetCalendarEntry(cal, ddd, false, ref topMessage);
+                            ((AbsenceManager)Session["_mgr"]).SetCalendarEntry(cal, cancelStatus, false, ref topMessage);
                         }
                     }
                     else
                     {
-                        ((AbsenceManager)Session["_mgr"]).SetCalendarEntry(cal, ddd, false, ref topMessage);
+                        ((AbsenceManager)Session["_mgr"]).SetCalendarEntry(cal, cancelStatus, false, ref topMessage);
                     }                   
                 }
                 else
