@@ -130,7 +130,7 @@ namespace Zeiterfassung.Tests
         }
     }
 
-    /// <summary>The note column of the month report (D7/D8): which markers a day gets and in which order.</summary>
+    /// <summary>The note column of the month report: which markers a day gets and in which order.</summary>
     public class LogicReportNoteTests
     {
         private static readonly DateTime Day = new DateTime(2024, 3, 5);

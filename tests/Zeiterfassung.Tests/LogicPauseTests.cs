@@ -7,7 +7,7 @@ namespace Zeiterfassung.Tests
 {
     /// <summary>
     /// The two automatic pause-deduction methods that the day check, the month report and the
-    /// automatic work time (D3/S3, D7) choose between, through ArbeitstagService.getPausendauer as
+    /// automatic work time choose between, through ArbeitstagService.getPausendauer as
     /// they call it: it picks the method from the employee's own settings, which the administrator
     /// sets for each test; any other method leaves the pause as it is.
     /// </summary>

@@ -9,7 +9,7 @@ using Zeiterfassung.SyncService.Jobs;
 
 namespace Zeiterfassung.Tests
 {
-    /// <summary>S3: the long-term job imports the stamp files of ImportDir and books them, and checks the days since the last night check.</summary>
+    /// <summary>The long-term job imports the stamp files of ImportDir and books them, and checks the days since the last night check.</summary>
     [Collection("SyncService")]
     public class SyncServiceLongTermTests
     {

@@ -13,7 +13,7 @@ using TimeOfDay = Zeiterfassung.SyncServiceConfig.TimeOfDay;
 
 namespace Zeiterfassung.Tests
 {
-    /// <summary>S1: the service's scheduler and its start and stop.</summary>
+    /// <summary>The service's scheduler and its start and stop.</summary>
     [Collection("SyncService")]
     public class SyncServiceSchedulerTests
     {

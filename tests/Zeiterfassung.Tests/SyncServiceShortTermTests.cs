@@ -10,7 +10,7 @@ using Zeiterfassung.SyncService.Jobs;
 
 namespace Zeiterfassung.Tests
 {
-    /// <summary>S2: the short-term job mails the urgent messages: what the day checks found to the leaders, a changed stamp to its employee.</summary>
+    /// <summary>The short-term job mails the urgent messages: what the day checks found to the leaders, a changed stamp to its employee.</summary>
     [Collection("SyncService")]
     public class SyncServiceShortTermTests
     {

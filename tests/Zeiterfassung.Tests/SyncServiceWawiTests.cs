@@ -4,7 +4,7 @@ using Zeiterfassung.SyncService.Jobs;
 
 namespace Zeiterfassung.Tests
 {
-    /// <summary>S4: the ERP job brings customers and articles in, billing rows out and the billed state back.</summary>
+    /// <summary>The ERP job brings customers and articles in, billing rows out and the billed state back.</summary>
     [Collection("SyncService")]
     public class SyncServiceWawiTests
     {

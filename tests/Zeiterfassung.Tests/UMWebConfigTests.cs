@@ -13,7 +13,7 @@ using Xunit;
 namespace Zeiterfassung.Tests
 {
     /// <summary>
-    /// Job C1 through the wizard's own MainForm: it reads web.config from the parent of Application.StartupPath.
+    /// The connection-string job through the wizard's own MainForm: it reads web.config from the parent of Application.StartupPath.
     /// Under the test host that is the SDK's test host folder (Mono takes it from the command line's first
     /// argument), so for each test the first argument points into a temporary site folder, site/wizard/, and
     /// site/web.config is written there; both are undone on dispose. The tests run apart from all others: on Mono

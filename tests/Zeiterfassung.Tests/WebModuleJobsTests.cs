@@ -204,7 +204,7 @@ namespace Zeiterfassung.Tests
     }
 
     /// <summary>
-    /// The web module's jobs W1 to W7 through HTTP, with the team's member (Erika Muster) and leader (Lena Leiter):
+    /// The web module's jobs through HTTP, with the team's member (Erika Muster) and leader (Lena Leiter):
     /// each request test asks for leave in a week of its own in the next year.
     /// </summary>
     [Collection(nameof(WebModuleDatabase))]
@@ -299,7 +299,7 @@ namespace Zeiterfassung.Tests
             return Regex.Match(details.Body, "<td id=\"status\">\\s*([^<]*?)\\s*</td>").Groups[1].Value;
         }
 
-        // W1: a new visitor gets a session with its manager: the start page forwards to the form, which asks for the login.
+        // A new visitor gets a session with its manager: the start page forwards to the form, which asks for the login.
         [Fact]
         public void StartPageForwardsARunningSessionToTheRequestFormWhichAsksForTheLogin()
         {
@@ -311,7 +311,6 @@ namespace Zeiterfassung.Tests
             Assert.Contains(TestEnvironment.WebText("TXT_LOG_IN_INFO"), login.Body);
         }
 
-        // W2
         [Fact]
         public void LogInLeadsToTheRequestFormAndLogOffEndsTheSession()
         {
@@ -325,7 +324,6 @@ namespace Zeiterfassung.Tests
             Assert.Equal("/Account/Login", member.Get("/Application").Location);
         }
 
-        // W3
         [Fact]
         public void ARequestSubmittedThroughTheFormExists()
         {
@@ -338,7 +336,6 @@ namespace Zeiterfassung.Tests
             Assert.Contains("<td>" + D(Monday(10)) + "</td>", details);
         }
 
-        // W4
         [Fact]
         public void ThePendingRequestIsListedForTheMemberAndTheLeader()
         {
@@ -351,7 +348,6 @@ namespace Zeiterfassung.Tests
             Assert.Contains(link, LoggedIn(_db.Team.Member).Get("/Entry/Index").Body);
         }
 
-        // W5
         [Fact]
         public void TheLeaderApprovesTheRequest()
         {
@@ -367,7 +363,6 @@ namespace Zeiterfassung.Tests
             Assert.Contains(link, leader.Get("/Entry/All").Body);
         }
 
-        // W6
         [Fact]
         public void TheTeamCalendarShowsTheEntryInItsWeekAndMovesByWeek()
         {
@@ -396,7 +391,6 @@ namespace Zeiterfassung.Tests
             Assert.Equal(string.Join("", Enumerable.Range(0, DateTime.DaysInMonth(month.Year, month.Month)).Select(i => D(month.AddDays(i)) + ";")), days);
         }
 
-        // W7
         [Fact]
         public void TheLeaveReportShowsTheFiguresOfTheUnitsUsers()
         {
@@ -412,7 +406,7 @@ namespace Zeiterfassung.Tests
                 Assert.Matches("<td>" + name + "</td>(\\s*<td>-?[0-9]+(,[0-9]+)?</td>){10}", report);
         }
 
-        // W3: a request over the member's own one of the same type, confirmed with yes, replaces it: the old one is cancelled.
+        // A request over the member's own one of the same type, confirmed with yes, replaces it: the old one is cancelled.
         [Fact]
         public void ARequestConfirmedOverOneOfTheSameTypeReplacesIt()
         {
@@ -433,7 +427,7 @@ namespace Zeiterfassung.Tests
             Assert.Equal("CANCELATION", Status(member, old));
         }
 
-        // W5 with deputies on: the named deputy sees the request and accepts it on Details; the leader decides after.
+        // With deputies on, the named deputy sees the request and accepts it on Details; the leader decides after.
         [Fact]
         public void TheNamedDeputyAcceptsTheRequestBeforeTheLeaderApprovesIt()
         {
