@@ -1,3 +1,4 @@
+using System;
 using System.Diagnostics;
 using System.IO;
 
@@ -49,6 +50,17 @@ namespace Evrolor.Common
             {
                 return true;
             }
+        }
+
+        /// <summary>
+        /// The path itself, or, when another process holds that file open, a path beside it with a
+        /// unique suffix (TmpMonatsbericht.pdf becomes TmpMonatsbericht_&lt;guid&gt;.pdf).
+        /// </summary>
+        public static string GetUnusedPath(string path)
+        {
+            if (!IsFileInUse(path))
+                return path;
+            return Path.Combine(Path.GetDirectoryName(path), Path.GetFileNameWithoutExtension(path) + "_" + Guid.NewGuid().ToString("N") + Path.GetExtension(path));
         }
     }
 }

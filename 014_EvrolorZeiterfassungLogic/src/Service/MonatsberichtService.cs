@@ -1846,10 +1846,7 @@ namespace Evrolor.Zeiterfassung.Logic.Service
 
             printSettings.PdfComplianceMode = StiPdfComplianceMode.PdfA3;
 
-            if (global::Evrolor.Common.FileUtil.IsFileInUse(retPath))
-            {
-                retPath = Path.Combine(Path.GetTempPath(), "TmpMonatsbericht_" + Guid.NewGuid().ToString("N") + ".pdf");
-            }
+            retPath = global::Evrolor.Common.FileUtil.GetUnusedPath(retPath);
 
             report.Report.ExportDocument(StiExportFormat.Pdf, retPath, printSettings);
 
@@ -2194,10 +2191,7 @@ namespace Evrolor.Zeiterfassung.Logic.Service
 
             StiPdfExportSettings printSettings = new StiPdfExportSettings();
 
-            if (global::Evrolor.Common.FileUtil.IsFileInUse(retPath))
-            {
-                retPath = Path.Combine(Path.GetTempPath(), "TmpMonatsbericht_" + Guid.NewGuid().ToString("N") + ".pdf");
-            }
+            retPath = global::Evrolor.Common.FileUtil.GetUnusedPath(retPath);
 
 
             report.Report.ExportDocument(StiExportFormat.Pdf, retPath, printSettings);
@@ -2313,10 +2307,7 @@ namespace Evrolor.Zeiterfassung.Logic.Service
 
             StiPdfExportSettings printSettings = new StiPdfExportSettings();
 
-            if (global::Evrolor.Common.FileUtil.IsFileInUse(retPath))
-            {
-                retPath = Path.Combine(Path.GetTempPath(), "TmpMonatsbericht_" + Guid.NewGuid().ToString("N") + ".pdf");
-            }
+            retPath = global::Evrolor.Common.FileUtil.GetUnusedPath(retPath);
 
             report.Report.ExportDocument(StiExportFormat.Pdf, retPath, printSettings);
 

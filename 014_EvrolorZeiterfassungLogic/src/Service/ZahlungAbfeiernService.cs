@@ -155,10 +155,7 @@ namespace Evrolor.Zeiterfassung.Logic.Service
             pdfExportSettings.PdfComplianceMode = StiPdfComplianceMode.PdfA3;
 
             //Datei darf nicht schon geöffnet sein
-            if (FileUtil.IsFileInUse(tempPath))
-            {
-                tempPath = Path.Combine(Path.GetTempPath(), "TmpZahlungsuebersicht_" + Guid.NewGuid().ToString("N") + ".pdf");
-            }
+            tempPath = FileUtil.GetUnusedPath(tempPath);
 
             designReport.Report.ExportDocument(StiExportFormat.Pdf,
                 tempPath,

@@ -363,10 +363,7 @@ namespace Evrolor.Zeiterfassung.Logic.Service.Berichte
             var pdfSettings = new StiPdfExportSettings();
             // The export is written as PDF/A-3.
             pdfSettings.PdfComplianceMode = StiPdfComplianceMode.PdfA3;
-            if (FileUtil.IsFileInUse(tempPath))
-            {
-                tempPath = Path.Combine(Path.GetTempPath(), "TmpMonatlichAbwAnw_" + Guid.NewGuid().ToString("N") + ".pdf");
-            }
+            tempPath = FileUtil.GetUnusedPath(tempPath);
             bericht.Report.ExportDocument(StiExportFormat.Pdf, tempPath, pdfSettings);
             bericht.Report.Dictionary.Synchronize();
 
@@ -864,10 +861,7 @@ namespace Evrolor.Zeiterfassung.Logic.Service.Berichte
             bericht.Report.Render();
             var pdfSettings = new StiPdfExportSettings();
             pdfSettings.PdfComplianceMode = StiPdfComplianceMode.PdfA3;
-            if (FileUtil.IsFileInUse(tempPath))
-            {
-                tempPath = Path.Combine(Path.GetTempPath(), "WochentlichKleinstarbeitnehmer_" + Guid.NewGuid().ToString("N") + ".pdf");
-            }
+            tempPath = FileUtil.GetUnusedPath(tempPath);
             bericht.Report.ExportDocument(StiExportFormat.Pdf, tempPath, pdfSettings);
             bericht.Report.Dictionary.Synchronize();
 
