@@ -143,13 +143,10 @@ namespace Evrolor.Zeiterfassung.Logic
 					return timeStamp;
 
 				// A night shift, for example start 22.0 and end 6.0, runs from 22:00 to 06:00 on the
-				// next day; a booking before 06:00 belongs to the shift begun the previous evening.
+				// next day.
 				if (temneVon > temneBis)
 				{
-					if (timeStamp < dtBis)
-						dtVon = dtVon.AddDays(-1);
-					else
-						dtBis = dtBis.AddDays(1);
+					NachtschichtFenster(timeStamp.Value, ref dtVon, ref dtBis);
 				}
 				// A booking before the window start is dropped completely. The most recent project
 				// start stamp is removed as a net-time correction, and null is returned so the
@@ -174,6 +171,19 @@ namespace Evrolor.Zeiterfassung.Logic
 				}
 			}
             return timeStamp;
+        }
+
+        /// <summary>
+        /// Places today's night-shift window (start later than end, e.g. 22.0 to 6.0) around the
+        /// stamp: a stamp before the end belongs to the shift begun the previous evening, so the
+        /// start moves back a day; otherwise the end moves to the next day.
+        /// </summary>
+        private static void NachtschichtFenster(DateTimeOffset stamp, ref DateTimeOffset dtVon, ref DateTimeOffset dtBis)
+        {
+            if (stamp < dtBis)
+                dtVon = dtVon.AddDays(-1);
+            else
+                dtBis = dtBis.AddDays(1);
         }
 
         /// <summary>
@@ -755,12 +765,7 @@ namespace Evrolor.Zeiterfassung.Logic
                         // Special case für nachtschichten
                         if (temneVon > temneBis)
                         {
-                            // A stamp before the end belongs to the shift begun the previous
-                            // evening; otherwise the end moves to the next day.
-                            if (stamp.TimeStamp < dtBis)
-                                dtVon = dtVon.AddDays(-1);
-                            else
-                                dtBis = dtBis.AddDays(1);
+                            NachtschichtFenster(stamp.TimeStamp, ref dtVon, ref dtBis);
 
                             returnValue = true;
                         }
@@ -1043,14 +1048,10 @@ namespace Evrolor.Zeiterfassung.Logic
                         }
                         else if (actionTyp == NettoZeitKorrekturTyp.BisKorrektur)
                         {
-                            // A night shift runs from the start to the end on the next day; a
-                            // stamp before the end belongs to the shift begun the previous evening.
+                            // A night shift runs from the start to the end on the next day.
                             if (temneVon > temneBis)
                             {
-                                if (locStamp.TimeStamp < dtBis)
-                                    dtVon = dtVon.AddDays(-1);
-                                else
-                                    dtBis = dtBis.AddDays(1);
+                                NachtschichtFenster(locStamp.TimeStamp, ref dtVon, ref dtBis);
                             }
                             // A clock-out after the window end is moved back to the end if the
                             // matching clock-in came before the end. If the clock-in was also
