@@ -491,13 +491,7 @@ namespace Evrolor.Zeiterfassung.Database
 
                             // The APPROVAL change row is written in the same transaction, so the
                             // booking and its change row are committed or rolled back together.
-                            cmd.Parameters.Clear();
-                            cmd.CommandText = SQL_INSERT_ZUSCHLAG_SALDO_UM_ENTRY_CHANGETABLE;
-                            cmd.Parameters.Add("@CALENDAR_ENTRY_ID", SqlDbType.BigInt).Value = entryID;
-                            cmd.Parameters.Add("@CHANGE_DATE_TIME", SqlDbType.DateTime).Value = DateTime.Now;
-                            cmd.Parameters.Add("@CALENDAR_ENTRY_CHANGE_TYPE_ID", SqlDbType.VarChar).Value = "APPROVAL"; // CalendarEntryChangeType ENUM('REQUEST','CANCELATION','APPROVAL')
-                            cmd.Parameters.Add("@CHANGE_GUID", SqlDbType.NVarChar).Value = "System: automatische Umbuchung v. Zuschlaegen";
-                            cmd.ExecuteNonQuery();
+                            CreateCalendarEntryChangeSaldoEntry(entryID, trans);
 
                             trans.Commit();
                         }
@@ -513,26 +507,22 @@ namespace Evrolor.Zeiterfassung.Database
 
         /// <summary>
         /// Marks a new booking as approved. changerUserID is 0 and changeGUID holds a descriptive
-        /// text, not a GUID.
+        /// text, not a GUID. It runs inside the booking's transaction.
         /// </summary>
-        private static void CreateCalendarEntryChangeSaldoEntry(Int64 entryID)
+        private static void CreateCalendarEntryChangeSaldoEntry(Int64 entryID, SqlTransaction trans)
         {
             try
             {
-                using (var sqlConn = new SqlConnection(SingletoneDBConnection.Instance.connectionString))
+                using (SqlCommand cmd = new SqlCommand(SQL_INSERT_ZUSCHLAG_SALDO_UM_ENTRY_CHANGETABLE, trans.Connection, trans))
                 {
-                    using (SqlCommand cmd = new SqlCommand(SQL_INSERT_ZUSCHLAG_SALDO_UM_ENTRY_CHANGETABLE, sqlConn))
-                    {
-                        cmd.CommandTimeout = MyCommandTimeout;
-                        cmd.Parameters.Add("@CALENDAR_ENTRY_ID", SqlDbType.BigInt).Value = entryID;
-                        cmd.Parameters.Add("@CHANGE_DATE_TIME", SqlDbType.DateTime).Value = DateTime.Now;
-                        cmd.Parameters.Add("@CALENDAR_ENTRY_CHANGE_TYPE_ID", SqlDbType.VarChar).Value = "APPROVAL"; // CalendarEntryChangeType ENUM('REQUEST','CANCELATION','APPROVAL')
-                        cmd.Parameters.Add("@CHANGE_GUID", SqlDbType.NVarChar).Value = "System: automatische Umbuchung v. Zuschlaegen";
+                    cmd.CommandTimeout = MyCommandTimeout;
+                    cmd.Parameters.Add("@CALENDAR_ENTRY_ID", SqlDbType.BigInt).Value = entryID;
+                    cmd.Parameters.Add("@CHANGE_DATE_TIME", SqlDbType.DateTime).Value = DateTime.Now;
+                    cmd.Parameters.Add("@CALENDAR_ENTRY_CHANGE_TYPE_ID", SqlDbType.VarChar).Value = "APPROVAL"; // CalendarEntryChangeType ENUM('REQUEST','CANCELATION','APPROVAL')
+                    cmd.Parameters.Add("@CHANGE_GUID", SqlDbType.NVarChar).Value = "System: automatische Umbuchung v. Zuschlaegen";
 
 
-                        sqlConn.Open();
-                        cmd.ExecuteNonQuery();
-                    }
+                    cmd.ExecuteNonQuery();
                 }
             }
             catch (Exception exc)
