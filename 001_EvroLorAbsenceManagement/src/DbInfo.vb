@@ -13,24 +13,11 @@ Public Class DbInfo
     End Sub
 
     ''' <summary>
-    ''' True when the user has a VacationLimit row for the year. With a transaction the row is read
-    ''' inside it (it sees rows the transaction wrote); Nothing reads on a connection of its own.
+    ''' True when the user has a VacationLimit row for the year, as the manager's YearHasData
+    ''' answers it. The one caller passes no transaction.
     ''' </summary>
     Public Function VacationLimitExists(usr As User, year As Integer, transaction As SqlTransaction) As Boolean
-        Const sql As String = "SELECT COUNT(*) FROM VacationLimit WHERE userID = @userID AND vacationYear = @vacationYear"
-        If transaction IsNot Nothing Then Return CountRows(New SqlCommand(sql, transaction.Connection, transaction), usr, year) > 0
-        Using con As New SqlConnection(_manager.Connection.ConnectionString)
-            con.Open()
-            Return CountRows(New SqlCommand(sql, con), usr, year) > 0
-        End Using
-    End Function
-
-    Private Shared Function CountRows(cmd As SqlCommand, usr As User, year As Integer) As Integer
-        Using cmd
-            cmd.Parameters.Add("@userID", SqlDbType.BigInt).Value = CLng(usr.ID)
-            cmd.Parameters.Add("@vacationYear", SqlDbType.Int).Value = year
-            Return CInt(cmd.ExecuteScalar())
-        End Using
+        Return _manager.YearHasData(usr, year)
     End Function
 
 End Class
