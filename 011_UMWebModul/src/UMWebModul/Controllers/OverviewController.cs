@@ -66,7 +66,7 @@ namespace UMWebModul.Controllers
                 // The view starts at the Monday of the current calendar week, for example a
                 // Thursday the 14th gives Monday the 11th.
                 DateTime now = DateTime.Now;
-                DateTime today = DateTimeUtil.GetMondayDateOfWeek(DateTimeUtil.GetCalendarWeek(now), now.AddDays(3 - ((int)now.DayOfWeek + 6) % 7).Year);
+                DateTime today = DateTimeUtil.GetMondayDateOfWeek(DateTimeUtil.GetCalendarWeek(now), DateTimeUtil.GetFirstDayOfWeek(now).AddDays(3).Year);
 
                 ViewBag.Day = today.Day;
                 ViewBag.Month = today.Month;
@@ -229,7 +229,7 @@ namespace UMWebModul.Controllers
                 // Week steps go through the calendar week number and its Monday, so the result is
                 // always a Monday even if the posted day was not.
                 DateTime shownDate = new DateTime(Year, Month, Day);
-                Year = shownDate.AddDays(3 - ((int)shownDate.DayOfWeek + 6) % 7).Year;
+                Year = DateTimeUtil.GetFirstDayOfWeek(shownDate).AddDays(3).Year;
                 int calendarWeek = DateTimeUtil.GetCalendarWeek(shownDate) + 1;
 
                 // After week 53 the count restarts at week 1 of the next year. If that Monday
@@ -274,7 +274,7 @@ namespace UMWebModul.Controllers
                 int Year = Convert.ToInt32(collection["yearID"]);
 
                 DateTime shownDate = new DateTime(Year, Month, Day);
-                Year = shownDate.AddDays(3 - ((int)shownDate.DayOfWeek + 6) % 7).Year;
+                Year = DateTimeUtil.GetFirstDayOfWeek(shownDate).AddDays(3).Year;
                 int calendarWeek = DateTimeUtil.GetCalendarWeek(shownDate) - 1;
 
                 // Going back from week 1 continues with the last week of the previous year.
