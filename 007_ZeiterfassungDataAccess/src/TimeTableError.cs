@@ -274,7 +274,7 @@ namespace Zeiterfassung.DataAccess
                 GetList(true); // aktualisiert die CachedList
             }
 
-            TimeTableErrorSettings result = _cacheList == null ? null : _cacheList.Find(x => x.UserID == userId);
+            TimeTableErrorSettings result = GetItem(userId);
 
             if (result == null)
             { 
