@@ -56,8 +56,8 @@ namespace Evrolor.Common.PersonalAkte
 
                 // A row for the right itself wins. An Ohne row applies only when no such row
                 // exists.
-                BerechtigungenTemp temp = allBerechtigungen.Find(b => b.SicherGruppeId == sicherGruppeId && b.Property == property && b.KontextId == 0 && b.Berechtigung == berechtigungen)
-                    ?? allBerechtigungen.Find(b => b.SicherGruppeId == sicherGruppeId && b.Property == property && b.KontextId == 0 && b.Berechtigung == Berechtigungen.Ohne);
+                BerechtigungenTemp temp = allBerechtigungen.Where(b => b.SicherGruppeId == sicherGruppeId && b.Property == property && b.KontextId == 0 && (b.Berechtigung == Berechtigungen.Ohne || b.Berechtigung == berechtigungen))
+                    .OrderBy(b => b.Berechtigung == Berechtigungen.Ohne).FirstOrDefault();
                 if (temp != null)
                 {
                     tempValue = temp.Value;
@@ -112,8 +112,8 @@ namespace Evrolor.Common.PersonalAkte
                 bool tempValue = false;
 
                 // A row for the right itself wins. An Ohne row applies only when no such row exists.
-                BerechtigungenTemp temp = allBerechtigungen.Find(b => b.SicherGruppeId == sicherGruppeId && b.Property == SicherProperty.Folders && (b.KontextId == 0 || b.KontextId == folder.FolderId) && b.Berechtigung == berechtigungen)
-                    ?? allBerechtigungen.Find(b => b.SicherGruppeId == sicherGruppeId && b.Property == SicherProperty.Folders && (b.KontextId == 0 || b.KontextId == folder.FolderId) && b.Berechtigung == Berechtigungen.Ohne);
+                BerechtigungenTemp temp = allBerechtigungen.Where(b => b.SicherGruppeId == sicherGruppeId && b.Property == SicherProperty.Folders && (b.KontextId == 0 || b.KontextId == folder.FolderId) && (b.Berechtigung == Berechtigungen.Ohne || b.Berechtigung == berechtigungen))
+                    .OrderBy(b => b.Berechtigung == Berechtigungen.Ohne).FirstOrDefault();
                 if (temp != null)
                 {
                     tempValue = temp.Value;
@@ -163,8 +163,8 @@ namespace Evrolor.Common.PersonalAkte
             {
                 bool tempValue = false;
                 // A row for the right itself wins. An Ohne row applies only when no such row exists.
-                BerechtigungenTemp temp = allBerechtigungen.Find(b => b.SicherGruppeId == sicherGruppeId && b.Property == SicherProperty.Propertys && (b.KontextId == 0 || b.KontextId == property.PropertyId) && b.Berechtigung == berechtigungen)
-                    ?? allBerechtigungen.Find(b => b.SicherGruppeId == sicherGruppeId && b.Property == SicherProperty.Propertys && (b.KontextId == 0 || b.KontextId == property.PropertyId) && b.Berechtigung == Berechtigungen.Ohne);
+                BerechtigungenTemp temp = allBerechtigungen.Where(b => b.SicherGruppeId == sicherGruppeId && b.Property == SicherProperty.Propertys && (b.KontextId == 0 || b.KontextId == property.PropertyId) && (b.Berechtigung == Berechtigungen.Ohne || b.Berechtigung == berechtigungen))
+                    .OrderBy(b => b.Berechtigung == Berechtigungen.Ohne).FirstOrDefault();
                 if (temp != null)
                 {
                     tempValue = temp.Value;
@@ -215,8 +215,8 @@ namespace Evrolor.Common.PersonalAkte
             {
                 bool tempValue = false;
                 // A row for the right itself wins. An Ohne row applies only when no such row exists.
-                BerechtigungenTemp temp = allBerechtigungen.Find(b => b.SicherGruppeId == sicherGruppeId && b.Property == SicherProperty.DokumentTyps && (b.KontextId == 0 || b.KontextId == werte.PropertyWerteId) && b.Berechtigung == berechtigungen)
-                    ?? allBerechtigungen.Find(b => b.SicherGruppeId == sicherGruppeId && b.Property == SicherProperty.DokumentTyps && (b.KontextId == 0 || b.KontextId == werte.PropertyWerteId) && b.Berechtigung == Berechtigungen.Ohne);
+                BerechtigungenTemp temp = allBerechtigungen.Where(b => b.SicherGruppeId == sicherGruppeId && b.Property == SicherProperty.DokumentTyps && (b.KontextId == 0 || b.KontextId == werte.PropertyWerteId) && (b.Berechtigung == Berechtigungen.Ohne || b.Berechtigung == berechtigungen))
+                    .OrderBy(b => b.Berechtigung == Berechtigungen.Ohne).FirstOrDefault();
                 if (temp != null)
                 {
                     tempValue = temp.Value;
