@@ -380,21 +380,12 @@ namespace UMWebConfig
 
             SqlConnection conn = new SqlConnection(cstr);
 
-            try
-            {
-                conn.Open();
-            }
-            catch (Exception)
-            {
-                this.Cursor = Cursors.Default;
-                MessageBox.Show("Verbindung zum Server konnte nicht hergestellt werden");
-                return;
-            }
-
-            // This returns one row per database, with the name in the "database_name" column.
             DataTable schemaTable;
             try
             {
+                conn.Open();
+
+                // This returns one row per database, with the name in the "database_name" column.
                 schemaTable = conn.GetSchema("Databases");
             }
             catch (Exception)

@@ -219,22 +219,13 @@ namespace Zeiterfassung.DesktopClient
 
             SqlConnection conn = new SqlConnection(BuildConnectionString());
 
-            try
-            {
-                conn.Open();
-            }
-            catch (Exception)
-            {
-                Mouse.OverrideCursor = null;
-                MessageBox.Show(mainWindow.GetResourceString("MsgConnectionFail"));
-                return;
-            }
-
-            // The Databases schema collection lists every catalog that these credentials can see.
-            // The connection is needed only for this call.
             DataTable dtDbTable;
             try
             {
+                conn.Open();
+
+                // The Databases schema collection lists every catalog that these credentials can see.
+                // The connection is needed only for this call.
                 dtDbTable = conn.GetSchema("Databases");
             }
             catch (Exception)

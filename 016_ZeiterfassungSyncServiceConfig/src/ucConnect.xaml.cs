@@ -210,20 +210,11 @@ namespace Zeiterfassung.SyncServiceConfig
             comboDatabase.Text = "";
             using (SqlConnection cnn = new SqlConnection(BuildConnectionString()))
             {
+                DataTable dt;
                 try
                 {
                     // The using block disposes the connection on the early return as well.
                     cnn.Open();
-                }
-                catch (Exception)
-                {
-                    Mouse.OverrideCursor = null;
-                    MessageBox.Show(mainWindow.GetResourceString("MsgConnectionFail"));
-                    return;
-                }
-                DataTable dt;
-                try
-                {
                     dt = cnn.GetSchema("Databases");
                 }
                 catch (Exception)

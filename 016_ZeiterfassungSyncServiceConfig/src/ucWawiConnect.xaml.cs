@@ -243,19 +243,10 @@ namespace Zeiterfassung.SyncServiceConfig
             comboDatabaseWawi.Text = "";
 
             SqlConnection conn = new SqlConnection(BuildConnectionString(true));
-            try
-            {
-                conn.Open();
-            }
-            catch (Exception)
-            {
-                Mouse.OverrideCursor = null;
-                MessageBox.Show(mainWindow.GetResourceString("MsgConnectionFail"));
-                return;
-            }
             DataTable databases;
             try
             {
+                conn.Open();
                 databases = conn.GetSchema("Databases");
             }
             catch (Exception)
