@@ -164,7 +164,7 @@ namespace Zeiterfassung.SyncServiceConfig
         void bgSearchSqlServer_RunWorkerCompleted(object sender, RunWorkerCompletedEventArgs e)
         {
 
-            if (e.Error == null && !e.Cancelled && e.Result != null)
+            if (e.Error == null && e.Result != null)
                 this.comboSqlServerWawi.ItemsSource = (string[])e.Result;
 
 
