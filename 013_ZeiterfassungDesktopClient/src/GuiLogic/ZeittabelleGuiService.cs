@@ -26,7 +26,7 @@ namespace Zeiterfassung.DesktopClient.GuiLogic
 
         /// <summary>
         /// The links of a message, each as the language key of its caption and its target: the
-        /// request (show, and approve and reject while it is pending), the entry, the employee's day.
+        /// request (show, and approve and reject while it is pending), the employee's day.
         /// </summary>
         public static List<KeyValuePair<string, Uri>> Verweise(TimeTableMessage message)
         {
@@ -41,10 +41,6 @@ namespace Zeiterfassung.DesktopClient.GuiLogic
                     links.Add(new KeyValuePair<string, Uri>("BtnApprove", action.GetBaseUri().AddAction(HyperlinkAction.App)));
                     links.Add(new KeyValuePair<string, Uri>("BtnReject", action.GetBaseUri().AddAction(HyperlinkAction.Thumb_Down)));
                 }
-            }
-            else if (linked?.TimeStampID != null)
-            {
-                links.Add(new KeyValuePair<string, Uri>("LinkEntry", new TimeTableEntry { ID = linked.TimeStampID.Value }.GetBaseUri().AddAction(HyperlinkAction.View)));
             }
             if (linked?.UserID != null && linked.LinkedDate.HasValue)
             {
