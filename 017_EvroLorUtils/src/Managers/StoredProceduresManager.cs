@@ -87,7 +87,7 @@ namespace EvroLor.Utils.Data.BL
         {
             DataTable table = Db.Procedure("SetCalendarEntry",
                 Db.Param("@calendarEntryID", SqlDbType.BigInt, (long)calEntry.ID),
-                Db.Param("@userID", SqlDbType.BigInt, (long)(calEntry.User != null && calEntry.User.ID != 0 ? calEntry.User.ID : calEntry.UserID)),
+                Db.Param("@userID", SqlDbType.BigInt, (long)OwnerId(calEntry)),
                 Db.Param("@entryStart", SqlDbType.DateTime, calEntry.EntryStart),
                 Db.Param("@entryEnd", SqlDbType.DateTime, calEntry.EntryEnd),
                 Db.Param("@caption", SqlDbType.NVarChar, calEntry.Caption ?? string.Empty),
@@ -122,7 +122,7 @@ namespace EvroLor.Utils.Data.BL
         {
             DataTable table = Db.Procedure("SetManualOverTimeEntry",
                 Db.Param("@calendarEntryID", SqlDbType.BigInt, (long)calEntry.ID),
-                Db.Param("@userID", SqlDbType.BigInt, (long)(calEntry.User != null && calEntry.User.ID != 0 ? calEntry.User.ID : calEntry.UserID)),
+                Db.Param("@userID", SqlDbType.BigInt, (long)OwnerId(calEntry)),
                 Db.Param("@entryStart", SqlDbType.DateTime, calEntry.EntryStart),
                 Db.Param("@entryEnd", SqlDbType.DateTime, calEntry.EntryEnd),
                 Db.Param("@caption", SqlDbType.NVarChar, calEntry.Caption ?? string.Empty),
@@ -298,6 +298,13 @@ namespace EvroLor.Utils.Data.BL
         private static ulong UserIdOrZero(User user)
         {
             return user == null ? 0 : user.ID;
+        }
+
+        /// <summary>The entry's user: its User when set with an ID, else its UserID.</summary>
+        private static ulong OwnerId(CalendarEntry calEntry)
+        {
+            ulong userId = UserIdOrZero(calEntry.User);
+            return userId != 0 ? userId : calEntry.UserID;
         }
 
         /// <summary>Dates SQL's datetime cannot hold (DateTime.MinValue) are sent as NULL.</summary>
