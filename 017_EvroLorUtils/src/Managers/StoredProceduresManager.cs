@@ -97,7 +97,7 @@ namespace EvroLor.Utils.Data.BL
                 Db.Param("@deputyID", SqlDbType.BigInt, UserId(calEntry.Deputy)),
                 Db.Param("@calendarEntryDayTimeID", SqlDbType.VarChar, calEntry.EntryDayTime != null ? calEntry.EntryDayTime.ID : null),
                 Db.Param("@overTimeMinutes", SqlDbType.Int, calEntry.OverTimeMinutes),
-                Db.Param("@comment", SqlDbType.NVarChar, UserAttributeManagerStatic.Unescape(escapedComment)),
+                Db.Param("@comment", SqlDbType.NVarChar, Unescape(escapedComment)),
                 Db.Param("@approveCount", SqlDbType.Int, calEntry.ApproveCount),
                 Db.Param("@StartNachmittag", SqlDbType.Int, calEntry.StartNachmittag ? 1 : 0),
                 Db.Param("@EndVormittag", SqlDbType.Int, calEntry.EndVormittag ? 1 : 0),
@@ -305,6 +305,12 @@ namespace EvroLor.Utils.Data.BL
         {
             ulong userId = UserIdOrZero(calEntry.User);
             return userId != 0 ? userId : calEntry.UserID;
+        }
+
+        /// <summary>A value escaped for a SQL literal (quotes doubled) as stored.</summary>
+        private static string Unescape(string escaped)
+        {
+            return escaped == null ? null : escaped.Replace("''", "'");
         }
 
         /// <summary>Dates SQL's datetime cannot hold (DateTime.MinValue) are sent as NULL.</summary>

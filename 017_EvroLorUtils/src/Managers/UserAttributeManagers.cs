@@ -53,12 +53,6 @@ namespace EvroLor.Utils.Data.BL
         public static void Refresh()
         {
         }
-
-        /// <summary>A value escaped for a SQL literal (quotes doubled) as stored.</summary>
-        internal static string Unescape(string escaped)
-        {
-            return escaped == null ? null : escaped.Replace("''", "'");
-        }
     }
 
     /// <summary>The predefined values of the attributes for the AbsenceManager's cache branches.</summary>
