@@ -1,5 +1,4 @@
 // Stand-in for a commercial WinForms control suite: a plain Button with its image before the text, sized to show both.
-using System;
 using System.Drawing;
 using System.Windows.Forms;
 
@@ -7,12 +6,11 @@ namespace DevComponents.DotNetBar
 {
     public class ButtonX : Button
     {
-        private eButtonTextAlignment _textAlignment;
-
         public ButtonX()
         {
             AutoSize = true;
             ImageAlign = ContentAlignment.MiddleLeft;
+            TextAlign = ContentAlignment.MiddleLeft;
             TextImageRelation = TextImageRelation.ImageBeforeText;
         }
 
@@ -20,14 +18,6 @@ namespace DevComponents.DotNetBar
 
         public eDotNetBarStyle Style { get; set; }
 
-        public eButtonTextAlignment TextAlignment
-        {
-            get { return _textAlignment; }
-            set
-            {
-                _textAlignment = value;
-                TextAlign = (ContentAlignment)Enum.Parse(typeof(ContentAlignment), "Middle" + value);
-            }
-        }
+        public eButtonTextAlignment TextAlignment { get; set; }
     }
 }
