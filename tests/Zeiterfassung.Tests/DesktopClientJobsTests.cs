@@ -34,11 +34,6 @@ namespace Zeiterfassung.Tests
 
         private SingletonBusinessFacade Facade => _fixture.Facade;
 
-        private void LoginAdmin()
-        {
-            Facade.LoginManual(new ManualLoginCredentials { Name = "ADMIN", Password = FacadeFixture.AdminPassword });
-        }
-
         /// <summary>The first Tuesday of last month, a working day since the time tracking is on.</summary>
         private DateTime DayOfLastMonth()
         {
@@ -75,7 +70,7 @@ namespace Zeiterfassung.Tests
             User user = Facade.GetUserByID((long)employee.ID);
             Facade.InsertTimeTableMessage(Facade.CreateIssueNotificationMessage(TimeTableDayIssue.ErrorMissingEnd, day, user));
 
-            LoginAdmin();
+            _fixture.LoginAdmin();
             List<TimeTableMessage> messages = ZeittabelleGuiService.NachrichtenDesEintrags(Facade.GetTimeStampByID(stampID.Value));
             Assert.Equal(2, messages.Count);
             TimeTableMessage request = messages.Single(m => m.Type == MessageType.StampActionRequest);
@@ -91,7 +86,7 @@ namespace Zeiterfassung.Tests
             AbsenceUser employee = _fixture.NewEmployee("Tafel", "Theo");
             Facade.StartWorkDay(_fixture.Login(employee));
 
-            LoginAdmin();
+            _fixture.LoginAdmin();
             User tile = Facade.GetVisibleUsers().Single(u => u.ID == (long)employee.ID);
             Assert.True(Facade.GetUserByID(tile.ID, false, false, true, false, false).IsActive);
             Assert.True(Facade.GetCurrentStatus(tile).AtWork);
@@ -125,7 +120,7 @@ namespace Zeiterfassung.Tests
         public void APayoutAndATimeOffAreListedWithTheirHoursInTheOverviewAndItsPdfInTheChosenOrder()
         {
             AbsenceUser employee = _fixture.NewEmployee("Zahlung", "Zora");
-            LoginAdmin();
+            _fixture.LoginAdmin();
             Facade.UM4Manager.SetGlobalParameter("Berichtspfad", AppDomain.CurrentDomain.BaseDirectory);
             // The kinds wndOvertime offers, each booked as it books them.
             List<CalendarEntryType> arten = Facade.UM4Manager.GetCalendarEntryTypes().Cast<CalendarEntryType>()
@@ -155,7 +150,7 @@ namespace Zeiterfassung.Tests
         public void AMonthClosedWithABalanceOfThreeHoursReadsThreeHours()
         {
             AbsenceUser employee = _fixture.NewEmployee("Abschluss", "Arne");
-            LoginAdmin();
+            _fixture.LoginAdmin();
             DateTime month = _fixture.ActiveSince.Date;
             // As wndMonatsabschluss closes it with the new balance entered.
             MonatsabschlussGuiService.MonatAbschliessen(Facade.GetMitarbeiter(employee.ID), month, 3m, "closed", null);
@@ -167,7 +162,7 @@ namespace Zeiterfassung.Tests
         public void ABalanceSetWithoutACommentIsStoredAndSetAgain()
         {
             AbsenceUser employee = _fixture.NewEmployee("Saldo", "Sina");
-            LoginAdmin();
+            _fixture.LoginAdmin();
             DateTime month = _fixture.ActiveSince.Date;
             // The first for a month without a balance, the second over it.
             foreach (double hours in new[] { 2.0, 4.5 })
@@ -185,7 +180,7 @@ namespace Zeiterfassung.Tests
             Assert.False(Facade.LoggedUserMayAdminProjects());
             Assert.False(Facade.LoggedUserMayAdminEntryTypes());
 
-            LoginAdmin();
+            _fixture.LoginAdmin();
             Assert.True(Facade.LoggedUserMayAdminProjects() && Facade.LoggedUserMayAdminEntryTypes());
             string name = "Umbau " + Guid.NewGuid().ToString("N").Substring(0, 6);
             Facade.InsertTimeProject(new TimeTableProject { Name = name, IsEnabled = true, IsVisible = true, IsCustom = true, ForeColor = -16777216, BackColor = -1 });
@@ -204,7 +199,7 @@ namespace Zeiterfassung.Tests
         [Fact]
         public void TheAdministratorAddsSurchargeSettings()
         {
-            LoginAdmin();
+            _fixture.LoginAdmin();
             // A new rule (id 0), valid from next month.
             DateTime from = new DateTime(DateTime.Today.Year, DateTime.Today.Month, 1).AddMonths(1);
             Facade.SaveZuschlagEinstellungen(new Zuschlag { ValidFrom = from, Typ = ZuschlagTyp.Standardzuschlag, SamtagsArbeit = true, SamtagZuschlag = 25, NachtarbeitVon = 22, NachtarbeitBis = 6 });

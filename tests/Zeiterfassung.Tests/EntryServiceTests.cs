@@ -26,7 +26,7 @@ namespace Zeiterfassung.Tests
         {
             AbsenceUser employee = _fixture.NewEmployee("Ausgleich", "Anna");
             SingletonBusinessFacade facade = _fixture.Facade;
-            facade.LoginManual(new ManualLoginCredentials { Name = "ADMIN", Password = FacadeFixture.AdminPassword });
+            _fixture.LoginAdmin();
             AbsenceManager um4 = facade.UM4Manager;
             DateTime monday = DateTime.Today.AddDays(7 - ((int)DateTime.Today.DayOfWeek + 6) % 7);
 

@@ -37,7 +37,7 @@ namespace Zeiterfassung.Tests
             {
                 ZEDesktopInstanceManager.ResetGlobalCache();
                 Started = ZEDesktopInstanceManager.AppStart(Connection);
-                AdminLogin = Facade.LoginManual(new ManualLoginCredentials { Name = "ADMIN", Password = AdminPassword });
+                AdminLogin = LoginAdmin();
                 // The administrator switches the time tracking on since the first day of last month.
                 var global = Facade.ErmittleGlobaleEinstellungen();
                 global.ZeiterfassungAktiv = true;
@@ -59,7 +59,7 @@ namespace Zeiterfassung.Tests
         /// </summary>
         public AbsenceUser NewEmployee(string surname, string firstname, int level = EvroLor.UserManagement.User.LVL_STANDARD, Action<MitarbeiterEinstellungen> settings = null)
         {
-            Facade.LoginManual(new ManualLoginCredentials { Name = "ADMIN", Password = AdminPassword });
+            LoginAdmin();
             var manager = Facade.UM4Manager;
             string login = (firstname + "." + surname + "." + Guid.NewGuid().ToString("N").Substring(0, 6)).ToLowerInvariant();
             var user = new AbsenceUser(0UL, surname, firstname)
@@ -94,6 +94,11 @@ namespace Zeiterfassung.Tests
             return Facade.LoginManual(new ManualLoginCredentials { Name = user.LoginName, Password = Password });
         }
 
+        public LoginInfo LoginAdmin()
+        {
+            return Facade.LoginManual(new ManualLoginCredentials { Name = "ADMIN", Password = AdminPassword });
+        }
+
         public new void Dispose()
         {
             ZEDesktopInstanceManager.ResetGlobalCache();
@@ -126,7 +131,7 @@ namespace Zeiterfassung.Tests
             Assert.Equal(0L, _fixture.AdminLogin.LoggedUser.ID);
             ZEWebClientInstanceManager.AppStart(_fixture.Connection);
             Assert.Equal(_fixture.Connection, ZEWebClientInstanceManager.ConnectionString);
-            LoginInfo admin = _fixture.Facade.LoginManual(new ManualLoginCredentials { Name = "ADMIN", Password = FacadeFixture.AdminPassword });
+            LoginInfo admin = _fixture.LoginAdmin();
             Assert.Equal(0L, admin.LoggedUser.ID);
         }
 
@@ -134,7 +139,7 @@ namespace Zeiterfassung.Tests
         public void TheListsTheDesktopLoadsAfterTheLoginAreRead()
         {
             SingletonBusinessFacade facade = _fixture.Facade;
-            facade.LoginManual(new ManualLoginCredentials { Name = "ADMIN", Password = FacadeFixture.AdminPassword });
+            _fixture.LoginAdmin();
             Assert.Equal(new[] { 0, 1, 2 }, facade.GetTimeTypes().Select(t => t.ID).OrderBy(i => i).Take(3));
             Assert.Contains(facade.GetTimeProjects(), p => p.ID == 0);
             Assert.NotNull(facade.GetVisibleUsers());
@@ -210,7 +215,7 @@ namespace Zeiterfassung.Tests
 
             // As the correction window sends it: a whole minute of the day.
             DateTimeOffset corrected = new DateTimeOffset(DateTime.Today.AddHours(7));
-            LoginInfo admin = facade.LoginManual(new ManualLoginCredentials { Name = "ADMIN", Password = FacadeFixture.AdminPassword });
+            LoginInfo admin = _fixture.LoginAdmin();
             facade.EditTimeStamp(admin, stampId, corrected, "Terminal ausgefallen");
             Assert.Equal(corrected, facade.GetTimeStampByID(stampId).TimeStamp);
             Assert.True(facade.GetActionHistoryOfTimeStamp(stampId).Last().ActionState.IsCountedAsExecuted());
