@@ -2,7 +2,6 @@ using System;
 using System.IO;
 using EvroLor.UserManagement;
 using Evrolor.Zeiterfassung.Data;
-using Evrolor.Zeiterfassung.Data.Einstellungen;
 using Evrolor.Zeiterfassung.Logic;
 using Xunit;
 using Zeiterfassung.SyncService.Jobs;
@@ -43,13 +42,8 @@ namespace Zeiterfassung.Tests
         public void TheNightCheckLooksAtEveryDaySinceTheLastOne()
         {
             // A user whose time tracking is on since five days ago, checked last four days ago.
-            long user = _fixture.NewUser("Luecke", "Lisa", Gender.female, "lisa.luecke@example.com");
+            long user = _fixture.NewUser("Luecke", "Lisa", Gender.female, "lisa.luecke@example.com", activeSince: DateTime.Today.AddDays(-5));
             SingletonBusinessFacade facade = SingletonBusinessFacade.Instance;
-            MitarbeiterEinstellungen settings = facade.ErmittleMitarbeiterEinstellungenFuerAdministrierung((ulong)user);
-            settings.SwitchAlgemeinEinstellungen = false;
-            settings.ZeiterfassungAktiv = true;
-            settings.ZeiterfassungAktivSeit = new DateTimeOffset(DateTime.Today.AddDays(-5));
-            Assert.True(facade.MitarbeiterEinstellungenSpeichern(settings, facade.GetMitarbeiter((ulong)user)));
             Assert.True(facade.LetzteNachtpruefungSpeichern((ulong)user, new DateTimeOffset(DateTime.Today.AddDays(-4))));
 
             // A terminal booked her check-in two days ago, and no check-out.

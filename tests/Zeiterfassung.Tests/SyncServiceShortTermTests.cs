@@ -3,7 +3,6 @@ using System.IO;
 using System.Linq;
 using EvroLor.UserManagement;
 using Evrolor.Zeiterfassung.Data;
-using Evrolor.Zeiterfassung.Data.Einstellungen;
 using Evrolor.Zeiterfassung.Logic;
 using Xunit;
 using Zeiterfassung.SyncService.Jobs;
@@ -26,14 +25,9 @@ namespace Zeiterfassung.Tests
         {
             // A user who works every day, never checked before. The administrator switches her time tracking on
             // since yesterday (her own general settings; an employee's time tracking is off until then).
-            long user = _fixture.NewUser("Neu", "Nora", Gender.female, "nora.neu@example.com");
             DateTime yesterday = DateTime.Today.AddDays(-1);
+            long user = _fixture.NewUser("Neu", "Nora", Gender.female, "nora.neu@example.com", activeSince: yesterday);
             SingletonBusinessFacade facade = SingletonBusinessFacade.Instance;
-            MitarbeiterEinstellungen settings = facade.ErmittleMitarbeiterEinstellungenFuerAdministrierung((ulong)user);
-            settings.SwitchAlgemeinEinstellungen = false;
-            settings.ZeiterfassungAktiv = true;
-            settings.ZeiterfassungAktivSeit = new DateTimeOffset(yesterday);
-            Assert.True(facade.MitarbeiterEinstellungenSpeichern(settings, facade.GetMitarbeiter((ulong)user)));
 
             // The terminal delivered her check-in of yesterday, and no check-out.
             File.WriteAllLines(Path.Combine(_fixture.ImportDir, "terminal-" + Guid.NewGuid().ToString("N") + ".csv"),

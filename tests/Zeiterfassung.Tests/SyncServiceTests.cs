@@ -114,11 +114,13 @@ namespace Zeiterfassung.Tests
         /// <summary>
         /// A user of the fixture's unit at the given level, made by the administrator through the manager as the
         /// administration does (SetUser, SetUserOrganisationalUnit, SetUserWorkDays), working every day of the week
-        /// eight hours.
+        /// eight hours. With activeSince, the administrator then switches the user's time tracking on since that day
+        /// (the user's own general settings; an employee's time tracking is off until then).
         /// </summary>
-        public long NewUser(string surname, string firstname, Gender gender, string email, int level = EvroLor.UserManagement.User.LVL_STANDARD)
+        public long NewUser(string surname, string firstname, Gender gender, string email, int level = EvroLor.UserManagement.User.LVL_STANDARD, DateTime? activeSince = null)
         {
-            var manager = Evrolor.Zeiterfassung.Logic.SingletonBusinessFacade.Instance.UM4Manager;
+            var facade = Evrolor.Zeiterfassung.Logic.SingletonBusinessFacade.Instance;
+            var manager = facade.UM4Manager;
             var user = new AbsenceUser(0UL, surname, firstname)
             {
                 LoginName = (firstname + "." + surname).ToUpperInvariant(),
@@ -136,6 +138,14 @@ namespace Zeiterfassung.Tests
                 user.WorkDays.Add(new WorkDay(day, 480));
             if (!manager.SetUserOrganisationalUnit(user, _unit) || !manager.SetUserWorkDays(user))
                 throw new InvalidOperationException("The unit or the working days of " + user.LoginName + " were not saved.");
+            if (activeSince != null)
+            {
+                var settings = facade.ErmittleMitarbeiterEinstellungenFuerAdministrierung(user.ID);
+                settings.SwitchAlgemeinEinstellungen = false;
+                settings.ZeiterfassungAktiv = true;
+                settings.ZeiterfassungAktivSeit = new DateTimeOffset(activeSince.Value);
+                Assert.True(facade.MitarbeiterEinstellungenSpeichern(settings, facade.GetMitarbeiter(user.ID)));
+            }
             return (long)user.ID;
         }
 
