@@ -34,12 +34,6 @@ namespace Zeiterfassung.Tests
 
         private SingletonBusinessFacade Facade => _fixture.Facade;
 
-        /// <summary>The first Tuesday of last month, a working day since the time tracking is on.</summary>
-        private DateTime DayOfLastMonth()
-        {
-            return Enumerable.Range(0, 7).Select(d => _fixture.ActiveSince.Date.AddDays(d)).First(d => d.DayOfWeek == DayOfWeek.Tuesday);
-        }
-
         [Fact]
         public void TheConnectCheckPassesOnTheProgramsDatabaseAndRefusesMaster()
         {
@@ -99,12 +93,7 @@ namespace Zeiterfassung.Tests
             // Today up to two hours, booked by a terminal.
             DateTime end = DateTime.Today.AddMinutes((int)(DateTime.Now - DateTime.Today).TotalMinutes);
             DateTime start = end.AddHours(-2) < DateTime.Today ? DateTime.Today : end.AddHours(-2);
-            LoginInfo terminal = new LoginInfo { LoggedUser = Facade.GetUserByID((long)employee.ID), fromOffLine = true };
-            foreach (var (time, isStart) in new[] { (start, true), (end, false) })
-                Assert.NotNull(Facade.SetManualTimeStamp(terminal, new TimeTableEntryRequest
-                {
-                    UserID = (long)employee.ID, TypeID = 0, IsStart = isStart, TimeStamp = new DateTimeOffset(time), isFingerEntry = true,
-                }, "terminal"));
+            FacadeFixture.BookByTerminal((long)employee.ID, (start, true), (end, false));
 
             // As MainWindow.statsTimer_Tick asks for the logged-in employee's figures.
             LoginInfo session = _fixture.Login(employee);
@@ -127,7 +116,7 @@ namespace Zeiterfassung.Tests
                 .Where(t => t.IstAusZahlung || t.IsZeAbsenceDays || t.IstGutSchrift || t.IstReduzierung).ToList();
             Assert.Equal(4, arten.Count);
             // The payout on a Tuesday, the time off on the Wednesday after (a time off on a day with another entry collides).
-            DateTime day = DayOfLastMonth();
+            DateTime day = _fixture.FirstTuesday;
             foreach (var (art, tag, minutes) in new[] { (arten.Single(t => t.IstAusZahlung), day, 150), (arten.Single(t => t.IsZeAbsenceDays), day.AddDays(1), 240) })
             {
                 var entry = new CalendarEntry { UserID = employee.ID, EntryStart = tag, EntryEnd = tag, Type = art, OverTimeMinutes = minutes, IstOverTimeCustom = true, Comment = "" };

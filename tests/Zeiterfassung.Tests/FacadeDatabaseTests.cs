@@ -29,6 +29,9 @@ namespace Zeiterfassung.Tests
         public bool Started { get; }
         public LoginInfo AdminLogin { get; }
 
+        /// <summary>The first Tuesday of last month, a working day since the time tracking is on.</summary>
+        public DateTime FirstTuesday => Enumerable.Range(0, 7).Select(d => ActiveSince.Date.AddDays(d)).First(d => d.DayOfWeek == DayOfWeek.Tuesday);
+
         public FacadeFixture()
             : base(("UM4", SyncServiceFixture.RepositoryFile("001_EvroLorAbsenceManagement", "src", "Database", "BaseSchema.sql")))
         {
@@ -97,6 +100,21 @@ namespace Zeiterfassung.Tests
         public LoginInfo LoginAdmin()
         {
             return Facade.LoginManual(new ManualLoginCredentials { Name = "ADMIN", Password = AdminPassword });
+        }
+
+        /// <summary>
+        /// A user's stamps as a terminal recorded them offline and the sync service's import books them (as finger
+        /// entries, type 0); each is booked.
+        /// </summary>
+        public static void BookByTerminal(long user, params (DateTime Time, bool IsStart)[] stamps)
+        {
+            SingletonBusinessFacade facade = SingletonBusinessFacade.Instance;
+            LoginInfo terminal = new LoginInfo { LoggedUser = facade.GetUserByID(user), fromOffLine = true };
+            foreach (var (time, isStart) in stamps)
+                Assert.NotNull(facade.SetManualTimeStamp(terminal, new TimeTableEntryRequest
+                {
+                    UserID = user, TypeID = 0, IsStart = isStart, TimeStamp = new DateTimeOffset(time), isFingerEntry = true,
+                }, "terminal"));
         }
 
         public new void Dispose()
@@ -182,14 +200,9 @@ namespace Zeiterfassung.Tests
             SingletonBusinessFacade facade = _fixture.Facade;
             // A terminal recorded a working day of last month for him, 08:00 to 16:00 (stamps recorded offline,
             // booked as the sync service's import books them).
-            DateTime month = new DateTime(DateTime.Today.Year, DateTime.Today.Month, 1).AddMonths(-1);
-            DateTime day = Enumerable.Range(0, 7).Select(d => month.AddDays(d)).First(d => d.DayOfWeek == DayOfWeek.Tuesday);
-            LoginInfo terminal = new LoginInfo { LoggedUser = facade.GetUserByID((long)employee.ID), fromOffLine = true };
-            foreach (var (hour, isStart) in new[] { (8, true), (16, false) })
-                Assert.NotNull(facade.SetManualTimeStamp(terminal, new TimeTableEntryRequest
-                {
-                    UserID = (long)employee.ID, TypeID = 0, IsStart = isStart, TimeStamp = new DateTimeOffset(day.AddHours(hour)), isFingerEntry = true,
-                }, "terminal"));
+            DateTime month = _fixture.ActiveSince.Date;
+            DateTime day = _fixture.FirstTuesday;
+            FacadeFixture.BookByTerminal((long)employee.ID, (day.AddHours(8), true), (day.AddHours(16), false));
 
             Mitarbeiter mitarbeiter = facade.GetMitarbeiter(employee.ID);
             var werte = facade.GetMonatsWerte(mitarbeiter, month);

@@ -1,7 +1,6 @@
 using System;
 using System.IO;
 using EvroLor.UserManagement;
-using Evrolor.Zeiterfassung.Data;
 using Evrolor.Zeiterfassung.Logic;
 using Xunit;
 using Zeiterfassung.SyncService.Jobs;
@@ -48,11 +47,7 @@ namespace Zeiterfassung.Tests
 
             // A terminal booked her check-in two days ago, and no check-out.
             DateTime day = DateTime.Today.AddDays(-2);
-            LoginInfo terminal = new LoginInfo { LoggedUser = facade.GetUserByID(user), fromOffLine = true };
-            Assert.NotNull(facade.SetManualTimeStamp(terminal, new TimeTableEntryRequest
-            {
-                UserID = user, TypeID = 0, IsStart = true, TimeStamp = new DateTimeOffset(day.AddHours(8)), isFingerEntry = true,
-            }, "terminal"));
+            FacadeFixture.BookByTerminal(user, (day.AddHours(8), true));
 
             // The job checks up to yesterday, from the day after the last check.
             new MessageHandlerLongTerm().Execute(null);
