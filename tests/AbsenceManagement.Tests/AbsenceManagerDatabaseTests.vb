@@ -66,21 +66,16 @@ Public Class AbsenceManagerDatabaseTests
         ' stays. The recalculation that follows an update is marked done. The setup writes the
         ' stored procedures of its own version over those of the base schema, and no step brings
         ' them back: a database of its own, so that the other tests keep theirs.
-        Try
-            Using older As New AbsenceDatabaseFixture()
-                older.Scalar("UPDATE DBVersion SET Version = 1")
-                older.Scalar("INSERT INTO GlobalParameter (parameter, value) VALUES ('CALCULATE_METHOD_MIGRATION_OVER', '1')")
-                Dim tablesBefore As Integer = CInt(older.Scalar("SELECT COUNT(*) FROM INFORMATION_SCHEMA.TABLES"))
-                older.Manager.UpdateDatabase(False)
-                Assert.Equal(tablesBefore, CInt(older.Scalar("SELECT COUNT(*) FROM INFORMATION_SCHEMA.TABLES")))
-                Assert.Equal(1, CInt(older.Scalar("SELECT COUNT(*) FROM TimeKunde WHERE id = 0")))
-                Assert.Equal(1, CInt(older.Scalar("SELECT MAX(Version) FROM DBVersion")))
-                Assert.Equal(1, CInt(older.Scalar("SELECT COUNT(*) FROM DBVersion")))
-            End Using
-        Finally
-            ' The fixture points the Utils managers' connection at its own database.
-            EvroLor.Utils.Data.DAL.Contect.ConnectionString = _db.ConnectionString
-        End Try
+        Using older As New AbsenceDatabaseFixture()
+            older.Scalar("UPDATE DBVersion SET Version = 1")
+            older.Scalar("INSERT INTO GlobalParameter (parameter, value) VALUES ('CALCULATE_METHOD_MIGRATION_OVER', '1')")
+            Dim tablesBefore As Integer = CInt(older.Scalar("SELECT COUNT(*) FROM INFORMATION_SCHEMA.TABLES"))
+            older.Manager.UpdateDatabase(False)
+            Assert.Equal(tablesBefore, CInt(older.Scalar("SELECT COUNT(*) FROM INFORMATION_SCHEMA.TABLES")))
+            Assert.Equal(1, CInt(older.Scalar("SELECT COUNT(*) FROM TimeKunde WHERE id = 0")))
+            Assert.Equal(1, CInt(older.Scalar("SELECT MAX(Version) FROM DBVersion")))
+            Assert.Equal(1, CInt(older.Scalar("SELECT COUNT(*) FROM DBVersion")))
+        End Using
         AssertNothingLogged()
     End Sub
 
