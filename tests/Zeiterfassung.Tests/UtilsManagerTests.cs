@@ -25,12 +25,11 @@ namespace Zeiterfassung.Tests
             Contect.ConnectionString = ConnectionString(Database);
         }
 
-        public object Scalar(string sql, params SqlParameter[] parameters)
+        public object Scalar(string sql)
         {
             using (var connection = new SqlConnection(ConnectionString(Database)))
             using (var command = new SqlCommand(sql, connection))
             {
-                command.Parameters.AddRange(parameters);
                 connection.Open();
                 return command.ExecuteScalar();
             }
