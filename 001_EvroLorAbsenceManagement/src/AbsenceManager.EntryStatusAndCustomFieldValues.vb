@@ -399,7 +399,7 @@ Partial Public Class AbsenceManager
             Case DbEngine.Access
                 Throw New NotImplementedException
             Case DbEngine.MSSQL
-                query = String.Format(My.Resources.Resources.MSSQL_SetCustomFieldByEntryID, calEntry.ID, udf.ID, fieldValue)
+                query = String.Format(My.Resources.Resources.MSSQL_SetCustomFieldByEntryID, calEntry.ID, udf.ID, If(fieldValue, String.Empty).Replace("'", "''"))
             Case Else
                 Throw New NotImplementedException
         End Select
