@@ -501,7 +501,7 @@ Partial Public Class AbsenceManager
                 Throw New NotImplementedException
         End Select
 
-        Dim rd As DataTableReader = _connection.ThreadSafeQueryCommand(sql, True).CreateDataReader
+        Dim rd As DataTableReader = mysqlconnLoc.ThreadSafeQueryCommand(sql, True).CreateDataReader
 
         If Not rd.Read() Then
             If GetVacationYearStatisticsForUserWithIDReturnNotNull Then
