@@ -134,9 +134,8 @@ Partial Public Class AbsenceManager
             Dim oldSpecialLeave As Decimal = 0
             Dim oldZusatzurlaub As Decimal = 0
             Dim exists As Boolean = False
-            ' If this check throws a SqlException, exists stays False and the rest of the method
-            ' handles the year as a new row: zusatzurlaub comes from the user setting and no
-            ' change log is written.
+            ' If this check throws a SqlException, the error is logged and the save stops with an
+            ' exception.
             Try
                 Select Case _connection.Engine
                     Case DataManagement.DbEngine.Access
@@ -152,6 +151,7 @@ Partial Public Class AbsenceManager
                 End While
             Catch ex As SqlException
                 AppLogManager.Error(ex)
+                Throw New Exception("Error when saving data! " & ex.Message)
             End Try
 
             Try
@@ -226,11 +226,12 @@ Partial Public Class AbsenceManager
                             Throw New NotImplementedException
                     End Select
                     Try
-                        ' If this UPDATE fails, the error is logged and the save still continues
-                        ' and ends as a success.
+                        ' If this UPDATE fails, the error is logged and the save stops with an
+                        ' exception.
                         _connection.ThreadSafeQueryCommand(sql, True)
                     Catch ex As Exception
                         AppLogManager.Error(ex)
+                        Throw
                     End Try
                     If exists Then
                         Dim propVal = String.Format("vacationYear:{0}", stats.YearNumber)
