@@ -34,10 +34,10 @@ Partial Public Class AbsenceManager
         Console.WriteLine(String.Format("RefreshCacheUpdateInfo {0}", query))
         Dim reader = Me._connection.ThreadSafeQueryCommand(query, True).CreateDataReader
         While reader.Read
-            ' Rows arrive in ascending order, so the watermark ends one second past the newest
-            ' change. Example: a last change at 10:15:30.400 stores 10:15:31.400, which the next
-            ' query sends as 10:15:31 and compares with ">".
-            Me._lastChangeDateTime = SafeReaders.GetValueAsDateTimeOrError(reader, "changeDateTime").AddSeconds(1)
+            ' Rows arrive in ascending order, so the watermark ends at the newest change.
+            ' Example: a last change at 10:15:30.400 stores 10:15:30.400, which the next
+            ' query sends as 10:15:30 and compares with ">".
+            Me._lastChangeDateTime = SafeReaders.GetValueAsDateTimeOrError(reader, "changeDateTime")
             Me._changedCalEntryIDs.Add(SafeReaders.GetValueAsUlongOrError(reader, "calendarEntryID"))
         End While
 
@@ -62,7 +62,7 @@ Partial Public Class AbsenceManager
 
         Dim reader = Me._connection.ThreadSafeQueryCommand(query, True).CreateDataReader
         While reader.Read
-            Me._depLastChangeDateTime = SafeReaders.GetValueAsDateTimeOrError(reader, "changeDateTime").AddSeconds(1)
+            Me._depLastChangeDateTime = SafeReaders.GetValueAsDateTimeOrError(reader, "changeDateTime")
             Me._depChangedCalEntryIDs.Add(SafeReaders.GetValueAsUlongOrError(reader, "calendarEntryID"))
         End While
 
