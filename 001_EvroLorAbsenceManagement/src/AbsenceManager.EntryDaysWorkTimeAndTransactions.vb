@@ -33,7 +33,7 @@ Partial Public Class AbsenceManager
                 If isoCardId <> 0 Then
                     commandText = String.Format("UPDATE [User] SET [isoCardId] = '{0}' WHERE userID = {1}", isoCardId, userId)
                 Else
-                    commandText = String.Format("UPDATE [User] SET [isoCardId] = '{0}' WHERE userID = {1}", DBNull.Value, userId)
+                    commandText = String.Format("UPDATE [User] SET [isoCardId] = NULL WHERE userID = {0}", userId)
                 End If
             Case Else
                 Throw New NotImplementedException()
