@@ -178,11 +178,11 @@ Partial Public Class AbsenceManager
                 Throw New NotImplementedException
             Case DbEngine.MSSQLServer
                 sqlquery = "Select TOP 1 changerUserID, calendarEntryID, changeDateTime, calendarEntryChangeTypeID FROM CalendarEntryChange WHERE changeGuid != '{0}' AND changeDateTime > '{1}' ORDER BY changeDateTime DESC"
-                ' The "s" format drops fractional seconds from sinceTime. Changes in the same
-                ' second as sinceTime therefore compare greater, even ones slightly before it.
+                ' The format keeps milliseconds from sinceTime, so changes earlier in the same
+                ' second do not compare greater.
                 ' The format is ISO 8601, so SQL Server reads it the same way under any
                 ' language setting.
-                sqlquery = String.Format(sqlquery, _sessionGuid.ToString(), sinceTime.ToString("s"))
+                sqlquery = String.Format(sqlquery, _sessionGuid.ToString(), sinceTime.ToString("yyyy-MM-ddTHH:mm:ss.fff", Globalization.CultureInfo.InvariantCulture))
             Case Else
                 Throw New NotImplementedException
         End Select
