@@ -49,11 +49,12 @@ Partial Public Class AbsenceManager
                 Dim _unit_UserLevelID As Integer = SafeReaders.GetValueAsInteger(sqlUser, "unitUserLevelID").GetValueOrDefault
                 usr = New AbsenceUser(SafeReaders.GetValueAsUlongOrError(sqlUser, "userID"), SafeReaders.GetValueAsString(sqlUser, "surname"), SafeReaders.GetValueAsString(sqlUser, "firstname"), SafeReaders.GetValueAsString(sqlUser, "middlename"), SafeReaders.GetValueAsString(sqlUser, "loginName"), SafeReaders.GetValueAsString(sqlUser, "email"), False, New AuthorisationList, New AbsenceOrganisationalUnit(organisationalUnitID, organisationalUnitName), _unit_UserLevelID)
                 usr.Position = SafeReaders.GetValueAsString(sqlUser, "position")
-                ' The unit from the loaded trees replaces the bare ID/name unit when one is found.
-                ' Otherwise the bare unit receives the colours and authorisations below.
+                ' A copy of the unit from the loaded trees replaces the bare ID/name unit when one is
+                ' found, so the colours and authorisations below stay with this user and never reach
+                ' the shared tree unit.
                 Dim unit As OrganisationalUnit = _availableUnits.GetOrganisationalUnitByIDInTrees(organisationalUnitID)
                 If Not (unit Is Nothing) Then
-                    usr.OrgUnit = unit
+                    usr.OrgUnit = unit.ShallowClone()
                 End If
                 Select Case SafeReaders.GetValueAsString(sqlUser, "genderValue")
                     Case "male"

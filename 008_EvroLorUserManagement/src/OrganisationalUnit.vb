@@ -44,6 +44,14 @@ Namespace EvroLor.UserManagement
         End Function
 
         ''' <summary>
+        ''' A copy of this unit that shares its parent, its children and its right list; a list or
+        ''' colour set on the copy leaves this unit as it is.
+        ''' </summary>
+        Public Function ShallowClone() As OrganisationalUnit
+            Return CType(Me.MemberwiseClone(), OrganisationalUnit)
+        End Function
+
+        ''' <summary>
         ''' Names from the topmost loaded ancestor down to this unit, joined by " / ". Ancestors with
         ''' a negative ID (the virtual root above the tree) are left out; a unit without a loaded
         ''' Parent gives its own name only.
