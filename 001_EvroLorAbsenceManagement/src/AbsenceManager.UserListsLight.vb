@@ -191,7 +191,7 @@ Partial Public Class AbsenceManager
                 End If
 
 
-                If showOwnOrgunit AndAlso Not userList.Exists(Function(m) m.ID = CType(LoggedUser, AbsenceUser).ID) Then
+                If showOwnOrgunit AndAlso absenceUser.ID = CType(LoggedUser, AbsenceUser).ID AndAlso Not userList.Exists(Function(m) m.ID = CType(LoggedUser, AbsenceUser).ID) Then
                     userList.Add(absenceUser)
                 End If
 
