@@ -147,7 +147,7 @@ Partial Public Class AbsenceManager
                ' Deputies 2 to 5 form a chain. Each is read only if the one before it is present,
                ' so a NULL at deputy 3 leaves deputies 4 and 5 unset even when their columns hold
                ' values.
-               If SafeReaders.GetValueAsUlongOrError(rdr, "defaultDeputyID") > 0 Then
+               If SafeReaders.GetValueAsUlong(rdr, "defaultDeputyID").GetValueOrDefault > 0 Then
                   Dim DefaultDeputy2ID As ULong? = SafeReaders.GetValueAsUlong(rdr, "defaultDeputy2ID")
                   If Not DefaultDeputy2ID Is Nothing Then
                      appUser.DefaultDeputy2 = GetUser(DefaultDeputy2ID.Value, False, False, putInCache, False, False, 1)
