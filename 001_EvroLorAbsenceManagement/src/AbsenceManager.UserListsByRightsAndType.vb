@@ -109,7 +109,7 @@ Partial Public Class AbsenceManager
                 ' Deputies 2 to 5 are read only when deputy 1 has an ID above 0, and the chain
                 ' stops at the first NULL column, so a deputy 4 after an empty deputy 3 is
                 ' ignored.
-                If SafeReaders.GetValueAsUlongOrError(reader, "defaultDeputyID") > 0 Then
+                If SafeReaders.GetValueAsUlong(reader, "defaultDeputyID").GetValueOrDefault() > 0 Then
                     Dim ultmp = SafeReaders.GetValueAsUlong(reader, "defaultDeputy2ID")
                     If ultmp IsNot Nothing Then
                         absenceUser.DefaultDeputy2 = GetUser(ultmp.Value, False, False, True, False, False, 1)
