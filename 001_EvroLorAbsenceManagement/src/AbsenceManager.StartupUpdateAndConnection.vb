@@ -346,8 +346,8 @@ Partial Public Class AbsenceManager
         ' The result stays True only when the query returns a row.
         Dim result As Boolean = True
         Try
-            Dim connection As SqlConnection = New SqlConnection(_connection.ConnectionString)
-            Dim command As SqlCommand = New SqlCommand()
+            Using connection As SqlConnection = New SqlConnection(_connection.ConnectionString)
+            Using command As SqlCommand = New SqlCommand()
             ' OBJECT_ID with type 'V' returns NULL unless a view of that name exists, so the
             ' reader has a row only for an existing view. An unqualified name is resolved in the
             ' connection's database and default schema.
@@ -364,6 +364,8 @@ Partial Public Class AbsenceManager
             End If
 
             connection.Close()
+            End Using
+            End Using
         Catch ex As Exception
             ' A connection or query error also yields False, so False means either missing or not
             ' checked; the error is logged.
@@ -381,8 +383,8 @@ Partial Public Class AbsenceManager
         Dim result = True
 
         Try
-            Dim connection As SqlConnection = New SqlConnection(_connection.ConnectionString)
-            Dim command As SqlCommand = New SqlCommand()
+            Using connection As SqlConnection = New SqlConnection(_connection.ConnectionString)
+            Using command As SqlCommand = New SqlCommand()
             ' Type 'P' matches only T-SQL stored procedures; a CLR procedure (type 'PC') is
             ' reported as missing.
             command.CommandText = "IF OBJECT_ID(@objectName, 'P') IS NOT NULL SELECT 'OK'"
@@ -397,6 +399,8 @@ Partial Public Class AbsenceManager
             End If
 
             connection.Close()
+            End Using
+            End Using
         Catch ex As Exception
             ' False here can also mean the check itself failed; the error is logged.
             result = False
