@@ -453,7 +453,7 @@ Partial Public Class AbsenceManager
         End While
 
         If (orgUnit.ID <> 0) Then
-            If inheritance AndAlso orgUnit.Parent IsNot Nothing AndAlso orgUnit.Parent.ID = 0 AndAlso Not isRecursionEnd Then
+            If inheritance AndAlso orgUnit.Parent IsNot Nothing AndAlso Not isRecursionEnd Then
                 ' Inherited lists are appended without checking for IDs already present, so
                 ' the result can hold the same authorisation ID more than once.
                 auths.AddRange(GetOrgUnitAuthorisation(orgUnit.Parent, orgUnitLevel, inheritance, False))
@@ -680,6 +680,7 @@ Partial Public Class AbsenceManager
             workDays.Add(workDay)
 
         End While
+        tr.Close()
 
         Return workDays
     End Function
