@@ -548,7 +548,7 @@ Partial Public Class AbsenceManager
             AppLogManager.Error(ex, CType(0, LogAppModul))
             Throw ex
         Finally
-            reader.Close()
+            If reader IsNot Nothing Then reader.Close()
         End Try
 
         ExpiratioTime = ExpiratioTime + (Date.Now - start)
