@@ -84,14 +84,34 @@ Partial Public Class AbsenceManager
             For Each ld As CalendarDate In dates
                 If ld.VacationSubtractionValue = 0 Then ' Feiertage mit Acutal-Value (negativer Urlaubsabzug werden hier ignoriert)
                     Dim tmpHolidayValue As DateTime = ld.GetHolidayValue(y)
-                    ld.DateValue = tmpHolidayValue
-                    If startDate <= tmpHolidayValue AndAlso tmpHolidayValue <= endDate Then holidays.Add(ld)
+                    If startDate <= tmpHolidayValue AndAlso tmpHolidayValue <= endDate Then
+                        Dim yearDate As CalendarDate = CopyCalendarDate(ld)
+                        yearDate.DateValue = tmpHolidayValue
+                        holidays.Add(yearDate)
+                    End If
                 End If
             Next
         Next
 
 
         Return holidays
+    End Function
+    Private Shared Function CopyCalendarDate(src As CalendarDate) As CalendarDate
+        Dim cd As New CalendarDate
+        cd.ID = src.ID
+        cd.Name = src.Name
+        cd.DateValue = src.DateValue
+        cd.CalendarDateType = src.CalendarDateType
+        cd.OffsetDays = src.OffsetDays
+        cd.SwitchWeekDay1 = src.SwitchWeekDay1
+        cd.OffsetDaysSWD1 = src.OffsetDaysSWD1
+        cd.SwitchWeekDay2 = src.SwitchWeekDay2
+        cd.OffsetDaysSWD2 = src.OffsetDaysSWD2
+        cd.CalendarWeekOffset = src.CalendarWeekOffset
+        cd.ComplexMonth = src.ComplexMonth
+        cd.RelatedCalendarDate = src.RelatedCalendarDate
+        cd.VacationSubtractionValue = src.VacationSubtractionValue
+        Return cd
     End Function
     Public Function GetUserDefinedDateListsOfOrganisationalUnit(orgUnit As OrganisationalUnit) As DateListCollection
         Dim ud As New DateListCollection
@@ -392,7 +412,7 @@ Partial Public Class AbsenceManager
                     Case DbEngine.ORACLE
                         Throw New NotImplementedException
                     Case DbEngine.MSSQL
-                        sql = String.Format("SELECT userID, datum FROM [WorkDaysShadowNew] where datum >='{0}' and datum <= '{1}' and isWorkDay=0 and UserID in ({2})", startDate, endDate, userIDs)
+                        sql = String.Format(System.Globalization.CultureInfo.InvariantCulture, "SELECT userID, datum FROM [WorkDaysShadowNew] where datum >='{0:yyyy-MM-ddTHH:mm:ss}' and datum <= '{1:yyyy-MM-ddTHH:mm:ss}' and isWorkDay=0 and UserID in ({2})", startDate, endDate, userIDs)
                     Case Else
                         Throw New NotImplementedException
                 End Select
