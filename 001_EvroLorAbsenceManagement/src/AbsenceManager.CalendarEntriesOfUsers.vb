@@ -23,9 +23,10 @@ Partial Public Class AbsenceManager
         End If
 
         ' The request goes to GetCalendarEntriesOfLoggedUser only when it is for exactly the
-        ' logged-in user and the start month is later than the month twelve months before now.
+        ' logged-in user, ohneAusZahlung is False, and the start month is later than the month
+        ' twelve months before now.
         ' Older ranges, or several users, take the general path below.
-        If users.Count = 1 And users(0).ID = LoggedUser.ID Then If DateTimeUtil.GetStartOfMonth(startDate) > DateTimeUtil.GetStartOfMonth(DateTime.Now.AddMonths(-12)) Then Return GetCalendarEntriesOfLoggedUser(startDate, endDate, loadInvisibles)
+        If users.Count = 1 And users(0).ID = LoggedUser.ID AndAlso Not ohneAusZahlung Then If DateTimeUtil.GetStartOfMonth(startDate) > DateTimeUtil.GetStartOfMonth(DateTime.Now.AddMonths(-12)) Then Return GetCalendarEntriesOfLoggedUser(startDate, endDate, loadInvisibles)
 
         ' This runs before any cache lookup in the loop below.
         RefreshCacheUpdateInfo()
@@ -188,7 +189,7 @@ Partial Public Class AbsenceManager
                     ' The user is fetched once and added to userDict, so later rows with the
                     ' same deputy reuse it.
                     entryDeputy = GetUserOrDefault(deputyID, False, False)
-                    userDict.Add(deputyID, entryDeputy)
+                    userDict(deputyID) = entryDeputy
                 End If
 
                 Dim changerUserID As ULong = SafeReaders.GetValueAsUlong(r, "changerUserID").GetValueOrDefault
@@ -197,7 +198,7 @@ Partial Public Class AbsenceManager
                     ' Changers are handled like deputies: fetched once and then kept in
                     ' userDict.
                     changerUser = GetUserOrDefault(changerUserID, False, False)
-                    userDict.Add(changerUserID, changerUser)
+                    userDict(changerUserID) = changerUser
                 End If
 
 
