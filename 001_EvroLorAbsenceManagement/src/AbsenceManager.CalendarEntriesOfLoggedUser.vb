@@ -51,9 +51,9 @@ Partial Public Class AbsenceManager
                 End If
             Next
         End If
-        ' This also runs on the first call, when there was nothing to sync, so the next call asks
+        ' On the first call there was nothing to sync, so the next call asks
         ' only for changes made from now on.
-        CalEntryOfLoggedUserTimeStamp = SyncManager.GetSQLTime(False).DateTime.AddMilliseconds(-5)
+        If Not CalEntryOfLoggedUserTimeStamp.HasValue Then CalEntryOfLoggedUserTimeStamp = SyncManager.GetSQLTime(False).DateTime.AddMilliseconds(-5)
 #End Region
 
 #Region "Caching date regions for delayed caching while navigating"
@@ -80,9 +80,10 @@ Partial Public Class AbsenceManager
             End If
         Else
             ' On the first call the window starts on the first of the month twelve months back.
-            ' The branch below ends it on the first of the month thirteen months ahead, so about
-            ' 25 months of entries are read at once.
+            ' The branch below ends it on the first of the month thirteen months ahead, so at least
+            ' about 25 months of entries are read at once.
             cacheDate = Evrolor.Common.DateTimeUtil.GetStartOfMonth(Date.Now.AddMonths(-12))
+            If startDate < cacheDate.Value Then cacheDate = startDate
             startCacheOfLogged = cacheDate.Value
         End If
         If cacheDate.HasValue AndAlso chacheEndBuffer.HasValue Then
@@ -106,6 +107,7 @@ Partial Public Class AbsenceManager
             End If
         Else
             chacheEndBuffer = Evrolor.Common.DateTimeUtil.GetStartOfMonth(Date.Now.AddMonths(13))
+            If endDate > chacheEndBuffer.Value Then chacheEndBuffer = endDate
             endCacheOfLogged = chacheEndBuffer
         End If
 
@@ -336,8 +338,13 @@ Partial Public Class AbsenceManager
                 ' the ID stops further reloads until it changes again.
                 If _depChangedCalEntryIDs.Contains(uid) Then
                     entryDeputy = GetCalendarEntryByID(uid, True)
-                    _depCalEntryCache(entryDeputy.ID) = entryDeputy
                     _depChangedCalEntryIDs.Remove(uid)
+                    If ((entryDeputy.Type.IsSickness AndAlso MayViewSicknessEntry(entryDeputy)) OrElse entryDeputy.Type.IsSickness = False OrElse entryDeputy.isDeputy(LoggedUser.ID)) AndAlso entryDeputy.IsDeleted = False AndAlso entryDeputy.IsCompleted = True Then
+                        _depCalEntryCache(entryDeputy.ID) = entryDeputy
+                    Else
+                        _depCalEntryCache.Remove(uid)
+                        Continue Do
+                    End If
                 End If
 
 #End Region
