@@ -305,8 +305,7 @@ Partial Public Class AbsenceManager
                     End If
 
                     Dim deputyID As ULong = SafeReaders.GetValueAsULong(dataReader, "deputyID").GetValueOrDefault()
-                    userCache.TryGetValue(deputyID, deputyUser)
-                    If deputyUser Is Nothing Then
+                    If Not userCache.TryGetValue(deputyID, deputyUser) Then
                         deputyUser = GetUserOrDefault(deputyID, False, False)
                         userCache.Add(deputyID, deputyUser)
                     End If
