@@ -486,13 +486,13 @@ Partial Public Class AbsenceManager
                 Throw New NotImplementedException
         End Select
 
-        ' A failed query is logged and returns an empty list, which callers cannot tell apart
-        ' from a group with no entries.
+        ' A failed query is logged and rethrown, so callers can tell it apart from a group
+        ' with no entries.
         Try
             tOW = _connection.ThreadSafeQueryCommand(_query, True)
         Catch ex As Exception
             AppLogManager.Error(ex)
-            Return New List(Of CalendarEntry)
+            Throw
         End Try
         trOW = tOW.CreateDataReader
 
