@@ -70,9 +70,9 @@ Partial Public Class AbsenceManager
             srvCmd.Parameters.Add("@backColor", SqlDbType.Int).Value = entryType.BackColor
             srvCmd.Parameters.Add("@calendarEntryDayTypeID", SqlDbType.VarChar).Value = entryType.DayTypeX
             'dayValue / hourValue
-            '.Replace(",", ".") für englische db!
-            srvCmd.Parameters.Add("@dayValue", SqlDbType.Float).Value = entryType.DayValue.ToString.Replace(",", ".")
-            srvCmd.Parameters.Add("@hourValue", SqlDbType.Float).Value = entryType.HourValue.ToString.Replace(",", ".")
+            'als Zahl übergeben, unabhängig von der Kultur
+            srvCmd.Parameters.Add("@dayValue", SqlDbType.Float).Value = entryType.DayValue
+            srvCmd.Parameters.Add("@hourValue", SqlDbType.Float).Value = entryType.HourValue
             srvCmd.Parameters.Add("@shortName", SqlDbType.NVarChar).Value = entryType.ShortName
             srvCmd.Parameters.Add("@sendMail", SqlDbType.Bit).Value = sendMail
             srvCmd.Parameters.Add("@requestMode", SqlDbType.Bit).Value = If(entryType.RequestMode, 1, 0)
@@ -107,6 +107,7 @@ Partial Public Class AbsenceManager
             ' An empty result gives -1. A DBNull in the first cell makes the cast throw, which
             ' is logged and also ends in -1.
             Dim result As Object = srvCmd.ExecuteScalar()
+            Me._calEntryCache.Clear()
             If (result Is Nothing) Then Return -1
             Return CType(result, Integer)
         Catch e As Exception
@@ -328,7 +329,7 @@ Partial Public Class AbsenceManager
             If usr.OrgUnit.ID > BaseDB.FIRMA_ABT_ID Then
                 If BenutzerAbteilungDB.HatAuchZuweisungZuFirma(usr.ID, _connection.ConnectionString) Then
                     If BenutzerAbteilungDB.ZuweisungDesBenutzersZuFirmenabteilungEntfernen(usr.ID, _connection.ConnectionString) Then
-                        scs = True
+                        ' scs bleibt wie oben ermittelt
                     Else
                         scs = False
                     End If
