@@ -328,6 +328,7 @@ Partial Public Class AbsenceManager
         Catch ex As Exception
             If dr IsNot Nothing Then dr.Close()
             AppLogManager.Error(ex, LogAppModul.CoreLib)
+            Return 0
         End Try
 
         Return msg.ID
