@@ -204,7 +204,7 @@ Partial Public Class AbsenceManager
             Case DbEngine.Oracle
                 Throw New NotImplementedException()
             Case DbEngine.MSSQL
-                cmd = String.Format(My.Resources.MSSQL_SetPrevLeave, usr.ID, year, leave.ToString().Replace(",", "."), vacationLimit)
+                cmd = String.Format(My.Resources.MSSQL_SetPrevLeave, usr.ID, year, leave.ToString().Replace(",", "."), vacationLimit.ToString(CultureInfo.InvariantCulture))
             Case Else
                 Throw New NotImplementedException()
         End Select
