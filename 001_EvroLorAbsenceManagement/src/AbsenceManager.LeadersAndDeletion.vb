@@ -104,8 +104,9 @@ Partial Public Class AbsenceManager
     End Function
 
     ''' <summary>
-    ''' The result is never Nothing. It is the first matching deputy, else the lowest-Priority
-    ''' available leader, else the configured default approver, else an AbsenceUser with ID 0.
+    ''' The result is never Nothing. It is the first matching deputy (unless excludeDeputy is True),
+    ''' else the lowest-Priority available leader, else the configured default approver, else an
+    ''' AbsenceUser with ID 0.
     ''' </summary>
     Public Function GetFirstAvailableLeaderForUserEntryMail(u As User, calEntry As CalendarEntry, excludeDeputy As Boolean, Optional withHasPartialCheck As Boolean = True) As Utils.AbsenceUser
         Dim orgunit As OrganisationalUnit = u.OrgUnit
@@ -161,7 +162,7 @@ Partial Public Class AbsenceManager
                                 Return userX.Priority.CompareTo(userY.Priority)
                             End Function)
             For Each selectedDeputy As Utils.AbsenceUser In deputyList
-                If availableLeaders.Exists(Function(l) l.ID = selectedDeputy.ID) Then
+                If Not excludeDeputy AndAlso availableLeaders.Exists(Function(l) l.ID = selectedDeputy.ID) Then
                     Return selectedDeputy
                 End If
             Next
