@@ -117,7 +117,6 @@ Partial Public Class AbsenceManager
         ' Sollen Action-Buttons angefügt werden?
         newMsg.ShowActionLinks = showActionLinks
         newMsg.Subject = GetTextTemplate("SUBJ_CANCELAPPLICATION")
-        newMsg.Subject = "Stornierung von {entryType} für {applicant} wurde beantragt."
         ' Subject
         newMsg.Subject = MailFunctions.SetTemplateParameter(newMsg.Subject, "entryType", calEntry.Type.AbsName)
         ' The subject gets only entryType and applicant, so the subject text can use no other
