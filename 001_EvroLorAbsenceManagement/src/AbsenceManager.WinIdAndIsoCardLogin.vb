@@ -174,7 +174,16 @@ Partial Public Class AbsenceManager
                     End If
 
                 ElseIf UM_OWN_ORGUNIT_VISIBLE AndAlso UM_ORG_VIEWING_TO_ROOT_FOLDER_ALLOWED Then
-                    If mg.OrgUnit.ID = LoggedUser.OrgUnit.ID Then
+                    Dim pass2 As Boolean = False
+
+                    For Each ou As UserManagement.OrganisationalUnit In LoggedUser.OrgUnit.Parent.OrganisationalUnits
+                        If mg.OrgUnit.ID = ou.ID Then
+                            pass2 = True
+                            Exit For
+                        End If
+                    Next
+
+                    If mg.OrgUnit.ID = LoggedUser.OrgUnit.ID OrElse mg.OrgUnit.ID = LoggedUser.OrgUnit.Parent.ID OrElse pass2 Then
                         If Not tmpEligibleAbsenceUserList.Exists(Function(x) x.ID = mg.ID) Then
                             tmpEligibleAbsenceUserList.Add(mg)
                         End If
