@@ -855,9 +855,9 @@ Partial Public Class AbsenceManager
 
 		End Try
 
-		' The constraint updates run only when this query returns no row, that is, when the
-		' User table is empty.
-		If Not TableHasRows("SELECT TOP 1 userID FROM [USER]") Then
+		' The constraint updates run only when this query returns a row, that is, when the
+		' User table already has users.
+		If TableHasRows("SELECT TOP 1 userID FROM [USER]") Then
 			' UPDATES TO 4.4.015 in older databases
 
 			' Drop Constraints for table CalendarEntryType
