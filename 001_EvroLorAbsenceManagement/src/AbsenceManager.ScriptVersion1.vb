@@ -160,6 +160,7 @@ PRIMARY KEY CLUSTERED (
         Catch ex As Exception
             Dim msg = $"Tabelle für Zeitprofile (version {Assembly.GetExecutingAssembly.GetName().Version.ToString()}): {ex.ToString()}"
 
+            EvroLor.Utils.Data.BL.AppLogManager.Error(ex)
             Exit Try
         End Try
 
@@ -2553,6 +2554,7 @@ END"
             End If
         Catch ex As Exception
             Dim msg = $"Tabelle für Time_Projekt_Type (version {Assembly.GetExecutingAssembly.GetName().Version.ToString()})"
+            EvroLor.Utils.Data.BL.AppLogManager.Error(ex, msg)
             Exit Try
         End Try
 
@@ -3189,7 +3191,7 @@ BEGIN
 	(SELECT userID FROM @tempUserID)
 	
 	DELETE FROM CalendarDate
-	WHERE @relatedCalendarDateID IN
+	WHERE relatedCalendarDateID IN
 	(SELECT calendarDateID FROM CalendarDate
 	WHERE dateListID = @dateListID AND calendarDate NOT IN
 	(SELECT calendarDate FROM @tempDate))
@@ -3865,7 +3867,7 @@ BEGIN
 	(SELECT userID FROM @tempUserID)
 	
 	DELETE FROM CalendarDate
-	WHERE @relatedCalendarDateID IN
+	WHERE relatedCalendarDateID IN
 	(SELECT calendarDateID FROM CalendarDate
 	WHERE dateListID = @dateListID AND calendarDate NOT IN
 	(SELECT calendarDate FROM @tempDate))
