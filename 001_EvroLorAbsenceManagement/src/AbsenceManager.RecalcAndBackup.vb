@@ -282,7 +282,7 @@ Partial Public Class AbsenceManager
         RaiseEvent UpdateDbProgress(sumYears, sumYears)
 
         comment = If(Manuell, "Manuelle", "Automatische") & " Neukalkulation der Abwesenheiten mit Urlaubsabzug beendet. " & " / Version: " & Assembly.GetExecutingAssembly().GetName().Version.ToString() & " / " & DateTime.Now.ToLongTimeString()
-        AddLog(comment, 0, LogKontextTyp.APP, LogKategorie.ERROR)
+        AddLog(comment, 0, LogKontextTyp.APP, LogKategorie.INFO)
 
 
         ' Wiederherstellen des Sperrzustands, die vorher eigestellt sind alle Jahre gesperrte 
@@ -306,25 +306,30 @@ Partial Public Class AbsenceManager
         Dim srv As Server
         Dim db As Database
         srvConnection = New ServerConnection(New SqlConnection(szConnString))
-        srv = New Server(srvConnection)
+        Try
+            srv = New Server(srvConnection)
 
-        Dim dbName As String = String.Empty
-        For Each p As String In arrConParams
-            If p.Contains("Catalog") Then
-                ' Takes the value after "=" in the part holding "Catalog". Example: "Initial
-                ' Catalog=Abs" gives "Abs". If no part matches, dbName stays empty.
-                dbName = p.Split(New [Char]() {"="c})(1).Trim()
-                Exit For
-            End If
-        Next
-        db = New Database()
-        db = srv.Databases(dbName)
+            Dim dbName As String = String.Empty
+            For Each p As String In arrConParams
+                If p.Contains("Catalog") Then
+                    ' Takes the value after "=" in the part holding "Catalog". Example: "Initial
+                    ' Catalog=Abs" gives "Abs". If no part matches, dbName stays empty.
+                    dbName = p.Split(New [Char]() {"="c})(1).Trim()
+                    Exit For
+                End If
+            Next
+            db = New Database()
+            db = srv.Databases(dbName)
 
-        AppLogManager.Info("Automatischer Backup der Datenbank " & dbName & " im Ordner '" & srv.BackupDirectory & "' wird durchgeführt ...")
+            AppLogManager.Info("Automatischer Backup der Datenbank " & dbName & " im Ordner '" & srv.BackupDirectory & "' wird durchgeführt ...")
 
-        BackupDataBase(srv, db)
+            BackupDataBase(srv, db)
 
-        AppLogManager.Info("... Backup der Datenbank " & dbName & " erstellt ...")
+            AppLogManager.Info("... Backup der Datenbank " & dbName & " erstellt ...")
+        Finally
+            srvConnection.Disconnect()
+            srvConnection.SqlConnectionObject.Dispose()
+        End Try
     End Sub
 
     ''' <summary>

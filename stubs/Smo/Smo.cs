@@ -15,6 +15,11 @@ namespace Microsoft.SqlServer.Management.Common
 
         public SqlConnection SqlConnectionObject { get; private set; }
 
+        public void Disconnect()
+        {
+            SqlConnectionObject.Close();
+        }
+
         internal object ExecuteScalar(string sql, string name = null, object value = null)
         {
             bool wasClosed = SqlConnectionObject.State != System.Data.ConnectionState.Open;
