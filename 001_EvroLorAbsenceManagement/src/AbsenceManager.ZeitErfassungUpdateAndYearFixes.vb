@@ -205,6 +205,7 @@ Partial Public Class AbsenceManager
             End If
         Catch ex As Exception
             Dim message As String = String.Format("Update ZE-DB [nvarchar(2048) 'kommentar' in 'TimeUeberstunden' und 'TimeUeberstundenSonderkonto']; query:{0}; (version:{1})", query, curVer)
+            AppLogManager.Error(ex, message, LogAppModul.None)
         End Try
 
         Try
@@ -247,6 +248,7 @@ Partial Public Class AbsenceManager
         Dim reader = _connection.ThreadSafeQueryCommand(query, True).CreateDataReader()
         If reader.Read Then
             _result = SafeReaders.GetValueAsBooleanOrDefault(reader, "res", False)
+            reader.Close()
         Else
             reader.Close()
             Return _result
