@@ -22,8 +22,8 @@ Partial Public Class AbsenceManager
         Dim step1 As Integer = CType(Math.Max(1.0, enumCount / 100.0), Integer)
         ' Tells listeners the total before the first user is processed.
         RaiseEvent UpdateDbProgress(0, enumCount)
-        Try
-            For Each user As AbsenceUser In absenceUsers
+        For Each user As AbsenceUser In absenceUsers
+            Try
                 Dim allYears As List(Of Integer) = GetUsersYearsList(user, False)
                 ' Users with no entry for currentYear only get FixDbEntries. The Continue also
                 ' skips the progress counter for them.
@@ -32,15 +32,15 @@ Partial Public Class AbsenceManager
                     Continue For
                 End If
 
-                Dim prevYearStart As New DateTime(currentYear, 1, 1, 0, 0, 0)
-                Dim prevYearEnd As New DateTime(currentYear, 12, 31, 23, 59, 59)
+                Dim prevYearStart As New DateTime(currentYear - 1, 1, 1, 0, 0, 0)
+                Dim prevYearEnd As New DateTime(currentYear - 1, 12, 31, 23, 59, 59)
                 Dim remLeave As Decimal = 0
 
                 ' FindAll keeps the order of allYears and includes currentYear itself.
                 Dim relevantYears As List(Of Integer) = allYears.FindAll(Function(dm As Integer) dm >= currentYear)
                 For Each y As Integer In relevantYears
                     ' Reads the leave remaining at the end of the window set in the previous pass.
-                    ' The first pass covers currentYear itself. The window moves only after year y
+                    ' The first pass covers the year before currentYear. The window moves only after year y
                     ' is written, so the next listed year reads the end of y. With a gap in the
                     ' years, the window is the last listed year, while the overtime below always
                     ' uses y - 1.
@@ -59,16 +59,14 @@ Partial Public Class AbsenceManager
                     RaiseEvent UpdateDbProgress(userCount, enumCount)
                 End If
 
-            Next
+            Catch ex As Exception
+                ' A failing user is logged and skipped, so the remaining users are still fixed.
+                EvroLor.Utils.Data.BL.AppLogManager.Error(ex)
+            End Try
+        Next
 
-        Catch ex As Exception
-            ' One failing user ends the loop for all remaining users. The error is logged and not
-            ' rethrown.
-            EvroLor.Utils.Data.BL.AppLogManager.Error(ex)
-        Finally
-            ' Runs even after an error, so listeners always see completion.
-            RaiseEvent UpdateDbProgress(enumCount, enumCount)
-        End Try
+        ' Runs after every user was processed, so listeners see completion.
+        RaiseEvent UpdateDbProgress(enumCount, enumCount)
     End Sub
 
     ''' <summary>
@@ -372,8 +370,7 @@ Partial Public Class AbsenceManager
             Case DbEngine.ORACLE
                 Throw New NotImplementedException()
             Case DbEngine.MSSQL
-                ' The flag is written as a quoted '0' or '1'. Failures are logged and not passed
-                ' on.
+                ' The flag is written as a quoted '0' or '1'. Failures are logged and give False.
                 cmd = String.Format("UPDATE [User] SET [exchangeSyncOwnInPublic] = '{1}' WHERE userID = '{0}'", uid, syncOwn)
             Case Else
                 Throw New NotImplementedException()
@@ -383,8 +380,9 @@ Partial Public Class AbsenceManager
             _connection.ThreadSafeQueryCommand(cmd, True)
         Catch ex As Exception
             EvroLor.Utils.Data.BL.AppLogManager.Error(ex)
+            Return False
         End Try
-        Return False
+        Return True
     End Function
 
     Public Function ExchangeSyncOwnInPublic(ByVal uid As ULong) As Boolean
