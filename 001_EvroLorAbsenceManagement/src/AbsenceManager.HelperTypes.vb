@@ -178,7 +178,7 @@ Friend Class EntryValueCacheItem
 
     Public Function GetYearsLeave(year As Integer) As Decimal
         If year = EndYear AndAlso StartYear < year Then
-            Return EntryLeaveValueStartYear
+            Return EntryLeaveValueEndYear
         Else
             Return EntryLeaveValue
         End If
