@@ -85,7 +85,6 @@ Partial Public Class AbsenceManager
                 End If
 
                 user.EntryApprovalCount = GetUserLight(user.ID).EntryApprovalCount
-                user.OrgUnit.Authorisations = GetOrgUnitAuthorisation(user.OrgUnit, user.OrgUnitLevel, True, False)
 
                 ' Liste mit den Organisationseinheiten laden, für die der User eine Eintragsgenmigung erteilen kann. Wird im klasseninternen _authOrgUnits hinterlegt
                 LoadAuthOrgUnits(user)
@@ -94,6 +93,7 @@ Partial Public Class AbsenceManager
 
                 GetOrgUnitLevel(user)
 
+                user.OrgUnit.Authorisations = GetOrgUnitAuthorisation(user.OrgUnit, user.OrgUnitLevel, True, False)
                 ClearCache()
 
                 'Find Leader and asistent unit ids
@@ -228,6 +228,7 @@ Partial Public Class AbsenceManager
             Next
         Catch ex As Exception
             AppLogManager.Error(ex)
+            Throw
         End Try
 
         Return arbeitszeitdefiniotions
