@@ -116,7 +116,7 @@ Partial Public Class AbsenceManager
                 If diff.ActualStatus = AbsenceStatus.APPROVAL.ToString() OrElse diff.ActualStatus = AbsenceStatus.CANCELAPPLICATION.ToString() Then
                     If diff.Type.IsAbsence Then
                         'not using timespans for backwards comaptibilty
-                        If (StartDate >= diff.EntryStart AndAlso StartDate <= diff.EntryEnd.Date.AddDays(1).AddSeconds(-1)) Then
+                        If (StartDate >= diff.EntryStart.Date AndAlso StartDate <= diff.EntryEnd.Date.AddDays(1).AddSeconds(-1)) Then
                             'deputy for today exists -> set represented user
                             AuthenticateRepresentedUser(diff.User.ID)
                             ' The first matching entry wins; later entries in the list are not
@@ -175,7 +175,7 @@ Partial Public Class AbsenceManager
             _representedUser.Attributes.AddRange(GetUserAttributes(_representedUser, False, False))
 
             _representedUser.SubstitutionRequired = SafeReaders.GetValueAsBoolean(dr, "SubstitutionRequired").GetValueOrDefault(False)
-            LoggedUser.ObligatorySubstitutionNumber = SafeReaders.GetValueAsInteger(dr, "obligatorySubstitutes").GetValueOrDefault(0)
+            _representedUser.ObligatorySubstitutionNumber = SafeReaders.GetValueAsInteger(dr, "obligatorySubstitutes").GetValueOrDefault(0)
             _representedOrgUnits = GetOrganisationalUnitListOfUser(_representedUser)
 
 
