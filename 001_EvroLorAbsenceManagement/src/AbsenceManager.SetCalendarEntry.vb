@@ -124,13 +124,14 @@ Partial Public Class AbsenceManager
             End If
 
             ' This tests the status from before this change, captured before any update. Any
-            ' pending deputy cancellation request is turned back into an approval.
+            ' pending deputy cancellation request is turned back into an approval, except in a
+            ' slot the logged-in user has just disapproved.
             If actualStatus = "CANCELAPPLICATION" Then
-                If calEntry.deputyStatus1 = Utils.DeputyStatus.Cancelationrequest Then SetDeputyStatus(calEntry.ID, "status1", Utils.DeputyStatus.Approved)
-                If calEntry.deputyStatus2 = Utils.DeputyStatus.Cancelationrequest Then SetDeputyStatus(calEntry.ID, "status2", Utils.DeputyStatus.Approved)
-                If calEntry.deputyStatus3 = Utils.DeputyStatus.Cancelationrequest Then SetDeputyStatus(calEntry.ID, "status3", Utils.DeputyStatus.Approved)
-                If calEntry.deputyStatus4 = Utils.DeputyStatus.Cancelationrequest Then SetDeputyStatus(calEntry.ID, "status4", Utils.DeputyStatus.Approved)
-                If calEntry.deputyStatus5 = Utils.DeputyStatus.Cancelationrequest Then SetDeputyStatus(calEntry.ID, "status5", Utils.DeputyStatus.Approved)
+                If calEntry.deputyStatus1 = Utils.DeputyStatus.Cancelationrequest AndAlso Not (calEntryChange = "DEPUTYDISAPPROVAL" AndAlso calEntry.Deputy IsNot Nothing AndAlso calEntry.Deputy.ID = LoggedUser.ID) Then SetDeputyStatus(calEntry.ID, "status1", Utils.DeputyStatus.Approved)
+                If calEntry.deputyStatus2 = Utils.DeputyStatus.Cancelationrequest AndAlso Not (calEntryChange = "DEPUTYDISAPPROVAL" AndAlso calEntry.Deputy2 IsNot Nothing AndAlso calEntry.Deputy2.ID = LoggedUser.ID) Then SetDeputyStatus(calEntry.ID, "status2", Utils.DeputyStatus.Approved)
+                If calEntry.deputyStatus3 = Utils.DeputyStatus.Cancelationrequest AndAlso Not (calEntryChange = "DEPUTYDISAPPROVAL" AndAlso calEntry.Deputy3 IsNot Nothing AndAlso calEntry.Deputy3.ID = LoggedUser.ID) Then SetDeputyStatus(calEntry.ID, "status3", Utils.DeputyStatus.Approved)
+                If calEntry.deputyStatus4 = Utils.DeputyStatus.Cancelationrequest AndAlso Not (calEntryChange = "DEPUTYDISAPPROVAL" AndAlso calEntry.Deputy4 IsNot Nothing AndAlso calEntry.Deputy4.ID = LoggedUser.ID) Then SetDeputyStatus(calEntry.ID, "status4", Utils.DeputyStatus.Approved)
+                If calEntry.deputyStatus5 = Utils.DeputyStatus.Cancelationrequest AndAlso Not (calEntryChange = "DEPUTYDISAPPROVAL" AndAlso calEntry.Deputy5 IsNot Nothing AndAlso calEntry.Deputy5.ID = LoggedUser.ID) Then SetDeputyStatus(calEntry.ID, "status5", Utils.DeputyStatus.Approved)
             End If
             'Löschanfrage abbrechen
             If calEntryChange = "CANCELAPPLICATION" AndAlso Not actualStatus = "DELETION" AndAlso Not actualStatus = "CANCELATION" AndAlso
@@ -179,7 +180,7 @@ Partial Public Class AbsenceManager
             localTrace &= "C."
             Utils.Data.BL.SyncManager.UpdateSyncObject(New Utils.SyncObject() With {.SyncTyp = Utils.SyncTypEnum.Event_Calendar, .UserId = calEntry.User.ID}, LoggedUser.ID)
         Catch ex As Exception
-            Utils.Data.BL.AppLogManager.Error(ex, $"ERROR bei Speichern des Entrys, ID:{calEntry.ID}; LocalTrace:  + {localTrace}", Utils.LogAppModul.General)
+            Utils.Data.BL.AppLogManager.Error(ex, $"ERROR bei Speichern des Entrys, ID:{calEntry.ID}; LocalTrace:{localTrace}", Utils.LogAppModul.General)
             sucess = False
         End Try
 
