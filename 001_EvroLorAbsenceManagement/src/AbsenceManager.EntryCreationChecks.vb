@@ -31,11 +31,11 @@ Partial Public Class AbsenceManager
                                                       entryUser.UserFullName),
                             .ActionType = ActionMessageEX.ATypeFromWarningLevel(hint_level),
                             .dontAskTyp = ActionMessageTyp.UserLeavingDateConflict})
-            ' The returned level here is always NO_BLANKETING plus LEVEL_1. The ERROR setting of
-            ' the parameter only changes the message type shown, not the level returned.
+            ' The returned level here is NO_BLANKETING plus the level from the parameter, so
+            ' "ERROR" raises the result as configured.
             new_absence_warning_level = new_absence_warning_level Or
                                         EntryCreationWarningLevel.NO_BLANKETING Or
-                                        EntryCreationWarningLevel.LEVEL_1
+                                        hint_level
             Return new_absence_warning_level
         Else
             If entryUser.EntryDate > New Date(1900, 1, 1) _
@@ -52,7 +52,7 @@ Partial Public Class AbsenceManager
                             .LongText = String.Format(My.Resources.MSG_Entry_Before_Start_Date,
                                                       entryUser.UserFullName),
                             .ActionType = ActionMessageEX.ATypeFromWarningLevel(hint_level)})
-                ' Unlike the leaving-date case, the level from the parameter is returned here, so
+                ' As in the leaving-date case, the level from the parameter is returned here, so
                 ' "ERROR" does raise the result for entries that start before the user's start
                 ' date.
                 new_absence_warning_level = new_absence_warning_level Or
