@@ -81,7 +81,7 @@ Partial Public Class AbsenceManager
         'Jeder darf alles, wenn er die Alles Berechtigung hat
         If LoggedUser.HasAuthorisation(Authorisation.UM_ENTRY_CHANGE_ALL) Then
             Return True
-        ElseIf (LoggedUser.HasAuthorisation("USER_MAY_APPROVE_OWN_ENTRIES")) Then
+        ElseIf (LoggedUser.HasAuthorisation("USER_MAY_APPROVE_OWN_ENTRIES")) AndAlso representsIsLoggedUser AndAlso (calEntryChange = "APPROVAL" OrElse calEntryChange = "DISAPPROVAL" OrElse calEntryChange = "PARTIALAPPROVAL") Then
             Return True
         ElseIf _representedUser IsNot Nothing AndAlso _representedUser.HasAuthorisation(Authorisation.UM_ENTRY_CHANGE_ALL) Then
             Return True
