@@ -105,7 +105,7 @@ Partial Public Class AbsenceManager
                                 ' The end is stretched to 23:59 of its own day so an entry stored
                                 ' with a midnight end still covers that whole day, e.g. EntryEnd
                                 ' 05.03 00:00 matches days up to 05.03 23:59.
-                                If startTag >= ce.EntryStart AndAlso startTag <= ce.EntryEnd.AddDays(1).AddMinutes(-1) Then
+                                If startTag >= ce.EntryStart AndAlso startTag <= ce.EntryEnd.Date.AddDays(1).AddMinutes(-1) Then
                                     'increment the absent entries count
                                     absentEmployees += 1
                                     ' A user counts as absent at most once per day, however many
@@ -165,7 +165,7 @@ Partial Public Class AbsenceManager
                                                     calendarEntryTemplate.EntryStart,
                                                     calendarEntryTemplate.EntryEnd,
                                                     False, False, True)
-                Dim entries = userEntries.Where(Function(ce As CalendarEntry) ce.Type.ID > 0 AndAlso ce.Type.IsExclusionRelevant AndAlso ce.Status.isKAction2Warning OrElse ce.Status.isKAction2Error)
+                Dim entries = userEntries.Where(Function(ce As CalendarEntry) ce.Type.ID > 0 AndAlso ce.Type.IsExclusionRelevant AndAlso (ce.Status.isKAction2Warning OrElse ce.Status.isKAction2Error))
                 For Each exclusionEntry In entries
                     ' When ABSENCE_EXCLUSION_ACTION is "ERROR" each colliding entry of an excluded
                     ' colleague aborts the entry; any other value only warns.
@@ -327,7 +327,7 @@ Partial Public Class AbsenceManager
             'skip entries of types with prio smaller then 3 oder deleted entries
             If Not depEntry.IsDeleted AndAlso depEntry.ActualStatus <> "CREATE" AndAlso calEntry.Type.prioritaet > 2 AndAlso depEntry.Type.prioritaet > 2 AndAlso Not depEntry.Type.IsPresenceAndVerfuegbar(False) Then
                 Dim msg = String.Format(My.Resources.Resources.MSG_DeputyCollision,
-                                        entryUser.UserFullName,
+                                        depEntry.User.UserFullName,
                                         depEntry.EntryStart.ToShortDateString(),
                                         depEntry.EntryEnd.ToShortDateString())
                 Dim act As New ActionMessageEX
@@ -430,10 +430,10 @@ Partial Public Class AbsenceManager
             If skillDistribution.Exists(Function(pair As KeyValuePair(Of UserManagement.User, Integer)) pair.Value > 0) Then
 
                 'Iterate over all dates between Start- and Enddate
-                While datum < endDate
+                While datum.Date <= endDate.Date
 
                     'Returns the Skilled members of the specified user
-                    Dim usersSkillDistribution = skillDistribution.FindAll(Function(pair As KeyValuePair(Of UserManagement.User, Integer)) pair.Value > 0)
+                    Dim usersSkillDistribution = skillDistribution.FindAll(Function(pair As KeyValuePair(Of UserManagement.User, Integer)) pair.Value > 0 AndAlso CheckTimespanOverlapWithUserList(pair.Key, datum, datum, userExclusionsTimespans))
 
                     presentSkillCount = usersSkillDistribution.Sum(Function(pair As KeyValuePair(Of UserManagement.User, Integer)) pair.Value)
 
