@@ -53,7 +53,7 @@ Module SafeReaders
     End Function
 
     ''' <summary>
-    ''' Throws away error and returns 0 if the value is missing, NULL or invalid.
+    ''' Throws an exception if the value is missing, NULL or not an unsigned 64-bit integer.
     ''' </summary>
     ''' <param name="dr"></param>
     ''' <param name="key"></param>
@@ -78,6 +78,7 @@ Module SafeReaders
             Return check
 
         Catch
+            Throw New MissingDatabaseValueException("Missing value: " & key)
 
         End Try
 
