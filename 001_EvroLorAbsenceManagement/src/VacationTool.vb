@@ -80,8 +80,12 @@ Public Class VacationTool
                         'insert missing year
                         isDirty = True
 
-                        If FixMissingYear(fullUsr, i, vData, usersCalendarList) Then
-                            _manager.SetVacationLimit(fullUsr, i, vData, False)
+                        Dim missingData As New VacationLimitItem
+                        missingData.VacationYear = i
+                        Dim missingUsr As AbsenceUser = _manager.GetUserWithFullCalculationDetailsEx(usr.ID, New DateTime(i, 1, 1), New DateTime(i, 12, 31), False)
+
+                        If FixMissingYear(missingUsr, i, missingData, usersCalendarList) Then
+                            _manager.SetVacationLimit(missingUsr, i, missingData, False)
                         End If
 
                     Next
@@ -251,6 +255,8 @@ Public Class VacationTool
             'remove every year below <startYear>
             yearlist.RemoveAll(Function(x As Integer) x < startYear)
         End If
+
+        If yearlist.Count = 0 Then Return 0
 
         'first in list is latest year in db.
         overTimeLeaveOfPrevYear = _manager.GetOverTimeLeaveOfPrevYearInHours(usr, yearlist(0))
