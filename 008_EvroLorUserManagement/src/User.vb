@@ -78,10 +78,10 @@ Namespace EvroLor.UserManagement
         ''' </summary>
         Protected _entryDate As Date = New Date(1900, 1, 1)
         ''' <summary>
-        ''' No initializer and no constructor sets it, so until RetirementDate is assigned this
-        ''' stays Date.MinValue and CheckEmployment is False for every date.
+        ''' Starts as 2200-01-01, the same "no retirement" value the setter uses, so until
+        ''' RetirementDate is assigned CheckEmployment stays open-ended.
         ''' </summary>
-        Protected _retirementDate As Date
+        Protected _retirementDate As Date = New Date(2200, 1, 1)
         Protected _authorisations As AuthorisationList
         Protected _authenticated As Boolean
         ''' <summary>
@@ -739,7 +739,7 @@ Namespace EvroLor.UserManagement
             Get
                 ' Anniversary in the current year; with the unset entry date this is 1 January of
                 ' this year.
-                Return New Date(Date.Today.Year, EntryDate.Month, EntryDate.Day)
+                Return EntryDate.AddYears(Date.Today.Year - EntryDate.Year)
             End Get
         End Property
 
