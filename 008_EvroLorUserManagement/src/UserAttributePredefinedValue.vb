@@ -2,6 +2,7 @@ Namespace EvroLor.UserManagement
 ''' <summary>
 ''' A value type: list entries are copies, so a changed entry must be stored back.
 ''' </summary>
+<Serializable()>
 Public Structure UserAttributePredefinedValue
     Public ID As Integer
     Public Value As String
