@@ -103,10 +103,10 @@ Partial Public Class AbsenceManager
 
                 absenceUser.Attributes.AddRange(GetUserAttributes(absenceUser, True, False))
 
-                ' DefaultDeputy is always set. An ID of 0 means no deputy, and then no further
-                ' deputy columns are read.
+                ' DefaultDeputy is always set. An ID of 0, or a NULL column, means no deputy, and
+                ' then no further deputy columns are read.
                 absenceUser.DefaultDeputy = New AbsenceUser()
-                absenceUser.DefaultDeputy.ID = SafeReaders.GetValueAsULongOrError(dtr, "defaultDeputyID")
+                absenceUser.DefaultDeputy.ID = SafeReaders.GetValueAsULong(dtr, "defaultDeputyID").GetValueOrDefault()
                 If absenceUser.DefaultDeputy.ID > 0 Then
                     ' Deputies form a chain. Deputy N+1 is read only when deputy N is present, so
                     ' a value in defaultDeputy4ID is ignored when defaultDeputy3ID is null.
