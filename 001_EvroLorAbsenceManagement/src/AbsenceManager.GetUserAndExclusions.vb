@@ -101,7 +101,7 @@ Partial Public Class AbsenceManager
                 ' Holiday data follows the same cache setting as the profile.
                 usr.DefaultHolidayDateList = Me.GetRegionOfUser(usr, Not isWithoutCache)
 
-                Dim deputy As ULong = SafeReaders.GetValueAsUlongOrError(sqlUser, "defaultDeputyID")
+                Dim deputy As ULong = SafeReaders.GetValueAsUlong(sqlUser, "defaultDeputyID").GetValueOrDefault
                 If getDeputy Then
                     Dim useCache As Boolean = False
                     ' From the third nesting level on, this profile is not cached, because its
