@@ -62,7 +62,7 @@ Partial Public Class AbsenceManager
             ' Deputies 2 to 5 form a chain. A later deputy is read only when deputy 1 has an ID
             ' above 0 and every earlier one is non-null, so a null defaultDeputy3ID leaves
             ' deputies 3, 4 and 5 unset even if defaultDeputy4ID holds a value.
-            user.DefaultDeputy.ID = SafeReaders.GetValueAsUlongOrError(dr, "defaultDeputyID")
+            user.DefaultDeputy.ID = SafeReaders.GetValueAsUlong(dr, "defaultDeputyID").GetValueOrDefault
             If user.DefaultDeputy.ID > 0 Then
                 Dim defaultDepytAliasID As ULong? = SafeReaders.GetValueAsUlong(dr, "defaultDeputy2ID")
                 If defaultDepytAliasID IsNot Nothing Then
