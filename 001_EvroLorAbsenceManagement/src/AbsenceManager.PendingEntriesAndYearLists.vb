@@ -314,7 +314,7 @@ Partial Public Class AbsenceManager
                     userCache.TryGetValue(changerUserID, changeUser)
                     If changeUser Is Nothing Then
                         changeUser = GetUserOrDefault(changerUserID, False, False)
-                        userCache.Add(changerUserID, changeUser)
+                        userCache(changerUserID) = changeUser
                     End If
 
                     entry = New CalendarEntry(SafeReaders.GetValueAsDateTimeOrError(dataReader, "entryStart"), SafeReaders.GetValueAsDateTimeOrError(dataReader, "entryEnd"), entryID, entryType, entryUser, SafeReaders.GetValueAsString(dataReader, "caption"), deputyUser, dayTime, 0, Nothing, "")
