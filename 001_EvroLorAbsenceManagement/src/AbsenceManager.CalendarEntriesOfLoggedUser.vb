@@ -282,7 +282,7 @@ Partial Public Class AbsenceManager
                 If caEntryChanger Is Nothing Then
                     If Not preFillCache Then
                         caEntryChanger = GetUserOrDefault(changerId, False, False)
-                        usersDict.Add(changerId, caEntryChanger)
+                        usersDict(changerId) = caEntryChanger
                     Else
                         AppLogManager.Important("GetCalendarEntriesOfDeputies; changerUser is null", LogAppModul.None)
                     End If
