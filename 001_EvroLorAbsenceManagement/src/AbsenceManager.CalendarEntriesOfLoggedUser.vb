@@ -266,7 +266,7 @@ Partial Public Class AbsenceManager
                     End If
                 End If
 
-                Dim deputyID As ULong = GetValueAsUlongOrError(dr, "deputyID")
+                Dim deputyID As ULong = GetValueAsUlong(dr, "deputyID").GetValueOrDefault()
 
                 ' Deputies are never fetched one by one. A deputy that is not in usersDict stays
                 ' Nothing, and the entry is still built.
