@@ -437,7 +437,7 @@ Partial Public Class AbsenceManager
             Case DbEngine.ORACLE
                 Throw New NotImplementedException()
             Case DbEngine.MSSQL
-                ' Failures are logged and not passed on.
+                ' Failures are logged and give False.
                 cmd = String.Format("UPDATE [User] SET [exchangeSyncOwnInPersonal] = '{1}' WHERE userID = '{0}'", uid, syncval)
             Case Else
                 Throw New NotImplementedException()
@@ -447,8 +447,9 @@ Partial Public Class AbsenceManager
             _connection.ThreadSafeQueryCommand(cmd, True)
         Catch ex As Exception
             EvroLor.Utils.Data.BL.AppLogManager.Error(ex)
+            Return False
         End Try
-        Return False
+        Return True
     End Function
 
     Public Function SetUserMembersInPersonalCalendarSync(ByVal uid As ULong, ByVal active As Boolean) As Boolean
@@ -463,7 +464,7 @@ Partial Public Class AbsenceManager
             Case DbEngine.ORACLE
                 Throw New NotImplementedException()
             Case DbEngine.MSSQL
-                ' Failures are logged and not passed on.
+                ' Failures are logged and give False.
                 cmd = String.Format("UPDATE [User] SET [exchangeSyncMembersInPersonal] = '{1}' WHERE userID = '{0}'", uid, syncMembers)
             Case Else
                 Throw New NotImplementedException()
@@ -473,8 +474,9 @@ Partial Public Class AbsenceManager
             _connection.ThreadSafeQueryCommand(cmd, True)
         Catch ex As Exception
             EvroLor.Utils.Data.BL.AppLogManager.Error(ex)
+            Return False
         End Try
-        Return False
+        Return True
     End Function
 
     Public Function UserHasMembersInPersonalcalendarSync(ByVal uid As ULong) As Boolean
