@@ -30,7 +30,6 @@ namespace EvroLor.DataManagement
             }
         }
 
-        /// <summary>As the AbsenceManager's reader of this name, a NULL or wrong value gives 0.</summary>
         public static ulong GetValueAsUlongOrError(this DataTableReader dr, string key)
         {
             try
@@ -43,7 +42,7 @@ namespace EvroLor.DataManagement
             catch (Exception)
             {
             }
-            return 0;
+            throw Missing(key);
         }
 
         public static int? GetValueAsInteger(this DataTableReader dr, string key)
