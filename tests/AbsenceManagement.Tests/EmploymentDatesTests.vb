@@ -1,0 +1,38 @@
+''' <summary>
+''' The check of a new entry against the user's employment dates, as the web module's request
+''' runs it before it saves the entry (TestEntryCreateRights).
+''' </summary>
+<Collection(NameOf(AbsenceDatabase))>
+Public Class EmploymentDatesTests
+
+    Private ReadOnly _db As AbsenceDatabaseFixture
+
+    Public Sub New(db As AbsenceDatabaseFixture)
+        _db = db
+        EvroLor.Utils.Data.DAL.Contect.ConnectionString = db.ConnectionString
+    End Sub
+
+    <Fact>
+    Public Sub EntryEndingAfterTheLeavingDateIsAnErrorWhenTheParameterSaysError()
+        Dim mgr = _db.Manager
+        Dim monday As Date = AbsenceDatabaseFixture.MondayOfWeek(33)
+        Dim unit As New AbsenceOrganisationalUnit(-1, "Leaving department") With {.Parent = mgr.GetOrganisationalUnitByID(0)}
+        unit.ID = mgr.SetOrganisationalUnit(unit)
+        Dim leaver As New AbsenceUser(0UL, "Weg", "Walter") With {
+            .LoginName = "walter.weg", .Email = "walter.weg@example.org", .OrgUnit = unit,
+            .EntryDate = New Date(2000, 1, 1), .RetirementDate = monday, .Birthday = New Date(1970, 2, 3)}
+        leaver.ID = mgr.SetUser(leaver, AbsenceDatabaseFixture.UserPassword)
+        Assert.True(mgr.SetUserOrganisationalUnit(leaver, unit))
+
+        Dim entry = _db.NewEntry(mgr, leaver, "LEAVESUB_ABSENCE", monday, monday.AddDays(2))
+        Dim before As String = mgr.GetGlobalParameter("OUTSIDE_OF_EMPLOYMENT_DATES_ACTION", False)
+        Assert.True(mgr.SetGlobalParameter("OUTSIDE_OF_EMPLOYMENT_DATES_ACTION", "ERROR"))
+        Try
+            Dim level = mgr.TestEntryCreateRights(entry, entry.User, New List(Of AbsenceUser) From {entry.User})
+            Assert.True(level.HasFlag(EntryCreationWarningLevel.Error), level.ToString())
+        Finally
+            mgr.SetGlobalParameter("OUTSIDE_OF_EMPLOYMENT_DATES_ACTION", before)
+        End Try
+    End Sub
+
+End Class
