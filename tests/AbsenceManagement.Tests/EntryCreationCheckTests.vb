@@ -1,9 +1,10 @@
 ''' <summary>
-''' The check of a new entry against the user's employment dates, as the web module's request
-''' runs it before it saves the entry (TestEntryCreateRights).
+''' The checks a new entry goes through before it is saved: the user's employment dates, as the
+''' web module's request runs them (TestEntryCreateRights), and the skill coverage of its days, as
+''' the entry check of the shift module runs it.
 ''' </summary>
 <Collection(NameOf(AbsenceDatabase))>
-Public Class EmploymentDatesTests
+Public Class EntryCreationCheckTests
 
     Private ReadOnly _db As AbsenceDatabaseFixture
 
@@ -32,6 +33,31 @@ Public Class EmploymentDatesTests
             Assert.True(level.HasFlag(EntryCreationWarningLevel.Error), level.ToString())
         Finally
             mgr.SetGlobalParameter("OUTSIDE_OF_EMPLOYMENT_DATES_ACTION", before)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub OneDayAbsenceOfTheOnlyHolderLeavesTheSkillShort()
+        Dim mgr = _db.Manager
+        Dim team = _db.Team()
+        Dim monday As Date = AbsenceDatabaseFixture.MondayOfWeek(34)
+        Dim skill As New Skill() With {.Name = "Forklift", .Active = True, .Availability = 1, .Percent = 1}
+        skill.ID = mgr.SetSkill(skill)
+        Assert.True(skill.ID > 0)
+        Assert.True(mgr.SetUserSkill(team.Member, skill))
+        Try
+            ' A one-day entry is stored from midnight to midnight of its day.
+            Dim entry = _db.NewEntry(mgr, team.Member, "LEAVESUB_ABSENCE", monday, monday)
+            Dim spans = mgr.CreateDateRangeUserAssociations(New List(Of EvroLor.UserManagement.User) From {entry.User}, entry)
+            Dim shortSkills As New List(Of Skill)
+
+            Assert.False(mgr.TestSkillAttendanceOnDatesRG(entry.EntryStart, entry.EntryEnd, spans.Associations, shortSkills))
+            Assert.Contains(shortSkills, Function(s) s.ID = skill.ID)
+        Finally
+            skill.Percent = 0
+            mgr.SetUserSkill(team.Member, skill)
+            skill.Active = False
+            mgr.SetSkill(skill)
         End Try
     End Sub
 
