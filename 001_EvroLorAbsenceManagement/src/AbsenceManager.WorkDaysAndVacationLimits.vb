@@ -54,7 +54,7 @@ Partial Public Class AbsenceManager
                 list.Add(teilAbzug)
             End While
         Catch ex As Exception
-            AppLogManager.Error(ex, CType(0, LogAppModul))
+            AppLogManager.Error(ex, LogAppModul.None)
         End Try
 
         Return list
@@ -105,7 +105,7 @@ Partial Public Class AbsenceManager
             End While
             reader.Close()
         Catch ex As Exception
-            AppLogManager.Error(ex, CType(0, LogAppModul))
+            AppLogManager.Error(ex, LogAppModul.None)
         End Try
 
         Return result
@@ -445,7 +445,7 @@ Partial Public Class AbsenceManager
             End While
             reader.Close()
         Catch ex As Exception
-            AppLogManager.Error(ex, CType(0, LogAppModul))
+            AppLogManager.Error(ex, LogAppModul.None)
         End Try
 
         Return result
@@ -545,7 +545,7 @@ Partial Public Class AbsenceManager
                 End If
             End If
         Catch ex As Exception
-            AppLogManager.Error(ex, CType(0, LogAppModul))
+            AppLogManager.Error(ex, LogAppModul.None)
             Throw ex
         Finally
             If reader IsNot Nothing Then reader.Close()
