@@ -258,7 +258,7 @@ Public Class VacationTool
 
         If yearlist.Count = 0 Then Return 0
 
-        'first in list is latest year in db.
+        'first in list is the earliest year in db.
         overTimeLeaveOfPrevYear = _manager.GetOverTimeLeaveOfPrevYearInHours(usr, yearlist(0))
 
         ' previousOvertime is the running sum before the current year's entries are added, which
