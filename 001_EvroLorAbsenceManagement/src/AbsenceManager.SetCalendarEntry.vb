@@ -273,7 +273,7 @@ Partial Public Class AbsenceManager
                     End If
                 End If
             End If
-            'Jira OKP-2772: Fehlerliste soll beim löschen eines Eintages aktuallisiert werden
+            'Fehlerliste soll beim löschen eines Eintages aktuallisiert werden
             RefreshErrorSettingsMitCalendarEntry(calEntry)
             If Not calEntryChange = "CREATE" Then
                 If sucess Then
@@ -335,7 +335,7 @@ Partial Public Class AbsenceManager
 
     End Sub
 
-    'Jira OKP-2772: Fehlerliste soll beim löschen eines Eintages aktuallisiert werden
+    'Fehlerliste soll beim löschen eines Eintages aktuallisiert werden
     Public Sub RefreshErrorSettingsMitCalendarEntry(entry As Utils.CalendarEntry)
 
         ' Only absence entries that are neither pending nor still in CREATE status update the
