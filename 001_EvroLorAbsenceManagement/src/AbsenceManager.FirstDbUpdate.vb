@@ -804,7 +804,7 @@ Partial Public Class AbsenceManager
 		Catch ex As Exception
 		End Try
 
-		' check FIELD showActionLinks in table calendarEntryType for Gr44 v1.09#4470
+		' check FIELD showActionLinks in table calendarEntryType
 		Try
 			sql = My.Resources.MSSQL_AddField_ShowActionLinks
 			_connection.ThreadSafeQueryCommand(sql, True)
