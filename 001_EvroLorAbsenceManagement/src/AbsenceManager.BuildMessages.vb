@@ -41,10 +41,9 @@ Partial Public Class AbsenceManager
 
         ' Subject
         newMsg.Subject = MailFunctions.SetTemplateParameter(newMsg.Subject, "entryType", calEntry.Type.AbsName)
-        ' The CType cast requires calEntry.User to hold a User. Any other type throws
-        ' InvalidCastException, and Nothing throws NullReferenceException when UserFullName is
-        ' read. This holds for every builder here.
-        newMsg.Subject = MailFunctions.SetTemplateParameter(newMsg.Subject, "applicant", CType(calEntry.User, User).UserFullName)
+        ' A calEntry.User of Nothing throws NullReferenceException when UserFullName is read.
+        ' This holds for every builder here.
+        newMsg.Subject = MailFunctions.SetTemplateParameter(newMsg.Subject, "applicant", calEntry.User.UserFullName)
 
         ' ----------------------------------------------- Body
         ' Art: Abwesenheit, Überstunden etc...
@@ -76,7 +75,7 @@ Partial Public Class AbsenceManager
         End If
 
         ' Antragsteller
-        newMsg.Body = MailFunctions.SetTemplateParameter(newMsg.Body, "applicant", CType(calEntry.User, User).UserFullName)
+        newMsg.Body = MailFunctions.SetTemplateParameter(newMsg.Body, "applicant", calEntry.User.UserFullName)
 
         ' Approver
         ' wenn Admin, dann ersetzten sonst immer den fullname genommen von wem die Änderung initiiert wurde
@@ -121,7 +120,7 @@ Partial Public Class AbsenceManager
         newMsg.Subject = MailFunctions.SetTemplateParameter(newMsg.Subject, "entryType", calEntry.Type.AbsName)
         ' The subject gets only entryType and applicant, so the subject text can use no other
         ' placeholders.
-        newMsg.Subject = MailFunctions.SetTemplateParameter(newMsg.Subject, "applicant", CType(calEntry.User, User).UserFullName)
+        newMsg.Subject = MailFunctions.SetTemplateParameter(newMsg.Subject, "applicant", calEntry.User.UserFullName)
         ' Body
         newMsg.Body = GetTextTemplate("MSG_CANCELAPPLICATION")
         ' The body is filled step by step. Each placeholder must appear in the stored template
@@ -155,7 +154,7 @@ Partial Public Class AbsenceManager
         End If
 
         ' Antragsteller
-        newMsg.Body = MailFunctions.SetTemplateParameter(newMsg.Body, "applicant", CType(calEntry.User, User).UserFullName)
+        newMsg.Body = MailFunctions.SetTemplateParameter(newMsg.Body, "applicant", calEntry.User.UserFullName)
 
 
         newMsg.Body = newMsg.Body & "" & vbNewLine & vbNewLine
@@ -185,7 +184,7 @@ Partial Public Class AbsenceManager
         newMsg.Subject = GetTextTemplate("SUBJ_DEPUTYCANCELATONREQUEST")
         ' Subject
         newMsg.Subject = MailFunctions.SetTemplateParameter(newMsg.Subject, "entryType", calEntry.Type.AbsName)
-        newMsg.Subject = MailFunctions.SetTemplateParameter(newMsg.Subject, "applicant", CType(calEntry.User, User).UserFullName)
+        newMsg.Subject = MailFunctions.SetTemplateParameter(newMsg.Subject, "applicant", calEntry.User.UserFullName)
         ' Body
         newMsg.Body = GetTextTemplate("MSG_DEPUTYCANCELATONREQUEST")
         newMsg.Body = MailFunctions.SetTemplateParameter(newMsg.Body, "entryType", calEntry.Type.AbsName)
@@ -215,7 +214,7 @@ Partial Public Class AbsenceManager
         End If
 
         ' Antragsteller
-        newMsg.Body = MailFunctions.SetTemplateParameter(newMsg.Body, "applicant", CType(calEntry.User, User).UserFullName)
+        newMsg.Body = MailFunctions.SetTemplateParameter(newMsg.Body, "applicant", calEntry.User.UserFullName)
         ' This fills the "newline" placeholder with Environment.NewLine. It comes after all other
         ' parameters, so a value inserted earlier cannot be mistaken for that placeholder.
         newMsg.Body = MailFunctions.SetTemplateParameter(newMsg.Body, "newline", Environment.NewLine)
@@ -276,7 +275,7 @@ Partial Public Class AbsenceManager
         End If
 
         ' Deputy
-        newMsg.Body = MailFunctions.SetTemplateParameter(newMsg.Body, "deputy", CType(calEntry.Deputy, User).UserFullName)
+        newMsg.Body = MailFunctions.SetTemplateParameter(newMsg.Body, "deputy", calEntry.Deputy.UserFullName)
 
 
         ' Unlike the other builders, this one uses the same separator before the details, so
@@ -333,7 +332,7 @@ Partial Public Class AbsenceManager
         End If
 
         ' Deputy
-        newMsg.Body = MailFunctions.SetTemplateParameter(newMsg.Body, "deputy", CType(calEntry.Deputy, User).UserFullName)
+        newMsg.Body = MailFunctions.SetTemplateParameter(newMsg.Body, "deputy", calEntry.Deputy.UserFullName)
 
         ' The entry details are appended here too, so the refusal shows what was refused.
         newMsg.Body = newMsg.Body & "" & vbNewLine & vbNewLine
@@ -360,13 +359,13 @@ Partial Public Class AbsenceManager
         ' The salutation checks Male first, then Female. Every other Gender value, including an
         ' unset one, gets the combined form.
         Dim salutation As String
-        If CType(calEntry.User, User).Gender = EvroLor.UserManagement.Gender.Male Then
+        If calEntry.User.Gender = EvroLor.UserManagement.Gender.Male Then
             ' These salutation words are fixed German text, while the info builders take theirs
             ' from resources. Only this subject template should therefore contain a "geschlecht"
             ' placeholder.
             salutation = "Herrn"
         Else
-            If CType(calEntry.User, User).Gender = EvroLor.UserManagement.Gender.Female Then
+            If calEntry.User.Gender = EvroLor.UserManagement.Gender.Female Then
                 salutation = "Frau"
             Else
                 salutation = "Frau/Herrn"
@@ -375,7 +374,7 @@ Partial Public Class AbsenceManager
         ' The salutation goes into "geschlecht" and the name goes separately into "applicant". The
         ' template decides their order and spacing.
         newMsg.Subject = MailFunctions.SetTemplateParameter(newMsg.Subject, "geschlecht", salutation)
-        newMsg.Subject = MailFunctions.SetTemplateParameter(newMsg.Subject, "applicant", CType(calEntry.User, User).UserFullName)
+        newMsg.Subject = MailFunctions.SetTemplateParameter(newMsg.Subject, "applicant", calEntry.User.UserFullName)
         ' Body
         newMsg.Body = GetTextTemplate("MSG_DEPUTYREQUEST")
         ' The body has no salutation, only the applicant name. A "geschlecht" placeholder in the
@@ -407,7 +406,7 @@ Partial Public Class AbsenceManager
         End If
 
         ' Antragsteller
-        newMsg.Body = MailFunctions.SetTemplateParameter(newMsg.Body, "applicant", CType(calEntry.User, User).UserFullName)
+        newMsg.Body = MailFunctions.SetTemplateParameter(newMsg.Body, "applicant", calEntry.User.UserFullName)
 
 
         ' nicht den Kalendereintrag anfügen, da hier nur einfache Weiterleitung des Antrags
@@ -432,7 +431,7 @@ Partial Public Class AbsenceManager
         ' the subject.
         newMsg.Subject = GetTextTemplate("SUBJ_DEPUTYCANCELINFO")
         ' Subject
-        newMsg.Subject = MailFunctions.SetTemplateParameter(newMsg.Subject, "applicant", CType(calEntry.User, User).UserFullName)
+        newMsg.Subject = MailFunctions.SetTemplateParameter(newMsg.Subject, "applicant", calEntry.User.UserFullName)
         ' Body
         newMsg.Body = GetTextTemplate("MSG_DEPUTYCANCELINFO")
 
@@ -461,10 +460,10 @@ Partial Public Class AbsenceManager
         ' This builder checks Female before Male, but the result matches the deputy request
         ' builder. Only the two explicit values get a single title, and everything else gets the
         ' combined label.
-        If CType(calEntry.User, User).Gender = EvroLor.UserManagement.Gender.Female Then
+        If calEntry.User.Gender = EvroLor.UserManagement.Gender.Female Then
             salutation = My.Resources.LBL_FRAU
         Else
-            If CType(calEntry.User, User).Gender = EvroLor.UserManagement.Gender.Male Then
+            If calEntry.User.Gender = EvroLor.UserManagement.Gender.Male Then
                 salutation = My.Resources.LBL_HERR
             Else
                 salutation = My.Resources.LBL_HERR_FRAU
@@ -473,7 +472,7 @@ Partial Public Class AbsenceManager
         ' The applicant placeholder receives title, space and full name together, for example
         ' LBL_HERR followed by " " and the full name. The template must therefore not add its own
         ' title.
-        salutation = salutation & " " & CType(calEntry.User, User).UserFullName
+        salutation = salutation & " " & calEntry.User.UserFullName
         newMsg.Body = MailFunctions.SetTemplateParameter(newMsg.Body, "applicant", salutation)
 
         ' die Nachricht zurückgeben
@@ -495,7 +494,7 @@ Partial Public Class AbsenceManager
         newMsg.Subject = GetTextTemplate("SUBJ_DEPUTYINFO")
         ' Subject
         newMsg.Subject = MailFunctions.SetTemplateParameter(newMsg.Subject, "entryType", calEntry.Type.AbsName)
-        newMsg.Subject = MailFunctions.SetTemplateParameter(newMsg.Subject, "applicant", CType(calEntry.User, User).UserFullName)
+        newMsg.Subject = MailFunctions.SetTemplateParameter(newMsg.Subject, "applicant", calEntry.User.UserFullName)
         ' Body
         newMsg.Body = GetTextTemplate("MSG_DEPUTYINFO")
         newMsg.Body = MailFunctions.SetTemplateParameter(newMsg.Body, "entryType", calEntry.Type.AbsName)
@@ -524,17 +523,17 @@ Partial Public Class AbsenceManager
         Dim salutation As String
         ' This salutation logic is repeated from the cancellation info builder. Both must stay in
         ' step so that deputies see the same form of address.
-        If CType(calEntry.User, User).Gender = EvroLor.UserManagement.Gender.Female Then
+        If calEntry.User.Gender = EvroLor.UserManagement.Gender.Female Then
             salutation = My.Resources.LBL_FRAU
         Else
-            If CType(calEntry.User, User).Gender = EvroLor.UserManagement.Gender.Male Then
+            If calEntry.User.Gender = EvroLor.UserManagement.Gender.Male Then
                 salutation = My.Resources.LBL_HERR
             Else
                 salutation = My.Resources.LBL_HERR_FRAU
             End If
         End If
         ' As above, the title and name replace "applicant" as one string.
-        salutation = salutation & " " & CType(calEntry.User, User).UserFullName
+        salutation = salutation & " " & calEntry.User.UserFullName
         newMsg.Body = MailFunctions.SetTemplateParameter(newMsg.Body, "applicant", salutation)
 
         ' die Nachricht zurückgeben
