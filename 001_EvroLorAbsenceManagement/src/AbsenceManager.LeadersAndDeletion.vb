@@ -21,12 +21,11 @@ Partial Public Class AbsenceManager
         Try
             Dim UserList As List(Of Utils.UserLevelAssignment) = GetUserLevelAssignmentsForOrgUnit(OrgUnit, True)
             For Each AssignUser In UserList
-                ' Level 2 (leader) and level 1 (assistant) both count. AssignmentUser must be a
-                ' User for DirectCast to succeed.
-                If UserID = AssignUser.AssignmentUser.ID AndAlso DirectCast(AssignUser.AssignmentUser, User).OrgUnitLevel = 2 Then 'Leader
+                ' Level 2 (leader) and level 1 (assistant) both count.
+                If UserID = AssignUser.AssignmentUser.ID AndAlso AssignUser.AssignmentUser.OrgUnitLevel = 2 Then 'Leader
                     res = True
                     Exit For
-                ElseIf UserID = AssignUser.AssignmentUser.ID AndAlso DirectCast(AssignUser.AssignmentUser, User).OrgUnitLevel = 1 Then 'Assistent
+                ElseIf UserID = AssignUser.AssignmentUser.ID AndAlso AssignUser.AssignmentUser.OrgUnitLevel = 1 Then 'Assistent
                     res = True
                     Exit For
                 End If
@@ -75,11 +74,7 @@ Partial Public Class AbsenceManager
 
             'sort by priority
             leaderList.Sort(Function(x, y)
-                                ' Every AbsenceUser in the list must also be a User, or CType
-                                ' throws InvalidCastException.
-                                Dim userX As User = CType(x, User)
-                                Dim userY As User = CType(y, User)
-                                Return userX.Priority.CompareTo(userY.Priority)
+                                Return x.Priority.CompareTo(y.Priority)
                             End Function)
 
             For Each selectedUser In leaderList
@@ -119,9 +114,7 @@ Partial Public Class AbsenceManager
 
             'sort by priority
             leaderList.Sort(Function(x, y)
-                                Dim userX As User = CType(x, User)
-                                Dim userY As User = CType(y, User)
-                                Return userX.Priority.CompareTo(userY.Priority)
+                                Return x.Priority.CompareTo(y.Priority)
                             End Function)
 
             For Each absUser As Utils.AbsenceUser In leaderList.Where(Function(l) l.IsApprover)
@@ -150,16 +143,12 @@ Partial Public Class AbsenceManager
             ' Priorities from every climbed level are compared together. A parent-unit leader with
             ' Priority 1 comes before a direct leader with Priority 3.
             availableLeaders.Sort(Function(x, y)
-                                      Dim userX As User = CType(x, User)
-                                      Dim userY As User = CType(y, User)
-                                      Return userX.Priority.CompareTo(userY.Priority)
+                                      Return x.Priority.CompareTo(y.Priority)
                                   End Function)
             'get available deputies
             Dim deputyList As List(Of Utils.AbsenceUser) = GetUserListByUnitAndLevel(u.OrgUnit, 0, UnitUserType.NEGATIVE_ASSIGNMENT)
             deputyList.Sort(Function(x, y)
-                                Dim userX As User = CType(x, User)
-                                Dim userY As User = CType(y, User)
-                                Return userX.Priority.CompareTo(userY.Priority)
+                                Return x.Priority.CompareTo(y.Priority)
                             End Function)
             For Each selectedDeputy As Utils.AbsenceUser In deputyList
                 If Not excludeDeputy AndAlso availableLeaders.Exists(Function(l) l.ID = selectedDeputy.ID) Then
@@ -205,9 +194,7 @@ Partial Public Class AbsenceManager
 
             'sort by priority
             leaderList.Sort(Function(x, y)
-                                Dim userX As User = CType(x, User)
-                                Dim userY As User = CType(y, User)
-                                Return userX.Priority.CompareTo(userY.Priority)
+                                Return x.Priority.CompareTo(y.Priority)
                             End Function)
 
             For Each leader As Utils.AbsenceUser In leaderList
@@ -248,9 +235,7 @@ Partial Public Class AbsenceManager
         End If
 
         res.Sort(Function(x, y)
-                     Dim userX As User = CType(x, User)
-                     Dim userY As User = CType(y, User)
-                     Return userX.Priority.CompareTo(userY.Priority)
+                     Return x.Priority.CompareTo(y.Priority)
                  End Function)
         Return res
     End Function
@@ -454,9 +439,8 @@ Partial Public Class AbsenceManager
             Case DbEngine.MYSQL
                 Throw New NotImplementedException()
             Case DbEngine.MSSQL
-                ' The logged-in user's ID goes into the delete statement, and LoggedUser must be a
-                ' User for DirectCast.
-                sql = String.Format(My.Resources.MSSQL_DeleteCalendarEntry, calEntry.ID, DirectCast(LoggedUser, User).ID)
+                ' The logged-in user's ID goes into the delete statement.
+                sql = String.Format(My.Resources.MSSQL_DeleteCalendarEntry, calEntry.ID, LoggedUser.ID)
             Case Else
                 Throw New NotImplementedException()
         End Select
