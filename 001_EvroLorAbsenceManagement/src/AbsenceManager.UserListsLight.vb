@@ -183,7 +183,7 @@ Partial Public Class AbsenceManager
                 absenceUser.IstUrlaubsTeilAbzugAktiv = SafeReaders.GetValueAsBoolean(dtr, "teilAbzug").GetValueOrDefault()
 
                 If showInList Then
-                    If absenceUser.ID = CType(LoggedUser, AbsenceUser).ID Then
+                    If absenceUser.ID = LoggedUser.ID Then
                         userList.Add(absenceUser)
                     End If
                 Else
@@ -191,7 +191,7 @@ Partial Public Class AbsenceManager
                 End If
 
 
-                If showOwnOrgunit AndAlso absenceUser.ID = CType(LoggedUser, AbsenceUser).ID AndAlso Not userList.Exists(Function(m) m.ID = CType(LoggedUser, AbsenceUser).ID) Then
+                If showOwnOrgunit AndAlso absenceUser.ID = LoggedUser.ID AndAlso Not userList.Exists(Function(m) m.ID = LoggedUser.ID) Then
                     userList.Add(absenceUser)
                 End If
 
