@@ -2324,11 +2324,7 @@ END"
                 lstUser = GetUserList(2, 1)
 
                 For Each User As AbsenceUser In lstUser
-                    ' DirectCast succeeds only if the AbsenceUser instance is an
-                    ' EvroLor.UserManagement.User. Otherwise it throws InvalidCastException
-                    ' outside the inner Try, the outer Catch logs it, and the remaining users
-                    ' get no rows.
-                    Dim exclUserID As ULong = GetExclusionUser(DirectCast(User, EvroLor.UserManagement.User).ID)
+                    Dim exclUserID As ULong = GetExclusionUser(User.ID)
 
                     If exclUserID > 0 Then
                         ' Each inserted row uses its own SqlConnection built from
@@ -2349,7 +2345,7 @@ END"
 
                             dbcmd.CommandText = sql
                             dbcmd.Parameters.Clear()
-                            dbcmd.Parameters.Add("@USR_ID", SqlDbType.BigInt).Value = DirectCast(User, EvroLor.UserManagement.User).ID
+                            dbcmd.Parameters.Add("@USR_ID", SqlDbType.BigInt).Value = User.ID
                             dbcmd.Parameters.Add("@EXCL_ID", SqlDbType.BigInt).Value = exclUserID
 
                             ' The INSERT names @ERSTELLT_USER_ID, @ERSTELLT_DATUM,
