@@ -350,7 +350,7 @@ Partial Public Class AbsenceManager
             ' try to load parent
             Dim parentID = GetParentOrganisationalUnitID(LoggedUser.OrgUnit.ID)
             Dim parent = GetOrganisationalUnitByID(parentID)
-            LoggedUser.OrgUnit.Parent = CType(parent, OrganisationalUnit)
+            LoggedUser.OrgUnit.Parent = parent
         End If
 
         Dim canSeeParentOu = LoggedUser.HasAuthorisation("UM_ORG_VIEWING_TO_ROOT_FOLDER_ALLOWED")
@@ -408,7 +408,7 @@ Partial Public Class AbsenceManager
         If LoggedUser.OrgUnit.Parent Is Nothing Then            ' try to load parent
             Dim parentID = GetParentOrganisationalUnitID(LoggedUser.OrgUnit.ID)
             Dim parent = GetOrganisationalUnitByID(parentID)
-            LoggedUser.OrgUnit.Parent = CType(parent, OrganisationalUnit)
+            LoggedUser.OrgUnit.Parent = parent
         End If
 
 
