@@ -297,7 +297,7 @@ Partial Public Class AbsenceManager
                 caEntryChange = New CalendarEntryChange(GetValueAsString(dr, "calendarEntryChangeTypeID"),
                                                        GetValueAsString(dr, "calendarEntryChangeType"),
                                                        GetValueAsDateTimeOrError(dr, "changeDateTime"),
-                                                       CType(caEntryChanger, UserManagement.User))
+                                                       caEntryChanger)
 
                 entryDeputy.ChangeEntries.Add(caEntryChange)
                 entryDeputy.Comment = GetValueAsString(dr, "comment")
