@@ -113,8 +113,8 @@ Partial Public Class AbsenceManager
 
                 ' Work days and date lists are loaded only for units that passed the access
                 ' check.
-                With DirectCast(orgUnit, AbsenceOrganisationalUnit)
-                    .WorkDays = GetOrgUnitWorkDays(DirectCast(orgUnit, OrganisationalUnit))
+                With orgUnit
+                    .WorkDays = GetOrgUnitWorkDays(orgUnit)
                     .Datelists = GetUserDefinedDateListsOfOrganisationalUnit(orgUnit)
                 End With
 
