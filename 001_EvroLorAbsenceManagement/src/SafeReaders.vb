@@ -642,13 +642,13 @@ Module SafeReaders
                 ' The function returns False even after assigning the default, so True means a
                 ' real non-NULL value was converted. With no default and a value-type obj,
                 ' ChangeType(Nothing) throws and obj keeps its old value.
-                obj = CType(Convert.ChangeType(defaultValue, type), Object)
+                obj = Convert.ChangeType(defaultValue, type)
                 Return False
             End If
 
             ' With obj = 0 (Integer), a column holding "15" gives obj = 15. A column holding "abc"
             ' throws, is logged, and leaves obj as it was.
-            obj = CType(Convert.ChangeType(v, type), Object)
+            obj = Convert.ChangeType(v, type)
 
             Return True
 
