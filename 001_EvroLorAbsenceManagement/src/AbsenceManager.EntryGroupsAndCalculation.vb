@@ -244,7 +244,7 @@ Partial Public Class AbsenceManager
             If calEntry.ID = 0 Then
 
                 ' The two colour values are used only when the column is null.
-                cetyp = New CalendarEntryType(CInt(trOW.GetValueAsIntegerOrError("calendarEntryTypeID")),
+                cetyp = New CalendarEntryType(trOW.GetValueAsIntegerOrError("calendarEntryTypeID"),
                                               trOW.GetValueAsString("calendarEntryType"),
                                               trOW.GetValueAsBooleanOrError("isAbsence"),
                                               trOW.GetValueAsBoolean("visible"),
