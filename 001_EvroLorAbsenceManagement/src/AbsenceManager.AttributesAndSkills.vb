@@ -227,7 +227,7 @@ Partial Public Class AbsenceManager
                     ' date format with the day's summed value and the skill's Availability.
                     ai.LongText = String.Format(My.Resources.MSG_Insufficient_Skill_Presence_Short, skillString) &
                                   vbNewLine & String.Join(vbNewLine, (From kvp As KeyValuePair(Of Date, Integer) In dateSkillAttendanceValueDict
-                                                                                                 Let entryText As String = HOLDATE_DATE_FORMAT & " (" & CInt(kvp.Value).ToString & "/" & CInt(skillObj.Availability).ToString & ")"
+                                                                                                 Let entryText As String = HOLDATE_DATE_FORMAT & " (" & kvp.Value.ToString & "/" & skillObj.Availability.ToString & ")"
                                                                                                  Select kvp.Key.ToString(entryText, CultureInfo.CurrentCulture)))
 
                     If missingSkillAttendanceWarningLevel = EvroLor.Utils.EntryCreationWarningLevel.HardError Then
