@@ -730,8 +730,7 @@ Namespace EvroLor.UserManagement
                 ' the count rises on 1 January rather than on the anniversary: entry 10 calendar
                 ' years back gives 10 for the whole current year.
                 If EntryDate = New Date(1900, 1, 1) Then Return 0
-                Dim jubilee2 As Integer = Date.Today.Year - EntryDate.Year
-                Return jubilee2
+                Return Date.Today.Year - EntryDate.Year
             End Get
         End Property
 
