@@ -122,9 +122,9 @@ Partial Public Class AbsenceManager
 
                                     Dim application As UserMessage = BuildMessageForApplication(LoggedUser, ent.User, calEntry, exceeds, False)
                                     SetUserMailMessage(application)
-                                    Dim erinj As ActionMessageEX = BuildMailActionMessage(ent.User, True)
-                                    erinj.MsgContext = application.MsgContext
-                                    _lastActionInfo.Add(erinj)
+                                    Dim actionMsg As ActionMessageEX = BuildMailActionMessage(ent.User, True)
+                                    actionMsg.MsgContext = application.MsgContext
+                                    _lastActionInfo.Add(actionMsg)
                                     gesendet.Add(ent.User.ID)
 
                                 Case "APPROVAL"
