@@ -365,17 +365,17 @@ Partial Public Class AbsenceManager
 
                 If calEntry.User.OrgUnit.ID <> _representedUser.OrgUnit.ID Then
 
-                    Dim enOfEntryUser As AbsenceOrganisationalUnit = Nothing
+                    Dim repOuOfEntryUser As AbsenceOrganisationalUnit = Nothing
                     Try
-                        enOfEntryUser = CType(_representedOrgUnits.GetOrganisationalUnitByIDInTrees(calEntry.User.OrgUnit.ID), AbsenceOrganisationalUnit)
+                        repOuOfEntryUser = CType(_representedOrgUnits.GetOrganisationalUnitByIDInTrees(calEntry.User.OrgUnit.ID), AbsenceOrganisationalUnit)
                     Catch ex As Exception
                         AppLogManager.Error(ex)
                     End Try
-                    If Not enOfEntryUser Is Nothing Then
-                        If enOfEntryUser.OrgUnitLevelOfLoggedUser = 2 Then
+                    If Not repOuOfEntryUser Is Nothing Then
+                        If repOuOfEntryUser.OrgUnitLevelOfLoggedUser = 2 Then
                             Return "CANCELATION"
 
-                        ElseIf enOfEntryUser.OrgUnitLevelOfLoggedUser = 1 Then
+                        ElseIf repOuOfEntryUser.OrgUnitLevelOfLoggedUser = 1 Then
                             If Me._representedUser.HasAuthorisation("UM_TA_CAN_ALLOWED_ALL") Then
                                 Return "CANCELATION"
                             ElseIf changerUser.ID = Me._representedUser.ID AndAlso Me._representedUser.HasAuthorisation("UM_TA_CAN_CANCEL_ENTRIES_CR_BY_HIMSELF") Then
