@@ -133,9 +133,9 @@ Partial Public Class AbsenceManager
         While rd.Read
             s = New CalendarEntryTypeApprovalSetting
             s.Usr = usr
-            Dim calententionID = SafeReaders.GetValueAsIntegerOrError(rd, "calendarEntryTypeID")
+            Dim calEntryTypeID = SafeReaders.GetValueAsIntegerOrError(rd, "calendarEntryTypeID")
             ' The entry type is looked up separately for every row.
-            s.CalEntryType = Me.GetCalendarEntryTypeByID(calententionID)
+            s.CalEntryType = Me.GetCalendarEntryTypeByID(calEntryTypeID)
             ' A null flag in the database reads as False.
             s.NeedsDeputy = SafeReaders.GetValueAsBoolean(rd, "deputyNeeded").GetValueOrDefault()
             s.NeedsApproval = SafeReaders.GetValueAsBoolean(rd, "approvalNeeded").GetValueOrDefault()
