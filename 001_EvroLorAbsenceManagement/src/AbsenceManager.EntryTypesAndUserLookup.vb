@@ -378,13 +378,13 @@ Partial Public Class AbsenceManager
 
         Dim reader As DataTableReader = _connection.ThreadSafeQueryCommand(sqlquery, True).CreateDataReader
 
-        Dim readerviable As Boolean = False
+        Dim rowFound As Boolean = False
 
         ' If several rows match, each one overwrites the fields and authorisations, and the
         ' last row wins.
         Do While reader.Read
 
-            readerviable = True
+            rowFound = True
 
             returnValue.ID = SafeReaders.GetValueAsUlongOrError(reader, "userID")
             returnValue.SurName = SafeReaders.GetValueAsString(reader, "surname")
@@ -421,7 +421,7 @@ Partial Public Class AbsenceManager
 
         ' Level and org-unit authorisations load only when a row was found. GetOrgUnitLevel
         ' runs first because returnValue.OrgUnitLevel is passed to the next call.
-        If readerviable Then
+        If rowFound Then
             GetOrgUnitLevel(returnValue)
 
             returnValue.OrgUnit.Authorisations = GetOrgUnitAuthorisation(returnValue.OrgUnit, returnValue.OrgUnitLevel, True, False)
