@@ -217,17 +217,17 @@ Partial Public Class AbsenceManager
     ''' OrganisationalUnits. A unit without children gets an empty list.
     ''' </summary>
     Public Function GetCompleteChildList(orgUnit As OrganisationalUnit) As OrganisationalUnitList
-        Dim ousufirst = GetOrganisationalUnitList(orgUnit)
+        Dim childUnits = GetOrganisationalUnitList(orgUnit)
 
-        If Not ousufirst.Any() Then
-            Return ousufirst
+        If Not childUnits.Any() Then
+            Return childUnits
         End If
 
-        For Each ou In ousufirst
+        For Each ou In childUnits
             ou.OrganisationalUnits = GetCompleteChildList(ou)
         Next
 
-        Return ousufirst
+        Return childUnits
     End Function
 
     Public Function AuthenticateUser(ByRef message As String) As Boolean
