@@ -152,7 +152,7 @@ Partial Public Class AbsenceManager
     Public Function SetUser(usr As Utils.AbsenceUser, password As String) As ULong
         ' This is a trace marker written to the log. It reads "ab" when the stored procedure
         ' call failed and "abc" once the call has returned.
-        Dim ptxt As String = "a"
+        Dim localTrace As String = "a"
         Dim id As ULong = 0UL
         Dim deptUid As ULong = 0UL
         Dim sql As String = String.Empty
@@ -174,13 +174,13 @@ Partial Public Class AbsenceManager
         Dim istUrlaubsTeilAbzugAktiv As Boolean = usr.IstUrlaubsTeilAbzugAktiv
 
         Try
-            ptxt &= "b"
+            localTrace &= "b"
             ' If the call fails, id stays 0 and that is returned.
             id = Utils.Data.BL.StoredProceduresManager.SetUser(usr, pw, usr.AppVisible, deptUid, usr.UserDefinedApproval, usr.SubstitutionRequired, istUrlaubsTeilAbzugAktiv)
-            ptxt &= "c"
+            localTrace &= "c"
         Catch e As Exception
             Dim msg As String = String.Format("AbsenceManager().SetUser(); {0}(Id:{1}); error, " &
-                "trace={2}", usr.UserFullName, usr.ID, ptxt)
+                "trace={2}", usr.UserFullName, usr.ID, localTrace)
             AppLogManager.Error(e, msg)
             If Not dtr Is Nothing Then dtr.Close()
         Finally
