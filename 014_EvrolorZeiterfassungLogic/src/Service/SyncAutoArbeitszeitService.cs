@@ -84,8 +84,8 @@ namespace Evrolor.Zeiterfassung.Logic.Service
       // Each half day is 0.5 times factor (a factor of 0 counts as 1) if a completed non-absence
       // entry covers it, 0 if a completed absence covers it, else factor/2. Example: no entries
       // and a half holiday with factor 0.5 give 0.25 + 0.25 = 0.5, so 480 minutes become 240.
-      var absenceMorning = acceptedEntries.Any(ae => ae.EntryDayTime.ID == "MORNING" || ae.EntryDayTime.ID == "ALL_DAY") ? (decimal)0.5M * (factor == 0 ? 1 : factor) : (acceptedAbsenceEntries.Any(ae => ae.EntryDayTime.ID == "MORNING" || ae.EntryDayTime.ID == "ALL_DAY") ? 0 : factor / 2);
-      var absenceAfternoon = acceptedEntries.Any(ae => ae.EntryDayTime.ID == "AFTERNOON" || ae.EntryDayTime.ID == "ALL_DAY") ? (decimal)0.5M * (factor == 0 ? 1 : factor) : (acceptedAbsenceEntries.Any(ae => ae.EntryDayTime.ID == "AFTERNOON" || ae.EntryDayTime.ID == "ALL_DAY") ? 0 : factor / 2);
+      var absenceMorning = acceptedEntries.Any(ae => ae.EntryDayTime.ID == "MORNING" || ae.EntryDayTime.ID == "ALL_DAY") ? 0.5M * (factor == 0 ? 1 : factor) : (acceptedAbsenceEntries.Any(ae => ae.EntryDayTime.ID == "MORNING" || ae.EntryDayTime.ID == "ALL_DAY") ? 0 : factor / 2);
+      var absenceAfternoon = acceptedEntries.Any(ae => ae.EntryDayTime.ID == "AFTERNOON" || ae.EntryDayTime.ID == "ALL_DAY") ? 0.5M * (factor == 0 ? 1 : factor) : (acceptedAbsenceEntries.Any(ae => ae.EntryDayTime.ID == "AFTERNOON" || ae.EntryDayTime.ID == "ALL_DAY") ? 0 : factor / 2);
 
 
       var TageszeitanteileFaktor = absenceMorning + absenceAfternoon;
