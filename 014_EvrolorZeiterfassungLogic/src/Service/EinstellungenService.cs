@@ -332,7 +332,7 @@ namespace Evrolor.Zeiterfassung.Logic.Service
             if (dbData.ContainsKey("Ruestzeit"))
             {
                 ruestz = Int32.Parse(dbData.Value("Ruestzeit"));
-                result.Ruestzeit = (Int32)ruestz;
+                result.Ruestzeit = ruestz;
             }
 
             double? kernarbeitszeit1Von = ConvertNullable.ToNullableDouble(GetStandardEinstellung(kontextTyp, "Kernarbeitszeit1Start"));
@@ -704,14 +704,14 @@ namespace Evrolor.Zeiterfassung.Logic.Service
                 // The texts have no default in GetStandardEinstellung; the fallback here keeps the
                 // %StartZeit%, %StartNettoZeit%, %EndZeit% and %EndNettoZeit% placeholders, which
                 // are filled in elsewhere.
-                string anfangsZeitText = (string)dbData.Value("AnfangsZeitText");
+                string anfangsZeitText = dbData.Value("AnfangsZeitText");
                 if (anfangsZeitText == null)
                 {
                     anfangsZeitText = "Ankunftszeit %StartZeit% Uhr auf frühest festgelegten Arbeitsbeginn %StartNettoZeit% Uhr korrigiert";
                 }
                 ((AbteilungEinstellungen)result).AnfangsZeitText = anfangsZeitText;
 
-                string endeZeitText = (string)dbData.Value("EndeZeitText");
+                string endeZeitText = dbData.Value("EndeZeitText");
                 if (endeZeitText == null)
                 {
                     endeZeitText = "Gehzeit %EndZeit% Uhr auf spätestens festgelegtes Arbeitsende %EndNettoZeit% Uhr korrigiert";
