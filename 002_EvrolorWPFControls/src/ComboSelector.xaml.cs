@@ -126,7 +126,7 @@ namespace Evrolor.WPF.Controls
 
         public object SelectedItem
         {
-            get { return (object)GetValue(SelectedItemProperty); }
+            get { return GetValue(SelectedItemProperty); }
             set
             {
                 // This compares object references, so an equal but distinct instance, including a
