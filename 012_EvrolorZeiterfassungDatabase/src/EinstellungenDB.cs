@@ -502,7 +502,7 @@ namespace Evrolor.Zeiterfassung.Database
           while(reader.Read())
           {
             string settingName = (string)reader["setting"];
-            object settingValue = (object)reader["value"];
+            object settingValue = reader["value"];
 
             if(IsRelevant(settingName))
             {

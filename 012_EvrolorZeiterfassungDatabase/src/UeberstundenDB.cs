@@ -1485,7 +1485,7 @@ ORDER BY [date] ASC";
                 {
                     while (reader.Read())
                     {
-                        ergebnis.Add((ulong)reader["id"].ToULongOrDefault());
+                        ergebnis.Add(reader["id"].ToULongOrDefault());
                     }
                 }
             }
