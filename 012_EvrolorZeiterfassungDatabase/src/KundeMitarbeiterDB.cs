@@ -45,7 +45,7 @@ namespace Evrolor.Zeiterfassung.Database
                 myCommand.Connection = myConn;
 
                 myCommand.CommandText = SQL_SELECT_MITARBEITER_ZUGEORDNETE_KUNDEN;
-                myCommand.Parameters.Add("@USR_ID", System.Data.SqlDbType.BigInt).Value = (ulong)mitarbeiter.ID;
+                myCommand.Parameters.Add("@USR_ID", System.Data.SqlDbType.BigInt).Value = mitarbeiter.ID;
                 myConn.Open();
                 SqlDataReader myReader = myCommand.ExecuteReader();
                 if (myReader.HasRows == true)
@@ -100,7 +100,7 @@ namespace Evrolor.Zeiterfassung.Database
                 myCommand.Connection = myConn;
 
                 myCommand.CommandText = SQL_SELECT_MITARBEITER_ZUGEORDNETE_KUNDEN;
-                myCommand.Parameters.Add("@USR_ID", System.Data.SqlDbType.BigInt).Value = (ulong)mitarbeiterId;
+                myCommand.Parameters.Add("@USR_ID", System.Data.SqlDbType.BigInt).Value = mitarbeiterId;
                 myConn.Open();
                 SqlDataReader myReader = myCommand.ExecuteReader();
                 if (myReader.HasRows == true)
@@ -207,7 +207,7 @@ namespace Evrolor.Zeiterfassung.Database
                         // must be removed before the new ones are added, or the names would be
                         // duplicated.
                         myCommand.Parameters.Clear();
-                        myCommand.Parameters.Add("@KD_ID", System.Data.SqlDbType.BigInt).Value = (Int64)kunde.ID;
+                        myCommand.Parameters.Add("@KD_ID", System.Data.SqlDbType.BigInt).Value = kunde.ID;
                         myCommand.Parameters.Add("@USER_ID", System.Data.SqlDbType.BigInt).Value = (Int64)mitarbeiter.ID;
 
                         // This call comes after Clear so that the creation and change stamps are
@@ -279,7 +279,7 @@ namespace Evrolor.Zeiterfassung.Database
                     {
                         myCommand.CommandText = SQL_MITARBEITER_KUNDE_ZUORDNUNG_ENTFERNEN;
                         myCommand.Parameters.Clear();
-                        myCommand.Parameters.Add("@KD_ID", System.Data.SqlDbType.Int).Value = (Int64)kunde.ID;
+                        myCommand.Parameters.Add("@KD_ID", System.Data.SqlDbType.Int).Value = kunde.ID;
                         myCommand.Parameters.Add("@USR_ID", System.Data.SqlDbType.Int).Value = (Int64)mitarbeiter.ID;
 
                         // The update names only the change stamp, so the row's creation data stays

@@ -42,7 +42,7 @@ namespace Evrolor.Zeiterfassung.Database
                 myCommand.Connection = myConn;
 
                 myCommand.CommandText = SQL_SELECT_KUNDEN_ZUGEORDNETE_PROJEKTE;
-                myCommand.Parameters.Add("@KD_ID", System.Data.SqlDbType.BigInt).Value = (Int64)kunde.ID;
+                myCommand.Parameters.Add("@KD_ID", System.Data.SqlDbType.BigInt).Value = kunde.ID;
                 myConn.Open();
                 SqlDataReader myReader = myCommand.ExecuteReader();
                 if (myReader.HasRows == true)
@@ -106,7 +106,7 @@ namespace Evrolor.Zeiterfassung.Database
                         // The command is reused, so the previous pass's parameters are dropped
                         // before the new ones are added.
                         myCommand.Parameters.Clear();
-                        myCommand.Parameters.Add("@KD_ID", System.Data.SqlDbType.Int).Value = (Int64)kunde.ID;
+                        myCommand.Parameters.Add("@KD_ID", System.Data.SqlDbType.Int).Value = kunde.ID;
                         myCommand.Parameters.Add("@PRJ_ID", System.Data.SqlDbType.Int).Value = (Int64)projekt.Id;
 
                         // This call must follow Clear, or the creation and change stamps would be
@@ -176,7 +176,7 @@ namespace Evrolor.Zeiterfassung.Database
                     {
                         myCommand.CommandText = SQL_PROJEKT_KUNDE_ZUORDNUNG_ENTFERNEN;
                         myCommand.Parameters.Clear();
-                        myCommand.Parameters.Add("@KD_ID", System.Data.SqlDbType.Int).Value = (Int64)kunde.ID;
+                        myCommand.Parameters.Add("@KD_ID", System.Data.SqlDbType.Int).Value = kunde.ID;
                         myCommand.Parameters.Add("@PRJ_ID", System.Data.SqlDbType.Int).Value = (Int64)projekt.Id;
 
                         AddTrackingDataUpdate(myCommand);

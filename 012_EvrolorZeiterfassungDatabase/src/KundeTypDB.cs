@@ -97,7 +97,7 @@ namespace Evrolor.Zeiterfassung.Database
                 myCommand.Connection = myConn;
 
                 myCommand.CommandText = SQL_SELECT_KUNDEN_ZUGEORDNETE_TYPE;
-                myCommand.Parameters.Add("@KD_ID", System.Data.SqlDbType.BigInt).Value = (Int64)kunde.ID;
+                myCommand.Parameters.Add("@KD_ID", System.Data.SqlDbType.BigInt).Value = kunde.ID;
                 myConn.Open();
                 SqlDataReader myReader = myCommand.ExecuteReader();
                 if (myReader.HasRows == true)
@@ -163,7 +163,7 @@ namespace Evrolor.Zeiterfassung.Database
                         // The command is reused across passes, so the old parameters are cleared
                         // before the new ones are added.
                         myCommand.Parameters.Clear();
-                        myCommand.Parameters.Add("@KD_ID", System.Data.SqlDbType.BigInt).Value = (Int64)kunde.ID;
+                        myCommand.Parameters.Add("@KD_ID", System.Data.SqlDbType.BigInt).Value = kunde.ID;
                         myCommand.Parameters.Add("@TYPE_ID", System.Data.SqlDbType.BigInt).Value = (Int64)((TimeTableType)typen).ID;
 
                         // This call comes after Clear so that the tracking parameters survive
@@ -236,7 +236,7 @@ namespace Evrolor.Zeiterfassung.Database
                     {
                         myCommand.CommandText = SQL_TYPE_KUNDE_ZUORDNUNG_ENTFERNEN;
                         myCommand.Parameters.Clear();
-                        myCommand.Parameters.Add("@KD_ID", System.Data.SqlDbType.BigInt).Value = (Int64)kunde.ID;
+                        myCommand.Parameters.Add("@KD_ID", System.Data.SqlDbType.BigInt).Value = kunde.ID;
                         myCommand.Parameters.Add("@TYPE_ID", System.Data.SqlDbType.Int).Value = (Int64)((TimeTableType)typen).ID;
 
                         // The update names only the change stamp, so the creation data stays as it
