@@ -47,7 +47,7 @@ namespace Evrolor.Zeiterfassung.Database
                 myCommand.Connection = myConn;
 
                 myCommand.CommandText = SQL_SELECT_TYPE_ZUGEORDNETE_KUNDEN;
-                myCommand.Parameters.Add("@TYPE_ID", System.Data.SqlDbType.Int).Value = ((TimeTableType)artikel).ID;
+                myCommand.Parameters.Add("@TYPE_ID", System.Data.SqlDbType.Int).Value = artikel.ID;
                 myConn.Open();
                 SqlDataReader myReader = myCommand.ExecuteReader();
                 if (myReader.HasRows == true)
@@ -164,7 +164,7 @@ namespace Evrolor.Zeiterfassung.Database
                         // before the new ones are added.
                         myCommand.Parameters.Clear();
                         myCommand.Parameters.Add("@KD_ID", System.Data.SqlDbType.BigInt).Value = kunde.ID;
-                        myCommand.Parameters.Add("@TYPE_ID", System.Data.SqlDbType.BigInt).Value = (Int64)((TimeTableType)typen).ID;
+                        myCommand.Parameters.Add("@TYPE_ID", System.Data.SqlDbType.BigInt).Value = (Int64)typen.ID;
 
                         // This call comes after Clear so that the tracking parameters survive
                         // until execution.
@@ -237,7 +237,7 @@ namespace Evrolor.Zeiterfassung.Database
                         myCommand.CommandText = SQL_TYPE_KUNDE_ZUORDNUNG_ENTFERNEN;
                         myCommand.Parameters.Clear();
                         myCommand.Parameters.Add("@KD_ID", System.Data.SqlDbType.BigInt).Value = kunde.ID;
-                        myCommand.Parameters.Add("@TYPE_ID", System.Data.SqlDbType.Int).Value = (Int64)((TimeTableType)typen).ID;
+                        myCommand.Parameters.Add("@TYPE_ID", System.Data.SqlDbType.Int).Value = (Int64)typen.ID;
 
                         // The update names only the change stamp, so the creation data stays as it
                         // was.
