@@ -695,7 +695,7 @@ namespace Evrolor.Zeiterfassung.Logic.Service
                 return retWerte;
             }
 
-            //holt sich den Übertrag vom Vormonat ins Ueberstundenkonto Vormonate aktuell, Bugfix 33337
+            //holt sich den Übertrag vom Vormonat ins Ueberstundenkonto Vormonate aktuell
 
             if (standardkontoAktuellFurTest != null && !retWerte.NeedRecalculation && Math.Abs(retWerte.StandardkontoAktuell - standardkontoAktuellFurTest.Value) < 0.0003)
             {
@@ -712,7 +712,7 @@ namespace Evrolor.Zeiterfassung.Logic.Service
                 return retWerte;
             }
 
-            //bugfix 3585  wir muessen alway danach aktualiesieren wenn hatten save gemacht, ansonst rattert er ewig
+            //wir muessen alway danach aktualiesieren wenn hatten save gemacht, ansonst rattert er ewig
             if (standardkontoAktuellFurTest != null)
             {
                 retWerte.UeberstundenUebertrag = vormonatBerechnet.StandardkontoAktuell;
