@@ -949,7 +949,7 @@ namespace Evrolor.Zeiterfassung.Database
 
             // This needs a logged-in user whose object is an EvroLor.UserManagement.User;
             // otherwise the cast throws.
-            ulong akt_user_id = ((EvroLor.UserManagement.User)SingletoneUM4.Instance.am.LoggedUser).ID;
+            ulong akt_user_id = SingletoneUM4.Instance.am.LoggedUser.ID;
             string result = SingletoneUM4.Instance.am.GetUserSettings(akt_user_id, setting.ToString());
 
             return result;
@@ -964,7 +964,7 @@ namespace Evrolor.Zeiterfassung.Database
         {
             // Same requirement as GetUserSettings: a logged-in user of type
             // EvroLor.UserManagement.User must be present.
-            ulong id = ((EvroLor.UserManagement.User)SingletoneUM4.Instance.am.LoggedUser).ID;
+            ulong id = SingletoneUM4.Instance.am.LoggedUser.ID;
             SingletoneUM4.Instance.am.SetUserSettings(id, key, value);
         }
 

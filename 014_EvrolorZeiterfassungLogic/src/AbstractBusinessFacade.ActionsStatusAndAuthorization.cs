@@ -613,27 +613,27 @@ namespace Evrolor.Zeiterfassung.Logic
 
         public bool LoggedUserMayAdminGlobalSettings()
         {
-            return (((EvroLor.UserManagement.User)_UM4Manager.LoggedUser).ID == 0) || ((EvroLor.UserManagement.User)_UM4Manager.LoggedUser).HasAuthorisation("UM_ADM_GLOBALSETTINGS");
+            return (_UM4Manager.LoggedUser.ID == 0) || _UM4Manager.LoggedUser.HasAuthorisation("UM_ADM_GLOBALSETTINGS");
         }
 
         public bool LoggedUserMayAdminEntryTypes()
         {
-            return (((EvroLor.UserManagement.User)_UM4Manager.LoggedUser).ID == 0) || ((EvroLor.UserManagement.User)_UM4Manager.LoggedUser).HasAuthorisation("UM_ADM_CALENDAR_ENTRY_TYPES");
+            return (_UM4Manager.LoggedUser.ID == 0) || _UM4Manager.LoggedUser.HasAuthorisation("UM_ADM_CALENDAR_ENTRY_TYPES");
         }
 
         public bool LoggedUserMayAdminProjects()
         {
-            return (((EvroLor.UserManagement.User)_UM4Manager.LoggedUser).ID == 0) || ((EvroLor.UserManagement.User)_UM4Manager.LoggedUser).HasAuthorisation("UM_ADM_PROJECTS");
+            return (_UM4Manager.LoggedUser.ID == 0) || _UM4Manager.LoggedUser.HasAuthorisation("UM_ADM_PROJECTS");
         }
 
         public bool LoggedUserMayReport()
         {
-            return (((EvroLor.UserManagement.User)_UM4Manager.LoggedUser).ID == 0) || ((EvroLor.UserManagement.User)_UM4Manager.LoggedUser).HasAuthorisation("UM_REPORTS");
+            return (_UM4Manager.LoggedUser.ID == 0) || _UM4Manager.LoggedUser.HasAuthorisation("UM_REPORTS");
         }
 
         public bool LoggedUserMayAdminUsers()
         {
-            return (((EvroLor.UserManagement.User)_UM4Manager.LoggedUser).ID == 0) || ((EvroLor.UserManagement.User)_UM4Manager.LoggedUser).HasAuthorisation("UM_ADM_USERS");
+            return (_UM4Manager.LoggedUser.ID == 0) || _UM4Manager.LoggedUser.HasAuthorisation("UM_ADM_USERS");
         }
         #endregion
 

@@ -778,7 +778,7 @@ namespace Evrolor.Zeiterfassung.Logic
 
             // The cache is cleared before the sync, so clients that reload read the updated types.
             // The sync assumes a logged-in UM4 user, because the cast would fail otherwise.
-            SyncManager.UpdateZEProjektZuweisung(0, ((EvroLor.UserManagement.User)SingletoneUM4.Instance.am.LoggedUser).ID);
+            SyncManager.UpdateZEProjektZuweisung(0, SingletoneUM4.Instance.am.LoggedUser.ID);
         }
 
         public bool DeleteTimeType(TimeTableType timeStampType)
@@ -795,14 +795,14 @@ namespace Evrolor.Zeiterfassung.Logic
         {
             _databaseClient.UpdateTimeProject(timeStampProject);
 
-            SyncManager.UpdateZEProjektZuweisung(0, ((EvroLor.UserManagement.User)SingletoneUM4.Instance.am.LoggedUser).ID);
+            SyncManager.UpdateZEProjektZuweisung(0, SingletoneUM4.Instance.am.LoggedUser.ID);
         }
 
         public bool DeleteTimeProject(TimeTableProject timeStampProject)
         {
             bool erg = _databaseClient.DeleteTimeProject(timeStampProject);
             // The sync is signalled even when the delete returns false.
-            SyncManager.UpdateZEProjektZuweisung(0, ((EvroLor.UserManagement.User)SingletoneUM4.Instance.am.LoggedUser).ID);
+            SyncManager.UpdateZEProjektZuweisung(0, SingletoneUM4.Instance.am.LoggedUser.ID);
 
             return erg;
         }

@@ -16,12 +16,12 @@ namespace Evrolor.Zeiterfassung.Logic.Service
 	{
         public static bool IstMitarbeiterAbteilungsleiter()
         {
-            return ((EvroLor.UserManagement.User)SingletonBusinessFacade.Instance.UM4Manager.LoggedUser).OrgUnitLevel > 0;
+            return SingletonBusinessFacade.Instance.UM4Manager.LoggedUser.OrgUnitLevel > 0;
         }
 
 		public static bool LoggedUserCanViewOrEditUsers()
 		{
-			OrganisationalUnitList organisationalUnitListLoggedUsers=SingletonBusinessFacade.Instance.UM4Manager.GetOrganisationalUnitListOfUser((EvroLor.UserManagement.User)SingletonBusinessFacade.Instance.UM4Manager.LoggedUser);
+			OrganisationalUnitList organisationalUnitListLoggedUsers=SingletonBusinessFacade.Instance.UM4Manager.GetOrganisationalUnitListOfUser(SingletonBusinessFacade.Instance.UM4Manager.LoggedUser);
 			bool isLeader=false;
 			bool isAssistent=false;
 

@@ -378,7 +378,7 @@ namespace Evrolor.Zeiterfassung.Logic.Service
                         else
                         {
                             // Monat freigeben nur wenn öffnen aus der Monatsübersicht
-                            Evrolor.Zeiterfassung.Database.UeberstundenDB.MonatFreigeben(mitarbeiter.ID, monat, "Fehler", ((EvroLor.UserManagement.User)Evrolor.Zeiterfassung.Database.SingletoneUM4.Instance.am.LoggedUser).ID);
+                            Evrolor.Zeiterfassung.Database.UeberstundenDB.MonatFreigeben(mitarbeiter.ID, monat, "Fehler", Evrolor.Zeiterfassung.Database.SingletoneUM4.Instance.am.LoggedUser.ID);
                         }
                     }
                 }

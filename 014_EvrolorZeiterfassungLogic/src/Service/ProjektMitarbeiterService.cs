@@ -21,7 +21,7 @@ namespace Evrolor.Zeiterfassung.Logic.Service
       {
         // Runs for every listed employee after the database write, whether or not that write
         // reported success.
-        SyncManager.UpdateZEProjektZuweisung(maT.ID, ((User)SingletoneUM4.Instance.am.LoggedUser).ID);
+        SyncManager.UpdateZEProjektZuweisung(maT.ID, SingletoneUM4.Instance.am.LoggedUser.ID);
       }
 
       return back;
@@ -32,7 +32,7 @@ namespace Evrolor.Zeiterfassung.Logic.Service
       foreach (Mitarbeiter maT in mitarbeiterNichtZuordnen)
       {
         // Same sync per employee as for assigning, also run regardless of the database result.
-        SyncManager.UpdateZEProjektZuweisung(maT.ID, ((User)SingletoneUM4.Instance.am.LoggedUser).ID);
+        SyncManager.UpdateZEProjektZuweisung(maT.ID, SingletoneUM4.Instance.am.LoggedUser.ID);
       }
 
       return back;

@@ -23,7 +23,7 @@ namespace Evrolor.Zeiterfassung.Logic.Service
     {
       var back = ProjektTypDB.TypeProjekteNichtZuordnen(projekt, typenNichtZuordnen);
       // Type assignments are not per employee, so the sync is triggered once with employee ID 0.
-      SyncManager.UpdateZEProjektZuweisung(0, ((User)SingletoneUM4.Instance.am.LoggedUser).ID);
+      SyncManager.UpdateZEProjektZuweisung(0, SingletoneUM4.Instance.am.LoggedUser.ID);
       return back;
     }
 
@@ -31,7 +31,7 @@ namespace Evrolor.Zeiterfassung.Logic.Service
     {
       var back = ProjektTypDB.TypenProjektZuordnen(projekt, typenZuordnen);
       // Triggered once with employee ID 0 after the database write, whatever its result.
-      SyncManager.UpdateZEProjektZuweisung(0, ((User)SingletoneUM4.Instance.am.LoggedUser).ID);
+      SyncManager.UpdateZEProjektZuweisung(0, SingletoneUM4.Instance.am.LoggedUser.ID);
       return back;
     }
   }

@@ -824,7 +824,7 @@ namespace Evrolor.Zeiterfassung.Logic.Service.Berichte
 
 
             headerRow["Firma"] = ((OrganisationalUnit)SingletoneUM4.Instance.am.GetOrganisationalUnitByIDLight(0)).Name;
-            headerRow["Ersteller"] = ((User)SingletoneUM4.Instance.am.LoggedUser).UserFullName;
+            headerRow["Ersteller"] = SingletoneUM4.Instance.am.LoggedUser.UserFullName;
             headerRow["mitarbeiterId"] = bOpt.MaAusgewaehlt.ID;
             headerRow["name"] = bOpt.MaAusgewaehlt.FullName;
             headerRow["ersterTag"] = ersterTag;
