@@ -683,7 +683,7 @@ namespace UMWebModul.Controllers
             }
             else
             {
-                ViewData["UserList"] = new List<AbsenceUser> { (AbsenceUser)mgr.LoggedUser };
+                ViewData["UserList"] = new List<AbsenceUser> { mgr.LoggedUser };
             }
 
             if (Session["selectedDeputy"] != null)
@@ -1322,11 +1322,11 @@ namespace UMWebModul.Controllers
 
             if (calendarEntry != null && calendarEntry.User != null && calendarEntry.User.ID != 0)
             {
-                emOne.AssociatedUser = (User)calendarEntry.User;
+                emOne.AssociatedUser = calendarEntry.User;
             }
             else
             {
-                emOne.AssociatedUser = (User)mgr.LoggedUser;
+                emOne.AssociatedUser = mgr.LoggedUser;
             }
 
             emOne.ShortText = message;
@@ -1876,7 +1876,7 @@ namespace UMWebModul.Controllers
 
                     ActionMessageEX emOne = new ActionMessageEX();
                     string warning = string.Format(Resource.EntryExceedsLimitValueInPeriod, limit, overlap, year);
-                    emOne.AssociatedUser = (User)absenceUser;
+                    emOne.AssociatedUser = absenceUser;
                     emOne.ShortText = warning;
                     emOne.LongText = warning;
 
@@ -1906,7 +1906,7 @@ namespace UMWebModul.Controllers
 
                 ActionMessageEX emOne = new ActionMessageEX();
                 string warning = string.Format(Resource.EntryExceedsLimitValueInCoherent, limit, overlap);
-                emOne.AssociatedUser = (User)absenceUser;
+                emOne.AssociatedUser = absenceUser;
                 emOne.ShortText = warning;
                 emOne.LongText = warning;
 

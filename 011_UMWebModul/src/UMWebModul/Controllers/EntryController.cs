@@ -100,7 +100,7 @@ namespace UMWebModul.Controllers
 
             var curUserId = ((AbsenceManager)Session["_mgr"]).LoggedUser.ID;
 
-            if (!((AbsenceManager)Session["_mgr"]).MayViewEntriesOfUser((User)cal.User) && !cal.isDeputy(curUserId))
+            if (!((AbsenceManager)Session["_mgr"]).MayViewEntriesOfUser(cal.User) && !cal.isDeputy(curUserId))
             {
                 string _err = "Kein Recht den ausgewählten Eintrag zu sehen!";
                 Session["_myError"] = _err;
@@ -108,7 +108,7 @@ namespace UMWebModul.Controllers
             }
 
             //Add first Year of entry because of 31.12-01.01 entrys maybe other region day        
-            cal.User.ActualRegionHolidays.AddRange(((AbsenceManager)Session["_mgr"]).GetHolidayListOfUser((User)cal.User));
+            cal.User.ActualRegionHolidays.AddRange(((AbsenceManager)Session["_mgr"]).GetHolidayListOfUser(cal.User));
             AbsenceManager mgr = (AbsenceManager)Session["_mgr"]; 
             if (mgr.LoggedUser.ID != 0 && mgr.LoggedUser.HasAuthorisation("UM_USR_RESTRICTED_TIMELINE"))
                 cal.ActualStatusForWeb = "Stellvertreteranfrage(Beantragung)";
@@ -667,10 +667,10 @@ namespace UMWebModul.Controllers
             string memo = null;
             try
             {
-                string information = ((User)user).Memo;
+                string information = user.Memo;
                 if (string.IsNullOrEmpty(information))
                 {
-                    information = ((AbsenceManager)Session["_mgr"]).GetUserMemo((User)user);
+                    information = ((AbsenceManager)Session["_mgr"]).GetUserMemo(user);
                 }
 
                 information.Replace("\r\n", "");
