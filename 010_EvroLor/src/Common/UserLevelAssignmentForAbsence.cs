@@ -101,18 +101,18 @@ namespace Evrolor.Common
         }
 
         /// <summary>
-        /// User must actually be an EvroLor.UserManagement.User, or the cast throws. Assigning an
+        /// The priority of User. Assigning an
         /// unchanged value neither marks the row changed nor raises the event. IsChanged is set
         /// before the notification, so handlers already see it.
         /// </summary>
         public Int32 Priority
         {
-            get { return ((EvroLor.UserManagement.User)User).Priority; }
+            get { return User.Priority; }
             set 
             {
-                if (((EvroLor.UserManagement.User)User).Priority != value)
+                if (User.Priority != value)
                 {
-                    ((EvroLor.UserManagement.User)User).Priority = value;
+                    User.Priority = value;
                     IsChanged = true;
                     NotifyPropertyChanged("Priority");
                 }
