@@ -398,14 +398,14 @@ namespace Evrolor.Zeiterfassung.Logic.Service
 
                     switch (SingletoneUM4.Instance.am.LoggedUser.OrgUnitLevel)
                     {
-                        case (int)Helpers.OrgUnitMemberTypes.ASSISTENT:
+                        case Helpers.OrgUnitMemberTypes.ASSISTENT:
                             //Assistent
                             if (GlobalCache.Instance.GlobaleEinstellungen.AsistentCanOwnZEEntryEdit)
                             {
                                 return true;
                             }
                             break;
-                        case (int)Helpers.OrgUnitMemberTypes.CHEF:
+                        case Helpers.OrgUnitMemberTypes.CHEF:
                             //Chef
                             if (GlobalCache.Instance.GlobaleEinstellungen.LeaderCanOwnZEEntryEdit)
                             {
@@ -438,14 +438,14 @@ namespace Evrolor.Zeiterfassung.Logic.Service
                     {
                         switch (intendedOrgUnit.OrgUnitLevelOfLoggedUser)
                         {
-                            case (int)Helpers.OrgUnitMemberTypes.ASSISTENT:
+                            case Helpers.OrgUnitMemberTypes.ASSISTENT:
                                 //Assistent
                                 if (GlobalCache.Instance.GlobaleEinstellungen.AsistentCanZEEntryEdit)
                                 {
                                     return true;
                                 }
                                 break;
-                            case (int)Helpers.OrgUnitMemberTypes.CHEF:
+                            case Helpers.OrgUnitMemberTypes.CHEF:
                                 //Chef
                                 if (GlobalCache.Instance.GlobaleEinstellungen.LeaderCanZEEntryEdit)
                                 {
