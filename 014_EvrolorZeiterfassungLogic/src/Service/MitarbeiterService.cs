@@ -284,7 +284,7 @@ namespace Evrolor.Zeiterfassung.Logic.Service
                 if (ma.IstHistorischeArbeitszeitAktiv)
                 {
                     ArbeitszeitDefinition azdef = ArbeitstagService.ErmittleArbeitszeitDefinitionMitGueltigkeitAmTag(um4ma.ID, tag);
-                    wt = (decimal)azdef.BerechnetTimeInMinuten();
+                    wt = azdef.BerechnetTimeInMinuten();
                 }
                 else
                 {
@@ -319,7 +319,7 @@ namespace Evrolor.Zeiterfassung.Logic.Service
                 CalendarEntry calendarEntry = calendarEntryList.Find(e => e.Type.CalClass.Equals("ZE_MOD_ABSENCE_DAYS") && e.IsCompleted);
                 if (calendarEntry != null)
                 {
-                    wtSollWertMinuten = wtSollWertMinuten * (decimal)calendarEntry.TotalLengthInWorkDays;
+                    wtSollWertMinuten = wtSollWertMinuten * calendarEntry.TotalLengthInWorkDays;
                 }
             }
             // wtSollWertMinuten holds minutes, so multiplying by 60 gives seconds, not days. For
@@ -448,7 +448,7 @@ namespace Evrolor.Zeiterfassung.Logic.Service
                     if (SingletoneUM4.Instance.am.IstHistorischeArbeitszeitAktiv(mitarbeiter.ID))
                     {
                         ArbeitszeitDefinition azdef = ArbeitstagService.ErmittleArbeitszeitDefinitionMitGueltigkeitAmTag(um4ma.ID, result.tagesdatum);
-                        wt = (decimal)azdef.BerechnetTimeInMinuten();
+                        wt = azdef.BerechnetTimeInMinuten();
                     }
                     else
                     {
@@ -1467,7 +1467,7 @@ namespace Evrolor.Zeiterfassung.Logic.Service
                 if (SingletoneUM4.Instance.am.IstHistorischeArbeitszeitAktiv(mitarbeiter.ID))
                 {
                     ArbeitszeitDefinition azdef = ArbeitstagService.ErmittleArbeitszeitDefinitionMitGueltigkeitAmTag(um4ma.ID, tagDto.tagesdatum);
-                    wt = (decimal)azdef.BerechnetTimeInMinuten();
+                    wt = azdef.BerechnetTimeInMinuten();
                 }
                 else
                 {

@@ -68,7 +68,7 @@ namespace Evrolor.Zeiterfassung.Logic.Service
         if (mitarbeiter.IstHistorischeArbeitszeitAktiv)
         {
           var workdefinition = ArbeitstagService.ErmittleArbeitszeitDefinitionMitGueltigkeitAmTag(((User)absenceUser).ID, tag);
-          templateWorkTime = (decimal)workdefinition.BerechnetTimeInMinuten();
+          templateWorkTime = workdefinition.BerechnetTimeInMinuten();
         }
         else
         {
