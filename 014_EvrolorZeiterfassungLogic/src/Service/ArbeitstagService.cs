@@ -145,7 +145,7 @@ namespace Evrolor.Zeiterfassung.Logic.Service
                     if(worktime.Schichten.Count > 0)
                     {
                         var multFeiertage = ArbeitszeitUtil.MultiplikationsfaktorFeiertage(
-                            ((Zeitprofil)worktime.Schichten[0]).VorrangFeiertage,
+                            worktime.Schichten[0].VorrangFeiertage,
                             holidaysList, pw, referenzTagAnfang, entriesNotHoliday, entriesOfReferenzTageHolidays);
 
                         // With a shift profile, holidays scale the target time by their factor;
@@ -190,7 +190,7 @@ namespace Evrolor.Zeiterfassung.Logic.Service
                 {
                     // A single shift without holiday priority lists no holidays, since the target
                     // time already reflects them.
-                    if (!((Zeitprofil)worktime.Schichten[0]).VorrangFeiertage)
+                    if (!worktime.Schichten[0].VorrangFeiertage)
                     {
                         tempHolidays = new List<CalendarDate>();
                     }
@@ -331,7 +331,7 @@ namespace Evrolor.Zeiterfassung.Logic.Service
                 {
                     if (worktime.Schichten.Count == 1)
                     {
-                        if (!((Zeitprofil)worktime.Schichten[0]).VorrangFeiertage)
+                        if (!worktime.Schichten[0].VorrangFeiertage)
                         {
                             tempHolidays = new List<CalendarDate>();
                         }

@@ -55,7 +55,7 @@ namespace Evrolor.Zeiterfassung.Logic.Service
         {
           // With one shift, holidays only count when that shift gives them priority; with several
           // shifts they are always ignored.
-          if (!((Zeitprofil)Tagesinfo.Schichten[0]).VorrangFeiertage)
+          if (!Tagesinfo.Schichten[0].VorrangFeiertage)
             holidayList = new List<CalendarDate>();
         }
         else if (Tagesinfo.Schichten.Count > 1)
