@@ -38,10 +38,10 @@ namespace Evrolor.Zeiterfassung.Logic.Service
 
       }
 
-      var holidayList = SingletoneUM4.Instance.am.GetHolidayListOfUser((User)absenceUser);
+      var holidayList = SingletoneUM4.Instance.am.GetHolidayListOfUser(absenceUser);
 
 
-      var mitarbeiter = new Mitarbeiter { ID = ((User)absenceUser).ID, KtxId = ((User)absenceUser).ID, IstHistorischeArbeitszeitAktiv = absenceUser.IstHistorischeArbeitszeitAktiv, IstMaxArbeitsZeitAktiv = absenceUser.IstMaxArbeitsZeitAktiv, KtxTyp = KontextTyp.Mitarbeiter };
+      var mitarbeiter = new Mitarbeiter { ID = absenceUser.ID, KtxId = absenceUser.ID, IstHistorischeArbeitszeitAktiv = absenceUser.IstHistorischeArbeitszeitAktiv, IstMaxArbeitsZeitAktiv = absenceUser.IstMaxArbeitsZeitAktiv, KtxTyp = KontextTyp.Mitarbeiter };
 
       var Tagesinfo = MitarbeiterService.GetWorkTimeOnDay(tag, mitarbeiter);
       decimal templateWorkTime = 0;
@@ -67,7 +67,7 @@ namespace Evrolor.Zeiterfassung.Logic.Service
       {
         if (mitarbeiter.IstHistorischeArbeitszeitAktiv)
         {
-          var workdefinition = ArbeitstagService.ErmittleArbeitszeitDefinitionMitGueltigkeitAmTag(((User)absenceUser).ID, tag);
+          var workdefinition = ArbeitstagService.ErmittleArbeitszeitDefinitionMitGueltigkeitAmTag(absenceUser.ID, tag);
           templateWorkTime = workdefinition.BerechnetTimeInMinuten();
         }
         else
