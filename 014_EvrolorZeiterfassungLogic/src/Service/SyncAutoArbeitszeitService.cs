@@ -184,7 +184,7 @@ namespace Evrolor.Zeiterfassung.Logic.Service
     {
       Int32 Ruestzeit = MitarbeiterService.GetRuestzeitDesMitarbeiters(mitarbeiterId);
       // Minutes are split into hours and minutes: 75 gives 1 h 15 min.
-      return new TimeSpan((Int32)(Ruestzeit / 60), (Ruestzeit % 60), 0);
+      return new TimeSpan((Ruestzeit / 60), (Ruestzeit % 60), 0);
     }
 
     /// <summary>
@@ -241,7 +241,7 @@ namespace Evrolor.Zeiterfassung.Logic.Service
           ActionState = TimeTableActionStates.RECIVED,
           ActionDecidedUserID = (Int64)mitarbeiterId,
           ActionDecidedDateTime = fromRequest.TimeStamp,
-          TimeTableEntryID = (long)createdIDVon.Value,
+          TimeTableEntryID = createdIDVon.Value,
           OldEntryValue = null,
           NewEntryValue = fromRequest.TimeStamp,
           SoftwareTyp = GlobalCache.Instance.sourceSoftwareTyp,
@@ -280,7 +280,7 @@ namespace Evrolor.Zeiterfassung.Logic.Service
           ActionState = TimeTableActionStates.RECIVED,
           ActionDecidedUserID = (Int64)mitarbeiterId,
           ActionDecidedDateTime = toRequest.TimeStamp,
-          TimeTableEntryID = (long)createdIDBis.Value,
+          TimeTableEntryID = createdIDBis.Value,
           OldEntryValue = null,
           NewEntryValue = toRequest.TimeStamp,
           SoftwareTyp = GlobalCache.Instance.sourceSoftwareTyp,
