@@ -547,8 +547,7 @@ namespace Evrolor.Zeiterfassung.Logic
         #region orgunits
 		public List<OrganisationalUnit> GetVisibleOrganisationalUnits()
 		{
-			// The cast to List throws if FlattenTree returns a different collection type.
-			return ((List<EvroLor.UserManagement.OrganisationalUnit>)_UM4Manager.AuthOrgUnits.FlattenTree()).ConvertAll(ou => AbteilungDB.GetZeiterfassungAbteilung(ou));
+			return _UM4Manager.AuthOrgUnits.FlattenTree().ConvertAll(ou => AbteilungDB.GetZeiterfassungAbteilung(ou));
 		}
 		public List<TreeOrganisationalUnit> GetOrganisationalUnitTree()
 		{
