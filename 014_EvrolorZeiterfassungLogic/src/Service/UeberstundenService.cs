@@ -319,7 +319,7 @@ public class UeberstundenService
       metaMonatsabschluss.Personalnummer = mitarbeiter.PersonnelNumber;
       metaMonatsabschluss.Abteilung = mitarbeiter.OrgUnitName;
       // The company name is taken from the organisational unit with id 0.
-      metaMonatsabschluss.Firma = ((OrganisationalUnit) SingletoneUM4.Instance.am.GetOrganisationalUnitByIDLight(0)).Name;
+      metaMonatsabschluss.Firma = SingletoneUM4.Instance.am.GetOrganisationalUnitByIDLight(0).Name;
       metaMonatsabschluss.IstAZ = monatsberichtTageEinzeln.Arbeitszeit;
       metaMonatsabschluss.SollAZ = monatsberichtTageEinzeln.SollArbeitszeit;
       metaMonatsabschluss.AnzahlFeiertage = monatsberichtTageEinzeln.AnzahlFeiertage;

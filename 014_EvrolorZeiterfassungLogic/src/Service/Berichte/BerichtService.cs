@@ -80,7 +80,7 @@ namespace Evrolor.Zeiterfassung.Logic.Service.Berichte
             StiText headerOUnit = new StiText();
             headerOUnit.Left = 9.3;
             headerOUnit.Height = 0.8;
-            headerOUnit.Text = ((OrganisationalUnit)SingletonBusinessFacade.Instance.UM4Manager.GetOrganisationalUnitByIDLight(0)).Name;
+            headerOUnit.Text = SingletonBusinessFacade.Instance.UM4Manager.GetOrganisationalUnitByIDLight(0).Name;
             headerOUnit.TextBrush = new StiSolidBrush(Color.FromArgb(70, 130, 180));
             headerOUnit.Font = new Font("Arial", 12F);
             headerOUnit.Border.Style = StiPenStyle.Solid;
@@ -823,7 +823,7 @@ namespace Evrolor.Zeiterfassung.Logic.Service.Berichte
             headerRow["abgeschlossenAm"] = (abschlussDatumGes.HasValue ? abschlussDatumGes.Value.ToShortDateString() : "");
 
 
-            headerRow["Firma"] = ((OrganisationalUnit)SingletoneUM4.Instance.am.GetOrganisationalUnitByIDLight(0)).Name;
+            headerRow["Firma"] = SingletoneUM4.Instance.am.GetOrganisationalUnitByIDLight(0).Name;
             headerRow["Ersteller"] = SingletoneUM4.Instance.am.LoggedUser.UserFullName;
             headerRow["mitarbeiterId"] = bOpt.MaAusgewaehlt.ID;
             headerRow["name"] = bOpt.MaAusgewaehlt.FullName;
