@@ -226,11 +226,11 @@ namespace Evrolor.Zeiterfassung.Logic.Service
                 }
             }
 
-            if (((Evrolor.Zeiterfassung.Data.User)mitarbeiter).EntryDate != null)
+            if (mitarbeiter.EntryDate != null)
             {
-                if(tageZ < ((Evrolor.Zeiterfassung.Data.User)mitarbeiter).EntryDate.Value)
+                if(tageZ < mitarbeiter.EntryDate.Value)
                 {
-                    tageZ = ((Evrolor.Zeiterfassung.Data.User)mitarbeiter).EntryDate.Value;
+                    tageZ = mitarbeiter.EntryDate.Value;
                 }
             }
             // Only the month of the start date matters. Example: a start date of the 15th moves to
@@ -462,15 +462,15 @@ namespace Evrolor.Zeiterfassung.Logic.Service
 
             // The entry date from the user directory can push the start date later, the same as in
             // GetUeberstundenUebertrag.
-            if (tageZ < ((EvroLor.UserManagement.User)mitarbeiterfunction).EntryDate)
+            if (tageZ < mitarbeiterfunction.EntryDate)
             {
-                tageZ = ((EvroLor.UserManagement.User)mitarbeiterfunction).EntryDate;
+                tageZ = mitarbeiterfunction.EntryDate;
             }
             DateTime mitarbeiterRetirementDate;
 
-            if (((Evrolor.Zeiterfassung.Data.User)mitarbeiter).RetirementDate != null)
+            if (mitarbeiter.RetirementDate != null)
             {
-                mitarbeiterRetirementDate = ((Evrolor.Zeiterfassung.Data.User)mitarbeiter).RetirementDate.Value;
+                mitarbeiterRetirementDate = mitarbeiter.RetirementDate.Value;
             }
             else
             {
