@@ -13,19 +13,16 @@ namespace Evrolor.Zeiterfassung.Database
 
         public static AbsenceOrganisationalUnit GetAbteilung(int id)
         {           
-            var result = SingletoneUM4.Instance.am.GetOrganisationalUnitByID(id);
-            return result;
+            return SingletoneUM4.Instance.am.GetOrganisationalUnitByID(id);
         }
 
         public static int GetParentOrganisationalUnitID(int unitId)
         {
-            int result = SingletoneUM4.Instance.am.GetParentOrganisationalUnitID(unitId);
-            return result;
+            return SingletoneUM4.Instance.am.GetParentOrganisationalUnitID(unitId);
         }
         public static OrganisationalUnitList GetAbteilungsBaum()
         {            
-            var result = SingletoneUM4.Instance.am.AuthOrgUnits;
-            return result;
+            return SingletoneUM4.Instance.am.AuthOrgUnits;
         }
 
         /// <summary>

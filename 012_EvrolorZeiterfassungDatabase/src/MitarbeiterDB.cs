@@ -756,8 +756,7 @@ namespace Evrolor.Zeiterfassung.Database
 
         public static bool IstTagImSchichtVersatz(Schicht schicht, DateTimeOffset t)
         {
-            bool result = ArbeitszeitUtil.IstTagImSchichtVersatz(schicht, t);
-            return result;
+            return ArbeitszeitUtil.IstTagImSchichtVersatz(schicht, t);
         }
 
         public static ObservableCollection<Schicht> SchichtenErmitteln(ulong gruppenId)
@@ -939,8 +938,7 @@ namespace Evrolor.Zeiterfassung.Database
         public static string GetUserSettings(ulong userID, UserSettingsEnum setting)
         {
             string akt = setting.ToString();
-            string result = SingletoneUM4.Instance.am.GetUserSettings(userID, setting.ToString());
-            return result;
+            return SingletoneUM4.Instance.am.GetUserSettings(userID, setting.ToString());
         }
 
         public static string GetUserSettings(UserSettingsEnum setting)

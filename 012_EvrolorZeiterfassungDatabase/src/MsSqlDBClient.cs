@@ -121,8 +121,7 @@ namespace Evrolor.Zeiterfassung.Database
                         // then -1. The caller therefore cannot tell "the next stamp is not a
                         // match" from "no later stamp on a past day".
                         var answer = (dr["matchID"] as long?);
-                        long result = (answer.HasValue ? answer.Value : -1);
-                        return result;
+                        return (answer.HasValue ? answer.Value : -1);
                     } else
                     {
                         DateTime now = DateTime.Now;
@@ -186,8 +185,7 @@ namespace Evrolor.Zeiterfassung.Database
                     if (dr.Read())
                     {
                         var answer = (dr["matchID"] as long?);
-                        long result = (answer.HasValue ? answer.Value : -1);
-                        return result;
+                        return (answer.HasValue ? answer.Value : -1);
                     }
                     else
                     {
@@ -255,8 +253,7 @@ namespace Evrolor.Zeiterfassung.Database
                     if (dr.Read())
                     {
                         var answer = (dr["matchID"] as long?);
-                        long result = (answer.HasValue) ? answer.Value : -1;
-                        return result;
+                        return (answer.HasValue) ? answer.Value : -1;
                     } else
                     {
                         DateTime now = DateTime.Now;

@@ -2952,8 +2952,7 @@ ORDER BY [date] ASC";
 
         public static CalendarEntryList GetOvertimeEntriesOfUsers(List<AbsenceUser> users, DateTime startDate, DateTime endDate, bool adjustDates = true)
         {
-            var tmp = SingletoneUM4.Instance.am.GetOvertimeEntriesOfUsers(users, startDate, endDate, adjustDates);
-            return tmp;
+            return SingletoneUM4.Instance.am.GetOvertimeEntriesOfUsers(users, startDate, endDate, adjustDates);
         }
         /// <summary>
         /// FillItem

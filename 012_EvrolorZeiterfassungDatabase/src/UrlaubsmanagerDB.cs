@@ -21,8 +21,7 @@ namespace Evrolor.Zeiterfassung.Database
 
         public static bool SetGlobalParameter(string key, string value)
         {
-            bool result = SingletoneUM4.Instance.am.SetGlobalParameter(key, value);
-            return result;
+            return SingletoneUM4.Instance.am.SetGlobalParameter(key, value);
         }
     }
 }
