@@ -12,14 +12,12 @@ namespace Evrolor.Zeiterfassung.Logic.Service
         /// </summary>
         public static List<Kunde> GetAlleKunden(bool nurAktive)
         {
-            var retVal = KundenDB.GetAlleKunden(nurAktive);
-            return retVal;
+            return KundenDB.GetAlleKunden(nurAktive);
         }
 
         public static Kunde ErmittleKunde(UInt64 kundeId)
         {
-            var retVal = KundenDB.GetKunde(kundeId);
-            return retVal;
+            return KundenDB.GetKunde(kundeId);
         }
     }
 }

@@ -171,15 +171,13 @@ namespace Evrolor.Zeiterfassung.Logic.Service
         public static double? GetUeberstundenKontoMaxDesMitarbeiters(ulong mitarbeiterId)
         {
             MitarbeiterEinstellungen me = GetMitarbeiterEinstellungen(mitarbeiterId);
-            double? result = me.UeberstundenkontoMax;
-            return result;
+            return me.UeberstundenkontoMax;
         }
 
         public static bool GetUeberstundenAuszahlenDesMitarbeiters(ulong mitarbeiterId)
         {
             MitarbeiterEinstellungen me = GetMitarbeiterEinstellungen(mitarbeiterId);
-            bool result = me.UeberstundenAuszahlen;
-            return result;
+            return me.UeberstundenAuszahlen;
         }
 
         public static decimal GetUeberstundenVerfallDesMitarbeiters(ulong mitarbeiterId)
@@ -196,15 +194,13 @@ namespace Evrolor.Zeiterfassung.Logic.Service
         public static double? GetUeberstundenMaxDesMitarbeiters(ulong mitarbeiterId)
         {
             MitarbeiterEinstellungen me = GetMitarbeiterEinstellungen(mitarbeiterId);
-            double? result = me.UeberstundenMonatMax;
-            return result;
+            return me.UeberstundenMonatMax;
         }
 
         public static bool IsMinusDifferenzAnrechnenFuerMitarbeiters(ulong mitarbeiterId)
         {
             MitarbeiterEinstellungen me = GetMitarbeiterEinstellungen(mitarbeiterId);
-            bool result = me.MinusstundenVerrechnen;
-            return result;
+            return me.MinusstundenVerrechnen;
         }
 
         public static AbsenceUser GetUser(ulong mitarbeiterId)
@@ -1618,36 +1614,31 @@ namespace Evrolor.Zeiterfassung.Logic.Service
         public static bool IsJugendlicher(ulong mitarbeiterId)
         {
             MitarbeiterEinstellungen me = GetMitarbeiterEinstellungen(mitarbeiterId);
-            bool result = me.Jugendlicher;
-            return result;
+            return me.Jugendlicher;
         }
 
         public static bool IsMutter(ulong mitarbeiterId)
         {
             MitarbeiterEinstellungen me = GetMitarbeiterEinstellungen(mitarbeiterId);
-            bool result = me.Mutter;
-            return result;
+            return me.Mutter;
         }
 
         public static bool IsSozialversicherungspflichtig(ulong mitarbeiterId)
         {
             MitarbeiterEinstellungen me = GetMitarbeiterEinstellungen(mitarbeiterId);
-            bool result = me.Sozialversicherungspflicht;
-            return result;
+            return me.Sozialversicherungspflicht;
         }
 
         public static DateTimeOffset GetLetzteNachtlichePruefung(ulong mitarbeiterId)
         {
             MitarbeiterEinstellungen me = GetMitarbeiterEinstellungen(mitarbeiterId);
-            DateTimeOffset result = me.LetzteLangfristigePruefung;
-            return result;
+            return me.LetzteLangfristigePruefung;
         }
 
         public static bool IsMindestlohnpflichtig(ulong mitarbeiterId)
         {
             MitarbeiterEinstellungen me = GetMitarbeiterEinstellungen(mitarbeiterId);
-            bool result = me.Mindestlohnpflicht;
-            return result;
+            return me.Mindestlohnpflicht;
 
         }
 

@@ -14,8 +14,7 @@ namespace Evrolor.Zeiterfassung.Logic.Service
     /// </summary>
     public static MonatsAllWerte GetMonatsWerte(Mitarbeiter mitarbeiter, DateTime monath, bool isZuschlagNeed)
     {
-      var result = SingletonBusinessFacade.Instance.GetData4Monatsbericht(mitarbeiter, monath, isZuschlagNeed);
-      return result;
+      return SingletonBusinessFacade.Instance.GetData4Monatsbericht(mitarbeiter, monath, isZuschlagNeed);
     }
   }
 }

@@ -2106,8 +2106,7 @@ namespace Evrolor.Zeiterfassung.Logic.Service
         /// </summary>
         private static DataRow NeueWochenzeile(DataTable tableDaten)
         {
-            DataRow row = tableDaten.NewRow();
-            return row;
+            return tableDaten.NewRow();
         }
         #endregion
 
