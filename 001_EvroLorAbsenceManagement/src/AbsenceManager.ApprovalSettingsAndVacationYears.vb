@@ -276,7 +276,7 @@ Partial Public Class AbsenceManager
         If usr.ID = LoggedUser.ID Then
             retVal = True
         ElseIf usr.OrgUnit.ID = LoggedUser.OrgUnit.ID Then
-            If LoggedUser.OrgUnitLevel = 2 OrElse LoggedUser.OrgUnitLevel = 1 Then
+            If LoggedUser.OrgUnitLevel = User.LVL_LEADER OrElse LoggedUser.OrgUnitLevel = User.LVL_ASSISTANT Then
                 retVal = True
             Else
                 If LoggedUser.HasAuthorisation("UM_EMPLOYEE_SHOW_ABSENCE_PRESSENCE_ONLY") Then
@@ -347,7 +347,7 @@ Partial Public Class AbsenceManager
             retVal = True
         Else
             If LoggedUser.OrgUnit.ID = calEntry.User.OrgUnit.ID Then
-                If LoggedUser.OrgUnitLevel = 1 OrElse LoggedUser.OrgUnitLevel = 2 Then
+                If LoggedUser.OrgUnitLevel = User.LVL_ASSISTANT OrElse LoggedUser.OrgUnitLevel = User.LVL_LEADER Then
                     retVal = True
                 Else
                     If LoggedUser.HasAuthorisation("UM_ADM_USERS") Then

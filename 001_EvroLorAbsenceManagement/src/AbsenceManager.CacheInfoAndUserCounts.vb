@@ -169,7 +169,7 @@ Partial Public Class AbsenceManager
                 AppLogManager.Error(ex, LogAppModul.Users)
             End Try
 
-            If ou IsNot Nothing AndAlso (ou.OrgUnitLevelOfLoggedUser = 2 OrElse ou.OrgUnitLevelOfLoggedUser = 1) Then  'darf dieser User voll verwalten oder ze my-Ansicht sehen
+            If ou IsNot Nothing AndAlso (ou.OrgUnitLevelOfLoggedUser = User.LVL_LEADER OrElse ou.OrgUnitLevelOfLoggedUser = User.LVL_ASSISTANT) Then  'darf dieser User voll verwalten oder ze my-Ansicht sehen
                 result = True
             Else
                 result = False

@@ -98,13 +98,13 @@ Partial Public Class AbsenceManager
             Return True
 
             'Leader, Own
-        ElseIf calEntry.User.OrgUnit.ID = LoggedUser.OrgUnit.ID AndAlso LoggedUser.OrgUnitLevel = 2 AndAlso LoggedUser.ID = calEntry.User.ID AndAlso GetGlobalParameter(ParameterNameDef.LEADER_MAY_APPROVE_OWN_ENTRIES, True) = "1" Then
+        ElseIf calEntry.User.OrgUnit.ID = LoggedUser.OrgUnit.ID AndAlso LoggedUser.OrgUnitLevel = User.LVL_LEADER AndAlso LoggedUser.ID = calEntry.User.ID AndAlso GetGlobalParameter(ParameterNameDef.LEADER_MAY_APPROVE_OWN_ENTRIES, True) = "1" Then
             If calEntryChange = "APPROVAL" OrElse calEntryChange = "DISAPPROVAL" OrElse calEntryChange = "CANCELATION" OrElse calEntryChange = "PARTIALAPPROVAL" Then
                 Return True
             End If
 
             'Leader, Own, Represents
-        ElseIf _representedUser IsNot Nothing AndAlso calEntry.User.OrgUnit.ID = _representedUser.OrgUnit.ID AndAlso _representedUser.OrgUnitLevel = 2 AndAlso _representedUser.ID = calEntry.User.ID AndAlso GetGlobalParameter(ParameterNameDef.LEADER_MAY_APPROVE_OWN_ENTRIES, True) = "1" Then
+        ElseIf _representedUser IsNot Nothing AndAlso calEntry.User.OrgUnit.ID = _representedUser.OrgUnit.ID AndAlso _representedUser.OrgUnitLevel = User.LVL_LEADER AndAlso _representedUser.ID = calEntry.User.ID AndAlso GetGlobalParameter(ParameterNameDef.LEADER_MAY_APPROVE_OWN_ENTRIES, True) = "1" Then
             If calEntryChange = "APPROVAL" OrElse calEntryChange = "DISAPPROVAL" OrElse calEntryChange = "CANCELATION" OrElse calEntryChange = "PARTIALAPPROVAL" Then
                 Return True
             End If
@@ -213,9 +213,9 @@ Partial Public Class AbsenceManager
             If repUnit IsNot Nothing Then
                 If repUnit.Authorisations.AuthorisationExists(Authorisation.UM_ENTRY_CHANGE_ALL) Then
                     Return True '[CHECK CALENTRY ACTION] change the calendar entry by subordinates: only checked for represents
-                ElseIf repUnit.OrgUnitLevelOfLoggedUser = 2 Then
+                ElseIf repUnit.OrgUnitLevelOfLoggedUser = User.LVL_LEADER Then
                     Return True
-                ElseIf repUnit.OrgUnitLevelOfLoggedUser = 1 Then
+                ElseIf repUnit.OrgUnitLevelOfLoggedUser = User.LVL_ASSISTANT Then
                     ' At level 1, a right counts if either the unit or the represented user
                     ' holds it.
                     If repUnit.Authorisations.AuthorisationExists(Authorisation.UM_TA_CAN_ALLOWED_ALL) OrElse _representedUser.Authorisations.AuthorisationExists(Authorisation.UM_TA_CAN_ALLOWED_ALL) Then
@@ -268,7 +268,7 @@ Partial Public Class AbsenceManager
             Return True
         End If
 
-        If orgUnit.OrgUnitLevelOfLoggedUser = 1 Then
+        If orgUnit.OrgUnitLevelOfLoggedUser = User.LVL_ASSISTANT Then
 
             If orgUnit.Authorisations.AuthorisationExists(Authorisation.UM_TA_CAN_ALLOWED_ALL) OrElse LoggedUser.Authorisations.AuthorisationExists(Authorisation.UM_TA_CAN_ALLOWED_ALL) Then
                 Return True

@@ -333,9 +333,9 @@ Partial Public Class AbsenceManager
                         ' UM_ENTRY_EDIT_OTHER_UNIT_ENTRIES. Failing all of these falls through to
                         ' False.
                         If calEntry.User.OrgUnit.ID = LoggedUser.OrgUnit.ID Then
-                            If (LoggedUser.OrgUnitLevel = 2) Then
+                            If (LoggedUser.OrgUnitLevel = User.LVL_LEADER) Then
                                 Return True
-                            ElseIf (LoggedUser.OrgUnitLevel = 1 AndAlso LoggedUser.HasAuthorisation("UM_TA_CAN_ALLOWED_ALL")) Then
+                            ElseIf (LoggedUser.OrgUnitLevel = User.LVL_ASSISTANT AndAlso LoggedUser.HasAuthorisation("UM_TA_CAN_ALLOWED_ALL")) Then
                                 Return True
                             ElseIf LoggedUser.HasAuthorisation("UM_ENTRY_EDIT_OTHER_UNIT_ENTRIES") Then
                                 Return True

@@ -137,10 +137,10 @@ Partial Public Class AbsenceManager
                             AppLogManager.Error(ex)
                         End Try
                         If Not repOuOfEntryUser Is Nothing Then
-                            If repOuOfEntryUser.OrgUnitLevelOfLoggedUser = 2 Then
+                            If repOuOfEntryUser.OrgUnitLevelOfLoggedUser = User.LVL_LEADER Then
                                 Return True
 
-                            ElseIf repOuOfEntryUser.OrgUnitLevelOfLoggedUser = 1 AndAlso calEntry.User.ID <> LoggedUser.ID Then
+                            ElseIf repOuOfEntryUser.OrgUnitLevelOfLoggedUser = User.LVL_ASSISTANT AndAlso calEntry.User.ID <> LoggedUser.ID Then
 
                                 '' wenn Urlaub und AssistentImUrlaub dann UNTEN EIN RETURN TRUE
                                 If repOuOfEntryUser.Authorisations.AuthorisationExists("UM_TA_CAN_CREATE_AND_APPROVE_ENTRIES") AndAlso Not calEntry.Type.IsLikeVacation Then
@@ -270,10 +270,10 @@ Partial Public Class AbsenceManager
                 If calEntry.ActualStatus = "CREATE" OrElse calEntry.ActualStatus = "PLAN" OrElse calEntry.ActualStatus = "APPLICATION" OrElse calEntry.ActualStatus = "DEPUTYAPPROVAL" OrElse calEntry.ActualStatus = "PARTIALAPPROVAL" Then
                     Return "CANCELATION"
 
-                ElseIf LoggedUser.OrgUnitLevel = 2 Then
+                ElseIf LoggedUser.OrgUnitLevel = User.LVL_LEADER Then
                     Return "CANCELATION"
 
-                ElseIf LoggedUser.OrgUnitLevel = 1 Then
+                ElseIf LoggedUser.OrgUnitLevel = User.LVL_ASSISTANT Then
                     If LoggedUser.HasAuthorisation("UM_TA_CAN_ALLOWED_ALL") Then
                         Return "CANCELATION"
                     ElseIf changerUser.ID = LoggedUser.ID AndAlso LoggedUser.HasAuthorisation("UM_TA_CAN_CANCEL_ENTRIES_CR_BY_HIMSELF") Then
@@ -289,10 +289,10 @@ Partial Public Class AbsenceManager
                 If calEntry.ActualStatus = "CREATE" OrElse calEntry.ActualStatus = "PLAN" OrElse calEntry.ActualStatus = "APPLICATION" OrElse calEntry.ActualStatus = "DEPUTYAPPROVAL" OrElse calEntry.ActualStatus = "PARTIALAPPROVAL" Then
                     Return "CANCELATION"
 
-                ElseIf _representedUser.OrgUnitLevel = 2 Then
+                ElseIf _representedUser.OrgUnitLevel = User.LVL_LEADER Then
                     Return "CANCELATION"
 
-                ElseIf _representedUser.OrgUnitLevel = 1 Then
+                ElseIf _representedUser.OrgUnitLevel = User.LVL_ASSISTANT Then
                     If _representedUser.HasAuthorisation("UM_TA_CAN_ALLOWED_ALL") Then
                         Return "CANCELATION"
                     ElseIf changerUser.ID = _representedUser.ID AndAlso _representedUser.HasAuthorisation("UM_TA_CAN_CANCEL_ENTRIES_CR_BY_HIMSELF") Then
@@ -308,9 +308,9 @@ Partial Public Class AbsenceManager
                     If LoggedUser.HasAuthorisation("UM_ENTRY_EDIT_OTHER_UNIT_ENTRIES") Then
                         '' können alle stornieren
                         Return "CANCELATION"
-                    ElseIf LoggedUser.OrgUnitLevel = 2 Then
+                    ElseIf LoggedUser.OrgUnitLevel = User.LVL_LEADER Then
                         Return "CANCELATION"
-                    ElseIf LoggedUser.OrgUnitLevel = 1 Then
+                    ElseIf LoggedUser.OrgUnitLevel = User.LVL_ASSISTANT Then
                         If LoggedUser.HasAuthorisation("UM_TA_CAN_ALLOWED_ALL") Then
                             Return "CANCELATION"
                         ElseIf changerUser.ID = LoggedUser.ID AndAlso LoggedUser.HasAuthorisation("UM_TA_CAN_CANCEL_ENTRIES_CR_BY_HIMSELF") Then
@@ -352,9 +352,9 @@ Partial Public Class AbsenceManager
                     If _representedUser.HasAuthorisation("UM_ENTRY_EDIT_OTHER_UNIT_ENTRIES") Then
                         '' können alle stornieren
                         Return "CANCELATION"
-                    ElseIf _representedUser.OrgUnitLevel = 2 Then
+                    ElseIf _representedUser.OrgUnitLevel = User.LVL_LEADER Then
                         Return "CANCELATION"
-                    ElseIf _representedUser.OrgUnitLevel = 1 Then
+                    ElseIf _representedUser.OrgUnitLevel = User.LVL_ASSISTANT Then
                         If _representedUser.HasAuthorisation("UM_TA_CAN_ALLOWED_ALL") Then
                             Return "CANCELATION"
                         ElseIf changerUser.ID = _representedUser.ID AndAlso _representedUser.HasAuthorisation("UM_TA_CAN_CANCEL_ENTRIES_CR_BY_HIMSELF") Then
@@ -372,10 +372,10 @@ Partial Public Class AbsenceManager
                         AppLogManager.Error(ex)
                     End Try
                     If Not repOuOfEntryUser Is Nothing Then
-                        If repOuOfEntryUser.OrgUnitLevelOfLoggedUser = 2 Then
+                        If repOuOfEntryUser.OrgUnitLevelOfLoggedUser = User.LVL_LEADER Then
                             Return "CANCELATION"
 
-                        ElseIf repOuOfEntryUser.OrgUnitLevelOfLoggedUser = 1 Then
+                        ElseIf repOuOfEntryUser.OrgUnitLevelOfLoggedUser = User.LVL_ASSISTANT Then
                             If Me._representedUser.HasAuthorisation("UM_TA_CAN_ALLOWED_ALL") Then
                                 Return "CANCELATION"
                             ElseIf changerUser.ID = Me._representedUser.ID AndAlso Me._representedUser.HasAuthorisation("UM_TA_CAN_CANCEL_ENTRIES_CR_BY_HIMSELF") Then

@@ -22,10 +22,10 @@ Partial Public Class AbsenceManager
             Dim UserList As List(Of Utils.UserLevelAssignment) = GetUserLevelAssignmentsForOrgUnit(OrgUnit, True)
             For Each AssignUser In UserList
                 ' Level 2 (leader) and level 1 (assistant) both count.
-                If UserID = AssignUser.AssignmentUser.ID AndAlso AssignUser.AssignmentUser.OrgUnitLevel = 2 Then 'Leader
+                If UserID = AssignUser.AssignmentUser.ID AndAlso AssignUser.AssignmentUser.OrgUnitLevel = User.LVL_LEADER Then 'Leader
                     res = True
                     Exit For
-                ElseIf UserID = AssignUser.AssignmentUser.ID AndAlso AssignUser.AssignmentUser.OrgUnitLevel = 1 Then 'Assistent
+                ElseIf UserID = AssignUser.AssignmentUser.ID AndAlso AssignUser.AssignmentUser.OrgUnitLevel = User.LVL_ASSISTANT Then 'Assistent
                     res = True
                     Exit For
                 End If
@@ -305,7 +305,7 @@ Partial Public Class AbsenceManager
             ' A leader may also hold an ONLY_PRIORITY row in the same unit, which is removed as
             ' well. If this second statement fails, the first delete has already run and the
             ' method returns False.
-            If usr.OrgUnitLevel = 2 Then
+            If usr.OrgUnitLevel = User.LVL_LEADER Then
                 sql = String.Format("DELETE FROM OrganisationalUnit_has_User WHERE organisationalUnitID = '{0}' AND userID = '{1}' AND unitUserTypeID = 'ONLY_PRIORITY'", orgUnit.ID, usr.ID)
                 _connection.ChangeCommand(sql)
             End If

@@ -205,8 +205,8 @@ Partial Public Class AbsenceManager
                         IsSubOrgUnitOfViaDB(nOrgUnitID_, GetOrganisationalUnitByID(GetParentOrganisationalUnitID(LoggedUser.OrgUnit.ID))) Then
                         'WIEDER NEUE LOGIK - ICH DARF SICH SELBER IN DEN UNTERGRUPPEN DER GRUPPE IN DER ICH LIEGE SEHEN
                      ElseIf Not _representedUser.HasAuthorisation("UM_OWN_ORGUNIT_VISIBLE") _
-                              AndAlso Not _representedUser.OrgUnitLevel = 2 _
-                              AndAlso Not _representedUser.OrgUnitLevel = 1 Then
+                              AndAlso Not _representedUser.OrgUnitLevel = User.LVL_LEADER _
+                              AndAlso Not _representedUser.OrgUnitLevel = User.LVL_ASSISTANT Then
                         skipUser = True
                      End If
                   End If

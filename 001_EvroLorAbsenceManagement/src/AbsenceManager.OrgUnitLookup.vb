@@ -100,7 +100,7 @@ Partial Public Class AbsenceManager
                 ElseIf LoggedUser.HasAuthorisation("UM_ORG_SHOW_ALL_ORG_ON") Then
                     'Funktionsrecht alle anzeigen
                     usrlist.Add(user)
-                ElseIf LoggedUser.OrgUnit.ID = user.OrgUnit.ID AndAlso (LoggedUser.OrgUnitLevel = 2 OrElse LoggedUser.OrgUnitLevel = 1 OrElse LoggedUser.HasAuthorisation("UM_OWN_ORGUNIT_VISIBLE") OrElse LoggedUser.HasAuthorisation("UM_ORG_VIEWING_TO_ROOT_FOLDER_ALLOWED")) Then
+                ElseIf LoggedUser.OrgUnit.ID = user.OrgUnit.ID AndAlso (LoggedUser.OrgUnitLevel = UserManagement.User.LVL_LEADER OrElse LoggedUser.OrgUnitLevel = UserManagement.User.LVL_ASSISTANT OrElse LoggedUser.HasAuthorisation("UM_OWN_ORGUNIT_VISIBLE") OrElse LoggedUser.HasAuthorisation("UM_ORG_VIEWING_TO_ROOT_FOLDER_ALLOWED")) Then
                     'Anzeigen in eigener OE
                     usrlist.Add(user)
                 ElseIf LoggedUser.OrgUnit.ID <> user.OrgUnit.ID AndAlso _authOrgUnits.IDExistsInTrees(user.OrgUnit.ID) Then

@@ -115,15 +115,15 @@ Partial Public Class AbsenceManager
             Dim isOk As Boolean = False
             Select Case whatNeed
                 Case 1 'default --> Learn if the logged user is LEADER
-                    If usrUnit.OrgUnitLevelOfLoggedUser = 1 Then
+                    If usrUnit.OrgUnitLevelOfLoggedUser = User.LVL_ASSISTANT Then
                         isOk = True
                     End If
                 Case 2 ' default --> Learn if the logged user is DELEGATE
-                    If usrUnit.OrgUnitLevelOfLoggedUser = 2 Then
+                    If usrUnit.OrgUnitLevelOfLoggedUser = User.LVL_LEADER Then
                         isOk = True
                     End If
                 Case 3 ' default --> Learn if the logged user is LEADER or DELEGATE
-                    If usrUnit.OrgUnitLevelOfLoggedUser = 1 OrElse usrUnit.OrgUnitLevelOfLoggedUser = 2 Then
+                    If usrUnit.OrgUnitLevelOfLoggedUser = User.LVL_ASSISTANT OrElse usrUnit.OrgUnitLevelOfLoggedUser = User.LVL_LEADER Then
                         isOk = True
                     End If
                 Case 4 'default --> Learn if the logged user is LEADER or DELEGATE or SCHEDULER   --- Schreibrecht

@@ -143,7 +143,7 @@ Partial Public Class AbsenceManager
                         userList.Add(absenceUser)
                     ElseIf LoggedUser.HasAuthorisation("UM_ORG_VIEWING_TO_ROOT_FOLDER_ALLOWED") AndAlso Me.IsSubOrgUnitOfViaDB(absenceUser.OrgUnit.ID, Me.GetOrganisationalUnitByID(Me.GetParentOrganisationalUnitID(LoggedUser.OrgUnit.ID))) Then
                         userList.Add(absenceUser)
-                    ElseIf LoggedUser.OrgUnit.ID = absenceUser.OrgUnit.ID AndAlso (LoggedUser.OrgUnitLevel = 2 OrElse LoggedUser.OrgUnitLevel = 1) Then
+                    ElseIf LoggedUser.OrgUnit.ID = absenceUser.OrgUnit.ID AndAlso (LoggedUser.OrgUnitLevel = User.LVL_LEADER OrElse LoggedUser.OrgUnitLevel = User.LVL_ASSISTANT) Then
                         userList.Add(absenceUser)
                     ElseIf Not LoggedUser.OrgUnit.ID = absenceUser.OrgUnit.ID AndAlso _authOrgUnits.IDExistsInTrees(absenceUser.OrgUnit.ID) Then
 

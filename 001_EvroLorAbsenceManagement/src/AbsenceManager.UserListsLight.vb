@@ -160,7 +160,7 @@ Partial Public Class AbsenceManager
                     If _representedUser.ID > 0 AndAlso Not _representedUser.HasAuthorisation("UM_ORG_SHOW_ALL_ORG_ON") AndAlso orgid = _representedUser.OrgUnit.ID AndAlso Not _representedUser.HasAuthorisation("UM_OWN_ORGUNIT_VISIBLE") Then
                         If Not (LoggedUser.HasAuthorisation("UM_CAN_VIEW_SUB_GROUPS") AndAlso IsSubOrgUnitOfViaDB(orgid, LoggedUser.OrgUnit)) Then
                             If Not (LoggedUser.HasAuthorisation("UM_CAN_VIEW_SUB_GROUPS") AndAlso IsSubOrgUnitOfViaDB(orgid, GetOrganisationalUnitByID(GetParentOrganisationalUnitID(LoggedUser.OrgUnit.ID)))) Then
-                                If Not _representedUser.HasAuthorisation("UM_OWN_ORGUNIT_VISIBLE") AndAlso _representedUser.OrgUnitLevel <> 2 AndAlso _representedUser.OrgUnitLevel <> 1 Then
+                                If Not _representedUser.HasAuthorisation("UM_OWN_ORGUNIT_VISIBLE") AndAlso _representedUser.OrgUnitLevel <> User.LVL_LEADER AndAlso _representedUser.OrgUnitLevel <> User.LVL_ASSISTANT Then
                                     showInList = True
                                 End If
                             End If

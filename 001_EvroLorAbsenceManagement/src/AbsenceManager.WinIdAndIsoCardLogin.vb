@@ -38,7 +38,7 @@ Partial Public Class AbsenceManager
         'mögliche Stellvertreterliste.
         Dim UM_ORG_SHOW_ALL_ORG_ON As Boolean = LoggedUser.HasAuthorisation("UM_ORG_SHOW_ALL_ORG_ON")
         ' Org unit level 1 or 2 grants own-unit visibility even without the explicit permission.
-        Dim UM_OWN_ORGUNIT_VISIBLE As Boolean = (LoggedUser.OrgUnitLevel = 2 OrElse LoggedUser.OrgUnitLevel = 1 OrElse LoggedUser.HasAuthorisation("UM_OWN_ORGUNIT_VISIBLE"))
+        Dim UM_OWN_ORGUNIT_VISIBLE As Boolean = (LoggedUser.OrgUnitLevel = UserManagement.User.LVL_LEADER OrElse LoggedUser.OrgUnitLevel = UserManagement.User.LVL_ASSISTANT OrElse LoggedUser.HasAuthorisation("UM_OWN_ORGUNIT_VISIBLE"))
         Dim UM_ORG_VIEWING_TO_ROOT_FOLDER_ALLOWED As Boolean = LoggedUser.HasAuthorisation("UM_ORG_VIEWING_TO_ROOT_FOLDER_ALLOWED")
         Dim UM_CAN_VIEW_SUB_GROUPS As Boolean = LoggedUser.HasAuthorisation("UM_CAN_VIEW_SUB_GROUPS")
 
@@ -482,7 +482,7 @@ Partial Public Class AbsenceManager
 
         ' Levels are only inherited when the direct level is below 2 and the global parameter
         ' PERMISSION_INHERITANCE equals "1".
-        If usr.OrgUnitLevel < 2 Then
+        If usr.OrgUnitLevel < UserManagement.User.LVL_LEADER Then
             ' Wenn der aktuelle Benutzer user-scope-Rechte auf einer OU hat, auf der er selbst
             ' auch Mitglied ist, und es bestehen keinerlei Rechte auf höher gelegnen Hierarchien,
 
@@ -499,7 +499,7 @@ Partial Public Class AbsenceManager
                 ' OrgUnitLevel never decreases. It stops at level 2, at a non-positive unit ID,
                 ' when a unit is not found, or on any exception. For example, a direct level of 1
                 ' and a parent level of 2 end the walk with 2.
-                While currentOuId > 0 AndAlso usr.OrgUnitLevel < 2
+                While currentOuId > 0 AndAlso usr.OrgUnitLevel < UserManagement.User.LVL_LEADER
                     Try
 
                         If parentOuId = 0 Then

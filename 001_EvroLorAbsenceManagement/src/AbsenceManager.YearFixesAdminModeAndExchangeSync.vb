@@ -147,10 +147,10 @@ Partial Public Class AbsenceManager
             ' gives 1. If both or neither are level 1, Priority decides.
             Dim c As Integer = 0
 
-            If x.OrgUnitLevel = 1 Then
+            If x.OrgUnitLevel = User.LVL_ASSISTANT Then
                 c += 1
             End If
-            If y.OrgUnitLevel = 1 Then
+            If y.OrgUnitLevel = User.LVL_ASSISTANT Then
                 c -= 1
             End If
 
