@@ -677,7 +677,7 @@ namespace UMWebModul.Controllers
                 false);
 
             if (mgr.LoggedUser.ID == 0 || mgr.LoggedUser.HasAuthorisation("UM_ENTRY_CHANGE_ALL") || mgr.LoggedUser.HasAuthorisation("UM_USR_CAN_CHANGE_APPLICANT")
-                || mgr.AuthOrgUnits.FlattenTree().Exists(x => ((AbsenceOrganisationalUnit)x).OrgUnitLevelOfLoggedUser > 0))
+                || mgr.AuthOrgUnits.FlattenTree().Exists(x => ((AbsenceOrganisationalUnit)x).OrgUnitLevelOfLoggedUser > Helpers.OrgUnitMemberTypes.MITGLIED))
             {
                 ViewData["EnableUserList"] = true;
             }
@@ -1093,16 +1093,16 @@ namespace UMWebModul.Controllers
 
             if (mgr.LoggedUser.ID == 0
                 || mgr.LoggedUser.HasAuthorisation("UM_ADM_USERS")
-                || (mgr.LoggedUser.OrgUnitLevel == 2 && user.ID == mgr.LoggedUser.ID
+                || (mgr.LoggedUser.OrgUnitLevel == Helpers.OrgUnitMemberTypes.CHEF && user.ID == mgr.LoggedUser.ID
                     && mgr.GetGlobalParameter(UM4GlobaleEinstellung.GUELTIGKEITSBEREICH_KHM.Description(), true) == "1")
                 || (selUserOrgUnitExists && user.ID != mgr.LoggedUser.ID
-                    && ((selOrgUnit.OrgUnitLevelOfLoggedUser == 2 && mgr.GetGlobalParameter(UM4GlobaleEinstellung.GUELTIGKEITSBEREICH_EL_SACHGEBIETSLEITER.Description(), true) == "1")
-                        || (selOrgUnit.OrgUnitLevelOfLoggedUser == 1 && mgr.GetGlobalParameter(UM4GlobaleEinstellung.GUELTIGKEITSBEREICH_EL_ABTEILUNGSLEITER.Description(), true) == "1"))))
+                    && ((selOrgUnit.OrgUnitLevelOfLoggedUser == Helpers.OrgUnitMemberTypes.CHEF && mgr.GetGlobalParameter(UM4GlobaleEinstellung.GUELTIGKEITSBEREICH_EL_SACHGEBIETSLEITER.Description(), true) == "1")
+                        || (selOrgUnit.OrgUnitLevelOfLoggedUser == Helpers.OrgUnitMemberTypes.ASSISTENT && mgr.GetGlobalParameter(UM4GlobaleEinstellung.GUELTIGKEITSBEREICH_EL_ABTEILUNGSLEITER.Description(), true) == "1"))))
             {
                 maySeeInfoPanel = true;
             }
             else if (mgr.LoggedUser.ID == user.ID
-                || (selUserOrgUnitExists && (selOrgUnit.OrgUnitLevelOfLoggedUser == 1 || selOrgUnit.OrgUnitLevelOfLoggedUser == 2)))
+                || (selUserOrgUnitExists && (selOrgUnit.OrgUnitLevelOfLoggedUser == Helpers.OrgUnitMemberTypes.ASSISTENT || selOrgUnit.OrgUnitLevelOfLoggedUser == Helpers.OrgUnitMemberTypes.CHEF)))
             {
                 maySeeInfoPanel = true;
             }
