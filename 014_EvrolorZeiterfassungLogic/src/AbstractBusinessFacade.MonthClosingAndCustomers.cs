@@ -412,7 +412,7 @@ namespace Evrolor.Zeiterfassung.Logic
 		/// </summary>
 		private EntryCreationWarningLevel CheckCalenderEntryPrio(CalendarEntry calendarEntry, Dictionary<string, string> resDict)
 		{
-			AppLogManager.Info($"CalendarEntry, CheckCalenderEntryPrio Start: FoundID({calendarEntry.ID}), UserId({calendarEntry.User.ID}), startDate({calendarEntry.EntryStart.ToShortDateString()}), endDate({calendarEntry.EntryEnd.ToShortDateString()}), Typ({calendarEntry.Type.AbsName}), Status({calendarEntry.ActualStatus}), priority({calendarEntry.Type.prioritaet})...", 0);
+			AppLogManager.Info($"CalendarEntry, CheckCalenderEntryPrio Start: FoundID({calendarEntry.ID}), UserId({calendarEntry.User.ID}), startDate({calendarEntry.EntryStart.ToShortDateString()}), endDate({calendarEntry.EntryEnd.ToShortDateString()}), Typ({calendarEntry.Type.AbsName}), Status({calendarEntry.ActualStatus}), priority({calendarEntry.Type.prioritaet})...", LogAppModul.None);
 
 			EntryCreationWarningLevel result = EntryCreationWarningLevel.OK;
 
@@ -444,7 +444,7 @@ namespace Evrolor.Zeiterfassung.Logic
 			{
 				resString = resString + tmpCE.ToString() + ";";
 			}
-			AppLogManager.Info(string.Format("In der Zeit zwischen {0} und {1} gefunden: {2}", calendarEntry.EntryStart.ToShortDateString(), calendarEntry.EntryEnd.ToShortDateString(), resString), 0);
+			AppLogManager.Info(string.Format("In der Zeit zwischen {0} und {1} gefunden: {2}", calendarEntry.EntryStart.ToShortDateString(), calendarEntry.EntryEnd.ToShortDateString(), resString), LogAppModul.None);
 			List<CalendarEntry> collidingCalendarEntries = new List<CalendarEntry>();
 			foreach (CalendarEntry tmpCE in collidingEntriesAvtive)
 			{
@@ -461,7 +461,7 @@ namespace Evrolor.Zeiterfassung.Logic
 					&& foundCE.Type.prioritaet > 2
 					&& calendarEntry.Type.prioritaet > 2 )
 				{
-					AppLogManager.Info($"CalendarEntry, during this period they found 'different' entrytype, FoundID({foundCE.ID}), UserId({foundCE.User.ID}), startDate({foundCE.EntryStart.ToShortDateString()}), endDate({foundCE.EntryEnd.ToShortDateString()}), Typ({foundCE.Type.AbsName}), Status({foundCE.ActualStatus}), priority({foundCE.Type.prioritaet})...", 0);
+					AppLogManager.Info($"CalendarEntry, during this period they found 'different' entrytype, FoundID({foundCE.ID}), UserId({foundCE.User.ID}), startDate({foundCE.EntryStart.ToShortDateString()}), endDate({foundCE.EntryEnd.ToShortDateString()}), Typ({foundCE.Type.AbsName}), Status({foundCE.ActualStatus}), priority({foundCE.Type.prioritaet})...", LogAppModul.None);
 					// The resource key must exist in resDict. Otherwise contentErrorText is null
 					// when it is formatted.
 					resDict.TryGetValue("DialogUeberstundenEntryCollision", out contentErrorText);
@@ -477,13 +477,13 @@ namespace Evrolor.Zeiterfassung.Logic
 			// different one.
 			foreach(CalendarEntry foundCE in collidingCalendarEntries.FindAll(entry => entry.Type.ID == calendarEntry.Type.ID))
 				{
-				AppLogManager.Info($"CalendarEntry, during that period, they found the 'same' entrytype , FoundID({foundCE.ID}), UserId({foundCE.User.ID}), startDate({foundCE.EntryStart.ToShortDateString()}), endDate({foundCE.EntryEnd.ToShortDateString()}), Typ({foundCE.Type.AbsName}), Status({foundCE.ActualStatus})...", 0);
+				AppLogManager.Info($"CalendarEntry, during that period, they found the 'same' entrytype , FoundID({foundCE.ID}), UserId({foundCE.User.ID}), startDate({foundCE.EntryStart.ToShortDateString()}), endDate({foundCE.EntryEnd.ToShortDateString()}), Typ({foundCE.Type.AbsName}), Status({foundCE.ActualStatus})...", LogAppModul.None);
 				resDict.TryGetValue("DialogCalendarEntryMSGGleicTypInGleichPeriod", out contentErrorText);
 				string msg = string.Format(contentErrorText, foundCE.Type.AbsName, foundCE.EntryStart.ToShortDateString(), foundCE.EntryEnd.ToShortDateString());
 
 				CreateEvaluateWarningLevel( calendarEntry, msg, AType.ATUserNotification, ActionMessageTyp.WarningSameBookingClashSameTyp);
 				result = EntryCreationWarningLevel.WARN_BUT_SAVEABLE;
-				AppLogManager.Info($"CalendarEntry, during that period, they found the 'same' entrytype" , 0);
+				AppLogManager.Info($"CalendarEntry, during that period, they found the 'same' entrytype" , LogAppModul.None);
 			}
 
 			return result;
