@@ -197,7 +197,7 @@ namespace Evrolor.Zeiterfassung.Database
 
                         // neuer tag bei einer neuen Abwesenheit oder Homeoffice
                         // neuer tag bei neuem Unterbruch
-                        if ((zeitstempel.TimeTableTypeId != 0) || (zeitstempel.TimeTableTypeId == 0 && !zeitstempel.IstStart))
+                        if ((zeitstempel.TimeTableTypeId != TimeTableType.CHECKIN_CHECKOUT_TYPE_VALUE) || (zeitstempel.TimeTableTypeId == TimeTableType.CHECKIN_CHECKOUT_TYPE_VALUE && !zeitstempel.IstStart))
                         {
                             ergebnis.Add(zeitstempel);
                         }

@@ -42,7 +42,7 @@ namespace Evrolor.Zeiterfassung.Logic
                     {
                         if (item.TimeStamp <= timestamp.TimeStamp)
                         {
-                            if (item.Type.ID == 0)
+                            if (item.Type.ID == TimeTableType.CHECKIN_CHECKOUT_TYPE_VALUE)
                             {
                                 if (item.IsStart)
                                 {
@@ -96,7 +96,7 @@ namespace Evrolor.Zeiterfassung.Logic
                 // The list must be sorted by time ascending, since LastOrDefault is taken as the
                 // latest clock entry strictly before the stamp. With no earlier clock entry the
                 // result is false.
-                ZeiterfassungZeitstempel lastStamp = ZeitstempelsInPeriod_Asc.LastOrDefault(z => (z.TimeTableTypeId == 0) && z.TimeStamp < timestamp.TimeStamp);
+                ZeiterfassungZeitstempel lastStamp = ZeitstempelsInPeriod_Asc.LastOrDefault(z => (z.TimeTableTypeId == TimeTableType.CHECKIN_CHECKOUT_TYPE_VALUE) && z.TimeStamp < timestamp.TimeStamp);
 
                 if (lastStamp != null)
                 {
@@ -249,7 +249,7 @@ namespace Evrolor.Zeiterfassung.Logic
 
             //Projektzeit immer prüfen da wir immer nur den aktuellen Zeitstempel kommm mit bekommen.
 
-            if (timestamp.Type.ID != 0)
+            if (timestamp.Type.ID != TimeTableType.CHECKIN_CHECKOUT_TYPE_VALUE)
             {
                 // With no preloaded list each check goes to the database; with a list everything
                 // is worked out in memory from that list.

@@ -380,7 +380,7 @@ namespace Evrolor.Zeiterfassung.Logic
             TimeTableEntryRequest request = new TimeTableEntryRequest
             {
                 UserID = session.LoggedUser.ID,
-                TypeID = 0, //Arbeitszeit
+                TypeID = TimeTableType.CHECKIN_CHECKOUT_TYPE_VALUE, //Arbeitszeit
                 TimeStamp = (DateTimeOffset)timeStamp,
                 IsStart = true,
                 IsPending = isPending
@@ -475,7 +475,7 @@ namespace Evrolor.Zeiterfassung.Logic
             TimeTableEntryRequest request = new TimeTableEntryRequest
             {
                 UserID = session.LoggedUser.ID,
-                TypeID = 0, //Arbeitszeit
+                TypeID = TimeTableType.CHECKIN_CHECKOUT_TYPE_VALUE, //Arbeitszeit
                 TimeStamp = time,
                 IsStart = false,
                 IsPending = isPending

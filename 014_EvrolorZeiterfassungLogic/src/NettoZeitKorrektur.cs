@@ -166,7 +166,7 @@ namespace Evrolor.Zeiterfassung.Logic
 				{
 					// A booking after the window end is pulled back only when the time table type
 					// is 0; for other types it is returned unchanged.
-					if (SharedDataZE.TimeTableTypeID == 0)
+					if (SharedDataZE.TimeTableTypeID == TimeTableType.CHECKIN_CHECKOUT_TYPE_VALUE)
 						timeStamp = dtBis.AddMilliseconds(-50);
 				}
 			}

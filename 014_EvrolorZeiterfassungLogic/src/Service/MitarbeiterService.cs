@@ -1136,7 +1136,7 @@ namespace Evrolor.Zeiterfassung.Logic.Service
                         splitDates.Clear();
 
                         //Für AZ Zuschläge müssen die Arbeitszeitbuchungen vom Sollarbeitszeitbeginn laufen
-                        if (zb.zeittyp.Id == 0)
+                        if (zb.zeittyp.Id == TimeTableType.CHECKIN_CHECKOUT_TYPE_VALUE)
                         {
                             if (GlobalCache.Instance.GlobaleEinstellungen.ZuschlagMitRuestzeit)
                             {

@@ -218,7 +218,7 @@ namespace Evrolor.Zeiterfassung.Logic.Service
       if (createdAutoZeitbuchung != null)
       {
         // Jetzt sehen wir uns erst den Zeitbeginn der Buchung an.        
-        TimeTableEntryRequest fromRequest = new TimeTableEntryRequest() { UserID = (Int64)mitarbeiterId, TypeID = 0, TimeStamp = createdAutoZeitbuchung.von, Comment = AutoZeitbuchungKommentar == null ? DataLocalizer.Instance.ResourceGetter.Get("TxtKommentarAutomZeitbuchung") : AutoZeitbuchungKommentar, IsStart = true, IsPending = false, AutoWorktime = true };
+        TimeTableEntryRequest fromRequest = new TimeTableEntryRequest() { UserID = (Int64)mitarbeiterId, TypeID = TimeTableType.CHECKIN_CHECKOUT_TYPE_VALUE, TimeStamp = createdAutoZeitbuchung.von, Comment = AutoZeitbuchungKommentar == null ? DataLocalizer.Instance.ResourceGetter.Get("TxtKommentarAutomZeitbuchung") : AutoZeitbuchungKommentar, IsStart = true, IsPending = false, AutoWorktime = true };
         // The start is stored first; if the end fails later, the start stamp and its action stay
         // stored.
         Int64? createdIDVon = TimeStampDB.InsertPanelTimeStamp(fromRequest, NettoZeitKorrekturTyp.ERFASST);
@@ -259,7 +259,7 @@ namespace Evrolor.Zeiterfassung.Logic.Service
 
 
         // Jetzt sehen wir uns erst den Zeitende an.
-        TimeTableEntryRequest toRequest = new TimeTableEntryRequest() { UserID = (Int64)mitarbeiterId, TypeID = 0, TimeStamp = createdAutoZeitbuchung.bis, IsStart = false, IsPending = false, AutoWorktime = true };
+        TimeTableEntryRequest toRequest = new TimeTableEntryRequest() { UserID = (Int64)mitarbeiterId, TypeID = TimeTableType.CHECKIN_CHECKOUT_TYPE_VALUE, TimeStamp = createdAutoZeitbuchung.bis, IsStart = false, IsPending = false, AutoWorktime = true };
         Int64? createdIDBis = TimeStampDB.InsertPanelTimeStamp(toRequest, NettoZeitKorrekturTyp.ERFASST);
         if (!createdIDBis.HasValue)
         {

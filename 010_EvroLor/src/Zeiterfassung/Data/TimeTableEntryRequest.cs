@@ -50,7 +50,7 @@ namespace Evrolor.Zeiterfassung.Data
 			int factor;
 			// Type ID 0 gets the check-in/out shift, unlike TimeTableEntry, which decides through
 			// Type.IsCheckInOut.
-			if (this.TypeID == 0) {
+			if (this.TypeID == TimeTableType.CHECKIN_CHECKOUT_TYPE_VALUE) {
 				factor = (IsStart ? -1 : 1) * 5;
 			} else {
 				factor = (IsStart ? 1 : -1) * 10;
