@@ -127,7 +127,7 @@ Namespace EvroLor.UserManagement
             _authenticated = False
             _authorisations = New AuthorisationList()
             _organisationalUnit = New OrganisationalUnit()
-            _organisationalUnitLevel = 0
+            _organisationalUnitLevel = LVL_STANDARD
             _ntsid = String.Empty
             _gender = Gender.unknown
             _birthday = New Date(1900, 1, 1)
@@ -143,7 +143,7 @@ Namespace EvroLor.UserManagement
             _authenticated = False
             _authorisations = New AuthorisationList()
             _organisationalUnit = New OrganisationalUnit()
-            _organisationalUnitLevel = 0
+            _organisationalUnitLevel = LVL_STANDARD
             _ntsid = String.Empty
             _gender = Gender.unknown
             _birthday = New Date(1900, 1, 1)
@@ -159,7 +159,7 @@ Namespace EvroLor.UserManagement
             _authenticated = False
             _authorisations = New AuthorisationList()
             _organisationalUnit = New OrganisationalUnit()
-            _organisationalUnitLevel = 0
+            _organisationalUnitLevel = LVL_STANDARD
             _ntsid = String.Empty
             _gender = Gender.unknown
             _birthday = New Date(1900, 1, 1)
@@ -175,7 +175,7 @@ Namespace EvroLor.UserManagement
             _authenticated = False
             _authorisations = New AuthorisationList()
             _organisationalUnit = New OrganisationalUnit()
-            _organisationalUnitLevel = 0
+            _organisationalUnitLevel = LVL_STANDARD
             _ntsid = String.Empty
             _gender = Gender.unknown
             _birthday = New Date(1900, 1, 1)
@@ -191,7 +191,7 @@ Namespace EvroLor.UserManagement
             _authenticated = authenticated
             _authorisations = New AuthorisationList()
             _organisationalUnit = New OrganisationalUnit()
-            _organisationalUnitLevel = 0
+            _organisationalUnitLevel = LVL_STANDARD
             _ntsid = String.Empty
             _gender = Gender.unknown
             _birthday = New Date(1900, 1, 1)
@@ -207,7 +207,7 @@ Namespace EvroLor.UserManagement
             _authenticated = authenticated
             _authorisations = authorisations
             _organisationalUnit = New OrganisationalUnit()
-            _organisationalUnitLevel = 0
+            _organisationalUnitLevel = LVL_STANDARD
             _ntsid = String.Empty
             _gender = Gender.unknown
             _birthday = New Date(1900, 1, 1)
@@ -223,7 +223,7 @@ Namespace EvroLor.UserManagement
             _authenticated = authenticated
             _authorisations = New AuthorisationList()
             _organisationalUnit = New OrganisationalUnit()
-            _organisationalUnitLevel = 0
+            _organisationalUnitLevel = LVL_STANDARD
             _ntsid = String.Empty
             _gender = Gender.unknown
             _birthday = New Date(1900, 1, 1)
@@ -239,7 +239,7 @@ Namespace EvroLor.UserManagement
             _authenticated = authenticated
             _authorisations = authorisations
             _organisationalUnit = New OrganisationalUnit()
-            _organisationalUnitLevel = 0
+            _organisationalUnitLevel = LVL_STANDARD
             _ntsid = String.Empty
             _gender = Gender.unknown
             _birthday = New Date(1900, 1, 1)
@@ -571,9 +571,9 @@ Namespace EvroLor.UserManagement
                 ' Only 1 and 2 have their own words; every other level, negative ones included,
                 ' shows as standard.
                 Select Case _organisationalUnitLevel
-                    Case 1
+                    Case LVL_ASSISTANT
                         Return My.Resources.Resources.WORD_Assistant
-                    Case 2
+                    Case LVL_LEADER
                         Return My.Resources.Resources.WORD_Leader
                     Case Else
                         Return My.Resources.Resources.WORD_Standard
