@@ -1103,7 +1103,7 @@ ORDER BY [date] ASC";
                 command.Connection = connection;
                 // Only the "all" branch distinguishes between with and without surcharges. The
                 // single-class queries take the class from @CLASSS_ID.
-                if (UeEintragArt == 0) // alle
+                if (UeEintragArt == (int)UberstundenEintragArt.Alle) // alle
                 {
                     if (zuschlagIsAktiv)
                     {
@@ -1148,39 +1148,39 @@ ORDER BY [date] ASC";
 
                 // A value above 8 or below 0 in a single-class query leaves @CLASSS_ID undeclared.
                 // The query then fails, and the catch block returns the list empty.
-                if (UeEintragArt > 0)
+                if (UeEintragArt > (int)UberstundenEintragArt.Alle)
                 {
                     // The class ids here must match the literals in the "all" queries. Otherwise a
                     // single-class query and the "all" list would select different entries.
-                    if (UeEintragArt == 1) // Feiertag
+                    if (UeEintragArt == (int)UberstundenEintragArt.Abfeiern) // Feiertag
                     {
                         command.Parameters.Add("@CLASSS_ID", SqlDbType.NVarChar).Value = "ZE_MOD_ABSENCE_DAYS";
                     }
-                    else if (UeEintragArt == 4)  // Auszahlung
+                    else if (UeEintragArt == (int)UberstundenEintragArt.Auszahlen)  // Auszahlung
                     {
                         command.Parameters.Add("@CLASSS_ID", SqlDbType.NVarChar).Value = "ZE_MOD_AUSZAHLUNG";
                     }
-                    else if (UeEintragArt == 2) // Gut
+                    else if (UeEintragArt == (int)UberstundenEintragArt.GutSchrift) // Gut
                     {
                         command.Parameters.Add("@CLASSS_ID", SqlDbType.NVarChar).Value = "ZE_GUT_SCHRIFT";
                     }
-                    else if (UeEintragArt == 3) // Red
+                    else if (UeEintragArt == (int)UberstundenEintragArt.Reduzierung) // Red
                     {
                         command.Parameters.Add("@CLASSS_ID", SqlDbType.NVarChar).Value = "ZE_REDUZIERUNG";
                     }
-                    else if (UeEintragArt == 5) // Auszahlung Zuschlaege Taxable
+                    else if (UeEintragArt == (int)UberstundenEintragArt.ZuschlageTaxAuszahlung) // Auszahlung Zuschlaege Taxable
                     {
                         command.Parameters.Add("@CLASSS_ID", SqlDbType.NVarChar).Value = "ZUSCHLAGE_TAX_AUS";
                     }
-                    else if (UeEintragArt == 6) // Auszahlung Zuschlaege Tax free
+                    else if (UeEintragArt == (int)UberstundenEintragArt.ZuschlageTaxFreeAuszahlung) // Auszahlung Zuschlaege Tax free
                     {
                         command.Parameters.Add("@CLASSS_ID", SqlDbType.NVarChar).Value = "ZUSCHLAGE_FREE_AUS";
                     }
-                    else if (UeEintragArt == 7) // Conversion Zuschlaege Taxable
+                    else if (UeEintragArt == (int)UberstundenEintragArt.ZuschlageTaxConvert) // Conversion Zuschlaege Taxable
                     {
                         command.Parameters.Add("@CLASSS_ID", SqlDbType.NVarChar).Value = "ZUSCHLAGE_TAX_CONV";
                     }
-                    else if (UeEintragArt == 8) // Conversion Zuschlaege Tax free
+                    else if (UeEintragArt == (int)UberstundenEintragArt.ZuschlageTaxFreeConvert) // Conversion Zuschlaege Tax free
                     {
                         command.Parameters.Add("@CLASSS_ID", SqlDbType.NVarChar).Value = "ZUSCHLAGE_FREE_CONV";
                     }
