@@ -317,7 +317,7 @@ Partial Public Class AbsenceManager
                 ' Only entries that pass this check are cached or returned. A sickness entry needs
                 ' MayViewSicknessEntry or the signed-in user as its deputy. Every entry must be
                 ' undeleted and completed.
-                If ((entryDeputy.Type.IsSickness AndAlso MayViewSicknessEntry(entryDeputy)) OrElse entryDeputy.Type.IsSickness = False OrElse entryDeputy.isDeputy(LoggedUser.ID)) AndAlso entryDeputy.IsDeleted = False AndAlso entryDeputy.IsCompleted = True Then
+                If IsShownDeputyEntry(entryDeputy) Then
                     ' With doNotCache the entry is returned but not stored, so the next call
                     ' parses it again.
                     If Not doNotCache Then
@@ -339,7 +339,7 @@ Partial Public Class AbsenceManager
                 If _depChangedCalEntryIDs.Contains(uid) Then
                     entryDeputy = GetCalendarEntryByID(uid, True)
                     _depChangedCalEntryIDs.Remove(uid)
-                    If ((entryDeputy.Type.IsSickness AndAlso MayViewSicknessEntry(entryDeputy)) OrElse entryDeputy.Type.IsSickness = False OrElse entryDeputy.isDeputy(LoggedUser.ID)) AndAlso entryDeputy.IsDeleted = False AndAlso entryDeputy.IsCompleted = True Then
+                    If IsShownDeputyEntry(entryDeputy) Then
                         _depCalEntryCache(entryDeputy.ID) = entryDeputy
                     Else
                         _depCalEntryCache.Remove(uid)
@@ -355,6 +355,14 @@ Partial Public Class AbsenceManager
 
         Return caListDeputy
 
+    End Function
+
+    ''' <summary>
+    ''' Whether a deputy entry, freshly read or reloaded after a change, is listed: completed, not
+    ''' deleted, and no sickness unless the logged user may view it or stands in for it.
+    ''' </summary>
+    Private Function IsShownDeputyEntry(ByVal entryDeputy As CalendarEntry) As Boolean
+        Return ((entryDeputy.Type.IsSickness AndAlso MayViewSicknessEntry(entryDeputy)) OrElse entryDeputy.Type.IsSickness = False OrElse entryDeputy.isDeputy(LoggedUser.ID)) AndAlso entryDeputy.IsDeleted = False AndAlso entryDeputy.IsCompleted = True
     End Function
 
     ''' <summary>
