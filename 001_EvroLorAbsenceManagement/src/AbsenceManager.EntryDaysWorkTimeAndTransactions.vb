@@ -126,7 +126,7 @@ Partial Public Class AbsenceManager
             End If
 
             ' Existing day rows are deleted before the new ones are built. If anything after
-            ' this point fails, the error is only logged and the caller gets no signal.
+            ' this point fails, the error is logged and passed on to the caller.
             If DeleteCalendarEntryDayList(calEntry.ID) Then
                 Try
                     loggedUserId = LoggedUser.ID
@@ -141,7 +141,7 @@ Partial Public Class AbsenceManager
                     For Each entryDay As CalendarEntryDay In entryDays
                         ' Old and new days are paired by position, so oldEntryDays must hold
                         ' at least as many items in the same day order. A shorter list throws
-                        ' here, and the catch below only logs it.
+                        ' here, and the catch below logs and rethrows it.
                         Dim oldEntryDay As CalendarEntryDay = oldEntryDays(index)
                         Select Case _connection.Engine
                             Case DbEngine.Oracle
@@ -165,6 +165,7 @@ Partial Public Class AbsenceManager
                     End If
                 Catch ex As Exception
                     AppLogManager.Error(ex)
+                    Throw
                 End Try
             End If
         End If

@@ -111,4 +111,19 @@ Public Class EntrySavingTests
         Assert.Equal(DeputyStatus.Disapproved, answered.deputyStatus1)
     End Sub
 
+    <Fact>
+    Public Sub DayRowsThatCannotBeWrittenAfterTheOldOnesWereDeletedAreReportedToTheCaller()
+        Dim team = _db.Team()
+        Dim mgr = _db.Manager
+        Dim monday As Date = AbsenceDatabaseFixture.MondayOfWeek(12)
+        Dim entry = mgr.GetCalendarEntryByID(_db.Approved(team.Member, "LEAVESUB_ABSENCE", monday, monday.AddDays(2)), True)
+        ' A day row of an earlier calculation, which the new rows replace.
+        _db.Scalar("INSERT INTO Calculation (calendarEntryID, userID, calendarEntryTypeID, dayDate) VALUES (@entry, @user, @type, @day)",
+                   New SqlClient.SqlParameter("@entry", CLng(entry.ID)), New SqlClient.SqlParameter("@user", CLng(team.Member.ID)),
+                   New SqlClient.SqlParameter("@type", entry.Type.ID), New SqlClient.SqlParameter("@day", monday))
+        ' Old and new days are paired by position, so an old list one day short cannot be written.
+        Dim days = mgr.EntryDaysCalculate(entry)
+        Assert.ThrowsAny(Of Exception)(Sub() mgr.SetCalendarEntryDays(entry, days, days.Take(days.Count - 1).ToList()))
+    End Sub
+
 End Class
