@@ -156,7 +156,7 @@ Partial Public Class AbsenceManager
             Else
                 Return TWelveHoursPresence.[Nothing]
             End If
-        ElseIf (morning) AndAlso (afternoon) Then
+        ElseIf (morning OrElse Not morning.HasValue) AndAlso (afternoon OrElse Not afternoon.HasValue) Then
             Return TWelveHoursPresence.WholeDay
         ElseIf morning OrElse Not morning.HasValue Then
             Return TWelveHoursPresence.Morning

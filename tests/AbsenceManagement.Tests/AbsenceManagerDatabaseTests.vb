@@ -195,6 +195,28 @@ Public Class AbsenceManagerDatabaseTests
     End Sub
 
     <Fact>
+    Public Sub AMorningAwayWithoutOutOfOfficeMailLeavesTheWholeWorkdayPresent()
+        Dim team = _db.Team()
+        Dim mgr = _db.Manager
+        Dim offsite As New CalendarEntryType() With {
+            .AbsName = "Offsite meeting", .ShortName = "O", .CalClass = "ABSENCE", .IsAbsence = True,
+            .OutOfOfficeMail = False, .Visible = True, .DayTypeX = "WORKDAY", .prioritaet = 3, .SortingNumber = 40,
+            .ApprovalRequired = True, .ForeColor = -16777216, .BackColor = -5383962,
+            .DefaultStatus = New CalendarEntryChange("APPLICATION")}
+        offsite.ID = mgr.SetCalendarEntryType(offsite)
+        Dim monday As Date = AbsenceDatabaseFixture.MondayOfWeek(24)
+        Dim entry = _db.NewEntry(mgr, team.Member, "LEAVESUB_ABSENCE", monday, monday)
+        entry.Type = mgr.GetCalendarEntryTypeByID(offsite.ID)
+        entry.EntryDayTime = New CalendarEntryDayTime("MORNING", "")
+        Dim message As String = String.Empty
+        entry.ID = mgr.SetCalendarEntry(entry, "CREATE", False, message, False)
+        Assert.Equal(entry.ID, mgr.SetCalendarEntry(entry, "APPROVAL", False, message, False))
+
+        ' The morning counts as present, the untouched afternoon of the workday too: 3 is the whole day.
+        Assert.Equal(3, mgr.UserOOFPresenteTime(mgr.GetUser(team.Member.ID, False, False, True, False, False, 1), monday))
+    End Sub
+
+    <Fact>
     Public Sub TheEntryListsGiveAnEntryWithSeveralChangesOnceWithItsNewestStatus()
         Dim team = _db.Team()
         Dim monday As Date = AbsenceDatabaseFixture.MondayOfWeek(45)
