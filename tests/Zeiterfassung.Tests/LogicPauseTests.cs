@@ -1,4 +1,5 @@
 using System;
+using System.Collections.Generic;
 using Evrolor.Zeiterfassung.Data;
 using Evrolor.Zeiterfassung.Logic.Service;
 using Xunit;
@@ -137,6 +138,20 @@ namespace Zeiterfassung.Tests
             Assert.Equal(TimeSpan.FromMinutes(10), r.Pause);
             Assert.Null(r.Deducted);
             Assert.Equal(0.0, r.AutoHours);
+        }
+
+        [Fact]
+        public void AllowedPresenceIsTheMaximumPlusThePausesCountedOnce()
+        {
+            ulong employee = Employee(AutoPauseBV.Anteilig);
+            DateTimeOffset end = new DateTimeOffset(DateTime.Today.AddDays(-1).AddHours(18));
+            ZeiterfassungZeitstempel Pause(double hoursBeforeEnd, bool isStart) =>
+                new ZeiterfassungZeitstempel { UserId = employee, TimeTableTypeId = 1, IstStart = isStart, TimeStamp = end.AddHours(-hoursBeforeEnd) };
+            // A pause of 30 minutes inside the working day.
+            var stamps = new List<ZeiterfassungZeitstempel> { Pause(4, true), Pause(3.5, false) };
+
+            TimeSpan allowed = ArbeitstagService.GetMaxArtbeitZeitOhnePausen((long)employee, end, stamps);
+            Assert.Equal(GlobalCache.Instance.GlobaleEinstellungen.GetMaxArtbeitZeit() + TimeSpan.FromMinutes(30), allowed);
         }
     }
 }

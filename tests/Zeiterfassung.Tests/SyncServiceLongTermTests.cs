@@ -54,6 +54,35 @@ namespace Zeiterfassung.Tests
             Assert.Contains(facade.GetMessagesRelatedToDayIssues(user), m => m.LinkedObject.LinkedDate.Value.Date == day);
         }
 
+        [Fact]
+        public void ADayWithOnlyACheckOutDoesNotStopTheCheckOfTheDaysAfterIt()
+        {
+            long user = _fixture.NewUser("Gehen", "Gerd", Gender.male, "gerd.gehen@example.com", activeSince: DateTime.Today.AddDays(-5));
+            SingletonBusinessFacade facade = SingletonBusinessFacade.Instance;
+            Assert.True(facade.LetzteNachtpruefungSpeichern((ulong)user, new DateTimeOffset(DateTime.Today.AddDays(-4))));
+
+            // A check-out alone three days ago, a check-in alone two days ago.
+            FacadeFixture.BookByTerminal(user, (DateTime.Today.AddDays(-3).AddHours(16), false), (DateTime.Today.AddDays(-2).AddHours(8), true));
+
+            new MessageHandlerLongTerm().Execute(null);
+            Assert.Contains(facade.GetMessagesRelatedToDayIssues(user), m => m.LinkedObject.LinkedDate.Value.Date == DateTime.Today.AddDays(-2));
+        }
+
+        [Fact]
+        public void TwoCheckInsOnOneDayAreReported()
+        {
+            long user = _fixture.NewUser("Zweimal", "Zita", Gender.female, "zita.zweimal@example.com", activeSince: DateTime.Today.AddDays(-5));
+            SingletonBusinessFacade facade = SingletonBusinessFacade.Instance;
+            Assert.True(facade.LetzteNachtpruefungSpeichern((ulong)user, new DateTimeOffset(DateTime.Today.AddDays(-4))));
+
+            DateTime day = DateTime.Today.AddDays(-3);
+            FacadeFixture.BookByTerminal(user, (day.AddHours(8), true), (day.AddHours(9), true));
+
+            new MessageHandlerLongTerm().Execute(null);
+            Assert.Contains(facade.GetMessagesRelatedToDayIssues(user), m => m.LinkedObject.LinkedDate.Value.Date == day
+                && m.LinkedObject.DayIssue == Evrolor.Zeiterfassung.Data.TimeTableDayIssue.WorkdayMultipleTimes);
+        }
+
         /// <summary>
         /// The stamps of the employee at that time. A stamp is stored a fraction of a millisecond off its time
         /// (TimeTableEntryRequest.DBTimeStamp: check-ins a little before, check-outs a little after), so that stamps of

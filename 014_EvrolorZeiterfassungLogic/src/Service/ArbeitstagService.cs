@@ -441,8 +441,9 @@ namespace Evrolor.Zeiterfassung.Logic.Service
             }
 
             // Result is the maximum working time plus pauses, i.e. how long a presence may last
-            // before it counts as over the limit.
-            return maxTimeOverRun + pausenDauer;
+            // before it counts as over the limit. The pauses of the widened window already hold
+            // those of the first pass, so they are added to the plain maximum.
+            return GlobalCache.Instance.GlobaleEinstellungen.GetMaxArtbeitZeit() + pausenDauer;
         }
 
 
@@ -582,7 +583,7 @@ namespace Evrolor.Zeiterfassung.Logic.Service
 		/// <summary>
 		/// Mirror of GetDayZeitstempelsFromPeriodOrFromDB for a day starting with a Gehen: looks
 		/// back up to one day for the Kommen and pulls in the previous day's stamps after it.
-		/// ZeitstempelsInPeriod must not be null here.
+		/// With no period list there is nothing to look back in, and it returns null.
 		/// </summary>
 		public static List<ZeiterfassungZeitstempel> GetDayZeitstempelsFromPeriodOrFromDBForGehen(
 			DateTime referenzTagAnfang,
@@ -594,6 +595,8 @@ namespace Evrolor.Zeiterfassung.Logic.Service
 			)
 		{
 			List<ZeiterfassungZeitstempel> tAllWorkTimestamps = null;
+			if (ZeitstempelsInPeriod == null)
+				return null;
 
 			var offset = DateTimeUtil.GetOffsetLocalTimezone(referenzTagAnfang);
 
@@ -877,8 +880,8 @@ namespace Evrolor.Zeiterfassung.Logic.Service
 						try
 						{
 							// With at most two stamps, two Kommen or two Gehen make
-							// SingleOrDefault throw; the catch below then drops the remaining
-							// checks for the day.
+							// SingleOrDefault throw; the catch below then reports the day as
+							// WorkdayMultipleTimes and drops the remaining checks for it.
 							var times = allTimes.SingleOrDefault(tte => tte.IsStart);
 							var timesEnd = allTimes.SingleOrDefault(tte => !tte.IsStart);
 
@@ -1096,7 +1099,8 @@ namespace Evrolor.Zeiterfassung.Logic.Service
 						}
 						catch (InvalidOperationException)
 						{
-							//ignore... there is something left? Who cares.. System.InvalidOperationException: Sequence contains more than one matching element! 
+							// Sequence contains more than one matching element: two Kommen or two Gehen.
+							issues.Add(TimeTableDayIssue.WorkdayMultipleTimes);
 						}
 					}
 				}
