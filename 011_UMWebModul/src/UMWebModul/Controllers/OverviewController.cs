@@ -115,8 +115,9 @@ namespace UMWebModul.Controllers
                     ViewBag.Holidays = new CalendarDateList();
                 }
             }
-            catch (Exception e)
+            catch (Exception)
             {
+                throw;
             }
 
             return View();
