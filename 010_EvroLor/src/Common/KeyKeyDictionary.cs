@@ -154,12 +154,12 @@ namespace Evrolor.Common
                     if (sortDirection == ListSortDirection.Ascending)
                     {
                         _list = _list
-                            .OrderBy(o => o.Value).ToList();
+                            .OrderBy(o => o.Value?.InternalString).ToList();
                     }
                     else
                     {
                         _list = _list
-                           .OrderByDescending(o => o.Value).ToList();
+                           .OrderByDescending(o => o.Value?.InternalString).ToList();
                     }
                     break;
 
