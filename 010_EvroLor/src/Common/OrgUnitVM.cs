@@ -226,9 +226,9 @@ namespace EvroLor.Common
                 if (this.TypeNode == NodeType.User)
                 {
                     var hasChanged = false;
-                    // The flag is static and stays true to the end of this branch. Every event
-                    // call in the cascade, including the two below, therefore returns without
-                    // raising. Only PropertyChanged still fires.
+                    // The flag is static and stays true through the loop and the refresh below.
+                    // Every event call there, the cascade included, returns without raising; only
+                    // PropertyChanged still fires. It is cleared before HierarchicalCheckIsFinished.
                     OrgUnitVM.AllEventsIsOff = true;
                     // Copies are found only through AllOrgUnitVM. If FillAllOrgUnitVMList has not
                     // listed this node, not even this node changes.
@@ -258,6 +258,7 @@ namespace EvroLor.Common
                     if (hasChanged == true && this.abtAuswahlHierarchisch == EnumAbtAuswahlHierarchisch.Hierarchisch)
                     {
                         GetRootOrgUnitVM(this).IsCheckedRefresh();
+                        OrgUnitVM.AllEventsIsOff = false;
                         EventHierarchicalCheckIsFinished();
                     }
 
