@@ -115,9 +115,8 @@ namespace UMWebModul.Controllers
                     ViewBag.Holidays = new CalendarDateList();
                 }
             }
-            catch (Exception)
+            catch (Exception e)
             {
-                throw;
             }
 
             return View();
