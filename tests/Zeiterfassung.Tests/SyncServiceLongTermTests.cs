@@ -1,5 +1,7 @@
 using System;
+using System.Collections.Generic;
 using System.IO;
+using Evrolor.Zeiterfassung.Data;
 using EvroLor.UserManagement;
 using Evrolor.Zeiterfassung.Logic;
 using Xunit;
@@ -40,47 +42,40 @@ namespace Zeiterfassung.Tests
         [Fact]
         public void TheNightCheckLooksAtEveryDaySinceTheLastOne()
         {
-            // A user whose time tracking is on since five days ago, checked last four days ago.
-            long user = _fixture.NewUser("Luecke", "Lisa", Gender.female, "lisa.luecke@example.com", activeSince: DateTime.Today.AddDays(-5));
-            SingletonBusinessFacade facade = SingletonBusinessFacade.Instance;
-            Assert.True(facade.LetzteNachtpruefungSpeichern((ulong)user, new DateTimeOffset(DateTime.Today.AddDays(-4))));
-
             // A terminal booked her check-in two days ago, and no check-out.
             DateTime day = DateTime.Today.AddDays(-2);
-            FacadeFixture.BookByTerminal(user, (day.AddHours(8), true));
-
             // The job checks up to yesterday, from the day after the last check.
-            new MessageHandlerLongTerm().Execute(null);
-            Assert.Contains(facade.GetMessagesRelatedToDayIssues(user), m => m.LinkedObject.LinkedDate.Value.Date == day);
+            Assert.Contains(NightCheck("Luecke", "Lisa", Gender.female, (day.AddHours(8), true)), m => m.LinkedObject.LinkedDate.Value.Date == day);
         }
 
         [Fact]
         public void ADayWithOnlyACheckOutDoesNotStopTheCheckOfTheDaysAfterIt()
         {
-            long user = _fixture.NewUser("Gehen", "Gerd", Gender.male, "gerd.gehen@example.com", activeSince: DateTime.Today.AddDays(-5));
-            SingletonBusinessFacade facade = SingletonBusinessFacade.Instance;
-            Assert.True(facade.LetzteNachtpruefungSpeichern((ulong)user, new DateTimeOffset(DateTime.Today.AddDays(-4))));
-
             // A check-out alone three days ago, a check-in alone two days ago.
-            FacadeFixture.BookByTerminal(user, (DateTime.Today.AddDays(-3).AddHours(16), false), (DateTime.Today.AddDays(-2).AddHours(8), true));
-
-            new MessageHandlerLongTerm().Execute(null);
-            Assert.Contains(facade.GetMessagesRelatedToDayIssues(user), m => m.LinkedObject.LinkedDate.Value.Date == DateTime.Today.AddDays(-2));
+            DateTime day = DateTime.Today.AddDays(-2);
+            Assert.Contains(NightCheck("Gehen", "Gerd", Gender.male, (day.AddHours(-8), false), (day.AddHours(8), true)), m => m.LinkedObject.LinkedDate.Value.Date == day);
         }
 
         [Fact]
         public void TwoCheckInsOnOneDayAreReported()
         {
-            long user = _fixture.NewUser("Zweimal", "Zita", Gender.female, "zita.zweimal@example.com", activeSince: DateTime.Today.AddDays(-5));
+            DateTime day = DateTime.Today.AddDays(-3);
+            Assert.Contains(NightCheck("Zweimal", "Zita", Gender.female, (day.AddHours(8), true), (day.AddHours(9), true)), m => m.LinkedObject.LinkedDate.Value.Date == day
+                && m.LinkedObject.DayIssue == TimeTableDayIssue.WorkdayMultipleTimes);
+        }
+
+        /// <summary>
+        /// A user whose time tracking is on since five days ago, checked last four days ago, with the given stamps booked by
+        /// a terminal; the long-term job runs, and the messages of her day issues are returned.
+        /// </summary>
+        private IEnumerable<TimeTableMessage> NightCheck(string surname, string firstname, Gender gender, params (DateTime Time, bool IsStart)[] stamps)
+        {
+            long user = _fixture.NewUser(surname, firstname, gender, firstname.ToLowerInvariant() + "." + surname.ToLowerInvariant() + "@example.com", activeSince: DateTime.Today.AddDays(-5));
             SingletonBusinessFacade facade = SingletonBusinessFacade.Instance;
             Assert.True(facade.LetzteNachtpruefungSpeichern((ulong)user, new DateTimeOffset(DateTime.Today.AddDays(-4))));
-
-            DateTime day = DateTime.Today.AddDays(-3);
-            FacadeFixture.BookByTerminal(user, (day.AddHours(8), true), (day.AddHours(9), true));
-
+            FacadeFixture.BookByTerminal(user, stamps);
             new MessageHandlerLongTerm().Execute(null);
-            Assert.Contains(facade.GetMessagesRelatedToDayIssues(user), m => m.LinkedObject.LinkedDate.Value.Date == day
-                && m.LinkedObject.DayIssue == Evrolor.Zeiterfassung.Data.TimeTableDayIssue.WorkdayMultipleTimes);
+            return facade.GetMessagesRelatedToDayIssues(user);
         }
 
         /// <summary>
