@@ -195,12 +195,14 @@ namespace Evrolor.Zeiterfassung.Logic.Service
                 TimeSpan monatsauszahlungTax = allWerte.ZuschlagWerte.GetSumOfMonatOfProzent(startDateTmp, false);
                 TimeSpan monatsauszahlungTaxFree = allWerte.ZuschlagWerte.GetSumOfMonatOfProzent(startDateTmp, true);
 
-                // With automatic conversion the whole balance is booked as overtime entries for
-                // the month and the stored balance is reset to zero.
+                // With automatic conversion the whole balance, less the hours paid out, is booked
+                // as overtime entries for the month and the stored balance is reset to zero. The
+                // month's converted hours include that conversion entry itself, so they are not
+                // subtracted here.
                 if(globalerEinstellungen.ZuschlagAutoUmwandlung)
                 {
-                    saldoTax += monatsauszahlungTax;
-                    saldoTaxFree += monatsauszahlungTaxFree;
+                    saldoTax += monatsauszahlungTax - TimeSpan.FromHours(allWerte.ZuschlageZahlungTax);
+                    saldoTaxFree += monatsauszahlungTaxFree - TimeSpan.FromHours(allWerte.ZuschlageZahlungTaxFree);
 
                     ZuschlagUmwandlung(userId, startDateTmp, saldoTax, UberstundenEintragArt.HOLIDAY_BONUS);
                     ZuschlagUmwandlung(userId, startDateTmp, saldoTaxFree, UberstundenEintragArt.HOLIDAY_BONUS_FREE);
